@@ -1,0 +1,9 @@
+Namespace RensaTra
+''' <summary>
+''' Requested level change for the device with reference dvRef.
+''' </summary>
+<Serializable> Friend Class ZWSChangeDevice
+	Public dvRef As Integer
+	Public level As Integer
+End Class
+End Namespace

@@ -1,0 +1,11 @@
+Imports Zensys.ZWave.CommandClasses
+Imports HomeSeerAPI
+Namespace RensaTra
+''' <summary>
+''' Links a parent device to its child devices. Both start as Nothing.
+''' </summary>
+<Serializable> Friend Class clsZWCI_Data
+	Public dvParent As clsZWaveDevice = Nothing
+	Public Kids() As clsZWaveDevice = Nothing
+End Class
+End Namespace
