@@ -102,10 +102,10 @@ Public Class Sentry
         If AccessError >= SentryErrorCount Then
             SaveToFile(vbNewLine & Now & ":Cannot access BravoBex, shutting down system and re-starting...")
             Try
-                ' Opening the Linux watchdog device arms it. Nothing here writes to it, so the
-                ' hardware resets the box when its timeout runs out. If the open fails,
+                ' Opening the Linux watchdog device (setting WatchdogPath) arms it. Nothing here writes
+                ' to it, so the hardware resets the box when its timeout runs out. If the open fails,
                 ' AccessError stays at or above the limit, so the next failed check tries again.
-                wd = System.IO.File.Open("/dev/watchdog", FileMode.Open, FileAccess.ReadWrite)
+                wd = System.IO.File.Open(GetINISetting("Settings", "WatchdogPath", "/dev/watchdog"), FileMode.Open, FileAccess.ReadWrite)
             Catch ex As Exception
                 Console.WriteLine("SENTRY Error accessing watchdog: " & ex.Message)
             End Try
