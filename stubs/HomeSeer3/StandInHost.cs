@@ -1,0 +1,295 @@
+// Stand-in for the HomeSeer HS3 host program: it runs in the plug-in's own process, keeps devices, INI files
+// (under ./Config) and the log, starts the plug-in with InitIO and then does HomeSeer's part from typed commands.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Runtime.Serialization.Formatters.Binary;
+using System.Text;
+using System.Threading;
+using System.Web;
+using HomeSeerAPI;
+using Scheduler.Classes;
+
+namespace HomeSeer3.StandIn
+{
+    public partial class StandInHost : IHSApplication, IAppCallbackAPI
+    {
+        public static StandInHost Current { get; private set; }
+        public static readonly string ConfigFolder = Path.Combine(Environment.CurrentDirectory, "Config");
+        static readonly string DevicesFile = Path.Combine(ConfigFolder, "devices.bin");
+
+        public IPlugInAPI Plugin { get; }
+        public string PluginName { get; private set; } = "";
+        public string Instance { get; private set; } = "";
+        public bool Stopped { get; private set; }
+        public event EventHandler Stopping;
+
+        public readonly SortedDictionary<int, DeviceClass> Devices = new SortedDictionary<int, DeviceClass>();
+        public readonly List<IPlugInAPI.strTrigActInfo> Triggers = new List<IPlugInAPI.strTrigActInfo>();
+        public readonly List<IPlugInAPI.strTrigActInfo> FiredTriggers = new List<IPlugInAPI.strTrigActInfo>();
+        public readonly List<string> LogLines = new List<string>();
+        int lastUID;
+        readonly object gate = new object();
+
+        StandInHost(object plugin)
+        {
+            Plugin = (IPlugInAPI)plugin;
+            if (File.Exists(DevicesFile))
+                using (var file = File.OpenRead(DevicesFile))
+                    foreach (var dv in (List<DeviceClass>)new BinaryFormatter().Deserialize(file)) Devices[dv.Ref[this]] = dv;
+        }
+
+        /// <summary>The plug-in's first client connecting makes the host for its client object; the second finds it.</summary>
+        public static StandInHost Start(object plugin)
+        {
+            lock (typeof(StandInHost))
+                if (Current == null || Current.Stopped || (plugin != null && Current.Plugin != plugin)) Current = new StandInHost(plugin);
+            return Current;
+        }
+
+        public double APIVersion => 3;
+
+        /// <summary>The plug-in registers: the host initialises it and then reads commands from standard input.</summary>
+        public string Connect(string plugName, string instance)
+        {
+            PluginName = plugName;
+            Instance = instance ?? "";
+            Console.WriteLine($"Host: plug-in {plugName} connected; InitIO: {Plugin.InitIO("")}");
+            new Thread(ReadCommands) { IsBackground = true }.Start();
+            return "";
+        }
+
+        void ReadCommands()
+        {
+            string line;
+            while (!Stopped && (line = Console.In.ReadLine()) != null)
+                if (line.Trim() != "") Console.Write(Execute(line));
+        }
+
+        /// <summary>Runs one typed command (see ../../README.md) and returns what it prints.</summary>
+        public string Execute(string line)
+        {
+            var words = line.Trim().Split(new[] { ' ' }, 3, StringSplitOptions.RemoveEmptyEntries);
+            string Arg(int i) => words.Length > i ? words[i] : "";
+            int Number(int i) => int.TryParse(Arg(i), out var n) ? n : 0;
+            var o = new StringBuilder();
+            try
+            {
+                switch (words[0].ToLowerInvariant())
+                {
+                    case "devices":
+                        foreach (var dv in Devices.Values.ToList())
+                            o.AppendLine($"{dv.Ref[this]}\t{dv.Name[this]}\t{dv.Value}\t{dv.StatusText()}");
+                        break;
+                    case "set":
+                        if (!double.TryParse(Arg(2), out var value) || !Devices.ContainsKey(Number(1))) return "usage: set REF VALUE (REF a device)\n";
+                        var pair = Device(Number(1)).VSPairs.FirstOrDefault(p => p.ControlStatus != ePairStatusControl.Status && p.Holds(value));
+                        var control = new CAPI.CAPIControl
+                        {
+                            Ref = Number(1), ControlValue = value, Label = pair?.StatusText(value),
+                            ControlType = pair?.Render ?? Enums.CAPIControlType.Values, ControlUse = pair?.ControlUse ?? ePairControlUse.Not_Specified,
+                        };
+                        o.AppendLine(CAPIControlHandler(control).ToString());
+                        break;
+                    case "page":
+                        o.AppendLine(Plugin.GetPagePlugin(Arg(1), "admin", 255, Arg(2)));
+                        break;
+                    case "post":
+                        o.AppendLine(Plugin.PostBackProc(Arg(1), Arg(2), "admin", 255));
+                        break;
+                    case "config":
+                        var isNew = !Devices.ContainsKey(Number(1));
+                        if (isNew && !(Plugin.SupportsAddDevice() && Number(1) > 0)) return "no such device\n";
+                        if (isNew) AddDevice(Number(1), "New Device");
+                        o.AppendLine(Plugin.ConfigDevice(Number(1), "admin", 255, isNew));
+                        break;
+                    case "configpost":
+                        o.AppendLine(Plugin.ConfigDevicePost(Number(1), Arg(2), "admin", 255).ToString());
+                        break;
+                    case "actions":
+                        for (var i = 1; i <= Plugin.ActionCount(); i++) o.AppendLine($"{i}\t{((IPlugInAPI_ActionName)Plugin)[i]}");
+                        break;
+                    case "triggers":
+                        for (var i = 1; i <= Plugin.TriggerCount; i++) o.AppendLine($"{i}\t{((IPlugInAPI_TriggerName)Plugin)[i]}");
+                        break;
+                    case "action":
+                    case "trigger":
+                        var isAction = words[0].ToLowerInvariant() == "action";
+                        var info = new IPlugInAPI.strTrigActInfo { UID = Interlocked.Increment(ref lastUID), TANumber = Number(1) };
+                        if (Arg(2) == "")
+                        {
+                            o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
+                            break;
+                        }
+                        var post = HttpUtility.ParseQueryString(Arg(2));
+                        var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
+                        if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
+                        info.DataIn = result.DataOut;
+                        if (isAction)
+                            o.AppendLine($"action UID {info.UID}:{Plugin.ActionFormatUI(info)}\nHandleAction: {Plugin.HandleAction(info)}");
+                        else
+                        {
+                            lock (gate) Triggers.Add(info);
+                            o.AppendLine($"trigger UID {info.UID}:{Plugin.TriggerFormatUI(info)}");
+                        }
+                        break;
+                    case "function":
+                        var args = Arg(2) == "" ? new object[0] : Arg(2).Split(' ').Cast<object>().ToArray();
+                        o.AppendLine($"{Plugin.PluginFunction(Arg(1), args)}");
+                        break;
+                    case "status":
+                        var status = Plugin.InterfaceStatus();
+                        o.AppendLine($"{status.intStatus} {status.sStatus}");
+                        break;
+                    case "quit":
+                        Plugin.ShutdownIO();
+                        Stopped = true;
+                        Stopping?.Invoke(this, EventArgs.Empty);
+                        break;
+                    default:
+                        o.AppendLine("commands: devices | set REF VALUE | page NAME [QUERY] | post NAME DATA | config REF | configpost REF DATA | actions | triggers | action N [DATA] | trigger N [DATA] | function NAME [ARGS...] | status | quit");
+                        break;
+                }
+            }
+            catch (Exception ex)
+            {
+                o.AppendLine($"error: {ex.GetBaseException().Message}");
+            }
+            return o.ToString();
+        }
+
+        DeviceClass Device(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv : throw new ArgumentException($"no device {dvRef}");
+
+        DeviceClass AddDevice(int dvRef, string name)
+        {
+            var dv = new DeviceClass();
+            dv.Ref[this] = dvRef;
+            dv.Name[this] = name;
+            dv.Last_Change[this] = DateTime.Now;
+            lock (gate) Devices[dvRef] = dv;
+            return dv;
+        }
+
+        public int InterfaceVersion() => 3;
+        public string Version() => "3.0.0.0";
+        public eOSType GetOSType() => Environment.OSVersion.Platform == PlatformID.Unix ? eOSType.Linux : eOSType.Windows;
+        public string GetAppPath() => Environment.CurrentDirectory;
+
+        public void WriteLog(string logType, string message)
+        {
+            var text = $"{DateTime.Now:HH:mm:ss} {logType}: {message}";
+            lock (gate) LogLines.Add(text);
+            Console.WriteLine(text);
+        }
+
+        public void WriteLogEx(string logType, string message, string color) => WriteLog(logType, message);
+        public string RegisterPage(string link, string plugName, string instance) => "";
+        public void RegisterLink(WebPageDesc link) { }
+        public void RegisterEventCB(Enums.HSEvent evType, string plugName, string instance) { }
+
+        public string GetINISetting(string section, string key, string defaultValue, string fileName = "")
+        {
+            var lines = IniLines(fileName);
+            var at = IniFind(lines, section, key);
+            return at < 0 ? defaultValue : lines[at].Substring(lines[at].IndexOf('=') + 1);
+        }
+
+        public void SaveINISetting(string section, string key, string value, string fileName = "")
+        {
+            lock (gate)
+            {
+                var lines = IniLines(fileName);
+                var at = IniFind(lines, section, key);
+                if (at >= 0) lines[at] = key + "=" + value;
+                else
+                {
+                    var header = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
+                    if (header < 0) { lines.Add($"[{section}]"); header = lines.Count - 1; }
+                    var end = header + 1;
+                    while (end < lines.Count && !lines[end].TrimStart().StartsWith("[")) end++;
+                    lines.Insert(end, key + "=" + value);
+                }
+                Directory.CreateDirectory(ConfigFolder);
+                File.WriteAllLines(IniPath(fileName), lines);
+            }
+        }
+
+        static string IniPath(string fileName) => Path.Combine(ConfigFolder, fileName == "" ? "settings.ini" : fileName);
+        static List<string> IniLines(string fileName) => File.Exists(IniPath(fileName)) ? File.ReadAllLines(IniPath(fileName)).ToList() : new List<string>();
+
+        /// <summary>The line index of key=... in [section], or -1.</summary>
+        static int IniFind(List<string> lines, string section, string key)
+        {
+            var inSection = false;
+            for (var i = 0; i < lines.Count; i++)
+            {
+                var l = lines[i].Trim();
+                if (l.StartsWith("[")) inSection = l.Equals($"[{section}]", StringComparison.OrdinalIgnoreCase);
+                else if (inSection && l.Contains("=") && l.Substring(0, l.IndexOf('=')).Trim().Equals(key, StringComparison.OrdinalIgnoreCase)) return i;
+            }
+            return -1;
+        }
+
+        public DeviceClass GetDeviceByRef(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv : null;
+        public object GetDeviceEnumerator() { lock (gate) return new clsDeviceEnumeration(Devices.Values); }
+        public int NewDeviceRef(string name) { lock (gate) return AddDevice(Devices.Count == 0 ? 1 : Devices.Keys.Max() + 1, name).Ref[this]; }
+        public bool DeleteDevice(int dvRef) { lock (gate) return Devices.Remove(dvRef); }
+        public bool DeviceExistsRef(int dvRef) => Devices.ContainsKey(dvRef);
+
+        public void SaveEventsDevices()
+        {
+            lock (gate)
+            {
+                Directory.CreateDirectory(ConfigFolder);
+                using (var file = File.Create(DevicesFile)) new BinaryFormatter().Serialize(file, Devices.Values.ToList());
+            }
+        }
+
+        public int DeviceValue(int dvRef) => (int)Device(dvRef).Value;
+        public double DeviceValueEx(int dvRef) => Device(dvRef).Value;
+
+        public void SetDeviceValueByRef(int dvRef, double value, bool trigger)
+        {
+            var dv = Device(dvRef);
+            dv.Value = value;
+            dv.Last_Change[this] = DateTime.Now;
+            Console.WriteLine($"Host: device {dvRef} {dv.Name[this]} = {value} ({dv.StatusText()})");
+        }
+
+        public string DeviceString(int dvRef) => Device(dvRef).DeviceString;
+        public void SetDeviceString(int dvRef, string text, bool reset) => Device(dvRef).DeviceString = text ?? "";
+
+        public bool DeviceVSP_AddPair(int dvRef, VSVGPairs.VSPair pair) { Device(dvRef).VSPairs.Add(pair); return true; }
+        public bool DeviceVSP_ClearAll(int dvRef, bool trueConfirm) { if (trueConfirm) Device(dvRef).VSPairs.Clear(); return trueConfirm; }
+        public bool DeviceVSP_ClearBoth(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => p.ControlStatus == ePairStatusControl.Both && p.Holds(value)) > 0;
+        public bool DeviceVGP_AddPair(int dvRef, VSVGPairs.VGPair pair) { Device(dvRef).VGPairs.Add(pair); return true; }
+        public bool DeviceVGP_ClearAll(int dvRef, bool trueConfirm) { if (trueConfirm) Device(dvRef).VGPairs.Clear(); return trueConfirm; }
+
+        /// <summary>One control for each control pair of the device, valued as the pair (a range at its start).</summary>
+        public CAPI.CAPIControl[] CAPIGetControl(int dvRef)
+            => Device(dvRef).VSPairs.Where(p => p.ControlStatus != ePairStatusControl.Status).Select(p => new CAPI.CAPIControl
+            {
+                Ref = dvRef, Label = p.PairType == VSVGPairs.VSVGPairType.Range ? p.RangeStatusPrefix.Trim() : p.Status, ControlType = p.Render, ControlUse = p.ControlUse,
+                ControlValue = p.PairType == VSVGPairs.VSVGPairType.Range ? p.RangeStart : p.Value,
+            }).ToArray();
+
+        /// <summary>HomeSeer hands a device control to the plug-in that owns the device.</summary>
+        public CAPI.CAPIControlResponse CAPIControlHandler(CAPI.CAPIControl control)
+        {
+            Plugin.SetIOMulti(new List<CAPI.CAPIControl> { control });
+            return CAPI.CAPIControlResponse.All_Success;
+        }
+
+        public IPlugInAPI.strTrigActInfo[] GetTriggers(string plugName)
+        {
+            lock (gate) return plugName == PluginName ? Triggers.ToArray() : new IPlugInAPI.strTrigActInfo[0];
+        }
+
+        public void TriggerFire(string plugName, IPlugInAPI.strTrigActInfo trigInfo)
+        {
+            lock (gate) FiredTriggers.Add(trigInfo);
+            Console.WriteLine($"Host: trigger fired: {plugName} trigger {trigInfo.TANumber} UID {trigInfo.UID}");
+        }
+    }
+}
