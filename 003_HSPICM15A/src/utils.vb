@@ -73,6 +73,7 @@ Public Module utils
         Standard_Dim = 1
         PreSet = 2
         Extended = 3
+        Switch = 4
     End Enum
 
     Public Enum eButtonType As Integer
