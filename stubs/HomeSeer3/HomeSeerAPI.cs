@@ -16,6 +16,9 @@ namespace HomeSeerAPI
         void WriteLog(string logType, string message);
         void WriteLogEx(string logType, string message, string color);
         string RegisterPage(string link, string plugName, string instance);
+        string GetPageHeader(string pageName, string title, string extraMeta, string onLoad, bool excludeNavLinks, bool noHeader,
+            bool excludeHeaderLinks = false, bool excludeBody = false, bool excludeTitle = false);
+        string GetPageFooter(bool excludeBody = false);
         string GetINISetting(string section, string key, string defaultValue, string fileName = "");
         void SaveINISetting(string section, string key, string value, string fileName = "");
         DeviceClass GetDeviceByRef(int dvRef);

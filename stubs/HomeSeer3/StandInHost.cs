@@ -186,6 +186,12 @@ namespace HomeSeer3.StandIn
         public void WriteLogEx(string logType, string message, string color) => WriteLog(logType, message);
         public string RegisterPage(string link, string plugName, string instance) => "";
         public void RegisterLink(WebPageDesc link) { }
+
+        public string GetPageHeader(string pageName, string title, string extraMeta, string onLoad, bool excludeNavLinks, bool noHeader,
+            bool excludeHeaderLinks = false, bool excludeBody = false, bool excludeTitle = false)
+            => $"<html><head><title>{HttpUtility.HtmlEncode(title)}</title>{extraMeta}</head>{(excludeBody ? "" : $"<body onload=\"{onLoad}\">")}";
+
+        public string GetPageFooter(bool excludeBody = false) => excludeBody ? "</html>" : "</body></html>";
         public void RegisterEventCB(Enums.HSEvent evType, string plugName, string instance) { }
 
         public string GetINISetting(string section, string key, string defaultValue, string fileName = "")
