@@ -30,6 +30,7 @@ namespace HomeSeer3.StandIn
         public readonly List<IPlugInAPI.strTrigActInfo> FiredTriggers = new List<IPlugInAPI.strTrigActInfo>();
         public readonly List<string> LogLines = new List<string>();
         int lastUID;
+        public int NextUID => lastUID + 1;
         readonly object gate = new object();
 
         StandInHost(object plugin)
@@ -116,12 +117,14 @@ namespace HomeSeer3.StandIn
                     case "action":
                     case "trigger":
                         var isAction = words[0].ToLowerInvariant() == "action";
-                        var info = new IPlugInAPI.strTrigActInfo { UID = Interlocked.Increment(ref lastUID), TANumber = Number(1) };
+                        // The form shows the UID that the next posted action or trigger gets.
+                        var info = new IPlugInAPI.strTrigActInfo { UID = NextUID, TANumber = Number(1) };
                         if (Arg(2) == "")
                         {
                             o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
                             break;
                         }
+                        Interlocked.Increment(ref lastUID);
                         var post = HttpUtility.ParseQueryString(Arg(2));
                         var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                         if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
