@@ -133,8 +133,8 @@ Public Class CM15A
             Select Case Command
                 ' 0 is also the value of X10Commands.AllUnitsOff, so that command sends " off"
                 ' too.
-                Case 0 : dimstr = " off"
-                Case 100 : dimstr = " on"
+                Case 0, X10Commands.Off : dimstr = " off"
+                Case 100, X10Commands.On : dimstr = " on"
                 Case X10Commands.Dim
                     ' Inputs above 100 rescale past 31, so the level is clamped to 0 to 31.
                     If Value > 31 Or Value < 0 Then
@@ -175,7 +175,7 @@ Public Class CM15A
                     dimstr = HexValue
                 Case X10Commands.ExtendedData
                     dimstr = " bright 31"
-                    brightstr = " dim " & (100 - Value).ToString
+                    brightstr = " dim " & (31 - Value).ToString
             End Select
 
             ' The lock keeps lines from concurrent callers from interleaving. The writer is left
@@ -202,6 +202,7 @@ Public Class CM15A
                         Try
                             msg = "pl " & HouseCode.ToString & i.ToString & dimstr
                             writer.WriteLine(msg)
+                            If brightstr <> "" Then writer.WriteLine("pl " & HouseCode.ToString & i.ToString & brightstr)
                             writer.Flush()
                         Catch ex As Exception
                             Log("Unable to send to CM15A: " & ex.Message, LogLevel.Normal)
@@ -217,6 +218,7 @@ Public Class CM15A
                         ' For example, this produces "pl A3 dim 16".
                         msg = "pl " & HouseCode.ToString & DeviceCode.ToString & dimstr
                         writer.WriteLine(msg)
+                        If brightstr <> "" Then writer.WriteLine("pl " & HouseCode.ToString & DeviceCode.ToString & brightstr)
                         writer.Flush()
                     Catch ex As Exception
                         Log("Unable to send to CM15A: " & ex.Message, LogLevel.Normal)
@@ -245,7 +247,7 @@ Public Class CM15A
 
 
         Try
-            If lowCmd.StartsWith("dim") Then
+            If lowCmd.StartsWith("dim(") Then
                 ' Skips "dim" plus one separator and drops a trailing ")". For example, "dim(16)"
                 ' gives 16, and 16/31*100 = 51.6 rounds to 52.
                 Dim sDim As String = lowCmd.Substring(4)
@@ -253,7 +255,7 @@ Public Class CM15A
                 Dim iDim As Integer = Convert.ToInt32(sDim)
                 Code = X10Commands.Dim
                 value = (iDim / 31) * 100
-            ElseIf lowCmd.StartsWith("bright") Then
+            ElseIf lowCmd.StartsWith("bright(") Then
                 Dim sBright As String = lowCmd.Substring(7)
                 sBright = sBright.TrimEnd(")")
                 Dim iBright As Integer = Convert.ToInt32(sBright)
@@ -312,9 +314,8 @@ Public Class CM15A
         Try
             For Each Dev In HSDevices.Keys
                 Code = HSDevices(Dev)
-                ' For a house-only address, only the second character of each stored code is
-                ' compared.
-                If Address1.Length = 1 Then Code = Code.Substring(1, 1)
+                ' For a house-only address, only the house letter of each stored code is compared.
+                If Address1.Length = 1 Then Code = Code.Substring(0, 1)
 
                 ' AllLightsOn and AllUnitsOff apply to every device, whatever its house code.
                 If (Address1 = Code) Or (Command = X10Commands.AllLightsOn) Or (Command = X10Commands.AllUnitsOff) Then
@@ -404,16 +405,16 @@ Public Class CM15A
 
                 ' Command is compared as its number text. For example, X10Commands.On is "2" and
                 ' Bright is "5".
-                If TrigDeviceCodes = "all" Then
+                If TrigDeviceCodes = "All" Then
                     TrigDeviceCode = TrigHouseCode
-                    If (TrigCommand = Command.ToString) And (Address1.Substring(1, 1) = TrigDeviceCode) Then
+                    If (TrigCommand = Command.ToString) And (Address1.Substring(0, 1) = TrigDeviceCode) Then
                         callback.TriggerFire("CM15A", ti)
                     End If
                 Else
                     ' For example, house "A" plus devices "3" gives "A3".
                     TrigDeviceCode = TrigHouseCode & TrigDeviceCodes
 
-                    If Address1.Length = 1 Then TrigDeviceCode = TrigDeviceCode.Substring(1, 1)
+                    If Address1.Length = 1 Then TrigDeviceCode = TrigDeviceCode.Substring(0, 1)
 
                     If (TrigCommand = Command.ToString) And (Address1 = TrigDeviceCode) Then
                         callback.TriggerFire("CM15A", ti)
@@ -439,7 +440,7 @@ Public Class CM15A
                     '12/03 04:47:15 Rx PL HouseUnit: J9
                     'or 12/03 04:47:15 Rx PL HouseUnit: J9 Func: Off
                     LastHC = da(5).Substring(0, 1)
-                    LastUC = da(5).Substring(1, 1)
+                    LastUC = da(5).Substring(1)
 
                     If da.Length > 6 Then
                         If da(6) = "Func:" Then

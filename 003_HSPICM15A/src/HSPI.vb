@@ -490,7 +490,7 @@ Public Class HSPI
                         value = action.Item(k)
                 End Select
             Next
-            oComm.SendCommand(HouseCode, Device, CInt(Cmd), CInt(value), 0, 0)
+            oComm.SendCommand(HouseCode, Device, CInt(Cmd), CInt(Val(value)), 0, 0)
 
         Catch ex As Exception
             hs.WriteLog("CM15A", "Error executing action: " & ex.Message)
