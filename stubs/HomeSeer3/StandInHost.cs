@@ -1,5 +1,4 @@
-// Stand-in for the HomeSeer HS3 host program: it runs in the plug-in's own process, keeps devices, INI files
-// (under ./Config) and the log, starts the plug-in with InitIO and then does HomeSeer's part from typed commands.
+// Stand-in for the HomeSeer HS3 host program: in the plug-in's process it keeps devices and INI files (./Config), prints the log, runs InitIO, then takes typed commands.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -28,7 +27,6 @@ namespace HomeSeer3.StandIn
         public readonly SortedDictionary<int, DeviceClass> Devices = new SortedDictionary<int, DeviceClass>();
         public readonly List<IPlugInAPI.strTrigActInfo> Triggers = new List<IPlugInAPI.strTrigActInfo>();
         public readonly List<IPlugInAPI.strTrigActInfo> FiredTriggers = new List<IPlugInAPI.strTrigActInfo>();
-        public readonly List<string> LogLines = new List<string>();
         int lastUID;
         public int NextUID => lastUID + 1;
         readonly object gate = new object();
@@ -181,9 +179,7 @@ namespace HomeSeer3.StandIn
 
         public void WriteLog(string logType, string message)
         {
-            var text = $"{DateTime.Now:HH:mm:ss} {logType}: {message}";
-            lock (gate) LogLines.Add(text);
-            Console.WriteLine(text);
+            Console.WriteLine($"{DateTime.Now:HH:mm:ss} {logType}: {message}");
         }
 
         public void WriteLogEx(string logType, string message, string color) => WriteLog(logType, message);
