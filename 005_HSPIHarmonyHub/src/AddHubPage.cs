@@ -77,6 +77,7 @@ namespace HSPI_HarmonyHub
                         // still leave the hub in the ini file without adding it to Hubs.
                         hubController.SaveToIni();
                         hubController.SyncDevices();
+                        hubController.InitSleepTimerPollTimer();
                     }
                     catch (Exception ex)
                     {

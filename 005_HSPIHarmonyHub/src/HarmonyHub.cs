@@ -343,7 +343,7 @@ namespace HSPI_HarmonyHub
             }
         }
 
-        private void InitSleepTimerPollTimer()
+        internal void InitSleepTimerPollTimer()
         {
             _sleepTimerPollTimer = new Timer();
             // Each poll restarts the timer in its own finally block. Polls therefore never

@@ -7,7 +7,7 @@ using NLog.Targets;
 
 /// <summary>
 /// The log goes to HomeSeer's log through the part's HSTarget and, when enabled, to
-/// Logs/&lt;plug-in&gt;.log. The settings live in section LOGGING of Controller.IniFile.
+/// Logs/&lt;plug-in&gt;.log under HomeSeer's folder. The settings live in section LOGGING of Controller.IniFile.
 /// </summary>
 public static partial class Logger
 {
@@ -88,7 +88,7 @@ public static partial class Logger
         {
             var fileTarget = new FileTarget("file")
             {
-                FileName = Path.Combine("Logs", Path.GetFileNameWithoutExtension(Controller.GetInstance().IniFile) + ".log"),
+                FileName = Path.Combine(Controller.GetInstance().HS.GetAppPath(), "Logs", Path.GetFileNameWithoutExtension(Controller.GetInstance().IniFile) + ".log"),
                 Layout = "${longdate} ${level:uppercase=true} ${message}",
                 ArchiveAboveSize = _maxFileSizeInMB * 1024L * 1024L,
                 MaxArchiveFiles = _maxArchiveFiles
