@@ -120,6 +120,9 @@ namespace HomeSeer.PluginSdk
             throw new KeyNotFoundException("no settings view " + viewId);
         }
 
+        /// <summary>Hands the changed views of a device config page (JSON) to the plug-in.</summary>
+        public bool SaveJuiDeviceConfigPage(string pageContent, int deviceRef) => OnDeviceConfigChange(Page.FromJsonString(pageContent), deviceRef);
+
         public PluginStatus OnStatusCheck()
         {
             BeforeReturnStatus();

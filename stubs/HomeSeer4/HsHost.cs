@@ -76,9 +76,12 @@ namespace HomeSeer.PluginSdk
                 case "post":
                     return Plugin.PostBackProc(args[0], args.Length > 1 ? args[1] : "", "admin", 0);
                 case "config":
-                    return Plugin.GetJuiDeviceConfigPage(int.Parse(args[0]));
+                    string json = Plugin.GetJuiDeviceConfigPage(int.Parse(args[0]));
+                    return json.StartsWith("{") ? Show(HomeSeer.Jui.Views.Page.FromJsonString(json)) : json;
+                case "configpost":
+                    return SaveConfig(int.Parse(args[0]), args.Length > 1 ? args[1] : "") ? "saved" : "refused";
                 case "settings":
-                    return ListSettings();
+                    return string.Join(Environment.NewLine, Plugin.GetJuiSettingsPages().Where(p => p != null).Select(Show));
                 case "setting":
                     return Plugin.SaveJuiSettingsView(args[0], args.Length > 1 ? args[1] : "") ? "saved" : "refused";
                 case "function":
@@ -110,16 +113,21 @@ namespace HomeSeer.PluginSdk
             }
         }
 
-        private string ListSettings()
+        private static string Show(Page page) =>
+            string.Join(Environment.NewLine, new[] { $"{page.Id}: {page.Name}" }.Concat(page.AllViews.Select(v => $"  {v.Id} ({v.Name}) = {v.GetStringValue()}")));
+
+        /// <summary>Changes views of the device's config page from url-encoded ID=VALUE pairs and hands the changed views to the plug-in.</summary>
+        private bool SaveConfig(int deviceRef, string data)
         {
-            var lines = new List<string>();
-            foreach (Page page in Plugin.GetJuiSettingsPages().Where(p => p != null))
+            Page page = HomeSeer.Jui.Views.Page.FromJsonString(Plugin.GetJuiDeviceConfigPage(deviceRef));
+            var delta = new Page { Id = page.Id, Name = page.Name };
+            foreach (string pair in data.Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries))
             {
-                lines.Add($"{page.Id}: {page.Name}");
-                foreach (AbstractView v in page.AllViews)
-                    lines.Add($"  {v.Id} ({v.Name}) = {v.GetStringValue()}");
+                string[] kv = pair.Split(new[] { '=' }, 2).Select(x => Uri.UnescapeDataString(x.Replace('+', ' '))).ToArray();
+                AbstractView view = page.AllViews.FirstOrDefault(v => v.Id == kv[0]) ?? throw new KeyNotFoundException("no view " + kv[0]);
+                delta.AddView(view.WithStringValue(kv.Length > 1 ? kv[1] : ""));
             }
-            return string.Join(Environment.NewLine, lines);
+            return Plugin.SaveJuiDeviceConfigPage(delta.ToJsonString(), deviceRef);
         }
 
         /// <summary>A registered page from html/&lt;plug-in id&gt;/, its {{plugin_function 'ID' 'NAME' ['ARG',...]}} calls filled by the plug-in.</summary>

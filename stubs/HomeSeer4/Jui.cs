@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
 using HomeSeer.Jui.Types;
+using Newtonsoft.Json;
 
 namespace HomeSeer.Jui.Types
 {
@@ -72,6 +73,7 @@ namespace HomeSeer.Jui.Views
         public string Value { get; set; }
         public EInputType InputType { get; set; }
 
+        [JsonConstructor]
         public InputView(string id, string name, string value = "", EInputType type = EInputType.Text) : base(id, name)
         {
             Value = value; InputType = type;
@@ -117,11 +119,19 @@ namespace HomeSeer.Jui.Views
         public string Name { get; set; }
         public List<AbstractView> Views { get; } = new List<AbstractView>();
 
+        private static readonly JsonSerializerSettings JsonSettings = new JsonSerializerSettings { TypeNameHandling = TypeNameHandling.Auto };
+
         /// <summary>Every view, those inside groups included.</summary>
+        [JsonIgnore]
         public IEnumerable<AbstractView> AllViews =>
             Views.SelectMany(v => v is ViewGroup g ? new[] { v }.Concat(g.Views) : new[] { v });
 
         public void AddView(AbstractView view) => Views.Add(view);
+
+        /// <summary>The page as HomeSeer passes it between host and plug-in.</summary>
+        public string ToJsonString() => JsonConvert.SerializeObject(this, JsonSettings);
+
+        public static Page FromJsonString(string json) => JsonConvert.DeserializeObject<Page>(json, JsonSettings);
     }
 
     public partial class PageFactory
