@@ -60,11 +60,9 @@ namespace HarmonyHub
 
         public static void Main(string[] args)
         {
-            using (var hub = new HubServer(args.Length > 0 ? int.Parse(args[0]) : 5222))
-            {
-                Console.WriteLine($"Harmony hub stand-in on 127.0.0.1:{hub.Port}; Enter ends it");
-                Console.ReadLine();
-            }
+            var hub = new HubServer(args.Length > 0 ? int.Parse(args[0]) : 5222);
+            Console.WriteLine($"Harmony hub stand-in on 127.0.0.1:{hub.Port}");
+            Thread.Sleep(Timeout.Infinite);
         }
 
         private void Accept()
