@@ -36,9 +36,13 @@ namespace STApi
         private readonly HttpClient _http;
         private string _accessToken;
 
-        public STClient(Action<string> log, Func<bool> needLog)
+        /// <summary>
+        /// log takes a format and its arguments, as the plug-ins' Logger.LogDebug does; the
+        /// request and response dumps are passed with none.
+        /// </summary>
+        public STClient(Action<string, object[]> log, Func<bool> needLog)
         {
-            _http = new HttpClient(new LoggingHandler(new HttpClientHandler(), log, needLog));
+            _http = new HttpClient(new LoggingHandler(new HttpClientHandler(), text => log(text, new object[0]), needLog));
         }
 
         public void SetAccessToken(string accessToken)

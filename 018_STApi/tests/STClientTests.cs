@@ -22,7 +22,7 @@ namespace STApi.Tests
             l.Stop();
             _cloud = new CloudServer(port);
             _cloud.Start();
-            _client = new STClient(_log.Add, () => true) { BaseUrl = _cloud.Url + "/v1" };
+            _client = new STClient((text, args) => _log.Add(text), () => true) { BaseUrl = _cloud.Url + "/v1" };
         }
 
         public void Dispose() => _cloud.Stop();
