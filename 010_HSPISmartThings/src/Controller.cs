@@ -194,6 +194,8 @@ namespace HSPI_SmartThings
                     () => {
                         return (Logger.FileLogLevel <= Logger.LogLevelDebug) || (Logger.LogLevel <= Logger.LogLevelDebug);
                     });
+                // An "apiurl" key in the INI file points the client at another API root.
+                _client.BaseUrl = _hs.GetINISetting(INI_SECTION_SMARTTHINGS, "apiurl", _client.BaseUrl, IniFile);
 
                 // Hub data is loaded on a background thread so Init returns without waiting on
                 // network calls. Until InitSTData finishes, the lists and mappings may be empty or

@@ -279,6 +279,7 @@ namespace HomeSeer.PluginSdk
                     case EProperty.Status: d.Status = (string)value; break;
                     case EProperty.PlugExtraData: d.PlugExtraData = (PlugExtraData)value; break;
                     case EProperty.DeviceType: d.TypeInfo = (Devices.Identification.TypeInfo)value; break;
+                    case EProperty.AdditionalStatusData: d.AdditionalStatusData = (List<string>)value; break;
                     default: throw new NotSupportedException("property " + property);
                 }
             }

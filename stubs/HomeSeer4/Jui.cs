@@ -39,9 +39,9 @@ namespace HomeSeer.Jui.Views
         public int Selection { get; set; } = -1;
         public ESelectListType Style { get; set; }
 
-        public SelectListView(string id, string name, List<string> options, ESelectListType style = ESelectListType.DropDown) : base(id, name)
+        public SelectListView(string id, string name, List<string> options, ESelectListType selectListType = ESelectListType.DropDown) : base(id, name)
         {
-            Options = options; Style = style;
+            Options = options; Style = selectListType;
         }
 
         public override string GetStringValue() => Selection >= 0 && Selection < Options.Count ? Options[Selection] : "";
@@ -60,7 +60,7 @@ namespace HomeSeer.Jui.Views
         public bool IsEnabled { get; set; }
         public EToggleType ToggleType { get; set; }
 
-        public ToggleView(string id, string name, bool isEnabled = false) : base(id, name) { IsEnabled = isEnabled; }
+        public ToggleView(string id, string name, bool currentValue = false) : base(id, name) { IsEnabled = currentValue; }
 
         public override string GetStringValue() => IsEnabled ? "on" : "off";
 
