@@ -1,5 +1,5 @@
 using MQTTnet;
-using MQTTnet.Diagnostics;
+using MQTTnet.Diagnostics.Logger;
 using MQTTnet.Protocol;
 using MQTTnet.Server;
 using Newtonsoft.Json;
@@ -40,7 +40,7 @@ namespace MqttBroker
         public void Start()
         {
             // 任意のポートを使用する
-            var mqttFactory = new MqttFactory(Logger);
+            var mqttFactory = new MqttServerFactory(Logger);
             var mqttServerOptions = new MqttServerOptionsBuilder()
                 .WithDefaultEndpoint()
                 .WithDefaultEndpointPort(_port)
