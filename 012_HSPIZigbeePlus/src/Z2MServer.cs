@@ -15,6 +15,7 @@ using YamlDotNet.Serialization;
 using YamlDotNet.Serialization.EventEmitters;
 using YamlDotNet.Serialization.NamingConventions;
 using YamlDotNet.Serialization.ObjectGraphVisitors;
+using Version = System.Version;
 
 namespace HSPI_ZigbeePlus
 {
