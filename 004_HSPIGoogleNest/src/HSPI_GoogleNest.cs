@@ -230,7 +230,9 @@ namespace HSPI_GoogleNest
 
                 //Create API client
                 string[] scopes = { SmartDeviceManagementService.Scope.SdmService };
-                _authCodeFlow = new GoogleAuthorizationCodeFlow(new GoogleAuthorizationCodeFlow.Initializer
+                // token_url points the flow at another OAuth token endpoint than Google's.
+                _authCodeFlow = new GoogleAuthorizationCodeFlow(new TokenServerInitializer(
+                    HS.GetINISetting(INI_SECTION_GOOGLE_NEST, "token_url", GoogleAuthConsts.OidcTokenUrl, IniFile))
                 {
                     ClientSecrets = new ClientSecrets
                     {
@@ -368,7 +370,9 @@ namespace HSPI_GoogleNest
                         new BaseClientService.Initializer
                         {
                             HttpClientInitializer = credential,
-                            ApplicationName = "HomeSeer Nest Plugin"
+                            ApplicationName = "HomeSeer Nest Plugin",
+                            // api_url points the client at another SDM API endpoint than Google's.
+                            BaseUri = HS.GetINISetting(INI_SECTION_GOOGLE_NEST, "api_url", null, IniFile)
                         }
                     );
                     // Success depends on reading the structures; a failure here leaves the client

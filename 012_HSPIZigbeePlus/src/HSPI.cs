@@ -1,5 +1,6 @@
 using HomeSeer.PluginSdk;
 using HomeSeer.PluginSdk.Features;
+using HomeSeer.PluginSdk.Features.Responses;
 using HSPI_ZigbeePlus.FeaturePages;
 using System;
 using System.Collections.Generic;

@@ -2,6 +2,7 @@
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
+using HomeSeer.PluginSdk.Features.Responses;
 using HomeSeer.PluginSdk.Features.Responses.PageActions;
 
 namespace HomeSeer.PluginSdk.Features
@@ -45,11 +46,6 @@ namespace HomeSeer.PluginSdk.Features
         }
     }
 
-    public static partial class JsonError
-    {
-        public static string CreateJson(string message) => JsonConvert.SerializeObject(new { Error = message });
-    }
-
     /// <summary>
     /// A page under html/&lt;plug-in id&gt;/ whose posts are handed to the callback registered for
     /// the request's action.
@@ -78,6 +74,11 @@ namespace HomeSeer.PluginSdk.Features
 
 namespace HomeSeer.PluginSdk.Features.Responses
 {
+    public static partial class JsonError
+    {
+        public static string CreateJson(string message) => JsonConvert.SerializeObject(new { Error = message });
+    }
+
     /// <summary>A response that the page applies as a list of actions, in order.</summary>
     public partial class PageActionResponse : JsonResponse
     {
