@@ -5,6 +5,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Net;
 using System.Text;
@@ -121,7 +122,10 @@ namespace GoogleNestCloud
             JToken reply;
             try
             {
-                string body = new StreamReader(context.Request.InputStream).ReadToEnd();
+                Stream input = context.Request.InputStream;
+                if (context.Request.Headers["Content-Encoding"] == "gzip")
+                    input = new GZipStream(input, CompressionMode.Decompress);
+                string body = new StreamReader(input).ReadToEnd();
                 lock (_lock)
                 {
                     reply = Route(context.Request, body);
