@@ -51,9 +51,8 @@ namespace SyvoNia
                     catch (Exception ex)
                     { }
                     string db_name = parts["dashboard_name"];
-                    // The dashboard name goes into the path after '&', not '?', and is not
-                    // URL-encoded.
-                    pageCommands.Add("newpage", "/dashboard.html&dashboard=" + db_name);
+                    // The dashboard name is not URL-encoded.
+                    pageCommands.Add("newpage", "/dashboard.html?dashboard=" + db_name);
                     break;
                 case "polldb":
                     string dashboard_nameb = parts["dashboard_name"];

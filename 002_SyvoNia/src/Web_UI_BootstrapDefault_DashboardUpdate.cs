@@ -35,7 +35,7 @@ namespace SyvoNia
             try
             {
                 html = "";
-                // Only Device and Thermostat widgets set deviceRef; any other widget type leaves
+                // Device, Thermostat and Media widgets set deviceRef; any other widget type leaves
                 // it at 0 and still looks up device 0.
                 switch (w.Type)
                 {
@@ -46,6 +46,9 @@ namespace SyvoNia
                     case EWidgetType.Thermostat:
                         ThermostatWidget dt = (ThermostatWidget)w;
                         deviceRef = Convert.ToInt32(dt.DeviceRef);
+                        break;
+                    case EWidgetType.Media:
+                        deviceRef = Convert.ToInt32(((MediaWidget)w).DeviceRef);
                         break;
                 }
 

@@ -68,6 +68,21 @@ namespace HomeSeerUtil
 
             public bool DashboardNameExists(string name) => _dashboards.Any(d => string.Equals(d.Name, name, StringComparison.OrdinalIgnoreCase));
 
+            /// <summary>
+            /// The dashboard of that name, added at the end of the order when there is none.
+            /// </summary>
+            public Dashboard AddDashboard(string name)
+            {
+                var dashboard = _dashboards.FirstOrDefault(d => d.Name == name);
+                if (dashboard == null)
+                {
+                    dashboard = new Dashboard(name) { Index = _dashboards.Count, NumRows = 200 };
+                    _dashboards.Add(dashboard);
+                    SaveDashboards();
+                }
+                return dashboard;
+            }
+
             public void ClearDefaultDashboard()
             {
                 foreach (var dashboard in _dashboards)

@@ -1,0 +1,33 @@
+// Stand-in additions for part 002 (the server's dashboard page): the page builder's reply
+// collections and the server's own view of a device's relationship, associates and type.
+using System.Collections.Specialized;
+using HomeSeerAPI;
+
+namespace HomeSeerAPI
+{
+    public static partial class Enums
+    {
+        public enum eRelationship { Not_Set, Indeterminate, Parent_Root, Standalone, Child }
+    }
+}
+
+namespace Scheduler.Classes
+{
+    public partial class DeviceClass
+    {
+        public Enums.eRelationship HSRelationship;
+        public int[] HSAssociatedDevices = new int[0];
+        public DeviceTypeInfo_m.DeviceTypeInfo HSDeviceType => DeviceType_Set[null];
+    }
+}
+
+namespace Scheduler.PageBuilderAndMenu
+{
+    /// <summary>A page's reply to a post: commands for the browser before and after the div updates.</summary>
+    public partial class clsPageBuilder
+    {
+        public NameValueCollection pageCommands = new NameValueCollection();
+        public NameValueCollection pageCommandsPre = new NameValueCollection();
+        public NameValueCollection divToUpdate = new NameValueCollection();
+    }
+}
