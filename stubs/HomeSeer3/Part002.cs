@@ -1,5 +1,5 @@
-// Stand-in additions for part 002 (the server's dashboard page): the page builder's reply
-// collections and the server's own view of a device's relationship, associates and type.
+// Stand-in additions for part 002 (the server's dashboard page): the page builder's commands
+// run before the div updates, and the server's own view of a device's relationship, associates and type.
 using System.Collections.Specialized;
 using HomeSeerAPI;
 
@@ -23,11 +23,9 @@ namespace Scheduler.Classes
 
 namespace Scheduler.PageBuilderAndMenu
 {
-    /// <summary>A page's reply to a post: commands for the browser before and after the div updates.</summary>
     public partial class clsPageBuilder
     {
-        public NameValueCollection pageCommands = new NameValueCollection();
+        /// <summary>Commands for the browser to run before the parts of the page are replaced.</summary>
         public NameValueCollection pageCommandsPre = new NameValueCollection();
-        public NameValueCollection divToUpdate = new NameValueCollection();
     }
 }
