@@ -70,6 +70,9 @@ public class DashboardPageTests
         answer = Post($"action=save_dashboard_settings&dashboard_id={home.Id}&dashboard_name=Main&rename_dashboard=other&dashboard_layout=0");
         Assert.NotNull(answer["commands"]["popwarningmessage"]);
         Assert.Equal(("Main", DASHBOARD_LAYOUT.LIST), (home.Name, home.Layout));
+        answer = Post($"action=save_dashboard_settings&dashboard_id={home.Id}&dashboard_name=Main&dashboard_layout=-1");
+        Assert.Equal("Invalid dashboard layout selected", (string)answer["commands"]["popwarningmessage"]);
+        Assert.Equal(DASHBOARD_LAYOUT.LIST, home.Layout);
     }
 
     [Fact]
