@@ -236,6 +236,8 @@ namespace Scheduler
             while ((line = Console.ReadLine()) != null && line.Trim() != "quit")
                 if (line.Trim() != "")
                     Console.Write(Execute(line.Trim().Split(' ')));
+            // A running poll thread must not keep the server alive.
+            Environment.Exit(0);
         }
 
         static string Execute(string[] words)
