@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Web
 Imports System.Net.Sockets
 Imports System.Drawing.Imaging
-Imports System.Threading.Thread
 Imports HSCF.Communication.Scs.Communication
 Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports HSCF.Communication.Scs.Server

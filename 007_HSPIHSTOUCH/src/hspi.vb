@@ -108,7 +108,7 @@ Public Class HSPI
         HST_Server.Speak(txt, destination)
     End Sub
 
-    Public Property HSOwned() As String Implements HomeSeerAPI.IPlugInAPI.HSOwned
+    Public Property HSOwned() As String
         Get
             Return "HSENC2xp79vS13GreByWgMMXB6Lg=="
         End Get
@@ -759,7 +759,7 @@ Public Class HSPI
 
     End Sub
 
-    Public Function InstanceFriendlyName() As String
+    Public Function InstanceFriendlyName() As String Implements IPlugInAPI.InstanceFriendlyName
         Return ""
     End Function
 
