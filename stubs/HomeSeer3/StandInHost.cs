@@ -54,8 +54,13 @@ namespace HomeSeer3.StandIn
         {
             PluginName = plugName;
             Instance = instance ?? "";
-            Console.WriteLine($"Host: plug-in {plugName} connected; InitIO: {Plugin.InitIO("")}");
-            new Thread(ReadCommands) { IsBackground = true }.Start();
+            // As HomeSeer does, InitIO comes after Connect has returned to the plug-in, which may first finish its own setup.
+            new Thread(() =>
+            {
+                Thread.Sleep(500);
+                Console.WriteLine($"Host: plug-in {plugName} connected; InitIO: {Plugin.InitIO("")}");
+                ReadCommands();
+            }) { IsBackground = true }.Start();
             return "";
         }
 
@@ -191,7 +196,8 @@ namespace HomeSeer3.StandIn
             => $"<html><head><title>{HttpUtility.HtmlEncode(title)}</title>{extraMeta}</head>{(excludeBody ? "" : $"<body onload=\"{onLoad}\">")}";
 
         public string GetPageFooter(bool excludeBody = false) => excludeBody ? "</html>" : "</body></html>";
-        public void RegisterEventCB(Enums.HSEvent evType, string plugName, string instance) { }
+        Enums.HSEvent registeredEvents;
+        public void RegisterEventCB(Enums.HSEvent evType, string plugName, string instance) => registeredEvents |= evType;
 
         public string GetINISetting(string section, string key, string defaultValue, string fileName = "")
         {
@@ -257,9 +263,13 @@ namespace HomeSeer3.StandIn
         public void SetDeviceValueByRef(int dvRef, double value, bool trigger)
         {
             var dv = Device(dvRef);
+            var old = dv.Value;
             dv.Value = value;
             dv.Last_Change[this] = DateTime.Now;
             Console.WriteLine($"Host: device {dvRef} {dv.Name[this]} = {value} ({dv.StatusText()})");
+            // A plug-in that registered for value changes hears of each one.
+            if (old != value && (registeredEvents & Enums.HSEvent.VALUE_CHANGE) != 0)
+                Plugin.HSEvent(Enums.HSEvent.VALUE_CHANGE, new object[] { Enums.HSEvent.VALUE_CHANGE, dv.Address[this], value, old, dvRef });
         }
 
         public string DeviceString(int dvRef) => Device(dvRef).DeviceString;
@@ -277,12 +287,14 @@ namespace HomeSeer3.StandIn
             {
                 Ref = dvRef, Label = p.PairType == VSVGPairs.VSVGPairType.Range ? p.RangeStatusPrefix.Trim() : p.Status, ControlType = p.Render, ControlUse = p.ControlUse,
                 ControlValue = p.PairType == VSVGPairs.VSVGPairType.Range ? p.RangeStart : p.Value,
+                Range = p.PairType == VSVGPairs.VSVGPairType.Range ? new CAPI.CAPIControl.clsValueRange { RangeStart = p.RangeStart, RangeEnd = p.RangeEnd } : null,
             }).ToArray();
 
-        /// <summary>HomeSeer hands a device control to the plug-in that owns the device.</summary>
+        /// <summary>HomeSeer hands a device control to the plug-in that owns the device, and sets a device that no plug-in owns itself.</summary>
         public CAPI.CAPIControlResponse CAPIControlHandler(CAPI.CAPIControl control)
         {
-            Plugin.SetIOMulti(new List<CAPI.CAPIControl> { control });
+            if (Device(control.Ref).Interface[this] != PluginName) SetDeviceValueByRef(control.Ref, control.ControlValue, true);
+            else Plugin.SetIOMulti(new List<CAPI.CAPIControl> { control });
             return CAPI.CAPIControlResponse.All_Success;
         }
 
