@@ -1,0 +1,306 @@
+Imports System.Collections.Concurrent
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports HomeSeer3.StandIn
+Imports HomeSeerAPI
+Imports Xunit
+
+''' <summary>
+''' Writes the plug-in's settings (camera discovery off, a test port), starts the plug-in's own Main,
+''' which connects to the stand-in host in this process, and adds a lamp device as HomeSeer holds it.
+''' </summary>
+Public Class PluginFixture
+    Public Const Port As Integer = 10212
+    Public ReadOnly Host As StandInHost
+    Public ReadOnly Lamp As Integer
+    Public ReadOnly Web As New HttpListener()
+
+    Public Sub New()
+        If Directory.Exists(StandInHost.ConfigFolder) Then Directory.Delete(StandInHost.ConfigFolder, True)
+        Directory.CreateDirectory(StandInHost.ConfigFolder)
+        File.WriteAllText(Path.Combine(StandInHost.ConfigFolder, "hspi_HSTouch.ini"),
+            "[Settings]" & vbLf & "gFoscamDiscover=False" & vbLf & "PortNumber=" & Port & vbLf & "speakeruser=admin" & vbLf & "speakerpass=secret" & vbLf)
+        File.WriteAllText(Path.Combine(StandInHost.ConfigFolder, "settings.ini"), "[Users]" & vbLf & "admin=secret|2" & vbLf & "guest=guest|1" & vbLf)
+        Directory.CreateDirectory("html")
+        File.WriteAllText(Path.Combine("html", "note.txt"), "hello panel")
+        Directory.CreateDirectory("scripts")
+        File.WriteAllText(Path.Combine("scripts", "lights.vb"), "Sub Main(parm As Object)" & vbLf & "End Sub")
+        Web.Prefixes.Add("http://127.0.0.1:10213/")
+        Web.Start()
+        Dim server As New Thread(AddressOf ServeImages) With {.IsBackground = True}
+        server.Start()
+
+        Console.SetIn(New StringReader(""))
+        Dim main As New Thread(Sub() GetType(HSPI_HSTOUCH.HSPI).Assembly.EntryPoint.Invoke(Nothing, Nothing))
+        main.IsBackground = True
+        main.Start()
+        Host = WaitFor(Function() If(StandInHost.Current IsNot Nothing AndAlso StandInHost.Current.PluginName = "HSTouch Server", StandInHost.Current, Nothing))
+        Lamp = Host.NewDeviceRef("Lamp")
+        Host.DeviceVSP_AddPair(Lamp, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 0, .Status = "Off", .ControlUse = ePairControlUse._Off})
+        Host.DeviceVSP_AddPair(Lamp, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 100, .Status = "On", .ControlUse = ePairControlUse._On})
+        Host.DeviceVSP_AddPair(Lamp, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.PairType = VSVGPairs.VSVGPairType.Range, .RangeStart = 1, .RangeEnd = 99, .RangeStatusPrefix = "Dim ", .RangeStatusSuffix = "%", .ControlUse = ePairControlUse._Dim})
+        WaitFor(Function() IsListening())
+    End Sub
+
+    ''' <summary>A camera snapshot server on 127.0.0.1: a 4x2 PNG for every request.</summary>
+    Private Sub ServeImages()
+        Dim png() As Byte
+        Using bmp As New Drawing.Bitmap(4, 2), ms As New MemoryStream()
+            bmp.Save(ms, Drawing.Imaging.ImageFormat.Png)
+            png = ms.ToArray()
+        End Using
+        While Web.IsListening
+            Dim context As HttpListenerContext = Web.GetContext()
+            context.Response.ContentType = "image/png"
+            context.Response.OutputStream.Write(png, 0, png.Length)
+            context.Response.Close()
+        End While
+    End Sub
+
+    Private Shared Function IsListening() As Boolean
+        Try
+            Using c As New TcpClient("127.0.0.1", Port)
+                Return True
+            End Using
+        Catch ex As SocketException
+            Return False
+        End Try
+    End Function
+
+    Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T)) As T
+        Dim until As Date = Now.AddSeconds(15)
+        Dim result As T = found()
+        While result Is Nothing OrElse result.Equals(False)
+            If Now > until Then Throw New TimeoutException()
+            Thread.Sleep(50)
+            result = found()
+        End While
+        Return result
+    End Function
+
+    ''' <summary>A connected panel, logged in when a password is given.</summary>
+    Public Function Panel(ByVal name As String, Optional ByVal password As String = "secret") As TouchClient
+        Dim c As New TouchClient(name)
+        c.Send("CONNECT|1|c|" & name & ":2:3.0:1")
+        c.Expect("1|ok")
+        If password <> "" Then
+            c.Send("COMMAND|2|authenticate|admin::" & password)
+            c.Expect("2|ok2")
+        End If
+        Return c
+    End Function
+End Class
+
+''' <summary>A touch client: frames out ended by STX, every frame the server sends kept in order.</summary>
+Public Class TouchClient
+    Implements IDisposable
+    Private ReadOnly tcp As TcpClient
+    Public ReadOnly Frames As New BlockingCollection(Of String)
+    Public ReadOnly Name As String
+    Private nextId As Integer = 10
+
+    Public Sub New(ByVal name As String)
+        Me.Name = name
+        tcp = New TcpClient("127.0.0.1", PluginFixture.Port)
+        Dim reader As New Thread(AddressOf Read) With {.IsBackground = True}
+        reader.Start()
+    End Sub
+
+    Private Sub Read()
+        Dim buffer(65535) As Byte
+        Dim text As New StringBuilder
+        Try
+            Dim n As Integer = tcp.GetStream().Read(buffer, 0, buffer.Length)
+            While n > 0
+                text.Append(Encoding.UTF8.GetString(buffer, 0, n))
+                Dim at As Integer = text.ToString().IndexOf(ChrW(2))
+                While at >= 0
+                    Frames.Add(text.ToString(0, at))
+                    text.Remove(0, at + 1)
+                    at = text.ToString().IndexOf(ChrW(2))
+                End While
+                ' A reply that is sent without STX ("Unauthorized") stands alone.
+                If text.ToString().EndsWith("|Unauthorized") Then Frames.Add(text.ToString()) : text.Clear()
+                n = tcp.GetStream().Read(buffer, 0, buffer.Length)
+            End While
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    Public Sub Send(ByVal frame As String)
+        Dim bytes() As Byte = Encoding.UTF8.GetBytes(frame & ChrW(2))
+        tcp.GetStream().Write(bytes, 0, bytes.Length)
+    End Sub
+
+    ''' <summary>Sends a command with a new id and returns the payload of its reply.</summary>
+    Public Function Command(ByVal cmd As String) As String
+        nextId += 1
+        Send("COMMAND|" & nextId & "|" & cmd)
+        Return Expect(nextId & "|").Substring((nextId & "|").Length)
+    End Function
+
+    ''' <summary>The next frame that starts with the text; other frames are passed over.</summary>
+    Public Function Expect(ByVal start As String) As String
+        Dim frame As String = Nothing
+        While Frames.TryTake(frame, 10000)
+            If frame.StartsWith(start) Then Return frame
+        End While
+        Throw New TimeoutException("no frame starting with " & start)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        tcp.Close()
+    End Sub
+End Class
+
+<CollectionDefinition("plugin")>
+Public Class PluginCollection
+    Implements ICollectionFixture(Of PluginFixture)
+End Class
+
+<Collection("plugin")>
+Public Class PluginTests
+    Private ReadOnly f As PluginFixture
+
+    Public Sub New(ByVal fixture As PluginFixture)
+        f = fixture
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAndAuthenticate()
+        Using c As TouchClient = f.Panel("Hall:1", "")
+            Assert.Equal("Bad user/pass", c.Command("authenticate|admin::wrong"))
+            c.Send("COMMAND|3|authenticate|guest::guest")
+            c.Expect("3|INVALID LEVEL")
+            c.Send("COMMAND|4|authenticate|admin::secret")
+            c.Expect("4|ok4")
+            c.Expect("TIMECHANGE|")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeviceCommandsNeedLoginAndControlTheHostsDevices()
+        Using guest As TouchClient = f.Panel("Door:1", "")
+            guest.Send("COMMAND|5|getalldevices")
+            Assert.Equal("5|Unauthorized", guest.Expect("5|"))
+        End Using
+        Using c As TouchClient = f.Panel("Kitchen:1")
+            Assert.Contains("Lamp", c.Command("getalldevices"))
+            Assert.Contains("Lamp", c.Command("getdeviceinfo|" & f.Lamp))
+            Assert.Equal("OK", c.Command("setdevicevalue|" & f.Lamp & "|40"))
+            Assert.Equal(40, f.Host.DeviceValueEx(f.Lamp))
+            Assert.Equal("40", c.Command("getdevicevalue|" & f.Lamp))
+            Assert.Equal("OK", c.Command("capihandlestatus|" & f.Lamp & "|on|0"))
+            Assert.Equal(100, f.Host.DeviceValueEx(f.Lamp))
+            Dim evRef As Integer = f.Host.AddEvent("Lights", "All off")
+            Assert.Contains("All off", c.Command("getallevents"))
+            Assert.Equal("OK", c.Command("triggerevent|" & evRef))
+            Assert.NotEqual(Date.MinValue, f.Host.Event_Info_All().Single(Function(e) e.Event_Ref = evRef).Last_Triggered)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ValueChangeInTheHostReachesPanels()
+        Using c As TouchClient = f.Panel("Den:1")
+            c.Command("getalldevices")
+            f.Host.SetDeviceValueByRef(f.Lamp, 37, True)
+            Assert.Equal("DEVICECHANGE|" & f.Lamp & "|0|37||Dim 37%", c.Expect("DEVICECHANGE|" & f.Lamp & "|"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FilesImagesAndScripts()
+        Using c As TouchClient = f.Panel("Study:1")
+            Assert.Equal("FILE" & Convert.ToBase64String(Encoding.UTF8.GetBytes("hello panel")), c.Command("getfile|html/note.txt"))
+            Assert.Equal("NOTHING", c.Command("getfile|../outside.txt"))
+            Dim image As String = c.Command("getimage|http://127.0.0.1:10213/snap.png|0|0|false")
+            Assert.StartsWith("FILE", image)
+            Using bmp As New Drawing.Bitmap(New MemoryStream(Convert.FromBase64String(image.Substring(4))))
+                Assert.Equal(4, bmp.Width)
+            End Using
+            Assert.Contains("lights.vb", c.Command("getallscripts"))
+            c.Command("runscript|lights.vb|Main|")
+            Assert.Contains("lights.vb Main()", f.Host.ScriptRuns)
+            Assert.StartsWith("ERROR (4)", c.Command("runscript|missing.vb|Main|"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThermostatsAndMusicAnswerNoneWithoutSuchDevices()
+        Using c As TouchClient = f.Panel("Attic:1")
+            Assert.Equal("NONE", c.Command("getallthermostats"))
+            Assert.Equal("0|0", c.Command("musiccount"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EventActionsReachPanels()
+        Using c As TouchClient = f.Panel("Porch:1")
+            Dim uid As Integer = f.Host.NextUID
+            f.Host.Execute(String.Format("action 1 HSType-{0}=1&message-{0}=Door open&duration-{0}=0:0:5&client-{0}=All Clients", uid))
+            Assert.Equal("BROADCAST|Door open|0.0:0:5", c.Expect("BROADCAST|"))
+            uid = f.Host.NextUID
+            f.Host.Execute(String.Format("action 1 HSType-{0}=2&screen-{0}=Cameras&client-{0}=Porch:1:Panel", uid))
+            Assert.Equal("CLIENTACTION|Screen_Show_Only|Cameras|", c.Expect("CLIENTACTION|"))
+            uid = f.Host.NextUID
+            Assert.Contains("Duration is not in the correct format", f.Host.Execute(String.Format("action 1 HSType-{0}=1&message-{0}=x&duration-{0}=soon", uid)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PluginFunctionsByName()
+        Using c As TouchClient = f.Panel("Garage:1")
+            ' As a script calls them: hs.PluginFunction with typed arguments.
+            f.Host.PluginFunction("HSTouch Server", "", "ClientAction", {43, "Garage:1", "Web", "http://127.0.0.1/"})
+            Assert.Equal("CLIENTACTION|Control_Set_URL_Norm|Web|http://127.0.0.1/", c.Expect("CLIENTACTION|"))
+            f.Host.Execute("function BroadcastMessage Hi 0:5 Garage:1")
+            Assert.Equal("BROADCAST|Hi|0:5", c.Expect("BROADCAST|"))
+            f.Host.Execute("function RestartClient Garage:1")
+            c.Expect("RESTARTCLIENT|")
+            Assert.True(CType(f.Host.Plugin.PluginFunction("ClientList", Nothing), SortedList).ContainsValue("Garage:1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConfigPageSavesSettingsAndManualCameras()
+        Dim ini As Func(Of String, String, String) = Function(section, key) f.Host.GetINISetting(section, key, "", "hspi_HSTouch.ini")
+        Assert.Contains("api_key", f.Host.Execute("page HSTouchConfigPage"))
+        f.Host.Execute("post HSTouchConfigPage id=add_cam")
+        Assert.Equal("http://", ini("Manual Cameras", "url_UnNamed"))
+        Dim hexName As String = HSPI_HSTOUCH.Util.EncodeHex("UnNamed")
+        f.Host.Execute("post HSTouchConfigPage cam_" & hexName & "=Front")
+        f.Host.Execute("post HSTouchConfigPage url_" & HSPI_HSTOUCH.Util.EncodeHex("Front") & "=http%3A%2F%2F127.0.0.1%3A10213%2Ffront.png")
+        Assert.Equal("http://127.0.0.1:10213/front.png", ini("Manual Cameras", "url_Front"))
+        Assert.Equal("", ini("Manual Cameras", "url_UnNamed"))
+        f.Host.Execute("post HSTouchConfigPage del_" & HSPI_HSTOUCH.Util.EncodeHex("Front") & "=1&screen_passcode=1234&detailed_logging=checked")
+        Assert.Equal("", ini("Manual Cameras", "url_Front"))
+        Assert.Equal("1234", ini("Settings", "screenpasscode"))
+        Assert.Equal("True", ini("Settings", "Debug"))
+        Assert.Equal("False", ini("Settings", "gFoscamDiscover"))
+    End Sub
+
+    <Fact>
+    Public Sub SpeechReachesPanelAndPhraseReachesHost()
+        Using c As TouchClient = f.Panel("Bedroom:1")
+            f.Host.Speak("Good night")
+            Assert.StartsWith("PLAYWAV|", c.Expect("PLAYWAV|"))
+            Assert.Equal("OK", c.Command("recognize|lights off"))
+            Assert.Contains("lights off", f.Host.Recognized)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RepeatedCommandIdIsAnsweredWithoutActing()
+        Using c As TouchClient = f.Panel("Loft:1")
+            c.Send("COMMAND|77|setdevicevalue|" & f.Lamp & "|20")
+            c.Expect("77|OK")
+            f.Host.SetDeviceValueByRef(f.Lamp, 0, True)
+            c.Send("COMMAND|77|setdevicevalue|" & f.Lamp & "|20")
+            c.Expect("77|OK")
+            Assert.Equal(0, f.Host.DeviceValueEx(f.Lamp))
+        End Using
+    End Sub
+End Class
