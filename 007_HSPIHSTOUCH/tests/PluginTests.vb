@@ -26,6 +26,8 @@ Public Class PluginFixture
         File.WriteAllText(Path.Combine(StandInHost.ConfigFolder, "settings.ini"), "[Users]" & vbLf & "admin=secret|2" & vbLf & "guest=guest|1" & vbLf)
         Directory.CreateDirectory("html")
         File.WriteAllText(Path.Combine("html", "note.txt"), "hello panel")
+        Directory.CreateDirectory(Path.Combine("html", "images"))
+        File.WriteAllBytes(Path.Combine("html", "images", "dot.png"), Png(8, 8))
         Directory.CreateDirectory("scripts")
         File.WriteAllText(Path.Combine("scripts", "lights.vb"), "Sub Main(parm As Object)" & vbLf & "End Sub")
         Web.Prefixes.Add("http://127.0.0.1:10213/")
@@ -45,13 +47,16 @@ Public Class PluginFixture
         WaitFor(Function() IsListening())
     End Sub
 
+    Public Shared Function Png(ByVal width As Integer, ByVal height As Integer) As Byte()
+        Using bmp As New Drawing.Bitmap(width, height), ms As New MemoryStream()
+            bmp.Save(ms, Drawing.Imaging.ImageFormat.Png)
+            Return ms.ToArray()
+        End Using
+    End Function
+
     ''' <summary>A camera snapshot server on 127.0.0.1: a 4x2 PNG for every request.</summary>
     Private Sub ServeImages()
-        Dim png() As Byte
-        Using bmp As New Drawing.Bitmap(4, 2), ms As New MemoryStream()
-            bmp.Save(ms, Drawing.Imaging.ImageFormat.Png)
-            png = ms.ToArray()
-        End Using
+        Dim png() As Byte = PluginFixture.Png(4, 2)
         While Web.IsListening
             Dim context As HttpListenerContext = Web.GetContext()
             context.Response.ContentType = "image/png"
@@ -122,8 +127,6 @@ Public Class TouchClient
                     text.Remove(0, at + 1)
                     at = text.ToString().IndexOf(ChrW(2))
                 End While
-                ' A reply that is sent without STX ("Unauthorized") stands alone.
-                If text.ToString().EndsWith("|Unauthorized") Then Frames.Add(text.ToString()) : text.Clear()
                 n = tcp.GetStream().Read(buffer, 0, buffer.Length)
             End While
         Catch ex As IOException
@@ -214,13 +217,15 @@ Public Class PluginTests
     <Fact>
     Public Sub FilesImagesAndScripts()
         Using c As TouchClient = f.Panel("Study:1")
+            Dim width As Func(Of String, Integer) = Function(reply)
+                                                        Using bmp As New Drawing.Bitmap(New MemoryStream(Convert.FromBase64String(reply.Substring(4))))
+                                                            Return bmp.Width
+                                                        End Using
+                                                    End Function
+            Assert.Equal(4, width(c.Command("getimage|/images/dot.png|4|4|true")))
             Assert.Equal("FILE" & Convert.ToBase64String(Encoding.UTF8.GetBytes("hello panel")), c.Command("getfile|html/note.txt"))
             Assert.Equal("NOTHING", c.Command("getfile|../outside.txt"))
-            Dim image As String = c.Command("getimage|http://127.0.0.1:10213/snap.png|0|0|false")
-            Assert.StartsWith("FILE", image)
-            Using bmp As New Drawing.Bitmap(New MemoryStream(Convert.FromBase64String(image.Substring(4))))
-                Assert.Equal(4, bmp.Width)
-            End Using
+            Assert.Equal(4, width(c.Command("getimage|http://127.0.0.1:10213/snap.png|0|0|false")))
             Assert.Contains("lights.vb", c.Command("getallscripts"))
             c.Command("runscript|lights.vb|Main|")
             Assert.Contains("lights.vb Main()", f.Host.ScriptRuns)
