@@ -134,7 +134,11 @@ Public Class TouchClient
     End Sub
 
     Public Sub Send(ByVal frame As String)
-        Dim bytes() As Byte = Encoding.UTF8.GetBytes(frame & ChrW(2))
+        SendRaw(frame & ChrW(2))
+    End Sub
+
+    Public Sub SendRaw(ByVal text As String)
+        Dim bytes() As Byte = Encoding.UTF8.GetBytes(text)
         tcp.GetStream().Write(bytes, 0, bytes.Length)
     End Sub
 
@@ -294,6 +298,17 @@ Public Class PluginTests
             Assert.StartsWith("PLAYWAV|", c.Expect("PLAYWAV|"))
             Assert.Equal("OK", c.Command("recognize|lights off"))
             Assert.Contains("lights off", f.Host.Recognized)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FramesJoinedOrSplitAcrossReadsAreEachAnswered()
+        Using c As TouchClient = f.Panel("Cellar:1")
+            c.SendRaw("COMMAND|81|null" & ChrW(2) & "COMMAND|82|nu")
+            c.Expect("81|OK")
+            Thread.Sleep(200)
+            c.SendRaw("ll" & ChrW(2))
+            c.Expect("82|OK")
         End Using
     End Sub
 
