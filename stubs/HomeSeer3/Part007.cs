@@ -35,11 +35,6 @@ namespace HomeSeerAPI
         SortedList<int, string> Energy_GetEnergyRefs(bool includeAll);
     }
 
-    public partial interface IAppCallbackAPI
-    {
-        void RegisterConfigLink(WebPageDesc link);
-    }
-
     /// <summary>The speech host that a speaker client registers with.</summary>
     public partial interface ISpeechAPI
     {
@@ -143,11 +138,6 @@ namespace HomeSeerAPI
         public DateTime Last_Triggered;
     }
 
-    public partial class Enums
-    {
-        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
-    }
-
     public partial class CAPI
     {
         [Serializable]
@@ -185,65 +175,12 @@ namespace Scheduler.Classes
 {
     public partial class DeviceClass
     {
-        public HSProperty<string> Image { get; } = new HSProperty<string>("");
-        public HSProperty<string> Location { get; } = new HSProperty<string>("");
-        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
-        public HSProperty<Enums.eRelationship> Relationship { get; } = new HSProperty<Enums.eRelationship>(Enums.eRelationship.Standalone);
-        public HSProperty<int[]> AssociatedDevices { get; } = new HSProperty<int[]>(new int[0]);
         public double devValue(object hs) => Value;
-        public DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new DeviceTypeInfo_m.DeviceTypeInfo();
     }
 
     public partial class clsDeviceEnumeration
     {
         public List<DeviceClass> LocalCopy => devices;
-    }
-}
-
-namespace Scheduler.PageBuilderAndMenu
-{
-    public partial class clsPageBuilder
-    {
-        public static string DivStart(string id, string attributes) => $"<div id=\"{id}\" {attributes}>";
-        public static string DivEnd() => "</div>";
-    }
-}
-
-namespace Scheduler
-{
-    public partial class clsJQuery
-    {
-        public partial class jqTextBox { public string dialogCaption; }
-        public partial class jqButton { public string imagePathNormal, toolTip; }
-
-        /// <summary>A check box; the page's script posts its id with "checked" or "unchecked".</summary>
-        public partial class jqCheckBox
-        {
-            public string id, label, pageName;
-            public bool autoPostBack, submitForm, @checked;
-            public jqCheckBox(string name, string label, string pageName, bool autoPostBack, bool submitForm)
-            { id = name; this.label = label; this.pageName = pageName; this.autoPostBack = autoPostBack; this.submitForm = submitForm; }
-            public string Build() => $"<input type=\"checkbox\" id=\"{id}\" name=\"{id}\"{(@checked ? " checked" : "")}>{System.Web.HttpUtility.HtmlEncode(label)}";
-        }
-
-        /// <summary>A panel that opens and closes under its tab name.</summary>
-        public partial class jqSlidingTab
-        {
-            public string id, pageName;
-            public bool submitForm;
-            public readonly SlidingTab tab = new SlidingTab();
-            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<details id=\"{id}\"><summary>{System.Web.HttpUtility.HtmlEncode(tab.tabName.Unselected)}</summary>{tab.content}</details>";
-
-            public partial class SlidingTab
-            {
-                public readonly TabName tabName = new TabName();
-                internal readonly System.Text.StringBuilder content = new System.Text.StringBuilder();
-                public void AddContent(string html) => content.Append(html);
-            }
-
-            public partial class TabName { public string Selected = "", Unselected = ""; }
-        }
     }
 }
 
@@ -306,7 +243,6 @@ namespace HomeSeer3.StandIn
         public string LANIP() => "127.0.0.1 (lo)";
         public string WANIP() => "127.0.0.1 (lo)";
         public int WebServerPort => int.TryParse(GetINISetting("Settings", "gWebSvrPort", "80"), out var port) ? port : 80;
-        public void RegisterConfigLink(WebPageDesc link) { }
 
         /// <summary>The plug-ins connected to this host: the one plug-in.</summary>
         public string[] GetPluginsList() => new[] { Instance == "" ? PluginName : PluginName + ":" + Instance };
@@ -394,6 +330,89 @@ namespace HomeSeer3.StandIn
         public void Speak(string text)
         {
             foreach (var speaker in Speakers.ToList()) speaker.SpeakText(text, false);
+        }
+    }
+}
+
+// The members below are also in part 008's Part008.cs and (eRelationship) part 002's Part002.cs: once one of those is
+// merged, this block goes and 007 builds on theirs.
+namespace HomeSeerAPI
+{
+    public partial class Enums
+    {
+        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
+    }
+
+    public partial interface IAppCallbackAPI
+    {
+        void RegisterConfigLink(WebPageDesc link);
+    }
+}
+
+namespace HomeSeer3.StandIn
+{
+    public partial class StandInHost
+    {
+        public void RegisterConfigLink(WebPageDesc link) { }
+    }
+}
+
+namespace Scheduler.Classes
+{
+    public partial class DeviceClass
+    {
+        public HSProperty<string> Image { get; } = new HSProperty<string>("");
+        public HSProperty<string> Location { get; } = new HSProperty<string>("");
+        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
+        public HSProperty<Enums.eRelationship> Relationship { get; } = new HSProperty<Enums.eRelationship>();
+        public HSProperty<int[]> AssociatedDevices { get; } = new HSProperty<int[]>(new int[0]);
+        public DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new DeviceTypeInfo_m.DeviceTypeInfo();
+    }
+}
+
+namespace Scheduler.PageBuilderAndMenu
+{
+    public partial class clsPageBuilder
+    {
+        public static string DivStart(string id, string attributes) => $"<div id=\"{id}\" {attributes}>";
+        public static string DivEnd() => "</div>";
+    }
+}
+
+namespace Scheduler
+{
+    public partial class clsJQuery
+    {
+        public partial class jqTextBox { public string dialogCaption; }
+        public partial class jqButton { public string imagePathNormal, toolTip; }
+
+        /// <summary>A check box; the page's script posts its id with "checked" or "unchecked".</summary>
+        public partial class jqCheckBox
+        {
+            public string id, label, pageName;
+            public bool autoPostBack, submitForm, @checked;
+            public jqCheckBox(string name, string label, string pageName, bool autoPostBack, bool submitForm)
+            { id = name; this.label = label; this.pageName = pageName; this.autoPostBack = autoPostBack; this.submitForm = submitForm; }
+            public string Build() => $"<input type=\"checkbox\" id=\"{id}\" name=\"{id}\"{(@checked ? " checked" : "")}>{System.Web.HttpUtility.HtmlEncode(label)}";
+        }
+
+        /// <summary>A panel that opens and closes under its tab name.</summary>
+        public partial class jqSlidingTab
+        {
+            public string id, pageName;
+            public bool submitForm;
+            public readonly SlidingTab tab = new SlidingTab();
+            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<details id=\"{id}\"><summary>{System.Web.HttpUtility.HtmlEncode(tab.tabName.Unselected)}</summary>{tab.content}</details>";
+
+            public partial class SlidingTab
+            {
+                public readonly TabName tabName = new TabName();
+                internal readonly System.Text.StringBuilder content = new System.Text.StringBuilder();
+                public void AddContent(string html) => content.Append(html);
+            }
+
+            public partial class TabName { public string Selected = "", Unselected = ""; }
         }
     }
 }
