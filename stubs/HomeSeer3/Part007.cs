@@ -232,7 +232,7 @@ namespace HomeSeer3.StandIn
     {
         /// <summary>Users in Config/settings.ini [Users] as name=password|rights (rights 1 guest, 2 admin, 4 local, 8 normal).</summary>
         public bool WEBValidateUser(string user, string password)
-            => GetINISetting("Users", user ?? "", "").Split('|')[0] is var stored && stored != "" && stored == password;
+            => GetINISetting("Users", user ?? "", "") is var entry && entry.Contains("|") && entry.Substring(0, entry.LastIndexOf('|')) == password;
 
         public string GetUsers()
             => string.Join(",", IniLines("").SkipWhile(l => !l.Trim().Equals("[Users]", StringComparison.OrdinalIgnoreCase)).Skip(1)
