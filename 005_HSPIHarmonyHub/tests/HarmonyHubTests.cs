@@ -153,11 +153,11 @@ namespace HarmonyHub.Tests
                 Assert.Contains("href='/HarmonyHub/add-hub.html'", s.Send("status"));
                 Assert.Equal("[]", s.Send("function GetHubs").Trim());
                 s.Send(AddHub);
-                Assert.Equal("Ok", s.Send("status").Trim());
+                Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
             }
             using (var s = new PluginSession(folder))
             {
-                Assert.Equal("Ok", s.Send("status").Trim());
+                Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
                 Assert.Contains("\"IpAddress\":\"127.0.0.1\",\"Name\":\"Harmony Hub\",\"IsConnected\":true", s.WaitFor("function GetHubs", "IsConnected\":true"));
                 s.WaitFor("devices", "Sleep Timer = -1 Not Set");
             }

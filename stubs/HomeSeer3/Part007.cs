@@ -334,15 +334,9 @@ namespace HomeSeer3.StandIn
     }
 }
 
-// The members below are also in part 008's Part008.cs and (eRelationship) part 002's Part002.cs: once one of those is
-// merged, this block goes and 007 builds on theirs.
+// The members below are also in part 008's Part008.cs: once it is merged, this block goes and 007 builds on those.
 namespace HomeSeerAPI
 {
-    public partial class Enums
-    {
-        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
-    }
-
     public partial interface IAppCallbackAPI
     {
         void RegisterConfigLink(WebPageDesc link);
