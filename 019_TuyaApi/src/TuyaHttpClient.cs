@@ -140,6 +140,12 @@ namespace TuyaApi
                         _baseUrl = "https://openapi.tuyaeu.com";
                         break;
                 }
+                // The setting TUYA_API_URL (environment), when set, replaces the region's address.
+                var apiUrl = Environment.GetEnvironmentVariable("TUYA_API_URL");
+                if (!string.IsNullOrEmpty(apiUrl))
+                {
+                    _baseUrl = apiUrl;
+                }
             }
         }
 
