@@ -235,6 +235,7 @@ namespace HSPI_Tuya
                 // Convert.ToInt32 throws on a non-numeric INI value. The catch below then skips
                 // Categories and InitClient, and Init returns the exception text.
                 _pollInterval = Convert.ToInt32(_hs.GetINISetting(INI_SECTION_GENERAL, "poll_interval", "5", IniFile));
+                LoadSelectedDevicesFromIni();
 
                 Categories = new Categories();
 
@@ -582,11 +583,11 @@ namespace HSPI_Tuya
                 var accessTokenJson = _hs.GetINISetting(INI_SECTION_TUYA, AccessTokenId, "", IniFile);
                 // Enum.Parse throws on an unrecognised stored region, and then the client is not
                 // created.
-                _region = (ERegion)Enum.Parse(typeof(ERegion), _hs.GetINISetting(INI_SECTION_TUYA, RegionId, ERegion.EU.ToString(), IniFile));
+                _region = (ERegion)Enum.Parse(typeof(ERegion), _hs.GetINISetting(INI_SECTION_TUYA, RegionId, ERegion.Europe.ToString(), IniFile));
                 _schema = _hs.GetINISetting(INI_SECTION_TUYA, SchemaId, HSMobileSchema, IniFile);
                 // The last argument is checked before debug messages are sent to the logger. It is
                 // true when either the file or the main log level is Debug or lower.
-                _client = new TuyaClient(ClientId, Secret, msg => Logger.LogDebug(msg), () => Logger.FileLogLevel <= ELogLevel.Debug || Logger.LogLevel <= ELogLevel.Debug);
+                _client = new TuyaClient(ClientId, Secret, msg => Logger.LogDebug(msg), () => Logger.FileLogLevel <= ELogType.Debug || Logger.LogLevel <= ELogType.Debug);
                 _client.Region = _region;
                 _client.TokenUpdated += TokenUpdatedEventHandler;
                 Token accessToken = Token.FromJson(accessTokenJson);

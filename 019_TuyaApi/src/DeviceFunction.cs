@@ -20,7 +20,7 @@ namespace TuyaApi
         [JsonProperty("name")]
         public string Name { get; set; }
 
-        [JsonProperty("dp_id")]
+        [JsonProperty("dp_id", DefaultValueHandling = DefaultValueHandling.Ignore)]
         public int DpId { get; set; }
 
         public bool StatusOnly { get; set; }

@@ -1,4 +1,4 @@
-// Starts the Tuya cloud stand-in and the LAN device stand-in on 127.0.0.1.
+// Starts the Tuya cloud stand-in and the LAN device stand-in on 127.0.0.1; runs until killed.
 // Usage: TuyaCloud.exe [port (8090)] [client secret (YOUR_CLIENT_SECRET)] [devices file (devices.json)]
 using System;
 using System.IO;
@@ -16,8 +16,8 @@ namespace TuyaCloud
             cloud.Start();
             var device = new TuyaDevice.TuyaDeviceServer(cloud.Devices);
             device.Start();
-            Console.WriteLine("Tuya cloud stand-in on {0}, device stand-in on 127.0.0.1:{1}; Enter ends", cloud.Url, TuyaDevice.TuyaDeviceServer.Port);
-            Console.ReadLine();
+            Console.WriteLine("Tuya cloud stand-in on {0}, device stand-in on 127.0.0.1:{1}", cloud.Url, TuyaDevice.TuyaDeviceServer.Port);
+            System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
         }
     }
 }

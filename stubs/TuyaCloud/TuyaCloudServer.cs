@@ -136,7 +136,7 @@ namespace TuyaCloud
             return null;
         }
 
-        JObject IssueToken()
+        public JObject IssueToken()
         {
             var token = new JObject
             {
