@@ -1,4 +1,4 @@
-// Part 009's additions to the HS4 SDK stand-in: the view constructors and feature factory form the LIFX plug-in calls, and a host command that sends several controls in one SetIOMulti.
+// Part 009's additions to the HS4 SDK stand-in: the view constructors the LIFX plug-in calls, and a host command that sends several controls in one SetIOMulti.
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
@@ -26,14 +26,6 @@ namespace HomeSeer.Jui.Views
     public partial class InputView
     {
         public InputView(string id, string label, object value, EInputType type) : this(id, label, value?.ToString() ?? "", type) { }
-    }
-}
-
-namespace HomeSeer.PluginSdk.Devices
-{
-    public partial class FeatureFactory
-    {
-        public static FeatureFactory CreateFeature(string pluginId, int deviceRef) => CreateFeature(pluginId).OnDevice(deviceRef);
     }
 }
 

@@ -1,0 +1,105 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Text;
+using System.Threading;
+
+namespace HSMyQ.Tests
+{
+    /// <summary>
+    /// Runs the plug-in program (Program.Main on the stand-in host) in its own process and folder
+    /// (Config/), with the MyQ client sent to the cloud stand-in, and types host commands into it.
+    /// </summary>
+    sealed class PluginSession : IDisposable
+    {
+        private readonly Process _process;
+        private readonly StringBuilder _output = new StringBuilder();
+        public string Folder { get; }
+
+        /// <summary>Starts in a new folder whose HSMyQ.ini holds the given lines, or in an old folder.</summary>
+        public PluginSession(string cloudUrl, string iniLines = null, string folder = null)
+        {
+            Folder = folder ?? Path.Combine(Path.GetTempPath(), "hsmyq-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(Folder, "Config"));
+            if (iniLines != null) File.WriteAllText(IniPath, iniLines);
+            var start = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_HSMyQ.exe") + "\"")
+            {
+                WorkingDirectory = Folder,
+                UseShellExecute = false,
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true
+            };
+            start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            start.EnvironmentVariables["MYQ_URL"] = cloudUrl;
+            _process = Process.Start(start);
+            new Thread(() =>
+            {
+                int c;
+                while ((c = _process.StandardOutput.Read()) >= 0)
+                    lock (_output) _output.Append((char)c);
+            }) { IsBackground = true }.Start();
+            Answer(0);
+        }
+
+        private string IniPath => Path.Combine(Folder, "Config", "HSMyQ.ini");
+        public string Ini => File.ReadAllText(IniPath);
+
+        /// <summary>Types one command and returns all that came out until the next prompt.</summary>
+        public string Send(string command)
+        {
+            int mark;
+            lock (_output) mark = _output.Length;
+            _process.StandardInput.WriteLine(command);
+            _process.StandardInput.Flush();
+            return Answer(mark);
+        }
+
+        /// <summary>Types the command again until its answer contains the text.</summary>
+        public string WaitFor(string command, string expected)
+        {
+            string answer = "";
+            for (DateTime end = DateTime.Now.AddSeconds(15); DateTime.Now < end; Thread.Sleep(200))
+                if ((answer = Send(command)).Contains(expected)) return answer;
+            throw new TimeoutException($"'{command}' never answered '{expected}'; last answer: {answer}");
+        }
+
+        /// <summary>Waits until the plug-in has printed the text, at any time since it started.</summary>
+        public void WaitForOutput(string expected)
+        {
+            for (DateTime end = DateTime.Now.AddSeconds(15); DateTime.Now < end; Thread.Sleep(200))
+                lock (_output) if (_output.ToString().Contains(expected)) return;
+            throw new TimeoutException($"the plug-in never printed '{expected}'");
+        }
+
+        /// <summary>The ref of the first device or feature of that name in the "devices" list.</summary>
+        public int Ref(string name)
+        {
+            foreach (string line in Send("devices").Split('\n'))
+            {
+                string[] words = line.Trim().Split(new[] { ' ' }, 2);
+                if (words.Length == 2 && (words[1] == name || words[1].StartsWith(name + " = "))) return int.Parse(words[0]);
+            }
+            throw new InvalidOperationException("no device " + name);
+        }
+
+        private string Answer(int mark)
+        {
+            for (DateTime end = DateTime.Now.AddSeconds(40); DateTime.Now < end; Thread.Sleep(20))
+            {
+                lock (_output)
+                {
+                    string text = _output.ToString(mark, _output.Length - mark);
+                    int prompt = text.StartsWith("> ") ? 0 : text.IndexOf("\n> ");
+                    if (prompt >= 0) return text.Substring(0, prompt);
+                }
+            }
+            throw new TimeoutException("no prompt after: " + _output.ToString(mark, _output.Length - mark));
+        }
+
+        public void Dispose()
+        {
+            _process.StandardInput.WriteLine("quit");
+            if (!_process.WaitForExit(15000)) _process.Kill();
+        }
+    }
+}
