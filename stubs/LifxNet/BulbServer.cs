@@ -61,7 +61,9 @@ namespace LifxNet
 
         public BulbServer(int port = 56700)
         {
-            _socket = new UdpClient(new IPEndPoint(IPAddress.Loopback, port));
+            // Exclusive, so that a second stand-in on the same port fails instead of sharing it.
+            _socket = new UdpClient(AddressFamily.InterNetwork) { ExclusiveAddressUse = true };
+            _socket.Client.Bind(new IPEndPoint(IPAddress.Loopback, port));
             Task.Run(Receive);
         }
 
