@@ -13,7 +13,6 @@ Imports System.Threading
     ''' WrongSerial makes the serial-mismatch error log only once per cache.
     ''' </summary>
     Protected WrongSerial As Boolean = False
-    Friend RemoveMe As Boolean = False
 
 
     Friend Sub New(serial As String)

@@ -758,7 +758,7 @@ Partial Module HueTools
     End Function
 #End Region
 
-    Private Sub UpdateStatusTimer()
+    Private Sub UpdateStatusTimer(o As Object)
         Try
             Dim looptime As Integer = 0
 

@@ -195,6 +195,14 @@ Module LanvalinEnums
         Rule
         Scene
         Other
+        Remote
+    End Enum
+
+    ''' <summary>
+    ''' Device subtypes of the plug-in's own devices, numbered past ApiSubTypes.
+    ''' </summary>
+    Friend Enum ApiClassTypes
+        BridgeUpdate = 12
     End Enum
 
     Friend Enum DAC
@@ -279,6 +287,9 @@ Module LanvalinEnums
     ''' Error codes
     ''' </summary>
     Friend Enum JSONErrorCode
+        Success = 0
+        UnAuthorizedUser = 1
+        UnavailableResource = 3
         ''' <summary>
         ''' The codes are not contiguous. GetDescription returns the attribute text, for example
         ''' Unauthorised gives "unauthorized user".

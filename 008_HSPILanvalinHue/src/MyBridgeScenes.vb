@@ -165,7 +165,7 @@ Public Class MyBridgeScenes
 
     ''' <summary>
     ''' Writes a plug-in scene to one bridge under the ID in scenerow.BridgeScene. It returns that
-    ''' ID, or an empty string, with nothing sent, when the supplier is not "philips".
+    ''' ID, or an empty string, with nothing sent, when the supplier is not "Philips".
     ''' </summary>
     Friend Shared Function SaveSceneBridge(scenerow As HueDataSet.MyScenesTableRow, BridgeSerial As String) As String
         Dim bridgescenename As String = scenerow.BridgeScene
@@ -173,7 +173,7 @@ Public Class MyBridgeScenes
         Dim changeset As New Hue.BridgeScene
 
         'Layer 1 Create Scene on Bridge StateSet
-        If HueTools.BridgeSupplier(BridgeSerial) <> "philips" Then
+        If HueTools.BridgeSupplier(BridgeSerial) <> "Philips" Then
             Log("Trying to save scene for deConz - is disabled still", LogLevel.Normal)
             Return ""
         End If
@@ -294,7 +294,7 @@ Public Class MyBridgeScenes
     Friend Shared Function AddTapOffScene(ByVal button As TapValues, n As String, lights As List(Of String), bridgeserial As String) As Boolean
         'this allows asynchronus create
         Dim SceneAddOff As New Thread(
-        Function() AddTapOffSceneThread(button, n, lights, bridgeserial))
+        Sub() AddTapOffSceneThread(button, n, lights, bridgeserial))
         SceneAddOff.Start()
         Return True
     End Function
@@ -304,7 +304,7 @@ Public Class MyBridgeScenes
         Dim scenename As String = "Lanvalin-Off-" & CInt(button) & "-" & n
         Dim myscenerow As HueDataSet.MyBridgeSceneTableRow = MyBridgeSceneTable.FindByBridgeSerialID(bridgeserial, scenename)
         Try
-            If HueTools.BridgeSupplier(bridgeserial) <> "philips" Then
+            If HueTools.BridgeSupplier(bridgeserial) <> "Philips" Then
                 Log("Trying to save TAP scene for deConz - is disabled still", LogLevel.Normal)
                 Return False
             End If

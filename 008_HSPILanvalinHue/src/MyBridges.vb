@@ -190,7 +190,7 @@ Public Class MyBridges
         If LanvalinProperties.ScanTimer Is Nothing Then
             ' Created only once. It runs UPNP.MainUPNP right away (due time 0) and then every 30 *
             ' 10000 = 300,000 ms, which is every 5 minutes.
-            LanvalinProperties.ScanTimer = New Threading.Timer(AddressOf UPNP.MainUPNP, Nothing, 0, 30 * 10000)
+            LanvalinProperties.ScanTimer = New Threading.Timer(UPNP.MainUPNP, Nothing, 0, 30 * 10000)
         End If
     End Sub
 

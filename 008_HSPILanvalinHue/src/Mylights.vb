@@ -421,7 +421,7 @@ Public Class Mylights
                         ' of 0 is treated as absent.
                         If Lightrow.LampTypesTableRow.HueEnabled = False AndAlso Lightrow.LampTypesTableRow.xyEnabled = True Then
                             If Not Light.state.xy Is Nothing AndAlso Light.state.xy(0) > 0 AndAlso Light.state.xy(1) > 0 Then
-                                Dim bri = New ConvertColor(Light.state.xy(0), Light.state.xy(1), Light.state.bri)
+                                Dim bri = New ConvertColor(Light.state.xy(0), Light.state.xy(1), If(Light.state.bri, 254))
                                 Light.state.hue = bri.Hue()
                                 Light.state.sat = bri.Sat()
                             End If

@@ -1251,7 +1251,7 @@ Module SQLiteFunctions
             End While
             reader.Close()
             Connection.Close()
-            Log("GetAnimations finished normal", Debug)
+            Log("GetAnimations finished normal", LogLevel.Debug)
 
         Catch ex As Exception
             If TrSwitchAll.TraceVerbose Then Log(ex.Message, Verbose)
@@ -1276,7 +1276,7 @@ Module SQLiteFunctions
                 Animation.StopRun = True
                 Threading.Thread.Sleep(1000)
             End While
-            Log("Animation " & IIf(oldname = "", Animation.Name, oldname) & " updating ", Debug)
+            Log("Animation " & IIf(oldname = "", Animation.Name, oldname) & " updating ", LogLevel.Debug)
             If TrSwitchAll.TraceVerbose Then
                 If Animation.Sequence.Count > 0 Then
                     Log("Animation " & Animation.Name & " got " & Animation.Sequence.Count & " sequences ", Verbose)
@@ -1375,7 +1375,7 @@ Module SQLiteFunctions
             Connection.Close()
             ' Called once every stored scene is in MyScenesTable.
             CheckSceneVersion()
-            Log("GetScenes finished normally", Debug)
+            Log("GetScenes finished normally", LogLevel.Debug)
 
             ' Bridge scenes are checked only when any are known.
             If MyBridgeSceneTable.Rows.Count > 0 Then MyBridgeScenes.CheckScenes()

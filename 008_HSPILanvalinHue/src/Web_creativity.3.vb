@@ -333,7 +333,7 @@ Partial Public Class Web_creativity
             stb.Append(BuildSliderLightsPresets(False, False))
             stb.Append(clsPageBuilder.DivEnd)
 
-            Dim mypresetGroups As List(Of String) = GetGroups()
+            Dim mypresetGroups As List(Of String) = MyPresets.GetGroups()
 
             For Each row In mypresetGroups
                 stb.Append(clsPageBuilder.DivStart("PR" & CtrlName(row) & "_div", ""))

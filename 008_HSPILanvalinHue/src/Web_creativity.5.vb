@@ -203,7 +203,7 @@ Partial Public Class Web_creativity
                                 If detail.StateSet.bri Is Nothing Then
                                     RGB = "0,0,0"
                                 Else ' based on xyb/bri 
-                                    conv = New ConvertColor(detail.StateSet.xy(0), detail.StateSet.xy(1), detail.StateSet.bri)
+                                    conv = New ConvertColor(detail.StateSet.xy(0), detail.StateSet.xy(1), If(detail.StateSet.bri, 254))
                                     RGB = conv.RGB
                                 End If
                             End If
@@ -232,7 +232,7 @@ Partial Public Class Web_creativity
             Select Case detail.ColourMethod
                 Case ColorMethod.CieColorSpace
                     If Not detail.StateSet.xy Is Nothing Then
-                        conv = New ConvertColor(detail.StateSet.xy(0), detail.StateSet.xy(1), detail.StateSet.bri)
+                        conv = New ConvertColor(detail.StateSet.xy(0), detail.StateSet.xy(1), If(detail.StateSet.bri, 254))
                         stb.Append(BuildColorPicker("Detailcp" & SceneName & "_" & key, 6, conv.HexColor))
                     Else
                         stb.Append(BuildColorPicker("Detailcp" & SceneName & "_" & key, 6, "#000000"))

@@ -2162,7 +2162,7 @@ Public Class plugin
                 DeConzBridgeCaches.Remove(ThisBridge)
                 BridgeCommandQueue.Remove(ThisBridge)
             Next
-            HueDataset.Dispose()
+            LanvalinProperties.HueDataset.Dispose()
             Log(IFACE_NAME & " Plugin is stopped. Thanks for using it :-)", LogLevel.Normal)
         Catch ex As Exception
             Log("Error ending " & IFACE_NAME & " Plug-In", LogLevel._Error)
