@@ -280,7 +280,7 @@ Public Class UPNP
             If Not UDPListener(1800, 15) Then
                 Stap = "stap 1.0 meethue uri setting"
                 Try
-                    Response = Client.DownloadString("https://www.meethue.com/api/nupnp")
+                    Response = Client.DownloadString(hs.GetINISetting("Discovery", "meethue", SiteMeetHue, "LanvalinHue.ini"))
                     Stap = "stap 1.2 meethue done"
                     If TrSwitchAll.TraceVerbose Then Log("UPNP checkmeethue " & Response, LogLevel.Verbose)
                     If Response.Length > 5 Then
@@ -316,7 +316,7 @@ Public Class UPNP
                 End Try
             End If
             Stap = "stap-2 dresden query: https://dresden-light.appspot.com/discover"
-            BridgeUri = New Uri("https://dresden-light.appspot.com/discover")
+            BridgeUri = New Uri(hs.GetINISetting("Discovery", "deconz", SitedeCONZ, "LanvalinHue.ini"))
             Client = New WebClient()
             ' This call is outside the inner Try. A WebException here ends the scan and is logged
             ' only when verbose tracing is on.
@@ -384,7 +384,7 @@ Public Class UPNP
             Client = New UdpClient(Port)
             Dim Request() As Byte = Encoding.ASCII.GetBytes("M-SEARCH * HTTP/1.1" & vbCrLf & "HOST: 239.255.255.250:1900" & vbCrLf & "MAN: ""ssdp:discover""" & vbCrLf & "MX: " & MXTime & vbCrLf & "ST: ssdp:all")
             ' Connect sets the default remote endpoint, so Send can be called without an address.
-            Client.Connect("239.255.255.250", 1900)
+            Client.Connect(hs.GetINISetting("Discovery", "ssdp", "239.255.255.250", "LanvalinHue.ini"), 1900)
             Client.Send(Request, Request.Length)
             If Client IsNot Nothing Then Client.Close()
         Catch ex As Exception

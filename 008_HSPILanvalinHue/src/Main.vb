@@ -36,6 +36,7 @@ Module Main
         callback = clientCallback.ServiceProxy
         ' hs is set before anything touches LanvalinProperties, whose fields read hs.
         hs = host
+        CreateSchema()
         oPlugin = New plugin
         host.Connect(IFACE_NAME, Instance)
         WriteLine("Connected, waiting to be initialized...")
@@ -48,5 +49,15 @@ Module Main
         End If
         client.Disconnect()
         clientCallback.Disconnect()
+    End Sub
+
+    ''' <summary>
+    ''' Makes the database folder and the tables that the plug-in reads but never creates.
+    ''' </summary>
+    Friend Sub CreateSchema()
+        IO.Directory.CreateDirectory(hs.GetAppPath() & "/Data/LanvalinHue")
+        Using cn = SQLiteFunctions.ConnectDB(), cmd As New System.Data.SQLite.SQLiteCommand(IO.File.ReadAllText(gEXEPath & "/Data/LanvalinHue.sql"), cn)
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 End Module
