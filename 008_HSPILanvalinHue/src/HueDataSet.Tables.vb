@@ -664,7 +664,7 @@ Partial Public Class HueDataSet
     Public Class MyScenesTableDataTable
         Inherits TypedTable(Of MyScenesTableRow)
         Public Sub New()
-            MyBase.New("MyScenesTable", {"Name"}, {"Name", "Group", "SceneSet", "Version", "BridgeScene"}, {GetType(String), GetType(String), GetType(Scheduler.Classes.hsCollection), GetType(Integer), GetType(String)})
+            MyBase.New("MyScenesTable", {"Name"}, {"Name", "Group", "SceneSet", "Version", "BridgeScene"}, {GetType(String), GetType(String), GetType(Classes.hsCollection), GetType(Integer), GetType(String)})
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()
@@ -706,11 +706,11 @@ Partial Public Class HueDataSet
                 SetValue("Group", value)
             End Set
         End Property
-        Public Property SceneSet As Scheduler.Classes.hsCollection
+        Public Property SceneSet As Classes.hsCollection
             Get
                 Return GetValue("SceneSet")
             End Get
-            Set(ByVal value As Scheduler.Classes.hsCollection)
+            Set(ByVal value As Classes.hsCollection)
                 SetValue("SceneSet", value)
             End Set
         End Property

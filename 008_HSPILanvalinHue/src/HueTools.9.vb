@@ -128,7 +128,7 @@ Partial Module HueTools
                 ' Dump is a one-shot switch. The INI value is read only while DumpEnabled is
                 ' False, and it is written back as False so it does not turn on again after a
                 ' restart.
-                If System.IO.File.Exists(hs.GetAppPath & "/config/LanvalinHue.ini") AndAlso Not DumpEnabled Then
+                If System.IO.File.Exists(hs.GetAppPath & "/Config/LanvalinHue.ini") AndAlso Not DumpEnabled Then
                     DumpEnabled = CBool(hs.GetINISetting("Setting", "DumpEnabled", "False", "LanvalinHue.ini"))
                     hs.SaveINISetting("Setting", "DumpEnabled", "False", "LanvalinHue.ini")
                 End If
@@ -257,7 +257,7 @@ Public Class UPNP
             Dim Client As WebClient
             Dim Response As String
             ' An address set by hand in the INI file is checked before any network discovery.
-            If System.IO.File.Exists(hs.GetAppPath & "/config/LanvalinHue.ini") Then
+            If System.IO.File.Exists(hs.GetAppPath & "/Config/LanvalinHue.ini") Then
                 Dim IniIP As String = hs.GetINISetting("Bridge", "ipaddress", "", "LanvalinHue.ini")
                 If IniIP <> "" Then
                     Log("Found IP in INI file, checking if it is a valid address", LogLevel.Warning)

@@ -196,6 +196,13 @@ Module LanvalinEnums
         Scene
         Other
         Remote
+        BridgeSwitch = Bridge
+        LightBrightness = LightBri
+        Brightness = LightBri
+        Hue = LightHue
+        Sat = LightSat
+        CT = LightCT
+        OtherDeviceTypes = Other
     End Enum
 
     ''' <summary>

@@ -556,7 +556,7 @@ Partial Public Class Web_creativity
                         NewScene.Name = SceneName
                         NewScene.Group = GroupName
                         NewScene.Version = 3
-                        NewScene.SceneSet.Add("1", New SceneDetail)
+                        NewScene.SceneSet.Add(New SceneDetail, "1")
                         ' The suffix is appended to the already suffixed name. "New Scene" becomes
                         ' "New Scene.2", and if that is also taken, "New Scene.2.3".
                         If MyScenes.GetScene(NewScene.Name) IsNot Nothing Then
@@ -579,7 +579,7 @@ Partial Public Class Web_creativity
                         NewScene.Name = SceneName
                         NewScene.Group = GroupName
                         NewScene.Version = 3
-                        NewScene.SceneSet.Add("1", New SceneDetail)
+                        NewScene.SceneSet.Add(New SceneDetail, "1")
                         ' Here the suffix is space-separated and also accumulates: "New Scene 1",
                         ' then "New Scene 1 2".
                         If MyScenes.GetScene(NewScene.Name) IsNot Nothing Then

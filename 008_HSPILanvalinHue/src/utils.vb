@@ -101,7 +101,6 @@ Public Module utils
         dv.Interface(hs) = IFACE_NAME
         dv.InterfaceInstance(hs) = Instance
         Dim DT As New DeviceTypeInfo_m.DeviceTypeInfo
-        DT.Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Plug_In
         DT.Device_SubType = type
         dv.DeviceType_Set(hs) = DT
         dv.Status_Support(hs) = True

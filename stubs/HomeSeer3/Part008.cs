@@ -1,0 +1,277 @@
+// Stand-in additions for part 008 (LanvalinHue): the HS3 SDK members and page controls that it calls, with
+// their stand-in host side. Partial to the types in the other files of this folder.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+using System.Web;
+using HomeSeerAPI;
+using Scheduler.Classes;
+
+namespace HomeSeerAPI
+{
+    public partial interface IHSApplication
+    {
+        bool WEBCheckUserRights(int rights);
+        DateTime SunriseDt { get; }
+        DateTime SunsetDt { get; }
+        VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl);
+        bool DeviceVSP_ClearAny(int dvRef, double value);
+        void SetDeviceLastChange(int dvRef, DateTime when);
+        void RegisterHelpLink(WebPageDesc link);
+        Scheduler.EventInfo Event_Info(int evRef);
+        void ClearINISection(string section, string fileName);
+    }
+
+    public partial interface IAppCallbackAPI
+    {
+        IPlugInAPI.strTrigActInfo[] TriggerMatches(string plugName, int TANumber, int SubTANumber);
+        IPlugInAPI.strTrigActInfo[] GetActions(string plugName);
+        string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo ActionInfo);
+        void RegisterConfigLink(WebPageDesc link);
+    }
+
+    public partial interface IPlugInAPI
+    {
+        public partial struct strTrigActInfo { public string Instance; }
+    }
+
+    public partial class Enums
+    {
+        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
+    }
+
+    public partial class VSVGPairs
+    {
+        public partial struct Location { public int ColumnSpan; }
+        public partial class VSPair { public int RangeStatusDecimals; }
+    }
+
+    public partial class PlugExtraData
+    {
+        public partial class clsPlugExtraData
+        {
+            public int NamedCount => named.Count;
+            public string[] GetNamedKeys() => named.Keys.ToArray();
+        }
+    }
+
+    public partial class WebPageDesc { public string plugInInstance; }
+}
+
+namespace Scheduler.Classes
+{
+    public partial class DeviceClass
+    {
+        public HSProperty<string> Location { get; } = new HSProperty<string>("");
+        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
+        public HSProperty<string> Image { get; } = new HSProperty<string>("");
+        public HSProperty<string> ImageLarge { get; } = new HSProperty<string>("");
+        public HSProperty<Enums.eRelationship> Relationship { get; } = new HSProperty<Enums.eRelationship>();
+        readonly List<int> associated = new List<int>();
+        public DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new DeviceTypeInfo_m.DeviceTypeInfo();
+        public int[] AssociatedDevices(object hs) => associated.ToArray();
+        public void AssociatedDevice_Add(object hs, int dvRef) { if (!associated.Contains(dvRef)) associated.Add(dvRef); }
+    }
+}
+
+namespace Scheduler
+{
+    /// <summary>What the host tells of one event.</summary>
+    public partial class EventInfo { public string Event_Name = ""; }
+
+    public partial class clsJQuery
+    {
+        /// <summary>What every page control of part 008 has beside its own members.</summary>
+        public abstract partial class jqControl
+        {
+            public string id, name, pageName, toolTip = "", style = "", dialogCaption = "";
+            public int width, height;
+            public bool submitForm, editable = true;
+            public void AddStyle(string css) => style += css;
+            protected string Attributes() => $" id=\"{id}\" name=\"{name ?? id}\"" + (toolTip != "" ? $" title=\"{HttpUtility.HtmlAttributeEncode(toolTip)}\"" : "")
+                + (style != "" || width > 0 ? $" style=\"{(width > 0 ? $"width:{width}px;" : "")}{HttpUtility.HtmlAttributeEncode(style)}\"" : "");
+        }
+
+        public partial class jqButton : jqControl { public string imagePathNormal = "", imagePathPressed = ""; }
+        public partial class jqTextBox : jqControl { }
+        public partial class jqDropList : jqControl { }
+
+        public partial class jqCheckBox : jqControl
+        {
+            public string label;
+            public bool @checked;
+            public jqCheckBox(string name, string label, string pageName, bool autoPostBack, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<input type=\"checkbox\"{Attributes()}{(@checked ? " checked" : "")}><label for=\"{id}\">{HttpUtility.HtmlEncode(label)}</label>";
+        }
+
+        public partial class jqRadioButton : jqControl
+        {
+            public string buttonset = "", @checked = "";
+            public bool autoPostBack;
+            public Dictionary<string, string> values = new Dictionary<string, string>();
+            public jqRadioButton(string name, string pageName, bool autoPostBack) { id = name; this.pageName = pageName; this.autoPostBack = autoPostBack; }
+            public string Build() => string.Concat(values.Select(v => $"<input type=\"radio\" name=\"{id}\" id=\"{id}_{v.Value}\" value=\"{HttpUtility.HtmlAttributeEncode(v.Value)}\"{(v.Value == @checked ? " checked" : "")}><label for=\"{id}_{v.Value}\">{HttpUtility.HtmlEncode(v.Key)}</label>"));
+        }
+
+        public partial class jqSelector : jqControl
+        {
+            public string label = "";
+            public bool allowAddingMoreSelections, IncludeValues;
+            readonly StringBuilder items = new StringBuilder();
+            public jqSelector(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public void AddItem(string text, string value, bool selected)
+                => items.Append($"<option value=\"{HttpUtility.HtmlAttributeEncode(value)}\"{(selected ? " selected" : "")}>{HttpUtility.HtmlEncode(text)}</option>");
+            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><select multiple{Attributes()}>{items}</select>";
+        }
+
+        public partial class jqTimeSpanPicker : jqControl
+        {
+            public string label;
+            public TimeSpan defaultTimeSpan;
+            public bool showDays = true, showSeconds = true;
+            public jqTimeSpanPicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><input type=\"text\"{Attributes()} value=\"{defaultTimeSpan}\">";
+        }
+
+        public partial class jqTimePicker : jqControl
+        {
+            public string label, defaultValue = "";
+            public bool ampm, showSeconds;
+            public jqTimePicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><input type=\"time\"{Attributes()} value=\"{HttpUtility.HtmlAttributeEncode(defaultValue)}\">";
+        }
+
+        public partial class jqDatePicker : jqControl
+        {
+            public string label, defaultDate = "", dateFormat = "";
+            public int size;
+            public bool multipleDates, allowWildcards;
+            public jqDatePicker(string name, string label, string pageName, bool submitForm, string dateSeparator) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><input type=\"text\"{Attributes()} value=\"{HttpUtility.HtmlAttributeEncode(defaultDate)}\">";
+        }
+
+        public partial class jqColorPicker : jqControl
+        {
+            public int size;
+            public string color;
+            public jqColorPicker(string name, string pageName, int size, string color) { id = name; this.pageName = pageName; this.size = size; this.color = color; }
+            public string Build() => $"<input type=\"color\"{Attributes()} value=\"#{HttpUtility.HtmlAttributeEncode(color)}\">";
+        }
+
+        public partial class jqDynSpinner : jqControl
+        {
+            public string label = "";
+            public double min, max, step = 1, value;
+            public int radius, left;
+            public jqDynSpinner(string name) { id = name; }
+            public string Build() => $"<input type=\"number\"{Attributes()} min=\"{min}\" max=\"{max}\" step=\"{step}\" value=\"{value}\">";
+        }
+
+        public partial class jqOverlay : jqControl
+        {
+            public string overlayHTML = "", label;
+            public jqOverlay(string name, string pageName, bool submitForm, string label) { id = name; this.pageName = pageName; this.submitForm = submitForm; this.label = label; }
+            public string Build() => $"<div{Attributes()}>{overlayHTML}</div>";
+        }
+
+        /// <summary>The names a sliding tab shows when it is open and when it is closed.</summary>
+        public partial class TabName { public string Selected = "", Unselected = ""; }
+
+        public partial class Tab
+        {
+            public string tabTitle = "", tabDIVID = "", tabContent = "", name = "";
+            public TabName tabName = new TabName();
+            readonly StringBuilder content = new StringBuilder();
+            public void AddContent(string html) => content.Append(html);
+            internal string Content => tabContent + content;
+        }
+
+        public partial class jqTabs : jqControl
+        {
+            public List<Tab> tabs = new List<Tab>();
+            public bool postOnTabClick;
+            public jqTabs(string name, string pageName) { id = name; this.pageName = pageName; }
+            public string Build() => $"<div{Attributes()}><ul>" + string.Concat(tabs.Select(t => $"<li><a href=\"#{t.tabDIVID}\">{HttpUtility.HtmlEncode(t.tabTitle)}</a></li>"))
+                + "</ul>" + string.Concat(tabs.Select(t => $"<div id=\"{t.tabDIVID}\">{t.Content}</div>")) + "</div>";
+        }
+
+        public partial class jqSlidingTab : jqControl
+        {
+            public Tab tab = new Tab();
+            public bool initiallyOpen, debug, callGetOnOpenClose;
+            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build()
+            {
+                string title = initiallyOpen ? tab.tabName.Selected : tab.tabName.Unselected;
+                return $"<details{Attributes()}{(initiallyOpen ? " open" : "")}><summary>{(title != "" ? title : HttpUtility.HtmlEncode(tab.name))}</summary>{tab.Content}</details>";
+            }
+        }
+    }
+}
+
+namespace Scheduler.PageBuilderAndMenu
+{
+    public partial class clsPageBuilder
+    {
+        public bool UsesJqAll, UsesJqTabs, UsesJqDatePicker, UsesJqTimePicker, UsesJqColorPicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqBlockUI,
+            UsesjqFileUploader, UsesjqListBox, UsesjqLocalFileSelector, UsesjqMultiSelect, UsesjqScrollingRegion, UsesjqTimeSpanPicker;
+        public static string DivStart(string id, string attributes) => $"<div id=\"{id}\" {attributes}>";
+        public static string DivEnd() => "</div>";
+        public static string SpanStart(string id, string attributes) => $"<span id=\"{id}\" {attributes}>";
+        public static string SpanEnd() => "</span>";
+        /// <summary>The script a page adds to post "data" back to itself.</summary>
+        public string AddAjaxHandlerPost(string data, string pageName) => $"<script>function ajaxPost(){{fetch('/{pageName}',{{method:'POST',body:'{data}'}});}}</script>";
+    }
+}
+
+namespace HomeSeer3.StandIn
+{
+    public partial class StandInHost
+    {
+        readonly List<IPlugInAPI.strTrigActInfo> actions = new List<IPlugInAPI.strTrigActInfo>();
+
+        public bool WEBCheckUserRights(int rights) => true;
+        /// <summary>Sunrise and sunset of today as the host's settings fix them: 07:00 and 19:00.</summary>
+        public DateTime SunriseDt => DateTime.Today.AddHours(7);
+        public DateTime SunsetDt => DateTime.Today.AddHours(19);
+        public VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl)
+            => Device(dvRef).VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && (value == -1 || p.Holds(value)));
+        public bool DeviceVSP_ClearAny(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
+        public void SetDeviceLastChange(int dvRef, DateTime when) => Device(dvRef).Last_Change[this] = when;
+        public void RegisterHelpLink(WebPageDesc link) { }
+        public void RegisterConfigLink(WebPageDesc link) { }
+        public Scheduler.EventInfo Event_Info(int evRef) => new Scheduler.EventInfo { Event_Name = "event " + evRef };
+
+        public void ClearINISection(string section, string fileName)
+        {
+            lock (gate)
+            {
+                var lines = IniLines(fileName);
+                var at = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
+                if (at < 0) return;
+                var end = at + 1;
+                while (end < lines.Count && !lines[end].TrimStart().StartsWith("[")) end++;
+                lines.RemoveRange(at, end - at);
+                System.IO.File.WriteAllLines(IniPath(fileName), lines);
+            }
+        }
+
+        /// <summary>The plug-in's triggers of one kind (a SubTANumber of -1 takes every subtype).</summary>
+        public IPlugInAPI.strTrigActInfo[] TriggerMatches(string plugName, int TANumber, int SubTANumber)
+            => GetTriggers(plugName).Where(t => t.TANumber == TANumber && (SubTANumber == -1 || t.SubTANumber == SubTANumber)).ToArray();
+
+        public IPlugInAPI.strTrigActInfo[] GetActions(string plugName) { lock (gate) return plugName == PluginName ? actions.ToArray() : new IPlugInAPI.strTrigActInfo[0]; }
+
+        public string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo ActionInfo)
+        {
+            lock (gate)
+            {
+                var at = actions.FindIndex(a => a.UID == ActionInfo.UID);
+                if (at < 0) return "no such action";
+                actions[at] = ActionInfo;
+                return "";
+            }
+        }
+    }
+}
