@@ -46,6 +46,9 @@ End Class
     Public whitelist As Dictionary(Of String, whitelist) = Nothing
 End Class
 
+''' <summary>
+''' What a bridge tells of a light. State is a Friend type, so its field is named for the JSON reader.
+''' </summary>
 <Serializable()> Public Class BaseLight
     Public id As String = Nothing
     Public name As String = Nothing
@@ -54,7 +57,7 @@ End Class
     Public uniqueid As String = Nothing
     Public manufacturername As String = Nothing
     Public swversion As String = Nothing
-    Friend state As State = Nothing
+    <Newtonsoft.Json.JsonProperty> Friend state As State = Nothing
     Public BridgeSerial As String = Nothing
     Public ref As Integer = 0
     Public RefBri As Integer = 0
@@ -71,8 +74,8 @@ End Class
     Public type As String = Nothing
     Public [class] As String = Nothing
     Public lights As List(Of String) = Nothing
-    Friend action As StateSet = Nothing
-    Friend state As State = Nothing
+    <Newtonsoft.Json.JsonProperty> Friend action As StateSet = Nothing
+    <Newtonsoft.Json.JsonProperty> Friend state As State = Nothing
     Public BridgeSerial As String = Nothing
     Public ref As Integer? = Nothing
     Public refBri As Integer? = Nothing

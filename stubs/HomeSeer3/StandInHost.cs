@@ -251,12 +251,14 @@ namespace HomeSeer3.StandIn
             }
         }
 
-        public int DeviceValue(int dvRef) => (int)Device(dvRef).Value;
-        public double DeviceValueEx(int dvRef) => Device(dvRef).Value;
+        /// <summary>A ref that holds no device reads as 0.</summary>
+        public int DeviceValue(int dvRef) => (int)DeviceValueEx(dvRef);
+        public double DeviceValueEx(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.Value : 0;
 
+        /// <summary>A ref that holds no device is passed over.</summary>
         public void SetDeviceValueByRef(int dvRef, double value, bool trigger)
         {
-            var dv = Device(dvRef);
+            if (!Devices.TryGetValue(dvRef, out var dv)) return;
             dv.Value = value;
             dv.Last_Change[this] = DateTime.Now;
             Console.WriteLine($"Host: device {dvRef} {dv.Name[this]} = {value} ({dv.StatusText()})");

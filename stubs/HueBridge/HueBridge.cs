@@ -101,6 +101,7 @@ namespace HueBridgeStandIn
                 lock (State) reply = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, body, ref type);
             }
             catch (Exception ex) { reply = Error(2, ctx.Request.Url.AbsolutePath, "body contains invalid json: " + ex.Message); }
+            if (type == "application/json") reply = JToken.Parse(reply).ToString(Newtonsoft.Json.Formatting.None);
             byte[] data = Encoding.UTF8.GetBytes(reply);
             ctx.Response.ContentType = type;
             ctx.Response.ContentLength64 = data.Length;
