@@ -231,7 +231,8 @@ namespace HomeSeer3.StandIn
     {
         readonly List<IPlugInAPI.strTrigActInfo> actions = new List<IPlugInAPI.strTrigActInfo>();
 
-        public bool WEBCheckUserRights(int rights) => true;
+        /// <summary>The host's web user is a local administrator: rights 2 (admin) and 4 (local), not 1 (guest).</summary>
+        public bool WEBCheckUserRights(int rights) => (rights & 6) != 0;
         /// <summary>Sunrise and sunset of today as the host's settings fix them: 07:00 and 19:00.</summary>
         public DateTime SunriseDt => DateTime.Today.AddHours(7);
         public DateTime SunsetDt => DateTime.Today.AddHours(19);
