@@ -311,6 +311,7 @@ Partial Module HueTools
 		Dim dataStream As Stream = response.GetResponseStream()
 		Dim reader As New StreamReader(dataStream)
 		Dim responseFromServer As String = reader.ReadToEnd()
+		response.Close()
 
 		val = JsonConvert.DeserializeObject(responseFromServer)
 
