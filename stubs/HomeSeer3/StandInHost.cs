@@ -127,6 +127,8 @@ namespace HomeSeer3.StandIn
                         var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                         if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
                         info.DataIn = result.DataOut;
+                        // HomeSeer keeps the sub-action or sub-trigger that the plug-in's answer chose.
+                        info.SubTANumber = result.TrigActInfo.SubTANumber;
                         if (isAction)
                             o.AppendLine($"action UID {info.UID}:{Plugin.ActionFormatUI(info)}\nHandleAction: {Plugin.HandleAction(info)}");
                         else
