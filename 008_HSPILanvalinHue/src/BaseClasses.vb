@@ -40,8 +40,8 @@ End Class
     Public zigbeechannel As Integer? = Nothing
     Public dhcp As Boolean? = Nothing
     Public localtime As String = Nothing
-    Public portalservices As Boolean = False
-    Public portalstate As New ObjPortalstate
+    Public portalservices As Boolean? = Nothing
+    Public portalstate As ObjPortalstate = Nothing
     Public swupdate As ObjSwupdate = Nothing
     Public whitelist As Dictionary(Of String, whitelist) = Nothing
 End Class

@@ -4,7 +4,7 @@ Module Globals
     Public oPlugin As plugin
     Public callback As IAppCallbackAPI
     Public hs As IHSApplication
-    Public gEXEPath As String = IO.Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+    Public gEXEPath As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
     Public Const IFACE_NAME As String = "LanvalinHue"
     Public CurrentPage As Object
     Public DebugTrace As Integer = 0

@@ -295,6 +295,8 @@ namespace HueBridgeStandIn
         {
             foreach (var p in input.Properties())
             {
+                // An attribute the resource does not have is refused, as a bridge does (error 6).
+                if (!target.ContainsKey(p.Name)) { result?.Add(JArray.Parse(Error(6, address + "/" + p.Name, "parameter, " + p.Name + ", not available"))[0]); continue; }
                 if (p.Value is JObject sub && target[p.Name] is JObject inner) Merge(inner, sub, address + "/" + p.Name, null);
                 else target[p.Name] = p.Value;
                 result?.Add(Success(new JObject { [address + "/" + p.Name] = p.Value }));

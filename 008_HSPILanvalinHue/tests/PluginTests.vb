@@ -1,0 +1,178 @@
+Imports System.IO
+Imports System.Threading
+Imports HomeSeer3.StandIn
+Imports HueBridgeStandIn
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+''' <summary>
+''' Starts the Hue bridge stand-in and then the plug-in's own Main in a fresh folder, which the
+''' stand-in host uses as HomeSeer's folder; the plug-in finds the bridge through its INI entry and
+''' is registered with the link button, as a user does on the configuration page.
+''' </summary>
+Public Class PluginFixture
+    Public ReadOnly Bridge As HueBridge
+    Public ReadOnly Host As StandInHost
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "LanvalinHue" & Guid.NewGuid().ToString("N"))
+    Public Const Serial As String = "001788FFFE000001"
+
+    Public Sub New()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Bridge = New HueBridge(port)
+        Bridge.Start()
+        Directory.CreateDirectory(Path.Combine(Folder, "Config"))
+        Directory.CreateDirectory(Path.Combine(Folder, "Logs"))
+        Environment.CurrentDirectory = Folder
+        File.WriteAllText(Path.Combine(Folder, "Config", "LanvalinHue.ini"), String.Join(vbLf,
+            "[Bridge]", "ipaddress=127.0.0.1:" & port, "[Discovery]", "ssdp=127.0.0.1",
+            "meethue=http://127.0.0.1:" & port & "/api/nupnp", "deconz=http://127.0.0.1:" & port & "/discover"))
+        File.WriteAllText(Path.Combine(Folder, "Config", "LanvalinHueImports.xml"),
+            "<Types><LampType><ModelID>LCT007</ModelID><IconType>Bulb</IconType><HueEnabled>True</HueEnabled><ctEnabled>True</ctEnabled><xyEnabled>True</xyEnabled><BrightEnabled>True</BrightEnabled><GamutType>B</GamutType><MaxUsage>15000</MaxUsage><StandbyPower>0.4</StandbyPower><MaxPower>9</MaxPower></LampType></Types>")
+        ' Mono looks for SQLite's native library beside the program, which here is the test runner:
+        ' a map points it at the copy in the test's folder.
+        Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
+        File.WriteAllText(Path.Combine(bin, "System.Data.SQLite.dll.config"), "<configuration><dllmap dll=""SQLite.Interop.dll"" target=""" & Path.Combine(bin, "SQLite.Interop.dll") & """/></configuration>")
+        Console.SetIn(New StringReader(""))
+        Dim main As New Thread(Sub()
+                                   Try
+                                       GetType(HSPI_LanvalinHue.HSPI).Assembly.EntryPoint.Invoke(Nothing, Nothing)
+                                   Catch ex As Exception
+                                       Console.WriteLine(ex.ToString())
+                                   End Try
+                               End Sub)
+        main.IsBackground = True
+        main.Start()
+        Host = WaitFor(Function() If(StandInHost.Current IsNot Nothing AndAlso StandInHost.Current.PluginName = "LanvalinHue", StandInHost.Current, Nothing))
+        WaitFor(Function() Host.Execute("page LanvalinHue_Configuration").Contains("oBridgeReg_btnBridge_" & Serial))
+        Bridge.PressLinkButton()
+        Host.Execute("post LanvalinHue_Configuration id=oBridgeReg_btnBridge_" & Serial)
+        WaitFor(Function() Host.Devices.Values.Any(Function(d) d.Name(Nothing) = "Living room"), 30)
+    End Sub
+
+    Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T), Optional ByVal seconds As Integer = 15) As T
+        Dim until As Date = Now.AddSeconds(seconds)
+        Dim result As T = found()
+        While result Is Nothing OrElse result.Equals(False)
+            If Now > until Then Throw New TimeoutException()
+            Thread.Sleep(100)
+            result = found()
+        End While
+        Return result
+    End Function
+
+    Public Function Ref(ByVal name As String) As Integer
+        Return Host.Devices.Values.First(Function(d) d.Name(Nothing) = name).Ref(Nothing)
+    End Function
+
+    Public Function Light(ByVal id As String) As JObject
+        SyncLock Bridge.State
+            Return CType(Bridge.State("lights")(id).DeepClone(), JObject)
+        End SyncLock
+    End Function
+
+    ''' <summary>A value from the plug-in's database.</summary>
+    Public Function Query(ByVal sql As String) As Object
+        Using cn As New Data.SQLite.SQLiteConnection("Data Source=" & Path.Combine(Folder, "Data", "LanvalinHue", "LanvalinHue.db"))
+            cn.Open()
+            Return New Data.SQLite.SQLiteCommand(sql, cn).ExecuteScalar()
+        End Using
+    End Function
+End Class
+
+<CollectionDefinition("plugin")>
+Public Class PluginCollection
+    Implements ICollectionFixture(Of PluginFixture)
+End Class
+
+<Collection("plugin")>
+Public Class PluginTests
+    Private ReadOnly f As PluginFixture
+
+    Public Sub New(ByVal fixture As PluginFixture)
+        f = fixture
+    End Sub
+
+    <Fact>
+    Public Sub ConfigPageSavesSettingsAndDumpsTheBridge()
+        f.Host.Execute("post LanvalinHue_Configuration id=oRefreshRate&RefreshRate=3")
+        Assert.Equal("3000", f.Query("select Value from LanvalinHueSettings where Name='RefreshRate'"))
+        f.Host.Execute("post LanvalinHue_Configuration id=oDump_" & PluginFixture.Serial)
+        Assert.Contains("""Hue color lamp 1""", File.ReadAllText(Path.Combine(f.Folder, "Logs", "LanvalinBridge-" & PluginFixture.Serial & ".log")))
+    End Sub
+
+    <Fact>
+    Public Sub BridgeLightsBecomeDevicesThatFollowThePoll()
+        Dim lamp As Integer = f.Ref("Hue color lamp 1")
+        Assert.Equal(8418, f.Host.DeviceValue(f.Ref("Hue color lamp 1 (Hue)")))
+        SyncLock f.Bridge.State
+            f.Bridge.State("lights")("1")("state")("on") = True
+            f.Bridge.State("lights")("1")("state")("bri") = 77
+        End SyncLock
+        PluginFixture.WaitFor(Function() f.Host.DeviceValue(lamp) = 77)
+    End Sub
+
+    <Fact>
+    Public Sub DeviceControlSwitchesAndColoursTheLight()
+        f.Host.Execute("set " & f.Ref("Hue color lamp 2") & " 0")
+        PluginFixture.WaitFor(Function() f.Light("2")("state")("on").Value(Of Boolean)() = False)
+        f.Host.Execute("set " & f.Ref("Hue color lamp 2 (Hue)") & " 20000")
+        PluginFixture.WaitFor(Function() f.Light("2")("state")("hue").Value(Of Integer)() = 20000)
+    End Sub
+
+    <Fact>
+    Public Sub CreativityPageAddsPresetsAndCopiesScenes()
+        f.Host.Execute("post Creativity id=oPresetAdd")
+        Assert.Equal(1L, f.Query("select count(*) from Presets where name='New Preset'"))
+        f.Host.Execute("post Creativity id=oSceneAdd")
+        f.Host.Execute("post Creativity id=oSceneCopyNew0055Scene")
+        Assert.Equal(1L, f.Query("select count(*) from Scenes where name='New Scene copy'"))
+    End Sub
+
+    <Fact>
+    Public Sub MaintenancePageCreatesAGroupOnTheBridge()
+        Dim s As String = PluginFixture.Serial
+        f.Host.Execute("post Bridge_Maintenance id=oGroupAdd_" & s)
+        f.Host.Execute("post Bridge_Maintenance id=ogrplsel_" & s & "_new&ogrplsel_" & s & "_new=a|1,b|3")
+        SyncLock f.Bridge.State
+            Dim group = f.Bridge.State("groups").Children(Of JProperty)().Single(Function(g) g.Value("name").ToString() = "New Group").Value
+            Assert.Equal({"1", "3"}, group("lights").Values(Of String)())
+        End SyncLock
+    End Sub
+
+    <Fact>
+    Public Sub DeviceConfigRenamesTheLightOnTheBridge()
+        f.Host.Execute("configpost " & f.Ref("Hue white lamp") & " tbLight=Reading lamp")
+        PluginFixture.WaitFor(Function() f.Light("3")("name").ToString() = "Reading lamp")
+    End Sub
+
+    <Fact>
+    Public Sub SetLightsActionAndGroupTrigger()
+        Dim uid As Integer = f.Host.NextUID
+        f.Host.Execute(String.Format("action 1 Subactions_{0}=1&Light_{0}={1}&Bri_{0}=100", uid, f.Ref("Hue color lamp 1")))
+        PluginFixture.WaitFor(Function() f.Light("1")("state")("bri").Value(Of Integer)() = 100)
+        SyncLock f.Bridge.State
+            f.Bridge.State("lights")("2")("state")("on") = False
+        End SyncLock
+        uid = f.Host.NextUID
+        f.Host.Execute(String.Format("trigger 1 Group_{0}=Living room", uid))
+        PluginFixture.WaitFor(Function() f.Host.FiredTriggers.Any(Function(t) t.UID = uid))
+    End Sub
+
+    <Fact>
+    Public Sub ScriptCallsListLightsAndSwitchThemOff()
+        Dim lights = CType(f.Host.Plugin.PluginFunction("GetLights", New Object() {}), String())
+        Assert.Contains("Hue color lamp 1", lights)
+        f.Host.Plugin.PluginFunction("SetLightsOff", New Object() {False, "Hue color lamp 1"})
+        PluginFixture.WaitFor(Function() f.Light("1")("state")("on").Value(Of Boolean)() = False)
+    End Sub
+
+    <Fact>
+    Public Sub StartImportsLampTypesAndBacksUpTheDatabase()
+        Assert.Equal("Bulb", f.Query("select IconType from LampTypes where ModelID='LCT007'"))
+        Assert.False(File.Exists(Path.Combine(f.Folder, "Config", "LanvalinHueImports.xml")))
+        Assert.NotEmpty(Directory.GetFiles(Path.Combine(f.Folder, "Data", "LanvalinHue", "Backup")))
+    End Sub
+End Class
