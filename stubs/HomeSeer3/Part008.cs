@@ -236,9 +236,10 @@ namespace HomeSeer3.StandIn
         /// <summary>Sunrise and sunset of today as the host's settings fix them: 07:00 and 19:00.</summary>
         public DateTime SunriseDt => DateTime.Today.AddHours(7);
         public DateTime SunsetDt => DateTime.Today.AddHours(19);
+        /// <summary>A value of -1 takes any pair; a ref without a device has none.</summary>
         public VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl)
-            => Device(dvRef).VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && (value == -1 || p.Holds(value)));
-        public bool DeviceVSP_ClearAny(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
+            => Devices.TryGetValue(dvRef, out var dv) ? dv.VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && (value == -1 || p.Holds(value))) : null;
+        public bool DeviceVSP_ClearAny(int dvRef, double value) => Devices.TryGetValue(dvRef, out var dv) && dv.VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
         public void SetDeviceLastChange(int dvRef, DateTime when) => Device(dvRef).Last_Change[this] = when;
         public void RegisterHelpLink(WebPageDesc link) { }
         public void RegisterConfigLink(WebPageDesc link) { }

@@ -253,11 +253,10 @@ namespace HomeSeer3.StandIn
             }
         }
 
-        /// <summary>A ref that holds no device reads as 0.</summary>
+        /// <summary>A ref that holds no device reads as 0 (its string as empty) and takes no value or string.</summary>
         public int DeviceValue(int dvRef) => (int)DeviceValueEx(dvRef);
         public double DeviceValueEx(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.Value : 0;
 
-        /// <summary>A ref that holds no device is passed over.</summary>
         public void SetDeviceValueByRef(int dvRef, double value, bool trigger)
         {
             if (!Devices.TryGetValue(dvRef, out var dv)) return;
@@ -266,8 +265,8 @@ namespace HomeSeer3.StandIn
             Console.WriteLine($"Host: device {dvRef} {dv.Name[this]} = {value} ({dv.StatusText()})");
         }
 
-        public string DeviceString(int dvRef) => Device(dvRef).DeviceString;
-        public void SetDeviceString(int dvRef, string text, bool reset) => Device(dvRef).DeviceString = text ?? "";
+        public string DeviceString(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.DeviceString : "";
+        public void SetDeviceString(int dvRef, string text, bool reset) { if (Devices.TryGetValue(dvRef, out var dv)) dv.DeviceString = text ?? ""; }
 
         public bool DeviceVSP_AddPair(int dvRef, VSVGPairs.VSPair pair) { Device(dvRef).VSPairs.Add(pair); return true; }
         public bool DeviceVSP_ClearAll(int dvRef, bool trueConfirm) { if (trueConfirm) Device(dvRef).VSPairs.Clear(); return trueConfirm; }
