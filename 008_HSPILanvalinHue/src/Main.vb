@@ -6,7 +6,7 @@ Imports HSCF.Communication.ScsServices.Client
 ''' Start of the plug-in: connects to HomeSeer on port 10400 and waits until shutdown.
 ''' </summary>
 Module Main
-    Private WithEvents client As IScsServiceClient(Of IHSApplication)
+    Private client As IScsServiceClient(Of IHSApplication)
     Private clientCallback As IScsServiceClient(Of IAppCallbackAPI)
 
     Sub Main()
@@ -49,6 +49,8 @@ Module Main
         End If
         client.Disconnect()
         clientCallback.Disconnect()
+        ' The bridge queues and timers run on threads of their own; End stops them all.
+        End
     End Sub
 
     ''' <summary>
