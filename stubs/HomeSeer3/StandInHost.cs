@@ -127,8 +127,15 @@ namespace HomeSeer3.StandIn
                         var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                         if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
                         info.DataIn = result.DataOut;
-                        // HomeSeer keeps the sub-action or sub-trigger that the plug-in's answer chose.
-                        info.SubTANumber = result.TrigActInfo.SubTANumber;
+                        // HomeSeer keeps the sub-action or sub-trigger that the plug-in's answer chose and shows
+                        // its form; the rest of the data is then posted on that form.
+                        if (result.TrigActInfo.SubTANumber != info.SubTANumber)
+                        {
+                            info.SubTANumber = result.TrigActInfo.SubTANumber;
+                            result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
+                            if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
+                            info.DataIn = result.DataOut;
+                        }
                         if (isAction)
                             o.AppendLine($"action UID {info.UID}:{Plugin.ActionFormatUI(info)}\nHandleAction: {Plugin.HandleAction(info)}");
                         else
