@@ -30,7 +30,10 @@ Public Class PluginFixture
             "[Bridge]", "ipaddress=127.0.0.1:" & port, "[Discovery]", "ssdp=127.0.0.1",
             "meethue=http://127.0.0.1:" & port & "/api/nupnp", "deconz=http://127.0.0.1:" & port & "/discover"))
         File.WriteAllText(Path.Combine(Folder, "Config", "LanvalinHueImports.xml"),
-            "<Types><LampType><ModelID>LCT007</ModelID><IconType>Bulb</IconType><HueEnabled>True</HueEnabled><ctEnabled>True</ctEnabled><xyEnabled>True</xyEnabled><BrightEnabled>True</BrightEnabled><GamutType>B</GamutType><MaxUsage>15000</MaxUsage><StandbyPower>0.4</StandbyPower><MaxPower>9</MaxPower></LampType></Types>")
+            "<Types><LampType><ModelID>LCT007</ModelID><IconType>Bulb</IconType><HueEnabled>True</HueEnabled><ctEnabled>True</ctEnabled><xyEnabled>True</xyEnabled><BrightEnabled>True</BrightEnabled><GamutType>B</GamutType><MaxUsage>15000</MaxUsage><StandbyPower>0.4</StandbyPower><MaxPower>9</MaxPower></LampType>" &
+            "<SensorType><Type>ZLLTemperature</Type><commonname>Temperature</commonname><TemperatureEnabled>True</TemperatureEnabled></SensorType>" &
+            "<SensorType><Type>ZLLLightLevel</Type><commonname>Light level</commonname><LightlevelEnabled>True</LightlevelEnabled></SensorType>" &
+            "<SensorType><Type>ZLLPresence</Type><commonname>Motion</commonname><PresenceEnabled>True</PresenceEnabled></SensorType></Types>")
         ' Mono looks for SQLite's native library beside the program, which here is the test runner:
         ' a map points it at the copy in the test's folder.
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
@@ -104,14 +107,18 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub BridgeLightsBecomeDevicesThatFollowThePoll()
+    Public Sub BridgeLightsAndSensorsBecomeDevicesThatFollowThePoll()
         Dim lamp As Integer = f.Ref("Hue color lamp 1")
         Assert.Equal(8418, f.Host.DeviceValue(f.Ref("Hue color lamp 1 (Hue)")))
+        Dim temperature As Integer = PluginFixture.WaitFor(Function() f.Host.Devices.Values.FirstOrDefault(Function(d) d.Name(Nothing) = "Hall temperature")).Ref(Nothing)
         SyncLock f.Bridge.State
             f.Bridge.State("lights")("1")("state")("on") = True
             f.Bridge.State("lights")("1")("state")("bri") = 77
+            f.Bridge.State("sensors")("3")("state")("temperature") = 2300
+            f.Bridge.State("sensors")("3")("state")("lastupdated") = "2026-01-01T09:00:00"
         End SyncLock
         PluginFixture.WaitFor(Function() f.Host.DeviceValue(lamp) = 77)
+        PluginFixture.WaitFor(Function() f.Host.DeviceValueEx(temperature) = 73.4)
     End Sub
 
     <Fact>
@@ -143,9 +150,13 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub DeviceConfigRenamesTheLightOnTheBridge()
+    Public Sub DeviceConfigRenamesTheLightAndCorrectsTheSensor()
         f.Host.Execute("configpost " & f.Ref("Hue white lamp") & " tbLight=Reading lamp")
         PluginFixture.WaitFor(Function() f.Light("3")("name").ToString() = "Reading lamp")
+        Dim temperature As Integer = PluginFixture.WaitFor(Function() f.Host.Devices.Values.FirstOrDefault(Function(d) d.Name(Nothing) = "Hall temperature")).Ref(Nothing)
+        f.Host.Execute("configpost " & temperature & " tbSensorCorrection=1.5")
+        Assert.Equal(1.5, CDbl(f.Query("select correction from SensorCorrection where uniqueid='00:17:88:01:02:00:00:04-02-0402'")))
+        f.Host.Execute("configpost " & temperature & " tbSensorCorrection=0")
     End Sub
 
     <Fact>
