@@ -109,7 +109,7 @@ Public Class PluginTests
     <Fact>
     Public Sub BridgeLightsAndSensorsBecomeDevicesThatFollowThePoll()
         Dim lamp As Integer = f.Ref("Hue color lamp 1")
-        Assert.Equal(8418, f.Host.DeviceValue(f.Ref("Hue color lamp 1 (Hue)")))
+        PluginFixture.WaitFor(Function() f.Host.DeviceValue(f.Ref("Hue color lamp 1 (Hue)")) = 8418)
         Dim temperature As Integer = PluginFixture.WaitFor(Function() f.Host.Devices.Values.FirstOrDefault(Function(d) d.Name(Nothing) = "Hall temperature")).Ref(Nothing)
         SyncLock f.Bridge.State
             f.Bridge.State("lights")("1")("state")("on") = True
