@@ -160,9 +160,18 @@ namespace HueBridgeStandIn
             Refresh();
             if (parts.Count == 0) return State.ToString();
             if (parts[0] == "capabilities")
-                return new JObject { ["lights"] = new JObject { ["available"] = 63 - State["lights"].Count() }, ["sensors"] = new JObject { ["available"] = 250 - State["sensors"].Count() },
-                    ["groups"] = new JObject { ["available"] = 64 - State["groups"].Count() }, ["scenes"] = new JObject { ["available"] = 200 - State["scenes"].Count() },
-                    ["rules"] = new JObject { ["available"] = 250 - State["rules"].Count() } }.ToString();
+            {
+                JObject Free(int total, string resource) => new JObject { ["available"] = total - State[resource].Count() };
+                var sensors = Free(250, "sensors");
+                sensors["clip"] = Free(250, "sensors");
+                sensors["zll"] = Free(64, "sensors");
+                sensors["zgp"] = Free(64, "sensors");
+                var scenes = Free(200, "scenes");
+                scenes["lightstates"] = new JObject { ["available"] = 2048 - State["scenes"].Sum(s => s.First["lightstates"]?.Count() ?? 0) };
+                var rules = Free(250, "rules");
+                rules["actions"] = new JObject { ["available"] = 1000 - State["rules"].Sum(r => r.First["actions"]?.Count() ?? 0) };
+                return new JObject { ["lights"] = Free(63, "lights"), ["sensors"] = sensors, ["groups"] = Free(64, "groups"), ["scenes"] = scenes, ["rules"] = rules }.ToString();
+            }
             if (parts.Count == 2 && parts[1] == "new") return new JObject { ["lastscan"] = Now() }.ToString();
             JToken item = Find(parts);
             return item == null ? Error(3, address, "resource, " + address + ", not available") : item.ToString();

@@ -66,6 +66,15 @@ Namespace Classes
                 Add(value, key)
             End Set
         End Property
+
+        ''' <summary>
+        ''' The key at a place in the order, counted from 0.
+        ''' </summary>
+        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
+            Get
+                Return Order(index)
+            End Get
+        End Property
     End Class
 
     ''' <summary>
