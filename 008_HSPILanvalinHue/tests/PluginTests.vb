@@ -55,15 +55,20 @@ Public Class PluginFixture
         WaitFor(Function() Host.Devices.Values.Any(Function(d) d.Name(Nothing) = "Living room"), 30)
     End Sub
 
+    ''' <summary>Asks until the answer is there; the host's device list may change while it is read.</summary>
     Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T), Optional ByVal seconds As Integer = 15) As T
         Dim until As Date = Now.AddSeconds(seconds)
-        Dim result As T = found()
-        While result Is Nothing OrElse result.Equals(False)
+        Dim result As T = Nothing
+        Do
+            Try
+                result = found()
+            Catch ex As InvalidOperationException
+                result = Nothing
+            End Try
+            If result IsNot Nothing AndAlso Not result.Equals(False) Then Return result
             If Now > until Then Throw New TimeoutException()
             Thread.Sleep(100)
-            result = found()
-        End While
-        Return result
+        Loop
     End Function
 
     Public Function Ref(ByVal name As String) As Integer
