@@ -28,17 +28,11 @@ namespace HomeSeerAPI
         IPlugInAPI.strTrigActInfo[] TriggerMatches(string plugName, int TANumber, int SubTANumber);
         IPlugInAPI.strTrigActInfo[] GetActions(string plugName);
         string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo ActionInfo);
-        void RegisterConfigLink(WebPageDesc link);
     }
 
     public partial interface IPlugInAPI
     {
         public partial struct strTrigActInfo { public string Instance; }
-    }
-
-    public partial class Enums
-    {
-        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
     }
 
     public partial class VSVGPairs
@@ -63,15 +57,8 @@ namespace Scheduler.Classes
 {
     public partial class DeviceClass
     {
-        public HSProperty<string> Location { get; } = new HSProperty<string>("");
-        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
-        public HSProperty<string> Image { get; } = new HSProperty<string>("");
         public HSProperty<string> ImageLarge { get; } = new HSProperty<string>("");
-        public HSProperty<Enums.eRelationship> Relationship { get; } = new HSProperty<Enums.eRelationship>();
-        readonly List<int> associated = new List<int>();
-        public DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new DeviceTypeInfo_m.DeviceTypeInfo();
-        public int[] AssociatedDevices(object hs) => associated.ToArray();
-        public void AssociatedDevice_Add(object hs, int dvRef) { if (!associated.Contains(dvRef)) associated.Add(dvRef); }
+        public void AssociatedDevice_Add(object hs, int dvRef) { if (!AssociatedDevices[hs].Contains(dvRef)) AssociatedDevices[hs] = AssociatedDevices[hs].Concat(new[] { dvRef }).ToArray(); }
     }
 }
 
@@ -93,17 +80,9 @@ namespace Scheduler
                 + (style != "" || width > 0 ? $" style=\"{(width > 0 ? $"width:{width}px;" : "")}{HttpUtility.HtmlAttributeEncode(style)}\"" : "");
         }
 
-        public partial class jqButton : jqControl { public string imagePathNormal = "", imagePathPressed = ""; }
+        public partial class jqButton : jqControl { public string imagePathPressed = ""; }
         public partial class jqTextBox : jqControl { }
         public partial class jqDropList : jqControl { }
-
-        public partial class jqCheckBox : jqControl
-        {
-            public string label;
-            public bool @checked;
-            public jqCheckBox(string name, string label, string pageName, bool autoPostBack, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<input type=\"checkbox\"{Attributes()}{(@checked ? " checked" : "")}><label for=\"{id}\">{HttpUtility.HtmlEncode(label)}</label>";
-        }
 
         public partial class jqRadioButton : jqControl
         {
@@ -175,17 +154,9 @@ namespace Scheduler
             public string Build() => $"<div{Attributes()}>{overlayHTML}</div>";
         }
 
-        /// <summary>The names a sliding tab shows when it is open and when it is closed.</summary>
-        public partial class TabName { public string Selected = "", Unselected = ""; }
 
-        public partial class Tab
-        {
-            public string tabTitle = "", tabDIVID = "", tabContent = "", name = "";
-            public TabName tabName = new TabName();
-            readonly StringBuilder content = new StringBuilder();
-            public void AddContent(string html) => content.Append(html);
-            internal string Content => tabContent + content;
-        }
+        /// <summary>One tab of a jqTabs control.</summary>
+        public partial class Tab { public string tabTitle = "", tabDIVID = "", tabContent = ""; }
 
         public partial class jqTabs : jqControl
         {
@@ -193,19 +164,16 @@ namespace Scheduler
             public bool postOnTabClick;
             public jqTabs(string name, string pageName) { id = name; this.pageName = pageName; }
             public string Build() => $"<div{Attributes()}><ul>" + string.Concat(tabs.Select(t => $"<li><a href=\"#{t.tabDIVID}\">{HttpUtility.HtmlEncode(t.tabTitle)}</a></li>"))
-                + "</ul>" + string.Concat(tabs.Select(t => $"<div id=\"{t.tabDIVID}\">{t.Content}</div>")) + "</div>";
+                + "</ul>" + string.Concat(tabs.Select(t => $"<div id=\"{t.tabDIVID}\">{t.tabContent}</div>")) + "</div>";
         }
 
-        public partial class jqSlidingTab : jqControl
+        public partial class jqCheckBox { public string name, toolTip = ""; }
+
+        public partial class jqSlidingTab
         {
-            public Tab tab = new Tab();
+            public string name, toolTip = "", style = "";
             public bool initiallyOpen, debug, callGetOnOpenClose;
-            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build()
-            {
-                string title = initiallyOpen ? tab.tabName.Selected : tab.tabName.Unselected;
-                return $"<details{Attributes()}{(initiallyOpen ? " open" : "")}><summary>{(title != "" ? title : HttpUtility.HtmlEncode(tab.name))}</summary>{tab.Content}</details>";
-            }
+            public partial class SlidingTab { public string name = ""; }
         }
     }
 }
@@ -216,8 +184,6 @@ namespace Scheduler.PageBuilderAndMenu
     {
         public bool UsesJqAll, UsesJqTabs, UsesJqDatePicker, UsesJqTimePicker, UsesJqColorPicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqBlockUI,
             UsesjqFileUploader, UsesjqListBox, UsesjqLocalFileSelector, UsesjqMultiSelect, UsesjqScrollingRegion, UsesjqTimeSpanPicker;
-        public static string DivStart(string id, string attributes) => $"<div id=\"{id}\" {attributes}>";
-        public static string DivEnd() => "</div>";
         public static string SpanStart(string id, string attributes) => $"<span id=\"{id}\" {attributes}>";
         public static string SpanEnd() => "</span>";
         /// <summary>The script a page adds to post "data" back to itself.</summary>
@@ -242,7 +208,6 @@ namespace HomeSeer3.StandIn
         public bool DeviceVSP_ClearAny(int dvRef, double value) => Devices.TryGetValue(dvRef, out var dv) && dv.VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
         public void SetDeviceLastChange(int dvRef, DateTime when) => Device(dvRef).Last_Change[this] = when;
         public void RegisterHelpLink(WebPageDesc link) { }
-        public void RegisterConfigLink(WebPageDesc link) { }
         public Scheduler.EventInfo Event_Info(int evRef) => new Scheduler.EventInfo { Event_Name = "event " + evRef };
 
         public void ClearINISection(string section, string fileName)
