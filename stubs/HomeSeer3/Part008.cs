@@ -19,7 +19,7 @@ namespace HomeSeerAPI
         bool DeviceVSP_ClearAny(int dvRef, double value);
         void SetDeviceLastChange(int dvRef, DateTime when);
         void RegisterHelpLink(WebPageDesc link);
-        Scheduler.EventInfo Event_Info(int evRef);
+        strEventData Event_Info(int evRef);
         void ClearINISection(string section, string fileName);
     }
 
@@ -64,9 +64,6 @@ namespace Scheduler.Classes
 
 namespace Scheduler
 {
-    /// <summary>What the host tells of one event.</summary>
-    public partial class EventInfo { public string Event_Name = ""; }
-
     public partial class clsJQuery
     {
         /// <summary>What every page control of part 008 has beside its own members.</summary>
@@ -208,7 +205,7 @@ namespace HomeSeer3.StandIn
         public bool DeviceVSP_ClearAny(int dvRef, double value) => Devices.TryGetValue(dvRef, out var dv) && dv.VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
         public void SetDeviceLastChange(int dvRef, DateTime when) => Device(dvRef).Last_Change[this] = when;
         public void RegisterHelpLink(WebPageDesc link) { }
-        public Scheduler.EventInfo Event_Info(int evRef) => new Scheduler.EventInfo { Event_Name = "event " + evRef };
+        public strEventData Event_Info(int evRef) { lock (gate) return Events.FirstOrDefault(e => e.Event_Ref == evRef); }
 
         public void ClearINISection(string section, string fileName)
         {
