@@ -132,6 +132,15 @@ namespace HomeSeer3.StandIn
                         var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                         if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
                         info.DataIn = result.DataOut;
+                        // HomeSeer keeps the sub-action or sub-trigger that the plug-in's answer chose and shows
+                        // its form; the rest of the data is then posted on that form.
+                        if (result.TrigActInfo.SubTANumber != info.SubTANumber)
+                        {
+                            info.SubTANumber = result.TrigActInfo.SubTANumber;
+                            result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
+                            if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
+                            info.DataIn = result.DataOut;
+                        }
                         if (isAction)
                             o.AppendLine($"action UID {info.UID}:{Plugin.ActionFormatUI(info)}\nHandleAction: {Plugin.HandleAction(info)}");
                         else
@@ -257,12 +266,13 @@ namespace HomeSeer3.StandIn
             }
         }
 
-        public int DeviceValue(int dvRef) => (int)Device(dvRef).Value;
-        public double DeviceValueEx(int dvRef) => Device(dvRef).Value;
+        /// <summary>A ref that holds no device reads as 0 (its string as empty) and takes no value or string.</summary>
+        public int DeviceValue(int dvRef) => (int)DeviceValueEx(dvRef);
+        public double DeviceValueEx(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.Value : 0;
 
         public void SetDeviceValueByRef(int dvRef, double value, bool trigger)
         {
-            var dv = Device(dvRef);
+            if (!Devices.TryGetValue(dvRef, out var dv)) return;
             var old = dv.Value;
             dv.Value = value;
             dv.Last_Change[this] = DateTime.Now;
@@ -272,8 +282,8 @@ namespace HomeSeer3.StandIn
                 Plugin.HSEvent(Enums.HSEvent.VALUE_CHANGE, new object[] { Enums.HSEvent.VALUE_CHANGE, dv.Address[this], value, old, dvRef });
         }
 
-        public string DeviceString(int dvRef) => Device(dvRef).DeviceString;
-        public void SetDeviceString(int dvRef, string text, bool reset) => Device(dvRef).DeviceString = text ?? "";
+        public string DeviceString(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.DeviceString : "";
+        public void SetDeviceString(int dvRef, string text, bool reset) { if (Devices.TryGetValue(dvRef, out var dv)) dv.DeviceString = text ?? ""; }
 
         public bool DeviceVSP_AddPair(int dvRef, VSVGPairs.VSPair pair) { Device(dvRef).VSPairs.Add(pair); return true; }
         public bool DeviceVSP_ClearAll(int dvRef, bool trueConfirm) { if (trueConfirm) Device(dvRef).VSPairs.Clear(); return trueConfirm; }
