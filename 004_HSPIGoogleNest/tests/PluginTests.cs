@@ -1,8 +1,64 @@
+using System;
+using System.IO;
 using System.Threading;
+using GoogleNestCloud;
 using Xunit;
 
 namespace HSPI_GoogleNest.Tests
 {
+    /// <summary>
+    /// The plug-in run (PluginSession) in a fresh folder whose INI file points it at a Nest cloud
+    /// stand-in of its own.
+    /// </summary>
+    class PluginRun : PluginSession
+    {
+        public readonly CloudServer Cloud;
+
+        public PluginRun(bool fahrenheit = true) : this(StartCloud(), fahrenheit) { }
+
+        private PluginRun(CloudServer cloud, bool fahrenheit)
+            : base("GoogleNest", "[GOOGLE_NEST]\napi_url=" + cloud.Url + "/\ntoken_url=" + cloud.Url + "/token\n", HostSettings(fahrenheit))
+        {
+            Cloud = cloud;
+        }
+
+        private static CloudServer StartCloud()
+        {
+            var cloud = new CloudServer(FreePort());
+            cloud.Start();
+            return cloud;
+        }
+
+        /// <summary>A new folder whose host settings have the temperature scale.</summary>
+        private static string HostSettings(bool fahrenheit)
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "nest-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(folder, "Config"));
+            File.WriteAllText(Path.Combine(folder, "Config", "settings.ini"), "[Settings]\ngGlobalTempScaleF=" + fahrenheit + "\n");
+            return folder;
+        }
+
+        /// <summary>Waits until the cloud stand-in's trait field has the value, for at most 10 s.</summary>
+        public string WaitForTrait(string device, string trait, string field, string value)
+        {
+            string current = null;
+            for (var end = DateTime.Now.AddSeconds(10); DateTime.Now < end && current != value; Thread.Sleep(100))
+                current = (string)Cloud.Trait(device, trait)[field];
+            return current;
+        }
+
+        /// <summary>Signs in on the stand-in and posts the code to the authorize page.</summary>
+        public string Authorize(string code = null) =>
+            Send("post authorize.html {\"action\":\"authorize\",\"code\":\"" + (code ?? Cloud.IssueCode()) + "\"}");
+
+        public override void Dispose()
+        {
+            base.Dispose();
+            Cloud.Stop();
+            Directory.Delete(Folder, true);
+        }
+    }
+
     public class PluginTests
     {
         [Fact]
@@ -34,7 +90,7 @@ namespace HSPI_GoogleNest.Tests
                     + @"\d+ HVAC Mode = 1 .*\s+\d+ HVAC Status = 0 .*\s+\d+ Fan = 0 .*\s+\d+ Humidity = 41 .*\s+\d+ Eco Mode = 0 ", devices);
                 // heat-only: one setpoint, no eco
                 Assert.Matches(@"\d+ Cabin\s+\d+ Connection Status = 0 .*\s+\d+ Ambient Temperature = 12 .*\s+\d+ Target Temperature = 10 .*\s+\d+ HVAC Mode = 0 .*\s+\d+ HVAC Status = 0 .*\s+\d+ Fan = 0 .*\s+\d+ Humidity = 0 .*\s+\d+ Front Door\s+\d+ Connection Status = 0 \S+\s*$", devices);
-                Assert.Contains("for Lake House Hallway Hallway", run.Output);
+                run.WaitForOutput("for Lake House Hallway Hallway");
             }
         }
 
@@ -53,7 +109,7 @@ namespace HSPI_GoogleNest.Tests
                 Assert.Equal(20.56, (double)run.Cloud.Trait("hallway-1", "ThermostatTemperatureSetpoint")["heatCelsius"]);
                 // the HVAC status the cloud works out comes back with the fast polls
                 run.Cloud.SetTrait("hallway-1", "Temperature", "ambientTemperatureCelsius", 18);
-                Assert.True(run.WaitFor("devices", @"Ambient Temperature = 64\.4 [\s\S]*Target Temperature Low = 69 [\s\S]*HVAC Status = 1 ").Success);
+                run.WaitFor("devices", @"Ambient Temperature = 64\.4 [\s\S]*Target Temperature Low = 69 [\s\S]*HVAC Status = 1 ");
 
                 run.Send("set " + run.Ref("Hallway", "HVAC Mode") + " 3");
                 Assert.Equal("HEATCOOL", run.WaitForTrait("hallway-1", "ThermostatMode", "mode", "HEATCOOL"));
@@ -67,7 +123,7 @@ namespace HSPI_GoogleNest.Tests
                 run.Send("set " + run.Ref("Hallway", "Eco Mode") + " 1");
                 Assert.Equal("MANUAL_ECO", run.WaitForTrait("hallway-1", "ThermostatEco", "mode", "MANUAL_ECO"));
                 // in eco mode the setpoints shown are the eco ones
-                Assert.True(run.WaitFor("devices", @"Target Temperature Low = 59 [\s\S]*Target Temperature High = 82\.4 [\s\S]*Eco Mode = 1 ").Success);
+                run.WaitFor("devices", @"Target Temperature Low = 59 [\s\S]*Target Temperature High = 82\.4 [\s\S]*Eco Mode = 1 ");
             }
         }
 
@@ -87,9 +143,9 @@ namespace HSPI_GoogleNest.Tests
                 run.Send("set " + run.Ref("Hallway", "Target Temperature High") + " 18");
                 Thread.Sleep(1000);
                 Assert.Equal(new[] { "hallway-1 sdm.devices.commands.ThermostatMode.SetMode {\"mode\":\"HEATCOOL\"}" }, run.Cloud.Commands);
-                Assert.Contains("Cannot set Target Temperature High while thermostat is in Heat mode", run.Output);
-                Assert.Contains("Cannot set Target Temperature while thermostat is in Off mode", run.Output);
-                Assert.Contains("Target Temperature High must be greater than Target Temperature Low", run.Output);
+                run.WaitForOutput("Cannot set Target Temperature High while thermostat is in Heat mode");
+                run.WaitForOutput("Cannot set Target Temperature while thermostat is in Off mode");
+                run.WaitForOutput("Target Temperature High must be greater than Target Temperature Low");
             }
         }
 
@@ -106,7 +162,7 @@ namespace HSPI_GoogleNest.Tests
                 Assert.Contains("poll_interval=15", run.Ini);
                 Assert.Contains("loglevel=Debug", run.Ini);
                 Assert.DoesNotContain("maxarchivefiles", run.Ini);
-                Assert.Contains("Cannot set polling interval to -1 minutes", run.Output);
+                run.WaitForOutput("Cannot set polling interval to -1 minutes");
             }
         }
 
@@ -118,7 +174,7 @@ namespace HSPI_GoogleNest.Tests
                 run.Authorize();
                 run.Cloud.Revoke();
                 run.Send("set " + run.Ref("Hallway", "HVAC Mode") + " 2");
-                Assert.True(run.WaitFor("devices", "no devices").Success);
+                run.WaitFor("devices", "no devices");
                 Assert.Contains("authorize.html", run.Send("status"));
                 Assert.DoesNotContain("refresh_token", run.Ini);
             }

@@ -23,7 +23,7 @@ namespace HarmonyHub.Tests
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
             string folder;
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 folder = s.Folder;
                 Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
@@ -31,7 +31,7 @@ namespace HarmonyHub.Tests
                 s.Send("setting settings-logging.maxarchivefiles 5");
                 Assert.Contains("loglevel=Debug", s.Ini);
             }
-            using (var s = new PluginSession(folder))
+            using (var s = new PluginSession("HarmonyHub", null, folder))
             {
                 string settings = s.Send("settings");
                 Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
@@ -44,7 +44,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void AddHubPairsSavesAndCreatesDevices()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 Assert.Contains("name=\"ip-address\"", s.Send("page add-hub.html"));
                 Assert.Contains("successfully connected", s.Send(AddHub));
@@ -59,7 +59,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void AddHubRefusesMissingDuplicateAndUnreachableAddresses()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 Assert.Contains("error: missing ip-address", s.Send("post add-hub.html action=add-hub"));
                 Assert.Contains("error while connecting to Hub 127.0.0.2", s.Send("post add-hub.html action=add-hub&ip-address=127.0.0.2"));
@@ -73,7 +73,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void ManageHubsListsRenamesReaddressesSyncsAndDeletes()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 Assert.StartsWith("error: page not registered", s.Send("page manage-hubs.html"));
                 s.Send(AddHub);
@@ -100,7 +100,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void CurrentActivityStartsTheActivityAndShowsTheHubsChange()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 s.Send(AddHub);
                 s.Send($"set {s.Ref("Current Activity")} 1002");
@@ -112,7 +112,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void SleepTimerIsSetPolledAndCancelled()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 s.Send(AddHub);
                 int timer = s.Ref("Sleep Timer");
@@ -128,7 +128,7 @@ namespace HarmonyHub.Tests
         [Fact]
         public void DeviceFeatureSendsTheChosenCommand()
         {
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 s.Send(AddHub);
                 int tv = s.Ref("TV");
@@ -147,7 +147,7 @@ namespace HarmonyHub.Tests
         public void StatusLinksToAddHubUntilAHubExistsAndSavedHubsReconnectAtStart()
         {
             string folder;
-            using (var s = new PluginSession())
+            using (var s = new PluginSession("HarmonyHub"))
             {
                 folder = s.Folder;
                 Assert.Contains("href='/HarmonyHub/add-hub.html'", s.Send("status"));
@@ -155,7 +155,7 @@ namespace HarmonyHub.Tests
                 s.Send(AddHub);
                 Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
             }
-            using (var s = new PluginSession(folder))
+            using (var s = new PluginSession("HarmonyHub", null, folder))
             {
                 Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
                 Assert.Contains("\"IpAddress\":\"127.0.0.1\",\"Name\":\"Harmony Hub\",\"IsConnected\":true", s.WaitFor("function GetHubs", "IsConnected\":true"));

@@ -1,96 +1,139 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 
-namespace HarmonyHub.Tests
+/// <summary>
+/// Runs a plug-in program HSPI_{id}.exe (Program.Main on the stand-in host) in its own process, in a
+/// folder of its own (Config/, html/{id}/), and types host commands into it. The HS4 plug-ins' test
+/// projects link this file.
+/// </summary>
+class PluginSession : IDisposable
 {
-    /// <summary>
-    /// Runs the plug-in program (Program.Main on the stand-in host) in its own process, in a
-    /// folder of its own (Config/, html/), and types host commands into it.
-    /// </summary>
-    sealed class PluginSession : IDisposable
+    public static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+    private readonly Process _process;
+    private readonly StringBuilder _output = new StringBuilder();
+    public string Folder { get; }
+    private readonly string _id;
+
+    /// <summary>Starts in a new folder whose Config/{id}.ini holds the given lines, or in an old folder; environment entries are NAME=value.</summary>
+    public PluginSession(string id, string iniLines = null, string folder = null, params string[] environment)
     {
-        private readonly Process _process;
-        private readonly StringBuilder _output = new StringBuilder();
-        public string Folder { get; }
-
-        public PluginSession(string folder = null)
+        _id = id;
+        Folder = folder ?? Path.Combine(Path.GetTempPath(), id.ToLowerInvariant() + "-" + Guid.NewGuid().ToString("N"));
+        MakeFolder(Folder, id, iniLines);
+        var start = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, "HSPI_" + id + ".exe") + "\"")
         {
-            Folder = folder ?? Path.Combine(Path.GetTempPath(), "hsharmony-" + Guid.NewGuid().ToString("N"));
-            string pages = Path.Combine(Folder, "html", "HarmonyHub");
-            Directory.CreateDirectory(Path.Combine(pages, "images", "status"));
-            foreach (string f in Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "html", "HarmonyHub")))
-                File.Copy(f, Path.Combine(pages, Path.GetFileName(f)), true);
-            var start = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_HarmonyHub.exe") + "\"")
-            {
-                WorkingDirectory = Folder,
-                UseShellExecute = false,
-                RedirectStandardInput = true,
-                RedirectStandardOutput = true
-            };
-            start.EnvironmentVariables["MONO_IOMAP"] = "all";
-            _process = Process.Start(start);
-            new Thread(() =>
-            {
-                int c;
-                while ((c = _process.StandardOutput.Read()) >= 0)
-                    lock (_output) _output.Append((char)c);
-            }) { IsBackground = true }.Start();
-            Answer(0);
+            WorkingDirectory = Folder,
+            UseShellExecute = false,
+            RedirectStandardInput = true,
+            RedirectStandardOutput = true
+        };
+        start.EnvironmentVariables["MONO_IOMAP"] = "all";
+        foreach (string variable in environment)
+        {
+            string[] pair = variable.Split(new[] { '=' }, 2);
+            start.EnvironmentVariables[pair[0]] = pair[1];
         }
-
-        public string Ini => File.ReadAllText(Path.Combine(Folder, "Config", "HarmonyHub.ini"));
-
-        /// <summary>Types one command and returns all that came out until the next prompt.</summary>
-        public string Send(string command)
+        _process = Process.Start(start);
+        new Thread(() =>
         {
-            int mark;
-            lock (_output) mark = _output.Length;
-            _process.StandardInput.WriteLine(command);
-            _process.StandardInput.Flush();
-            return Answer(mark);
-        }
+            int c;
+            while ((c = _process.StandardOutput.Read()) >= 0)
+                lock (_output) _output.Append((char)c);
+        }) { IsBackground = true }.Start();
+        Answer(0);
+    }
 
-        /// <summary>Types the command again until its answer contains the text.</summary>
-        public string WaitFor(string command, string expected)
-        {
-            string answer = "";
-            for (DateTime end = DateTime.Now.AddSeconds(15); DateTime.Now < end; Thread.Sleep(200))
-                if ((answer = Send(command)).Contains(expected)) return answer;
-            throw new TimeoutException($"'{command}' never answered '{expected}'; last answer: {answer}");
-        }
-
-        /// <summary>The ref of the device or feature of that name in the "devices" list.</summary>
-        public int Ref(string name)
-        {
-            foreach (string line in Send("devices").Split('\n'))
+    /// <summary>A HomeSeer folder: the part's pages (its html/{id}) under html/{id}, and Config/{id}.ini with the lines unless they are null.</summary>
+    public static void MakeFolder(string folder, string id, string iniLines)
+    {
+        Directory.CreateDirectory(Path.Combine(folder, "Config"));
+        string pages = Path.GetFullPath(Path.Combine(Bin, "..", "..", "..", "..", "html", id));
+        if (Directory.Exists(pages))
+            foreach (string page in Directory.GetFiles(pages, "*", SearchOption.AllDirectories))
             {
-                string[] words = line.Trim().Split(new[] { ' ' }, 2);
-                if (words.Length == 2 && (words[1] == name || words[1].StartsWith(name + " = "))) return int.Parse(words[0]);
+                string copy = Path.Combine(folder, "html", id, page.Substring(pages.Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(copy));
+                File.Copy(page, copy, true);
             }
-            throw new InvalidOperationException("no device " + name);
-        }
+        if (iniLines != null) File.WriteAllText(Path.Combine(folder, "Config", id + ".ini"), iniLines);
+    }
 
-        private string Answer(int mark)
+    /// <summary>A loopback port that no one listens on, for a stand-in.</summary>
+    public static int FreePort()
+    {
+        var probe = new TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+        probe.Stop();
+        return port;
+    }
+
+    public string Ini => File.ReadAllText(Path.Combine(Folder, "Config", _id + ".ini")).Replace("\r", "");
+
+    /// <summary>Types one command and returns all that came out until the next prompt.</summary>
+    public string Send(string command)
+    {
+        int mark;
+        lock (_output) mark = _output.Length;
+        _process.StandardInput.WriteLine(command);
+        _process.StandardInput.Flush();
+        return Answer(mark);
+    }
+
+    /// <summary>Types the command again until its answer matches the pattern, and returns that answer.</summary>
+    public string WaitFor(string command, string pattern, int seconds = 15)
+    {
+        string answer = "";
+        for (DateTime end = DateTime.Now.AddSeconds(seconds); DateTime.Now < end; Thread.Sleep(200))
+            if (Regex.IsMatch(answer = Send(command), pattern)) return answer;
+        throw new TimeoutException($"'{command}' never answered '{pattern}'; last answer: {answer}");
+    }
+
+    /// <summary>Waits until the plug-in has printed the text, at any time since it started.</summary>
+    public void WaitForOutput(string expected)
+    {
+        for (DateTime end = DateTime.Now.AddSeconds(15); DateTime.Now < end; Thread.Sleep(200))
+            lock (_output) if (_output.ToString().Contains(expected)) return;
+        throw new TimeoutException($"the plug-in never printed '{expected}'");
+    }
+
+    /// <summary>The ref of the first device or feature of the last name in the "devices" list that comes below the ones named before it.</summary>
+    public int Ref(params string[] names)
+    {
+        int found = 0;
+        foreach (string line in Send("devices").Split('\n'))
         {
-            for (DateTime end = DateTime.Now.AddSeconds(30); DateTime.Now < end; Thread.Sleep(20))
+            string[] words = line.Trim().Split(new[] { ' ' }, 2);
+            if (words.Length == 2 && (words[1] == names[found] || words[1].StartsWith(names[found] + " = ")) && ++found == names.Length)
+                return int.Parse(words[0]);
+        }
+        throw new InvalidOperationException("no device " + string.Join(" / ", names));
+    }
+
+    private string Answer(int mark)
+    {
+        for (DateTime end = DateTime.Now.AddSeconds(40); DateTime.Now < end; Thread.Sleep(20))
+        {
+            lock (_output)
             {
-                lock (_output)
-                {
-                    string text = _output.ToString(mark, _output.Length - mark);
-                    int prompt = text.StartsWith("> ") ? 0 : text.IndexOf("\n> ");
-                    if (prompt >= 0) return text.Substring(0, prompt);
-                }
+                string text = _output.ToString(mark, _output.Length - mark);
+                int prompt = text.StartsWith("> ") ? 0 : text.IndexOf("\n> ");
+                if (prompt >= 0) return text.Substring(0, prompt);
             }
-            throw new TimeoutException("no prompt after: " + _output.ToString(mark, _output.Length - mark));
         }
+        throw new TimeoutException("no prompt after: " + _output.ToString(mark, _output.Length - mark));
+    }
 
-        public void Dispose()
-        {
-            _process.StandardInput.WriteLine("quit");
-            if (!_process.WaitForExit(15000)) _process.Kill();
-        }
+    public virtual void Dispose()
+    {
+        if (_process.HasExited) return;
+        _process.StandardInput.WriteLine("quit");
+        if (!_process.WaitForExit(15000)) _process.Kill();
     }
 }

@@ -1,7 +1,5 @@
 using System;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using MyQNet;
 using Xunit;
 
@@ -12,14 +10,11 @@ namespace HSMyQ.Tests
     {
         private const string Account = "[GENERAL]\nusername=user@example.com\npassword=secret\n";
 
-        private static MyQCloud NewCloud()
-        {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            return new MyQCloud(port);
-        }
+        private static MyQCloud NewCloud() => new MyQCloud(PluginSession.FreePort());
+
+        /// <summary>The plug-in with the MyQ client sent to the cloud stand-in, in a new folder whose HSMyQ.ini holds the given lines, or in an old folder.</summary>
+        private static PluginSession Start(string cloudUrl, string iniLines = null, string folder = null) =>
+            new PluginSession("HSMyQ", iniLines, folder, "MYQ_URL=" + cloudUrl);
 
         private static Device Find(MyQCloud cloud, string serialNumber) => cloud.Devices.First(d => d.SerialNmuber == serialNumber);
 
@@ -27,7 +22,7 @@ namespace HSMyQ.Tests
         public void GeneralSettingsKeepThePollIntervalAndSignInWithNewCredentials()
         {
             using (MyQCloud cloud = NewCloud())
-            using (var s = new PluginSession(cloud.Url))
+            using (var s = Start(cloud.Url))
             {
                 s.Send("setting settings-general.pollinginterval 3");
                 Assert.Contains("(Polling Interval (in seconds)) = 30", s.Send("settings"));
@@ -48,7 +43,7 @@ namespace HSMyQ.Tests
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
             string folder;
-            using (var s = new PluginSession("http://127.0.0.1:1/"))
+            using (var s = Start("http://127.0.0.1:1/"))
             {
                 folder = s.Folder;
                 Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
@@ -56,7 +51,7 @@ namespace HSMyQ.Tests
                 s.Send("setting settings-logging.maxarchivefiles 5");
                 Assert.Contains("loglevel=Debug", s.Ini);
             }
-            using (var s = new PluginSession("http://127.0.0.1:1/", null, folder))
+            using (var s = Start("http://127.0.0.1:1/", null, folder))
             {
                 string settings = s.Send("settings");
                 Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
@@ -70,7 +65,7 @@ namespace HSMyQ.Tests
         public void PollingMakesDoorsAndLampsIntoDevicesThatFollowTheCloud()
         {
             using (MyQCloud cloud = NewCloud())
-            using (var s = new PluginSession(cloud.Url, Account + "poll_interval=5\n"))
+            using (var s = Start(cloud.Url, Account + "poll_interval=5\n"))
             {
                 string devices = s.WaitFor("devices", "Lamp = 0 Off");
                 Assert.Contains("Door = 0 Closed", devices);
@@ -88,7 +83,7 @@ namespace HSMyQ.Tests
         public void DoorOpensAndLampTurnsOnAndFastPollingShowsIt()
         {
             using (MyQCloud cloud = NewCloud())
-            using (var s = new PluginSession(cloud.Url, Account))
+            using (var s = Start(cloud.Url, Account))
             {
                 s.WaitFor("devices", "Lamp = 0 Off");
                 s.Send($"set {s.Ref("Door")} 1");
@@ -106,7 +101,7 @@ namespace HSMyQ.Tests
         public void StatusLinksToSettingsUntilCredentialsAreSetAndAWrongPasswordIsLogged()
         {
             using (MyQCloud cloud = NewCloud())
-            using (var s = new PluginSession(cloud.Url))
+            using (var s = Start(cloud.Url))
             {
                 Assert.Contains("href='/HSMyQ'", s.Send("status"));
                 s.Send("setting settings-general.username user@example.com");

@@ -11,11 +11,15 @@ namespace LIFX.Tests
         private const string Porch = "[DEVICES]\nd0:73:d5:00:00:01###label=Porch\nd0:73:d5:00:00:01###host=127.0.0.1\nd0:73:d5:00:00:01###port=PORT\nd0:73:d5:00:00:01###productid=29\n";
         private const string Hall = "d0:73:d5:00:00:02###label=Hall\nd0:73:d5:00:00:02###host=127.0.0.1\nd0:73:d5:00:00:02###port=PORT\nd0:73:d5:00:00:02###productid=10\n";
 
+        /// <summary>The plug-in with discovery sent to the bulb stand-in's port, in a new folder whose LIFX.ini holds the given lines (PORT: that port), or in an old folder.</summary>
+        private static PluginSession Start(int bulbPort, string iniLines = null, string folder = null) =>
+            new PluginSession("LIFX", iniLines?.Replace("PORT", bulbPort.ToString()), folder, "LIFX_PORT=" + bulbPort);
+
         [Fact]
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
             string folder;
-            using (var s = new PluginSession(0))
+            using (var s = Start(0))
             {
                 folder = s.Folder;
                 Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
@@ -23,7 +27,7 @@ namespace LIFX.Tests
                 s.Send("setting settings-logging.maxarchivefiles 5");
                 Assert.Contains("loglevel=Debug", s.Ini);
             }
-            using (var s = new PluginSession(0, null, folder))
+            using (var s = Start(0, null, folder))
             {
                 string settings = s.Send("settings");
                 Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
@@ -37,7 +41,7 @@ namespace LIFX.Tests
         public void ManageDevicesDiscoversSyncsAndDeletesBulbs()
         {
             using (var bulbs = new BulbServer(0))
-            using (var s = new PluginSession(bulbs.Port))
+            using (var s = Start(bulbs.Port))
             {
                 Assert.Contains("Discovery completed", s.Send("post manage-devices.html action=discover_devices"));
                 string devices = s.Send("devices");
@@ -64,7 +68,7 @@ namespace LIFX.Tests
         public void ControlsReachTheBulbAndChangesInOneCallMakeOneColourCommand()
         {
             using (var bulbs = new BulbServer(0))
-            using (var s = new PluginSession(bulbs.Port, Porch))
+            using (var s = Start(bulbs.Port, Porch))
             {
                 Bulb porch = bulbs.Bulbs[0];
                 s.WaitFor("devices", "Status = 0 Off");
@@ -97,7 +101,7 @@ namespace LIFX.Tests
         public void PollingShowsChangesMadeOnTheBulbAndOfflineWhenItIsGone()
         {
             using (var bulbs = new BulbServer(0))
-            using (var s = new PluginSession(bulbs.Port, Porch + "d0:73:d5:00:00:01###pollinginterval=1\n"))
+            using (var s = Start(bulbs.Port, Porch + "d0:73:d5:00:00:01###pollinginterval=1\n"))
             {
                 s.WaitFor("devices", "Status = 0 Off");
                 Bulb porch = bulbs.Bulbs[0];
@@ -116,7 +120,7 @@ namespace LIFX.Tests
         public void ConfigPageChangesThePollingIntervalAtOnce()
         {
             using (var bulbs = new BulbServer(0))
-            using (var s = new PluginSession(bulbs.Port, Porch))
+            using (var s = Start(bulbs.Port, Porch))
             {
                 s.WaitFor("devices", "Status = 0 Off");
                 int porch = s.Ref("Porch");
@@ -135,14 +139,14 @@ namespace LIFX.Tests
             using (var bulbs = new BulbServer(0))
             {
                 string folder;
-                using (var s = new PluginSession(bulbs.Port))
+                using (var s = Start(bulbs.Port))
                 {
                     folder = s.Folder;
                     s.WaitFor("status", "href='/LIFX/manage-devices.html'");
                     Assert.Equal("[]", s.Send("function GetDevices").Trim());
                 }
                 File.WriteAllText(Path.Combine(folder, "Config", "LIFX.ini"), (Porch + Hall + "bad###port=none\n").Replace("PORT", bulbs.Port.ToString()));
-                using (var s = new PluginSession(bulbs.Port, null, folder))
+                using (var s = Start(bulbs.Port, null, folder))
                 {
                     string list = s.WaitFor("function GetDevices", "\"Label\":\"Hall\"");
                     Assert.Equal("Ok", s.Send("status").Trim());

@@ -1,8 +1,43 @@
+using System.IO;
 using System.Text.RegularExpressions;
+using SmartThingsCloud;
 using Xunit;
 
 namespace HSPI_SmartThings.Tests
 {
+    /// <summary>
+    /// The plug-in run (PluginSession) in a fresh folder whose INI file points it at a cloud
+    /// stand-in of its own.
+    /// </summary>
+    class PluginRun : PluginSession
+    {
+        public readonly CloudServer Cloud;
+
+        public PluginRun(string ini = "") : this(StartCloud(), ini) { }
+
+        private PluginRun(CloudServer cloud, string ini) : base("SmartThings", "[SMARTTHINGS]\napiurl=" + cloud.Url + "/v1\n" + ini)
+        {
+            Cloud = cloud;
+        }
+
+        private static CloudServer StartCloud()
+        {
+            var cloud = new CloudServer(FreePort());
+            cloud.Start();
+            return cloud;
+        }
+
+        /// <summary>Signs in on the stand-in and posts the token to the authorize page.</summary>
+        public string Authorize() => Send("post authorize.html token=" + Cloud.IssueToken());
+
+        public override void Dispose()
+        {
+            base.Dispose();
+            Cloud.Stop();
+            Directory.Delete(Folder, true);
+        }
+    }
+
     public class PluginTests
     {
         [Fact]
@@ -80,10 +115,10 @@ namespace HSPI_SmartThings.Tests
             {
                 run.Authorize();
                 run.Send("post manage-devices-scenes.html action=import_devices&lamp-1=on&motion-1=on&thermostat-1=on");
-                Assert.True(run.WaitFor("devices", @"Heating Setpoint = 68 [\s\S]*Temperature Measurement = 70\.5 [\s\S]*Battery = 90 ").Success);
+                run.WaitFor("devices", @"Heating Setpoint = 68 [\s\S]*Temperature Measurement = 70\.5 [\s\S]*Battery = 90 ");
 
                 run.Cloud.SetAttribute("motion-1", "main", "motionSensor", "motion", "active");
-                Assert.True(run.WaitFor("devices", @"Motion Sensor = 1 ").Success);
+                run.WaitFor("devices", @"Motion Sensor = 1 ");
 
                 // after a command the device is read again at once, not at its 120 s interval
                 run.Cloud.SetAttribute("lamp-1", "main", "switchLevel", "level", 30);

@@ -62,7 +62,7 @@ namespace HSPI_Tuya.Tests
         public void DeviceWithAnAddressIsControlledOnTheLanAndFallsBackToTheCloud()
         {
             string folder = Path.Combine(Path.GetTempPath(), "tuya-" + Guid.NewGuid().ToString("N"));
-            PluginRun.MakeFolder(folder, "");
+            PluginRun.MakeFolder(folder, "Tuya", "");
             Directory.SetCurrentDirectory(folder);
             var cloud = PluginRun.StartCloud("YOUR_CLIENT_SECRET");
             Environment.SetEnvironmentVariable("TUYA_API_URL", cloud.Url);

@@ -1,9 +1,57 @@
+using System;
+using System.IO;
+using System.Linq;
 using System.Text.RegularExpressions;
 using TuyaApi;
+using TuyaCloud;
 using Xunit;
 
 namespace HSPI_Tuya.Tests
 {
+    /// <summary>
+    /// The plug-in run (PluginSession) in a fresh folder, pointed by TUYA_API_URL at a cloud
+    /// stand-in of its own.
+    /// </summary>
+    class PluginRun : PluginSession
+    {
+        public const string Lamp = "bf4f1d0c2e5a7e9b01light";
+        public const string Plug = "bf9e8d7c6b5a4f3e02plug";
+        public readonly TuyaCloudServer Cloud;
+
+        /// <summary>"{token}" in the INI text becomes a token that the cloud stand-in issued, without its receive time.</summary>
+        public PluginRun(string ini = "", string secret = "YOUR_CLIENT_SECRET") : this(StartCloud(secret), ini) { }
+
+        private PluginRun(TuyaCloudServer cloud, string ini)
+            : base("Tuya", ini.Replace("{token}", cloud.IssueToken().ToString(Newtonsoft.Json.Formatting.None)), null, "TUYA_API_URL=" + cloud.Url)
+        {
+            Cloud = cloud;
+        }
+
+        public static TuyaCloudServer StartCloud(string secret)
+        {
+            var cloud = new TuyaCloudServer(FreePort(), secret, File.ReadAllText(Path.Combine(Bin, "devices.json")));
+            cloud.Start();
+            return cloud;
+        }
+
+        /// <summary>Signs in with a code, as the sign-in page's redirect does, and imports the devices given.</summary>
+        public void SignInAndImport(params string[] ids)
+        {
+            Send("post authorize.html code=login-code");
+            Send("post manage-devices.html action=import_devices&" + string.Join("&", Array.ConvertAll(ids, id => id + "=on")));
+        }
+
+        public string CloudStatus(string id, string code) =>
+            Cloud.FindDevice(id)["status"].First(s => (string)s["code"] == code)["value"].ToString();
+
+        public override void Dispose()
+        {
+            base.Dispose();
+            Cloud.Dispose();
+            Directory.Delete(Folder, true);
+        }
+    }
+
     public class PluginTests
     {
         const string Lamp = PluginRun.Lamp, Plug = PluginRun.Plug;
@@ -46,7 +94,7 @@ namespace HSPI_Tuya.Tests
         {
             using (var run = new PluginRun("[TUYA]\nregion=America\naccesstoken={token}\n[DEVICES]\nselected=" + Lamp + "\n"))
             {
-                Assert.True(run.WaitFor("page manage-devices.html", "\"Name\":\"Kettle Plug\"").Success);
+                run.WaitFor("page manage-devices.html", "\"Name\":\"Kettle Plug\"");
                 Assert.Contains("\"Name\":\"Desk Lamp\",\"IsSelected\":true", run.Send("page manage-devices.html"));
                 Assert.StartsWith("Ok", run.Send("status"));
                 // the stored token has no receive time, so it was renewed and saved again
@@ -110,7 +158,7 @@ namespace HSPI_Tuya.Tests
                 plug["online"] = false;
                 plug["status"][0]["value"] = true;
                 Assert.DoesNotContain("Offline", run.Send("devices"));
-                Assert.True(run.WaitFor("devices", @"State = 0 Offline\s+\d+ Switch = 1 On", 80).Success);
+                run.WaitFor("devices", @"State = 0 Offline\s+\d+ Switch = 1 On", 80);
             }
         }
 
