@@ -458,7 +458,7 @@ namespace HSPI_ZWaveGui
                 _zwaveSettingsAll.ZwaveSettingsDevices.Add(ZwaveSettingsDevice.AeonZw116NanoSwitchSetting());
 
                 //HomeSeer WD100+ dimmer
-                _zwaveSettingsAll.ZwaveSettingsDevices.Add(ZwaveSettingsDevice.HomeSeerWd100DimmerSetting());
+                _zwaveSettingsAll.ZwaveSettingsDevices.Add(ZwaveSettingsDevice.BravoBexWd100DimmerSetting());
 
                 //GoapPlc Dimmer
                 _zwaveSettingsAll.ZwaveSettingsDevices.Add(ZwaveSettingsDevice.GoapDimmerSetting());

@@ -59,7 +59,8 @@ namespace HomeSeer3.StandIn
             {
                 Thread.Sleep(500);
                 Console.WriteLine($"Host: plug-in {plugName} connected; InitIO: {Plugin.InitIO("")}");
-                ReadCommands();
+                Initialized = true;
+                if (!BesideHost) ReadCommands();
             }) { IsBackground = true }.Start();
             return "";
         }

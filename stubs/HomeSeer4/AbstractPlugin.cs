@@ -92,6 +92,7 @@ namespace HomeSeer.PluginSdk
         {
             var host = new HsHost(this);
             HomeSeerSystem = host;
+            host.StartLegacyPlugins(args);
             Initialize();
             host.Run(Console.In, Console.Out);
         }

@@ -2,6 +2,7 @@
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
+using HomeSeer.PluginSdk.Features.Responses;
 using HomeSeer.PluginSdk.Features.Responses.PageActions;
 
 namespace HomeSeer.PluginSdk.Features
@@ -27,22 +28,11 @@ namespace HomeSeer.PluginSdk.Features
 
         public static JsonRequest FromJson(string json) => new JsonRequest(JsonConvert.DeserializeObject<Dictionary<string, string>>(json));
 
-        public string Action => Get(ActionKey);
+        public string Action => Get(ActionKey) ?? Request;
 
         public string Get(string key) => _values.TryGetValue(key, out string value) ? value : null;
 
         public void Put(string key, string value) => _values[key] = value;
-    }
-
-    /// <summary>The answer to a request, sent back to the page as JSON.</summary>
-    public partial class JsonResponse
-    {
-        public string Action { get; }
-
-        public JsonResponse(JsonRequest request)
-        {
-            Action = request.Action;
-        }
     }
 
     public static partial class JsonError
@@ -64,7 +54,7 @@ namespace HomeSeer.PluginSdk.Features
 
         protected void RegisterRequestCallback(string action, Func<JsonRequest, JsonResponse> callback) => _callbacks[action] = callback;
 
-        public string PostBackProc(string data, string user, int userRights)
+        public virtual string PostBackProc(string data, string user, int userRights)
         {
             JsonRequest request = JsonRequest.FromJson(data);
             if (!_callbacks.TryGetValue(request.Action ?? "", out var callback))
@@ -78,6 +68,17 @@ namespace HomeSeer.PluginSdk.Features
 
 namespace HomeSeer.PluginSdk.Features.Responses
 {
+    /// <summary>The answer to a request, sent back to the page as JSON.</summary>
+    public partial class JsonResponse
+    {
+        public string Action { get; }
+
+        public JsonResponse(JsonRequest request)
+        {
+            Action = request.Action;
+        }
+    }
+
     /// <summary>A response that the page applies as a list of actions, in order.</summary>
     public partial class PageActionResponse : JsonResponse
     {

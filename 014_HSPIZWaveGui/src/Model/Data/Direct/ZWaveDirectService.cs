@@ -3,20 +3,13 @@ using HomeSeer.PluginSdk.Devices;
 using HomeSeer.PluginSdk.Devices.Controls;
 using HSPI_ZWaveGui.Model;
 using HSPI_ZWaveGui.Model.Data.Api;
-using HSPI_ZWaveGui.Model.Data.Source.ZWave;
-using HSPI_ZWaveGui.Model.Data.Source.ZWaveModel;
-using HSPI_ZWaveGui.Model.Data.Source.ZWaveDeviceModel;
-using HSPI_ZWaveGui.Model.Features.Main;
-using HSPI_ZWaveGui.Model.Log;
 using HSPI_ZWaveGui.Model.ZWave;
-using HSPI_ZWaveGui.Model.Features.DeviceConfig;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using System.IO.Compression;
 using System.Web;
-using HSPI_ZWaveGui.Forms;
 
 
 namespace HSPI_ZWaveGui.Model.Data.Direct

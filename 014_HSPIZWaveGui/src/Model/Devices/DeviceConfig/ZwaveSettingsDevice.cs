@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using HSPI_ZWaveGui.Implementation;
 
 namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig {
     /// <summary>

@@ -1,0 +1,223 @@
+// Stand-in for the HS4 SDK and host: what part 014 (Z-Wave UI) needs beyond the rest of stubs/HomeSeer4, with the host's
+// routing of LegacyPluginFunction to a legacy (HS3) plug-in run on the HS3 stand-in host in this process.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using HomeSeer.Jui.Types;
+using HomeSeer.PluginSdk.Devices;
+using HomeSeer.PluginSdk.Features;
+using Newtonsoft.Json;
+
+namespace HomeSeer.PluginSdk
+{
+    public partial interface IHsController
+    {
+        object LegacyPluginFunction(string plugName, string plugInstance, string procName, object[] parms);
+        string GetPluginVersionByName(string pluginName);
+        string GetNameByRef(int devOrFeatRef);
+        HsDevice UpdateDeviceByRef(int devRef, Dictionary<EProperty, object> changes);
+        void UpdateFeatureByRef(int featRef, Dictionary<EProperty, object> changes);
+    }
+
+    public partial class HsHost
+    {
+        private readonly Dictionary<string, KeyValuePair<string, Func<string, object[], object>>> _legacyPlugins =
+            new Dictionary<string, KeyValuePair<string, Func<string, object[], object>>>();
+
+        /// <summary>
+        /// Starts each legacy (HS3) plug-in named by an argument legacy=PATH (the path of its exe) on the HS3
+        /// stand-in host beside it in this process, as HomeSeer runs its legacy plug-ins, and keeps its name,
+        /// version and PluginFunction. One that does not start is logged and stays absent.
+        /// </summary>
+        public void StartLegacyPlugins(string[] args)
+        {
+            foreach (string arg in args.Where(a => a.StartsWith("legacy=")))
+            {
+                string exePath = Path.GetFullPath(arg.Substring("legacy=".Length));
+                try
+                {
+                    Assembly hs3 = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(exePath), "HomeSeer3.dll"));
+                    var started = (Tuple<string, Func<string, object[], object>>)hs3.GetType("HomeSeer3.StandIn.StandInHost")
+                        .GetMethod("StartBeside").Invoke(null, new object[] { exePath });
+                    string version = AssemblyName.GetAssemblyName(exePath).Version.ToString();
+                    _legacyPlugins[started.Item1] = new KeyValuePair<string, Func<string, object[], object>>(version, started.Item2);
+                    WriteLog(Logging.ELogType.Info, $"legacy plug-in {started.Item1} {version} started", "HomeSeer");
+                }
+                catch (Exception ex)
+                {
+                    WriteLog(Logging.ELogType.Error, $"legacy plug-in {exePath} did not start: {(ex.InnerException ?? ex).Message}", "HomeSeer");
+                }
+            }
+        }
+
+        /// <summary>The legacy plug-in's own PluginFunction; null when no such plug-in runs.</summary>
+        public object LegacyPluginFunction(string plugName, string plugInstance, string procName, object[] parms) =>
+            _legacyPlugins.TryGetValue(plugName, out var plugin) ? plugin.Value(procName, parms) : null;
+
+        /// <summary>The version of the plug-in's assembly; "" when no such plug-in runs.</summary>
+        public string GetPluginVersionByName(string pluginName) =>
+            _legacyPlugins.TryGetValue(pluginName, out var plugin) ? plugin.Key : "";
+
+        public string GetNameByRef(int devOrFeatRef) => Get(devOrFeatRef).Name;
+
+        public HsDevice UpdateDeviceByRef(int devRef, Dictionary<EProperty, object> changes)
+        {
+            foreach (var change in changes) UpdatePropertyByRef(devRef, change.Key, change.Value);
+            return GetDeviceByRef(devRef);
+        }
+
+        public void UpdateFeatureByRef(int featRef, Dictionary<EProperty, object> changes)
+        {
+            foreach (var change in changes) UpdatePropertyByRef(featRef, change.Key, change.Value);
+        }
+    }
+}
+
+namespace HomeSeer.PluginSdk.Features
+{
+    /// <summary>Named string values to build a request from.</summary>
+    public partial class GenericJsonData
+    {
+        internal readonly Dictionary<string, string> Values = new Dictionary<string, string>();
+
+        public void Put(string key, string value) => Values[key] = value;
+    }
+
+    public partial class JsonRequest
+    {
+        private const string RequestKey = "request";
+
+        public JsonRequest() : this((Dictionary<string, string>)null)
+        {
+        }
+
+        public JsonRequest(GenericJsonData data) : this(new Dictionary<string, string>(data.Values))
+        {
+        }
+
+        /// <summary>The name of the callback that the request is for.</summary>
+        public string Request
+        {
+            get => Get(RequestKey);
+            set => Put(RequestKey, value);
+        }
+
+        public bool Contains(string key) => _values.ContainsKey(key);
+
+        public string ToJson() => JsonConvert.SerializeObject(_values);
+    }
+}
+
+namespace HomeSeer.PluginSdk.Features.Responses
+{
+    public partial class JsonResponse
+    {
+        [JsonExtensionData]
+        private readonly Dictionary<string, object> _data = new Dictionary<string, object>();
+
+        public JsonResponse(JsonRequest request, string response) : this(request)
+        {
+            Put("response", response);
+        }
+
+        public void Put(string key, string value) => _data[key] = value;
+    }
+}
+
+namespace HomeSeer.PluginSdk.Features.Responses.PageActions
+{
+    public partial class FeaturePageAction
+    {
+        public FeaturePageAction(string action, string selector) : this(action, selector, "")
+        {
+        }
+    }
+
+    /// <summary>The page posts the request back after the delay, in milliseconds.</summary>
+    public partial class CallbackPageAction : FeaturePageAction
+    {
+        public CallbackPageAction(string requestJson, int delay) : base("callback", delay.ToString(), requestJson)
+        {
+        }
+    }
+
+    public partial class ShowPageAction : FeaturePageAction
+    {
+        public ShowPageAction(string selector) : base("show", selector)
+        {
+        }
+    }
+
+    public partial class SetValuePageAction : FeaturePageAction
+    {
+        public SetValuePageAction(string selector, string value) : base("set_value", selector, value)
+        {
+        }
+    }
+
+    public partial class SetHtmlPageAction : FeaturePageAction
+    {
+        public SetHtmlPageAction(string selector, string html) : base("set_html", selector, html)
+        {
+        }
+    }
+}
+
+namespace HomeSeer.Jui.Views
+{
+    public partial class SelectListView
+    {
+        /// <summary>The key of each option, sent in its place; null when the options are their own keys.</summary>
+        public List<string> OptionKeys { get; set; }
+
+        [JsonConstructor]
+        public SelectListView(string id, string name, List<string> options, List<string> optionKeys, ESelectListType style, int selection) : this(id, name, options, style)
+        {
+            OptionKeys = optionKeys;
+            Selection = selection;
+        }
+
+        public SelectListView(string id, string name, List<string> options, ESelectListType style, int selection) : this(id, name, options, null, style, selection)
+        {
+        }
+
+        public string GetSelectedOptionKey() => (OptionKeys ?? Options)[Selection];
+    }
+
+    public partial class ViewGroup
+    {
+        public int ViewCount => Views.Count;
+    }
+
+    public partial class Page
+    {
+        public bool ContainsViewWithId(string id) => AllViews.Any(v => v.Id == id);
+
+        public AbstractView GetViewById(string id) =>
+            AllViews.FirstOrDefault(v => v.Id == id) ?? throw new KeyNotFoundException("no view " + id);
+
+        /// <summary>Takes the value of a changed view into the view of the same id.</summary>
+        public void UpdateViewById(AbstractView view)
+        {
+            switch (GetViewById(view.Id))
+            {
+                case SelectListView selectList: selectList.Selection = ((SelectListView)view).Selection; break;
+                case InputView input: input.Value = ((InputView)view).Value; break;
+                case ToggleView toggle: toggle.IsEnabled = ((ToggleView)view).IsEnabled; break;
+                case LabelView label: label.Value = ((LabelView)view).Value; break;
+            }
+        }
+    }
+
+    public partial class PageFactory
+    {
+        public PageFactory WithLabel(string id, string name) => WithView(new LabelView(id, name));
+    }
+
+    public partial class SettingsCollection
+    {
+        public void RemoveAll() => _pages.Clear();
+    }
+}
