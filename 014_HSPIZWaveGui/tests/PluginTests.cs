@@ -158,5 +158,16 @@ namespace HSPI_ZWaveGui.Tests
                 Assert.Contains("function-log", Post(run, "adv-controller-functions.html", "{\"request\":\"get-func-status\"}"));
             }
         }
+
+        [Fact(Skip = Skip)]
+        public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
+        {
+            using (var run = Run())
+            {
+                string devRef = Regex.Match(run.Send("function GetDeviceList"), "\"ref\":\"(\\d+)\"").Groups[1].Value;
+                Assert.Contains("parm_GENERIC", run.Send("config " + devRef));
+                Assert.Contains("saved", run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC=10&size_GENERIC=1"));
+            }
+        }
     }
 }

@@ -233,7 +233,7 @@ namespace HomeSeer.PluginSdk
 
         public HsDevice GetDeviceByRef(int devRef)
         {
-            lock (_lock) return _devices.TryGetValue(devRef, out var d) ? d as HsDevice : null;
+            lock (_lock) return _devices.TryGetValue(devRef, out var d) ? d as HsDevice : LegacyDevice(devRef);
         }
 
         public HsDevice GetDeviceWithFeaturesByRef(int devRef) => GetDeviceByRef(devRef);
@@ -246,7 +246,7 @@ namespace HomeSeer.PluginSdk
         private AbstractHsDevice Get(int devOrFeatRef)
         {
             lock (_lock)
-                return _devices.TryGetValue(devOrFeatRef, out var d) ? d : throw new KeyNotFoundException("no device or feature " + devOrFeatRef);
+                return _devices.TryGetValue(devOrFeatRef, out var d) ? d : LegacyDevice(devOrFeatRef) ?? throw new KeyNotFoundException("no device or feature " + devOrFeatRef);
         }
 
         public object GetPropertyByRef(int devOrFeatRef, EProperty property)

@@ -23,13 +23,21 @@ namespace HomeSeer.PluginSdk
 
     public partial class HsHost
     {
-        private readonly Dictionary<string, KeyValuePair<string, Func<string, object[], object>>> _legacyPlugins =
-            new Dictionary<string, KeyValuePair<string, Func<string, object[], object>>>();
+        /// <summary>A legacy plug-in running beside this one: its version, its PluginFunction and its host's devices.</summary>
+        private class LegacyPlugin
+        {
+            public string Version;
+            public Func<string, object[], object> Function;
+            public Func<int, Dictionary<string, object>> Device;
+            public Action<int, string, string> UpdateDevice;
+        }
+
+        private readonly Dictionary<string, LegacyPlugin> _legacyPlugins = new Dictionary<string, LegacyPlugin>();
 
         /// <summary>
         /// Starts each legacy (HS3) plug-in named by an argument legacy=PATH (the path of its exe) on the HS3
         /// stand-in host beside it in this process, as HomeSeer runs its legacy plug-ins, and keeps its name,
-        /// version and PluginFunction. One that does not start is logged and stays absent.
+        /// version, PluginFunction and devices. One that does not start is logged and stays absent.
         /// </summary>
         public void StartLegacyPlugins(string[] args)
         {
@@ -39,10 +47,10 @@ namespace HomeSeer.PluginSdk
                 try
                 {
                     Assembly hs3 = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(exePath), "HomeSeer3.dll"));
-                    var started = (Tuple<string, Func<string, object[], object>>)hs3.GetType("HomeSeer3.StandIn.StandInHost")
-                        .GetMethod("StartBeside").Invoke(null, new object[] { exePath });
+                    var started = (Tuple<string, Func<string, object[], object>, Func<int, Dictionary<string, object>>, Action<int, string, string>>)
+                        hs3.GetType("HomeSeer3.StandIn.StandInHost").GetMethod("StartBeside").Invoke(null, new object[] { exePath });
                     string version = AssemblyName.GetAssemblyName(exePath).Version.ToString();
-                    _legacyPlugins[started.Item1] = new KeyValuePair<string, Func<string, object[], object>>(version, started.Item2);
+                    _legacyPlugins[started.Item1] = new LegacyPlugin { Version = version, Function = started.Item2, Device = started.Item3, UpdateDevice = started.Item4 };
                     WriteLog(Logging.ELogType.Info, $"legacy plug-in {started.Item1} {version} started", "HomeSeer");
                 }
                 catch (Exception ex)
@@ -54,23 +62,48 @@ namespace HomeSeer.PluginSdk
 
         /// <summary>The legacy plug-in's own PluginFunction; null when no such plug-in runs.</summary>
         public object LegacyPluginFunction(string plugName, string plugInstance, string procName, object[] parms) =>
-            _legacyPlugins.TryGetValue(plugName, out var plugin) ? plugin.Value(procName, parms) : null;
+            _legacyPlugins.TryGetValue(plugName, out var plugin) ? plugin.Function(procName, parms) : null;
 
         /// <summary>The version of the plug-in's assembly; "" when no such plug-in runs.</summary>
         public string GetPluginVersionByName(string pluginName) =>
-            _legacyPlugins.TryGetValue(pluginName, out var plugin) ? plugin.Key : "";
+            _legacyPlugins.TryGetValue(pluginName, out var plugin) ? plugin.Version : "";
+
+        /// <summary>A device that a legacy plug-in's host keeps, as a device with its features; null when none has it.</summary>
+        private HsDevice LegacyDevice(int devRef)
+        {
+            foreach (LegacyPlugin plugin in _legacyPlugins.Values)
+            {
+                Dictionary<string, object> d = plugin.Device(devRef);
+                if (d == null) continue;
+                var device = new HsDevice { Ref = devRef, Name = (string)d["Name"], Location = (string)d["Location"], Location2 = (string)d["Location2"], Interface = (string)d["Interface"] };
+                foreach (var named in (Dictionary<string, string>)d["PlugExtraData"]) device.PlugExtraData[named.Key] = named.Value;
+                foreach (int featRef in (int[])d["Features"])
+                    if (LegacyDevice(featRef) is HsDevice f)
+                        device.Features.Add(new HsFeature { Ref = featRef, Name = f.Name, Location = f.Location, Location2 = f.Location2, Interface = f.Interface, PlugExtraData = f.PlugExtraData, AssociatedDevice = devRef });
+                return device;
+            }
+            return null;
+        }
 
         public string GetNameByRef(int devOrFeatRef) => Get(devOrFeatRef).Name;
 
         public HsDevice UpdateDeviceByRef(int devRef, Dictionary<EProperty, object> changes)
         {
-            foreach (var change in changes) UpdatePropertyByRef(devRef, change.Key, change.Value);
+            UpdateFeatureByRef(devRef, changes);
             return GetDeviceByRef(devRef);
         }
 
+        /// <summary>Changes this host's device or feature, or else the legacy plug-in host's device of that ref.</summary>
         public void UpdateFeatureByRef(int featRef, Dictionary<EProperty, object> changes)
         {
-            foreach (var change in changes) UpdatePropertyByRef(featRef, change.Key, change.Value);
+            bool own;
+            lock (_lock) own = _devices.ContainsKey(featRef);
+            LegacyPlugin legacy = own ? null : _legacyPlugins.Values.FirstOrDefault(p => p.Device(featRef) != null);
+            foreach (var change in changes)
+            {
+                if (legacy != null) legacy.UpdateDevice(featRef, change.Key.ToString(), (string)change.Value);
+                else UpdatePropertyByRef(featRef, change.Key, change.Value);
+            }
         }
     }
 }
