@@ -35,11 +35,6 @@ namespace HomeSeer.PluginSdk.Features
         public void Put(string key, string value) => _values[key] = value;
     }
 
-    public static partial class JsonError
-    {
-        public static string CreateJson(string message) => JsonConvert.SerializeObject(new { Error = message });
-    }
-
     /// <summary>
     /// A page under html/&lt;plug-in id&gt;/ whose posts are handed to the callback registered for
     /// the request's action.
@@ -77,6 +72,11 @@ namespace HomeSeer.PluginSdk.Features.Responses
         {
             Action = request.Action;
         }
+    }
+
+    public static partial class JsonError
+    {
+        public static string CreateJson(string message) => JsonConvert.SerializeObject(new { Error = message });
     }
 
     /// <summary>A response that the page applies as a list of actions, in order.</summary>

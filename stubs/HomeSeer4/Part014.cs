@@ -212,10 +212,6 @@ namespace HomeSeer.Jui.Views
             Selection = selection;
         }
 
-        public SelectListView(string id, string name, List<string> options, ESelectListType style, int selection) : this(id, name, options, null, style, selection)
-        {
-        }
-
         public string GetSelectedOptionKey() => (OptionKeys ?? Options)[Selection];
     }
 
