@@ -14,17 +14,23 @@ namespace HomeSeer3.StandIn
         /// <summary>Set while the plug-in runs beside an HS4 plug-in, whose host reads the typed commands.</summary>
         public static bool BesideHost { get; private set; }
 
+        /// <summary>The other host's RegisterFeaturePage(plug-in id, page, link text), for links that name an HS4 plug-in.</summary>
+        static Action<string, string, string> RegisterFeaturePage;
+
         /// <summary>Set once InitIO has returned.</summary>
         public bool Initialized { get; private set; }
 
         /// <summary>
         /// Runs the plug-in exe's Main on a thread of its own, as HomeSeer starts a plug-in, and waits up to a
-        /// minute until the plug-in has connected and is initialised. Returns its name, its PluginFunction and
+        /// minute until the plug-in has connected and is initialised. A link it registers for an HS4 plug-in (PluginID)
+        /// becomes that plug-in's feature page on the other host. Returns its name, its PluginFunction and
         /// this host's DeviceForHs4 and UpdateDeviceFromHs4, through which the other host shares the devices.
         /// </summary>
-        public static Tuple<string, Func<string, object[], object>, Func<int, Dictionary<string, object>>, Action<int, string, string>> StartBeside(string exePath)
+        public static Tuple<string, Func<string, object[], object>, Func<int, Dictionary<string, object>>, Action<int, string, string>> StartBeside(
+            string exePath, Action<string, string, string> registerFeaturePage)
         {
             BesideHost = true;
+            RegisterFeaturePage = registerFeaturePage;
             Assembly exe = Assembly.LoadFrom(exePath);
             MethodInfo main = exe.EntryPoint;
             new Thread(() => main.Invoke(null, main.GetParameters().Length == 0 ? null : new object[] { new string[0] })) { IsBackground = true }.Start();
@@ -73,6 +79,12 @@ namespace HomeSeer3.StandIn
 
 namespace HomeSeerAPI
 {
+    public partial class WebPageDesc
+    {
+        /// <summary>The HS4 plug-in whose page the link is; "" for the plug-in's own.</summary>
+        public string PluginID = "";
+    }
+
     public partial class PlugExtraData
     {
         public partial class clsPlugExtraData

@@ -190,7 +190,7 @@ namespace HomeSeer3.StandIn
 
         public void WriteLogEx(string logType, string message, string color) => WriteLog(logType, message);
         public string RegisterPage(string link, string plugName, string instance) => "";
-        public void RegisterLink(WebPageDesc link) { }
+        public void RegisterLink(WebPageDesc link) { if (link.PluginID != "") RegisterFeaturePage?.Invoke(link.PluginID, link.link, link.linktext); }
 
         public string GetPageHeader(string pageName, string title, string extraMeta, string onLoad, bool excludeNavLinks, bool noHeader,
             bool excludeHeaderLinks = false, bool excludeBody = false, bool excludeTitle = false)

@@ -48,7 +48,7 @@ namespace HomeSeer.PluginSdk
                 {
                     Assembly hs3 = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(exePath), "HomeSeer3.dll"));
                     var started = (Tuple<string, Func<string, object[], object>, Func<int, Dictionary<string, object>>, Action<int, string, string>>)
-                        hs3.GetType("HomeSeer3.StandIn.StandInHost").GetMethod("StartBeside").Invoke(null, new object[] { exePath });
+                        hs3.GetType("HomeSeer3.StandIn.StandInHost").GetMethod("StartBeside").Invoke(null, new object[] { exePath, (Action<string, string, string>)RegisterFeaturePage });
                     string version = AssemblyName.GetAssemblyName(exePath).Version.ToString();
                     _legacyPlugins[started.Item1] = new LegacyPlugin { Version = version, Function = started.Item2, Device = started.Item3, UpdateDevice = started.Item4 };
                     WriteLog(Logging.ELogType.Info, $"legacy plug-in {started.Item1} {version} started", "HomeSeer");
