@@ -205,7 +205,6 @@ namespace HomeSeer.Jui.Views
         /// <summary>The key of each option, sent in its place; null when the options are their own keys.</summary>
         public List<string> OptionKeys { get; set; }
 
-        [JsonConstructor]
         public SelectListView(string id, string name, List<string> options, List<string> optionKeys, ESelectListType style, int selection) : this(id, name, options, style)
         {
             OptionKeys = optionKeys;
