@@ -14,15 +14,22 @@ namespace HSPI_ZWaveGui.Tests
     public class PluginRun : IDisposable
     {
         public readonly string Folder = Path.Combine(Path.GetTempPath(), "zwg-" + Guid.NewGuid().ToString("N"));
-        readonly Process _process;
+        readonly string _args;
+        Process _process;
         readonly StringBuilder _output = new StringBuilder();
 
         public PluginRun(string ini = "", string args = "")
         {
             Directory.CreateDirectory(Path.Combine(Folder, "Config"));
             File.WriteAllText(Path.Combine(Folder, "Config", "z-wave-gui.ini"), "[Settings]\n" + ini);
+            _args = args;
+            Start();
+        }
+
+        void Start()
+        {
             string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_ZWaveGui.exe");
-            var start = new ProcessStartInfo("mono", $"\"{exe}\" {args}")
+            var start = new ProcessStartInfo("mono", $"\"{exe}\" {_args}")
             {
                 WorkingDirectory = Folder,
                 UseShellExecute = false,
@@ -30,14 +37,28 @@ namespace HSPI_ZWaveGui.Tests
                 RedirectStandardOutput = true
             };
             start.EnvironmentVariables["MONO_IOMAP"] = "all";
-            _process = Process.Start(start);
+            Process process = _process = Process.Start(start);
             new Thread(() =>
             {
                 int c;
-                while ((c = _process.StandardOutput.Read()) >= 0)
+                while ((c = process.StandardOutput.Read()) >= 0)
                     lock (_output) _output.Append((char)c);
             }) { IsBackground = true }.Start();
             Send("", 120);
+        }
+
+        /// <summary>Quits the plug-in and starts it again in the same folder, as a user restarts it.</summary>
+        public void Restart()
+        {
+            Stop();
+            Start();
+        }
+
+        void Stop()
+        {
+            if (_process.HasExited) return;
+            _process.StandardInput.WriteLine("quit");
+            if (!_process.WaitForExit(10000)) _process.Kill();
         }
 
         /// <summary>Types one command and returns what came back up to the next prompt.</summary>
@@ -60,11 +81,7 @@ namespace HSPI_ZWaveGui.Tests
 
         public void Dispose()
         {
-            if (!_process.HasExited)
-            {
-                _process.StandardInput.WriteLine("quit");
-                if (!_process.WaitForExit(10000)) _process.Kill();
-            }
+            Stop();
             Directory.Delete(Folder, true);
         }
     }

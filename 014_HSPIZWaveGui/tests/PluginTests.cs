@@ -1,5 +1,8 @@
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using HomeSeer.Jui.Views;
 using HomeSeer.PluginSdk;
@@ -69,105 +72,134 @@ namespace HSPI_ZWaveGui.Tests
     }
 
     /// <summary>
-    /// The jobs that reach part 013. Its plug-in runs beside this one (legacy=PATH) and its interface on 013's
-    /// controller stand-in.
+    /// The jobs that reach part 013. Its plug-in runs beside this one (legacy=PATH), and the interface it gets
+    /// through the add interface wizard is 013's controller stand-in on 127.0.0.1.
     /// </summary>
-    public class WithZWavePluginTests
+    public class WithZWavePluginTests : IDisposable
     {
-        const string Skip = "needs part 013 (HSPI_ZWave.exe) built, with an assembly version of 3.0.6.0 or later and an interface on its controller stand-in; 013 does not compile yet";
-        static readonly string ZWave = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..",
-            "013_HSPIZWave", "src", "bin", "Debug", "net48", "HSPI_ZWave.exe"));
+        const string Skip = "needs part 013 (HSPI_ZWave.exe, assembly version 3.0.6.0 or later) and its controller stand-in (stubs/ZWaveController) built; 013 is not in the solution yet";
+        static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
+        readonly Process _controller;
+        readonly PluginRun _run;
+        readonly string _unique;
 
-        static PluginRun Run(string ini = "") => new PluginRun(ini, "legacy=" + ZWave);
+        public WithZWavePluginTests()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            _controller = Process.Start(new ProcessStartInfo("mono", $"\"{Built("stubs/ZWaveController", "ZWaveController.exe")}\" {port}") { UseShellExecute = false, RedirectStandardInput = true });
+            _run = new PluginRun("", "legacy=" + Built("013_HSPIZWave/src", "HSPI_ZWave.exe"));
+            Post("add-interface.html", "{\"request\":\"load-page\"}");
+            _unique = Regex.Match(Post("add-interface.html", $"{{\"request\":\"add\",\"model-type\":\"3\",\"name\":\"Stick\",\"config1\":\"127.0.0.1\",\"config2\":\"{port}\"}}"),
+                "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
+            Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
+            _run.Restart();
+            Until("function GetInterfacesList", "\"Disabled\":false");
+            Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
+        }
 
-        static string Post(PluginRun run, string page, string json) => run.Send($"post {page} {json}");
+        public void Dispose()
+        {
+            _run.Dispose();
+            _controller.Kill();
+        }
+
+        string Post(string page, string json) => _run.Send($"post {page} {json}");
+
+        /// <summary>Types a command every 2 s until its answer matches, for at most a minute.</summary>
+        string Until(string line, string pattern)
+        {
+            for (var end = DateTime.Now.AddMinutes(1); ; System.Threading.Thread.Sleep(2000))
+            {
+                string answer = _run.Send(line);
+                if (Regex.IsMatch(answer, pattern) || DateTime.Now > end)
+                {
+                    Assert.Matches(pattern, answer);
+                    return answer;
+                }
+            }
+        }
+
+        /// <summary>Includes a dimmer through the add device wizard and returns its ref.</summary>
+        string IncludeDimmer()
+        {
+            Assert.Contains("\"callback\"", Post("add-device.html", "{\"request\":\"start-include\"}"));
+            System.Threading.Thread.Sleep(3000);
+            _controller.StandardInput.WriteLine("include dimmer");
+            return Regex.Match(Until("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device"), @"adding device (\d+)").Groups[1].Value;
+        }
 
         [Fact(Skip = Skip)]
         public void StatusIsOkAndTheSettingsReachTheZWavePlugin()
         {
-            using (var run = Run())
-            {
-                Assert.Matches(@"(^|\n)Ok\s*$", run.Send("status"));
-                Assert.Matches(@"zwg-target-interface-index \(Target Z-Wave Interface\) = \S", run.Send("settings"));
-                Assert.Contains("saved", run.Send("setting zwg-target-interface-index 0"));
-                Assert.Matches("zwg-target-interface-unique=.+", run.Ini);
-                Assert.Contains("saved", run.Send("setting zwg-show-legacy-menu on"));
-                Assert.Contains("saved", run.Send("setting zwg-show-legacy-device-config-page on"));
-                Assert.Contains("zwg-show-legacy-menu=True", run.Ini);
-            }
+            Assert.Matches(@"(^|\n)Ok\s*$", _run.Send("status"));
+            Assert.Contains("saved", _run.Send("setting zwg-show-legacy-menu on"));
+            Assert.Contains("saved", _run.Send("setting zwg-show-legacy-device-config-page on"));
+            Assert.Contains("zwg-show-legacy-menu=True", _run.Ini);
+            Assert.Contains("zwg-target-interface-index (Target Z-Wave Interface) = Stick", _run.Send("settings"));
+            Assert.Contains("saved", _run.Send("setting zwg-target-interface-index 0"));
+            Assert.Contains("zwg-target-interface-unique=" + _unique, _run.Ini);
         }
 
         [Fact(Skip = Skip)]
-        public void AddAndRemoveDeviceWizardsStartPollAndAbort()
+        public void AddDeviceIncludesAndNamesADeviceAndRemoveDeviceExcludesIt()
         {
-            using (var run = Run())
-            {
-                Assert.Contains("#step1-intro-text", Post(run, "add-device.html", "{\"request\":\"load-page\"}"));
-                Assert.Contains("\"Action\":\"callback\"", Post(run, "add-device.html", "{\"request\":\"start-include\"}"));
-                Assert.Contains("include-log", Post(run, "add-device.html", "{\"request\":\"get-include-status\"}"));
-                Assert.Contains("\"response\":\"ok\"", Post(run, "add-device.html", "{\"request\":\"abort-include\"}"));
-                Assert.Contains("\"Action\":\"callback\"", Post(run, "remove-device.html", "{\"request\":\"start-exclude\"}"));
-                Assert.Contains("\"response\":\"ok\"", Post(run, "remove-device.html", "{\"request\":\"abort-exclude\"}"));
-            }
+            string devRef = IncludeDimmer();
+            Assert.Contains("SUCCEEDED adding device Hall Dimmer (" + devRef + ")",
+                Post("add-device.html", $"{{\"request\":\"config-device\",\"dev-ref\":\"{devRef}\",\"dev-name\":\"Hall Dimmer\",\"dev-loc1\":\"Hall\",\"dev-loc2\":\"Ground\"}}"));
+            Assert.Contains("Hall Dimmer", _run.Send("function GetDeviceList"));
+
+            Assert.Contains("\"callback\"", Post("remove-device.html", "{\"request\":\"start-exclude\"}"));
+            System.Threading.Thread.Sleep(3000);
+            _controller.StandardInput.WriteLine("exclude 6");
+            Until("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing");
         }
 
         [Fact(Skip = Skip)]
-        public void AddInterfaceThenDisableEnableEditAndDeleteIt()
+        public void ManageInterfacesDisablesEnablesEditsAndDeletesTheInterface()
         {
-            using (var run = Run())
-            {
-                Assert.Contains("step2-interface-model-sl", Post(run, "add-interface.html", "{\"request\":\"load-page\"}"));
-                Assert.Contains("step3-config-option1", Post(run, "add-interface.html", "{\"request\":\"get-config-options\",\"model-type\":\"3\"}"));
-                string added = Post(run, "add-interface.html", "{\"request\":\"add\",\"model-type\":\"3\",\"name\":\"Second\",\"config1\":\"127.0.0.1\",\"config2\":\"4999\"}");
-                string unique = Regex.Match(added, "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
-                Assert.NotEqual("", unique);
-                Assert.DoesNotContain("\"error\"", Post(run, "manage-interfaces.html", $"{{\"request\":\"disable-interface\",\"unique\":\"{unique}\"}}"));
-                Assert.DoesNotContain("\"error\"", Post(run, "manage-interfaces.html", $"{{\"request\":\"enable-interface\",\"unique\":\"{unique}\"}}"));
-                Assert.DoesNotContain("\"error\"", Post(run, "manage-interfaces.html", $"{{\"request\":\"edit-interface\",\"unique\":\"{unique}\",\"name\":\"Renamed\",\"ipaddress\":\"127.0.0.1\",\"port\":\"4999\"}}"));
-                Assert.Contains("Renamed", run.Send("function GetInterfacesList"));
-                Assert.DoesNotContain("\"error\"", Post(run, "manage-interfaces.html", $"{{\"request\":\"delete-interface\",\"unique\":\"{unique}\"}}"));
-                Assert.DoesNotContain(unique, run.Send("function GetInterfacesList"));
-            }
+            foreach (string request in new[] { "disable-interface", "enable-interface" })
+                Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"{request}\",\"unique\":\"{_unique}\"}}"));
+            Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"edit-interface\",\"unique\":\"{_unique}\",\"name\":\"Renamed\"}}"));
+            Assert.Contains("Renamed", _run.Send("function GetInterfacesList"));
+            Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"delete-interface\",\"unique\":\"{_unique}\"}}"));
+            Assert.DoesNotContain(_unique, _run.Send("function GetInterfacesList"));
         }
 
         [Fact(Skip = Skip)]
         public void DiagnosticsAndFirmwareUpdateStartAndAbort()
         {
-            using (var run = Run())
-            {
-                string firmware = Path.Combine(run.Folder, "upload.tmp");
-                File.WriteAllText(firmware, ":00000001FF\n");
-                Assert.Equal("", Post(run, "update-device-firmware.html", $"qqfile=device.hex&FirmwareFileUpload_Temp_File={Uri.EscapeDataString(firmware)}").Trim());
-                Assert.Contains("next_step", Post(run, "update-device-firmware.html", "{\"request\":\"check-firmware-file\",\"firmware-file-name\":\"device.hex\"}"));
-                Post(run, "update-device-firmware.html", "{\"request\":\"start-firmware-update\",\"ref\":\"1\"}");
-                Assert.Contains("\"response\":\"ok\"", Post(run, "update-device-firmware.html", "{\"request\":\"abort-firmware-update\",\"ref\":\"1\"}"));
-                Post(run, "device-diag.html", "{\"request\":\"start-func\",\"device-diag\":\"1\",\"ref\":\"1\"}");
-                Assert.Contains("\"response\":\"ok\"", Post(run, "device-diag.html", "{\"request\":\"abort-func\",\"device-diag\":\"1\",\"ref\":\"1\"}"));
-            }
+            string devRef = IncludeDimmer();
+            Assert.Contains("\"callback\"", Post("device-diag.html", $"{{\"request\":\"start-func\",\"device-diag\":\"1\",\"ref\":\"{devRef}\"}}"));
+            Assert.Contains("\"response\":\"ok\"", Post("device-diag.html", $"{{\"request\":\"abort-func\",\"device-diag\":\"1\",\"ref\":\"{devRef}\"}}"));
+
+            string upload = Path.Combine(_run.Folder, "upload.tmp");
+            File.WriteAllText(upload, ":00000001FF\n");
+            Post("update-device-firmware.html", "qqfile=device.hex&FirmwareFileUpload_Temp_File=" + Uri.EscapeDataString(upload));
+            Assert.Contains("next_step", Post("update-device-firmware.html", "{\"request\":\"check-firmware-file\",\"firmware-file-name\":\"device.hex\"}"));
+            Post("update-device-firmware.html", $"{{\"request\":\"start-firmware-update\",\"ref\":\"{devRef}\"}}");
+            Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));
         }
 
         [Fact(Skip = Skip)]
         public void AdvancedFunctionsBackUpRestoreAndRunAControllerFunction()
         {
-            using (var run = Run())
-            {
-                Assert.Contains("#backup-input", Post(run, "adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"));
-                Assert.Contains("\"Action\":\"callback\"", Post(run, "adv-controller-functions.html", "{\"request\":\"start-backup\",\"file-name\":\"test-backup\"}"));
-                Assert.Contains("test-backup", Post(run, "adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
-                Assert.Contains("\"Action\":\"callback\"", Post(run, "adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
-                Assert.Contains("function-log", Post(run, "adv-controller-functions.html", "{\"request\":\"get-func-status\"}"));
-            }
+            string name = Regex.Match(Post("adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"), "#backup-input\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
+            Assert.Contains("\"callback\"", Post("adv-controller-functions.html", $"{{\"request\":\"start-backup\",\"file-name\":\"{name}\"}}"));
+            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
+            Assert.Contains(name, Post("adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
+            Assert.Contains("\"callback\"", Post("adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
+            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
         }
 
         [Fact(Skip = Skip)]
         public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
         {
-            using (var run = Run())
-            {
-                string devRef = Regex.Match(run.Send("function GetDeviceList"), "\"ref\":\"(\\d+)\"").Groups[1].Value;
-                Assert.Contains("parm_GENERIC", run.Send("config " + devRef));
-                Assert.Contains("saved", run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC=10&size_GENERIC=1"));
-            }
+            string devRef = IncludeDimmer();
+            Assert.Contains("parm_GENERIC", _run.Send("config " + devRef));
+            Assert.Contains("saved", _run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC=10&size_GENERIC=1"));
         }
     }
 }
