@@ -1,0 +1,205 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text.RegularExpressions;
+using HomeSeer.Jui.Views;
+using HomeSeer.PluginSdk;
+using HomeSeer.PluginSdk.Devices;
+using HSPI_ZWaveGui.Model.Data;
+using Xunit;
+
+namespace HSPI_ZWaveGui.Tests
+{
+    public class PluginTests
+    {
+        [Fact]
+        public void WithoutTheZWavePluginStatusIsCriticalAndPagesAreRefused()
+        {
+            using (var run = new PluginRun())
+            {
+                Assert.Contains("Critical: This application requires the Z-Wave plugin version 3.0.6.0", run.Send("status"));
+                Assert.Contains("Page add-device.html does not exist", run.Send("post add-device.html {\"request\":\"load-page\"}"));
+            }
+        }
+
+        [Fact]
+        public void SettingsPageShowsTheSavedTogglesAndSavesAChange()
+        {
+            using (var run = new PluginRun("zwg-show-legacy-menu=True\n"))
+            {
+                string page = run.Send("settings");
+                Assert.Contains("no-interfaces-lbl", page);
+                Assert.Contains("zwg-show-legacy-menu (Show Legacy Z-Wave Menu) = on", page);
+                Assert.Contains("zwg-show-legacy-device-config-page (Show Legacy Z-Wave Device Config Page) = off", page);
+
+                Assert.Contains("saved", run.Send("setting zwg-show-legacy-device-config-page on"));
+                Assert.Contains("zwg-show-legacy-device-config-page=True", run.Ini);
+                Assert.Contains("zwg-show-legacy-device-config-page (Show Legacy Z-Wave Device Config Page) = on", run.Send("settings"));
+            }
+        }
+
+        [Fact]
+        public void ConfigPageOfAZWaveDeviceShowsItsModelsParametersForItsFirmwareWithSavedValues()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "zwg-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(Path.Combine(folder, "Data", "Z-Wave"));
+            File.WriteAllText(Path.Combine(folder, "Data", "Z-Wave", "parameter_values.json"), "{\"parm_nodes\":{\"19\":{\"parm_values\":{\"4\":1,\"7\":3}}}}");
+            Directory.SetCurrentDirectory(folder);
+            var host = new HsHost(new HSPI());
+            ZWaveDataService.UseDirectServices(host, true);
+            var extra = new PlugExtraData();
+            extra["manufacturer_id"] = "12";
+            extra["manufacturer_prod_id"] = "\"12340\"";
+            extra["manufacturer_prod_type"] = "17479";
+            extra["node_version_app"] = "5.2";
+            extra["node_id"] = "19";
+            extra["homeid"] = "34238211";
+            int dimmer = host.CreateDevice(new NewDeviceData { Device = new HsDevice { Name = "Dimmer", Interface = "Z-Wave", PlugExtraData = extra } });
+            int lamp = host.CreateDevice(new NewDeviceData { Device = new HsDevice { Name = "Lamp", Interface = "Hue" } });
+            var configPage = new DeviceConfigPage(host);
+
+            Page page = Page.FromJsonString(configPage.GetJuiDeviceConfigPage(dimmer));
+            Assert.Equal("Reversed", page.GetViewById("4-12-12340-17479-1-4").GetStringValue());
+            Assert.Equal("3", page.GetViewById("7-12-12340-17479-1-7").GetStringValue());
+            Assert.False(page.ContainsViewWithId("7-12-12340-17479-2-7"));
+
+            Assert.Equal("Device is not a Z-Wave device", Page.FromJsonString(configPage.GetJuiDeviceConfigPage(lamp)).GetViewById("zwave-dev-config.error-message").Name);
+            Directory.SetCurrentDirectory(Path.GetTempPath());
+            Directory.Delete(folder, true);
+        }
+    }
+
+    /// <summary>
+    /// The jobs that reach part 013. Its plug-in runs beside this one (legacy=PATH), and the interface it gets
+    /// through the add interface wizard is 013's controller stand-in on 127.0.0.1.
+    /// </summary>
+    public class WithZWavePluginTests : IDisposable
+    {
+        const string Skip = "needs part 013 (HSPI_ZWave.exe, assembly version 3.0.6.0 or later) and its controller stand-in (stubs/ZWaveController) built; 013 is not in the solution yet";
+        static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
+        readonly Process _controller;
+        readonly PluginRun _run;
+        readonly string _unique;
+
+        public WithZWavePluginTests()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            _controller = Process.Start(new ProcessStartInfo("mono", $"\"{Built("stubs/ZWaveController", "ZWaveController.exe")}\" {port}") { UseShellExecute = false, RedirectStandardInput = true });
+            _run = new PluginRun("", "legacy=" + Built("013_HSPIZWave/src", "HSPI_ZWave.exe"));
+            Post("add-interface.html", "{\"request\":\"load-page\"}");
+            _unique = Regex.Match(Post("add-interface.html", $"{{\"request\":\"add\",\"model-type\":\"3\",\"name\":\"Stick\",\"config1\":\"127.0.0.1\",\"config2\":\"{port}\"}}"),
+                "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
+            Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
+            _run.Restart();
+            Until("function GetInterfacesList", "\"Disabled\":false");
+            Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
+        }
+
+        public void Dispose()
+        {
+            _run.Dispose();
+            _controller.Kill();
+        }
+
+        string Post(string page, string json) => _run.Send($"post {page} {json}");
+
+        /// <summary>Types a command every 2 s until its answer matches, for at most a minute.</summary>
+        string Until(string line, string pattern)
+        {
+            for (var end = DateTime.Now.AddMinutes(1); ; System.Threading.Thread.Sleep(2000))
+            {
+                string answer = _run.Send(line);
+                if (Regex.IsMatch(answer, pattern) || DateTime.Now > end)
+                {
+                    Assert.Matches(pattern, answer);
+                    return answer;
+                }
+            }
+        }
+
+        /// <summary>Includes a dimmer through the add device wizard and returns its ref.</summary>
+        string IncludeDimmer()
+        {
+            Assert.Contains("\"callback\"", Post("add-device.html", "{\"request\":\"start-include\"}"));
+            System.Threading.Thread.Sleep(3000);
+            _controller.StandardInput.WriteLine("include dimmer");
+            return Regex.Match(Until("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device"), @"adding device (\d+)").Groups[1].Value;
+        }
+
+        [Fact(Skip = Skip)]
+        public void StatusIsOkAndTheSettingsReachTheZWavePlugin()
+        {
+            Assert.Matches(@"(^|\n)Ok\s*$", _run.Send("status"));
+            Assert.Contains("saved", _run.Send("setting zwg-show-legacy-menu on"));
+            Assert.Contains("saved", _run.Send("setting zwg-show-legacy-device-config-page on"));
+            Assert.Contains("zwg-show-legacy-menu=True", _run.Ini);
+            Assert.Contains("zwg-target-interface-index (Target Z-Wave Interface) = Stick", _run.Send("settings"));
+            Assert.Contains("saved", _run.Send("setting zwg-target-interface-index 0"));
+            Assert.Contains("zwg-target-interface-unique=" + _unique, _run.Ini);
+        }
+
+        [Fact(Skip = Skip)]
+        public void AddDeviceIncludesAndNamesADeviceAndRemoveDeviceExcludesIt()
+        {
+            string devRef = IncludeDimmer();
+            Assert.Contains("SUCCEEDED adding device Hall Dimmer (" + devRef + ")",
+                Post("add-device.html", $"{{\"request\":\"config-device\",\"dev-ref\":\"{devRef}\",\"dev-name\":\"Hall Dimmer\",\"dev-loc1\":\"Hall\",\"dev-loc2\":\"Ground\"}}"));
+            Assert.Contains("Hall Dimmer", _run.Send("function GetDeviceList"));
+
+            Assert.Contains("\"callback\"", Post("remove-device.html", "{\"request\":\"start-exclude\"}"));
+            System.Threading.Thread.Sleep(3000);
+            _controller.StandardInput.WriteLine("exclude 6");
+            Until("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing");
+        }
+
+        [Fact(Skip = Skip)]
+        public void ManageInterfacesDisablesEnablesEditsAndDeletesTheInterface()
+        {
+            foreach (string request in new[] { "disable-interface", "enable-interface" })
+                Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"{request}\",\"unique\":\"{_unique}\"}}"));
+            Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"edit-interface\",\"unique\":\"{_unique}\",\"name\":\"Renamed\"}}"));
+            Assert.Contains("Renamed", _run.Send("function GetInterfacesList"));
+            Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"delete-interface\",\"unique\":\"{_unique}\"}}"));
+            Assert.DoesNotContain(_unique, _run.Send("function GetInterfacesList"));
+        }
+
+        [Fact(Skip = Skip)]
+        public void DiagnosticsAndFirmwareUpdateStartAndAbort()
+        {
+            string devRef = IncludeDimmer();
+            Assert.Contains("\"callback\"", Post("device-diag.html", $"{{\"request\":\"start-func\",\"device-diag\":\"1\",\"ref\":\"{devRef}\"}}"));
+            Assert.Contains("\"response\":\"ok\"", Post("device-diag.html", $"{{\"request\":\"abort-func\",\"device-diag\":\"1\",\"ref\":\"{devRef}\"}}"));
+
+            string upload = Path.Combine(_run.Folder, "upload.tmp");
+            File.WriteAllText(upload, ":00000001FF\n");
+            Post("update-device-firmware.html", "qqfile=device.hex&FirmwareFileUpload_Temp_File=" + Uri.EscapeDataString(upload));
+            Assert.Contains("next_step", Post("update-device-firmware.html", "{\"request\":\"check-firmware-file\",\"firmware-file-name\":\"device.hex\"}"));
+            Post("update-device-firmware.html", $"{{\"request\":\"start-firmware-update\",\"ref\":\"{devRef}\"}}");
+            Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));
+        }
+
+        [Fact(Skip = Skip)]
+        public void AdvancedFunctionsBackUpRestoreAndRunAControllerFunction()
+        {
+            string name = Regex.Match(Post("adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"), "#backup-input\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
+            Assert.Contains("\"callback\"", Post("adv-controller-functions.html", $"{{\"request\":\"start-backup\",\"file-name\":\"{name}\"}}"));
+            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
+            Assert.Contains(name, Post("adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
+            Assert.Contains("\"callback\"", Post("adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
+            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
+        }
+
+        [Fact(Skip = Skip)]
+        public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
+        {
+            string devRef = IncludeDimmer();
+            Assert.Contains("parm_GENERIC", _run.Send("config " + devRef));
+            Assert.Contains("saved", _run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC=10&size_GENERIC=1"));
+        }
+    }
+}
