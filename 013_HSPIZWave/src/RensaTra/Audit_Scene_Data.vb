@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Scene ID with a description that starts as "" rather than Nothing.
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Converts version strings to NVM layout ids, writes NVM images to the controller, and builds the
 ''' JSON node backup.

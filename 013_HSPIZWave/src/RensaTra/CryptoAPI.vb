@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Keyed strings and HSENC2-prefixed strings go to HSCompWebTable. Other strings use the legacy
 ''' format: an 8-character number prefix followed by the payload.

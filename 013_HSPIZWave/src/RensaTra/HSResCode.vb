@@ -4,7 +4,7 @@ Imports System.Resources
 Imports System.Reflection
 Imports Zensys.ZWave
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Reads localized strings from this assembly's RensaTra.Resources for one culture fixed at
 ''' construction.

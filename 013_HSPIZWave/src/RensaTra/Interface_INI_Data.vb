@@ -3,7 +3,7 @@ Imports System.Resources
 Imports System.Reflection
 Imports Zensys.ZWave
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Saved settings for one controller interface.
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 Public Class LinuxCommand
 
     Public StandardOutput As String

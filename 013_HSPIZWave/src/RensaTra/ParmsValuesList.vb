@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 Public Class ParmValuesList
     Public parm_values As New Dictionary(Of String, Integer)
 End Class

@@ -1,6 +1,6 @@
 Imports Zensys.ZWave.CommandClasses
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Frame and command class type for a level change. Instance stays -1 until set.
 ''' </summary>

@@ -3,7 +3,7 @@ Imports System.Text
 Imports HomeSeerAPI
 Imports Zensys.ZWave
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings
     Inherits PageBuilderAndMenu.clsPageBuilder
 

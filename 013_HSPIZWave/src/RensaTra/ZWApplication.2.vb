@@ -2,7 +2,7 @@ Option Explicit On
 
 Imports HomeSeerAPI
 Imports Scheduler
-Imports RensaTra.Enums
+Imports HSPI_ZWave.Enums
 Imports ZWaveUpdate
 Imports System.Collections.Generic
 Imports Zensys.ZWave
@@ -24,7 +24,7 @@ Imports ZWaveHelper
 Imports System.Reflection
 Imports HouseTrolley
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
 

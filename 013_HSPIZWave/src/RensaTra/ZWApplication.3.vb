@@ -11,7 +11,7 @@ Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
 #Region "DOOR_LOCK_LOGGING Command Class Implementation"

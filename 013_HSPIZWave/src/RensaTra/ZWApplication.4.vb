@@ -5,7 +5,7 @@ Imports Newtonsoft.Json.Linq
 Imports System.IO.Ports
 
 Imports HomeSeerAPI
-Imports RensaTra.ZW_ConstantsEnums
+Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Basic
@@ -14,7 +14,7 @@ Imports Zensys.Util
 Imports ZWaveBasicApplication
 Imports System.Web
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Class ZWApplication
 
 #Region "GetAllLevels"

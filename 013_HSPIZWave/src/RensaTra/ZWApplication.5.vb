@@ -7,7 +7,7 @@ Imports Zensys.ZWave.FrameGenerator
 Imports Zensys.ZWave
 Imports System.Threading.Timer
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
 

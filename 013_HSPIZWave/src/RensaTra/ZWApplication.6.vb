@@ -21,7 +21,7 @@ Imports ZW_ConstantsEnums
 Imports ZWaveBasicApplication
 Imports ZWaveBasicApplication.ZWavePublic
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 	''' <summary>
 	''' Every frame in this file goes through this object. If it is Nothing, each send throws inside

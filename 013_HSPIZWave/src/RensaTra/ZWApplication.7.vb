@@ -8,7 +8,7 @@ Imports Formatting = Newtonsoft.Json.Formatting
 Imports Nodo = Newtonsoft.Json.Linq
 Imports System.Data.SQLite
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 
     Partial Friend Class ZWApplication
 

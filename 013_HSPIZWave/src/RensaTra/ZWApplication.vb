@@ -15,12 +15,12 @@ Imports Zensys.ZWave.Classes
 Imports Zensys.ZWave.Devices
 Imports Command_Classes = Zensys.ZWave.CommandClasses.Types
 
-Imports RensaTra.Enums
-Imports RensaTra.Class_NoObfuscation '- Friend access class
-Imports RensaTra.ZW_ConstantsEnums '- Z-Wave Protocol values Constants & Enums
+Imports HSPI_ZWave.Enums
+Imports HSPI_ZWave.Class_NoObfuscation '- Friend access class
+Imports HSPI_ZWave.ZW_ConstantsEnums '- Z-Wave Protocol values Constants & Enums
 Imports System.Web
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
 	Private mvarAPI As ZWaveAPI
@@ -137,7 +137,7 @@ Partial Friend Class ZWApplication
 		Dim bteReturn() As Byte
 
 		Try
-			If TypeOf obj Is RensaTra.clsZWaveDevice Then
+			If TypeOf obj Is HSPI_ZWave.clsZWaveDevice Then
 				zdParent = CType(obj, clsZWaveDevice)
 				If zdParent Is Nothing Then Return False
 				' A child device is resolved to its parent only to get the node ID. The AGI table
@@ -149,7 +149,7 @@ Partial Friend Class ZWApplication
 				End If
 				Node_ID = zd.Node_ID
 				If zd.ZWData Is Nothing Then Return False
-			ElseIf TypeOf obj Is RensaTra.clsDevicesInfo Then
+			ElseIf TypeOf obj Is HSPI_ZWave.clsDevicesInfo Then
 				DevicesInfo = CType(obj, clsDevicesInfo)
 				If DevicesInfo Is Nothing Then Return False
 				Node_ID = DevicesInfo.Node_ID
@@ -335,7 +335,7 @@ Partial Friend Class ZWApplication
 		Dim DevicesInfo As clsDevicesInfo = Nothing
 
 		Try
-			If TypeOf obj Is RensaTra.clsZWaveDevice Then
+			If TypeOf obj Is HSPI_ZWave.clsZWaveDevice Then
 				zdParent = CType(obj, clsZWaveDevice)
 				If zdParent Is Nothing Then Return False
 				If zdParent.PARENT Then
@@ -345,7 +345,7 @@ Partial Friend Class ZWApplication
 				End If
 				Node_ID = zd.Node_ID
 				If zd.ZWData Is Nothing Then Return False
-			ElseIf TypeOf obj Is RensaTra.clsDevicesInfo Then
+			ElseIf TypeOf obj Is HSPI_ZWave.clsDevicesInfo Then
 				DevicesInfo = CType(obj, clsDevicesInfo)
 				If DevicesInfo Is Nothing Then Return False
 				Node_ID = DevicesInfo.Node_ID

@@ -4,7 +4,7 @@ Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Collections.Concurrent
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
 	''' <summary>

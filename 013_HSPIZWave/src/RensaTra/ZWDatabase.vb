@@ -4,7 +4,7 @@ Imports Scheduler
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Class ZWDatabase
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Requested level change for the device with reference dvRef.
 ''' </summary>

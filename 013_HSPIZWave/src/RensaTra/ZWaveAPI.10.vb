@@ -3,7 +3,7 @@ Imports Zensys.ZWave.Enums
 
 Imports HomeSeerAPI
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     'this thread will process the commands to be enqueued so we don't hang the HS proper application when the zwave's busy handling the pile of interrupt-initiated zwave function calls.

@@ -10,7 +10,7 @@ Imports System.Runtime.CompilerServices
 Imports System.Xml.Serialization
 
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     ''' <summary>
@@ -75,7 +75,7 @@ Partial Friend Class ZWaveAPI
                     If (
                                 execWDT.Elapsed.TotalSeconds > 30 And
                                 InitFull
-                            ) AndAlso (Not Globals.MyRALVILOR.bShutDown) _
+                            ) AndAlso (Not Globals.MyHSPI.bShutDown) _
                     AndAlso (gZWave IsNot Nothing) Then
                         ' Every 30 s, once InitFull is set and no shutdown is under way, gZWave
                         ' checks its poll thread. The stopwatch is then restarted so the check
@@ -158,7 +158,7 @@ Partial Friend Class ZWaveAPI
                             End Try
                             'zwPollDeviceQ dequeue
                         ElseIf (zwPollDeviceQ.Count > 0) AndAlso (Not Globals.CreatingDevices) _
-                        AndAlso (Not Globals.MyRALVILOR.ControllerPage.MyManageModeInProgress) Then
+                        AndAlso (Not Globals.MyHSPI.ControllerPage.MyManageModeInProgress) Then
                             Try
                                 If Not zwPollDeviceQ.TryDequeue(zqent) Then Exit Try
                             Catch ex As Exception
@@ -681,7 +681,7 @@ Partial Friend Class ZWaveAPI
                 End If
 
             Catch ex As ThreadAbortException
-                If Not Globals.MyRALVILOR.bShutDown Then
+                If Not Globals.MyHSPI.bShutDown Then
                     Util.LogError("Z-Wave Queue Proc experienced thread abort error , " & ex.Message, Nothing, "")
                     Util.LogDebug("Z-Wave Queue Proc experienced thread abort error , " & ex.Message, Nothing, "")
                 End If

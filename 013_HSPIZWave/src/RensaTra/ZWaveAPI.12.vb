@@ -22,7 +22,7 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Enums
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
 #Region "Variables & Properties"

@@ -4,11 +4,11 @@ Option Explicit On
 
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.ZWaveLib
-Imports RensaTra.ZWaveAPI
+Imports HSPI_ZWave.ZWaveAPI
 Imports Scheduler
 Imports System.Convert
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 
 Partial Friend Class ZWaveAPI
     Inherits Object

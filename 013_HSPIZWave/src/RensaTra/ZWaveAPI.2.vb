@@ -15,7 +15,7 @@ Imports Zensys.ZWave.CommandClasses
 Imports VB = Microsoft.VisualBasic
 Imports Newtonsoft.Json.Linq
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     Private Sub RR_NVR_GET_VALUE(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)

@@ -1,10 +1,10 @@
-Imports RensaTra.ZWCL
+Imports HSPI_ZWave.ZWCL
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Xml.Application
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
 #Region "Declarations"

@@ -1,11 +1,11 @@
 Option Strict Off
 Imports Zensys.ZWave.Enums
-Imports RensaTra.SharedClass
+Imports HSPI_ZWave.SharedClass
 Imports Utils.Util
 Imports System.Threading
 Imports System.Reflection
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
 #Region "NETWORK/NODE/COMM MANAGEMENT related"

@@ -5,15 +5,15 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Xml.Application
 Imports HomeSeerAPI
-Imports RensaTra.ZW_ControllerConst
+Imports HSPI_ZWave.ZW_ControllerConst
 
-Imports RensaTra.ZWave_Utils
-Imports RensaTra.ZW_ConstantsEnums
-Imports RensaTra.DataEnumerations
+Imports HSPI_ZWave.ZWave_Utils
+Imports HSPI_ZWave.ZW_ConstantsEnums
+Imports HSPI_ZWave.DataEnumerations
 Imports System.Reflection
-Imports RensaTra.PluginData
+Imports HSPI_ZWave.PluginData
 Imports ZW_Device_Parameter_Class = Zensys.ZWave.Xml.Application.Parameter
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 #Region "Received Data Processing"
 

@@ -8,7 +8,7 @@ Imports System.Runtime.CompilerServices
 Imports System.Threading
 Imports System.Text
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     '**********************************************************************************************************

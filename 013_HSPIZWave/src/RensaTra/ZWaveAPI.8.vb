@@ -1,5 +1,5 @@
 Imports HomeSeerAPI
-Imports RensaTra.Globals
+Imports HSPI_ZWave.Globals
 Imports System.Threading
 Imports System.Web
 Imports System.Web.Script.Serialization
@@ -10,7 +10,7 @@ Imports Zensys.ZWave.Custom
 Imports ZWaveAPI
 Imports ZWave_Utils
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     ''' <summary>

@@ -5,7 +5,7 @@ Imports Scheduler
 Imports System.Security.Cryptography
 Imports System.Threading
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Class ZWaveAPI
 
 #Region "Global Variables and Types"

@@ -2,7 +2,7 @@ Imports Zensys.ZWave.Enums
 Imports System.Net.Sockets
 Imports System.Collections.Concurrent
 
-Namespace RensaTra
+Namespace HSPI_ZWave
     <Serializable()>
     Partial Friend Class ZWaveAPI
 
@@ -62,7 +62,7 @@ Namespace RensaTra
                 ' Unique starts as "NEW" in the constructor, so no ini read is made before the
                 ' interface has a real identity.
                 If Unique.Trim.ToLower.StartsWith("new") Then Return DateTime.MinValue
-                If RALVILOR.mvarShutDown Then Return DateTime.MinValue
+                If HSPI.mvarShutDown Then Return DateTime.MinValue
 
                 Try
                     ' Lookup key is Unique in upper case. A missing or unparseable entry gives

@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 Imports System.Windows.Forms
 Imports ZWaveLib
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Public Class ZwaveSettings
     Public ZwaveSettingsDevices As IList(Of ZwaveSettingsDevice)
 

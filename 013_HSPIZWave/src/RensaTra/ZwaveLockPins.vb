@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 Public Class LockPinEntry
     ''' <summary>
     ''' Newtonsoft.Json writes a byte array as a base64 string.

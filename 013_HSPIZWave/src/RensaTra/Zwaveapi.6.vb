@@ -9,7 +9,7 @@ Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Application
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Work held for a wake-up queue. item_type selects which group of association, configuration,
 ''' poll, byte or setback fields the item uses.

@@ -1,6 +1,6 @@
 Imports Zensys.ZWave.CommandClasses
 Imports HomeSeerAPI
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Links a parent device to its child devices. Both start as Nothing.
 ''' </summary>

@@ -17,7 +17,7 @@ Imports Zensys.ZWave
 Imports HomeSeerAPI.clsJsonTable
 Imports Microsoft.VisualBasic
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Class clsZwave
 
     ''' <summary>

@@ -1,6 +1,6 @@
 Imports ZWave_Company.ZWProductData
 Imports Zensys.ZWave.CommandClasses
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' Looks up product entries by manufacturer ID, product type and product ID.
 ''' </summary>

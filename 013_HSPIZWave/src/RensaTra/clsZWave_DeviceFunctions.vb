@@ -16,14 +16,14 @@ Imports ZWaveBasicApplication.Base
 Imports ZWaveBasicApplication.ZWApplication
 Imports ZWaveBasicApplication.ZWApplication.JSON_Notifications
 Imports ZWaveBasicApplication.ZWApplication.API_Wrapper
-Imports RensaTra.ZW_ConstantsEnums
+Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports System.Data.SQLite
-Imports RensaTra.clsZwave.clsZWNetwork_V3dot0
+Imports HSPI_ZWave.clsZwave.clsZWNetwork_V3dot0
 Imports ZWaveBasicApplication.ZWApplication.Enterprise_Network_Topology
 
 #End Region
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 #Region "clsZwave Related Code"
 
     Partial Class clsZwave
@@ -579,7 +579,7 @@ alldone:
             Do
                 ' Shutdown is checked only at the top of each pass, so the thread can take about
                 ' one wait interval to stop.
-                If MyRALVILOR.bShutDown Then Exit Sub
+                If MyHSPI.bShutDown Then Exit Sub
 
                 If MyNetwork() Is Nothing Then GoTo nextintervalpart
                 If MyNetwork.gZWave Is Nothing Then GoTo nextintervalpart
@@ -611,8 +611,8 @@ alldone:
                             If zd.API Is Nothing Then Continue For
                             If zd.API.Disabled Then Continue For
                             If Not zd.API.InitFull Then Continue For
-                            If Not MyRALVILOR Is Nothing Then
-                                If MyRALVILOR.FirmwareUpdateInProgress Then Continue For
+                            If Not MyHSPI Is Nothing Then
+                                If MyHSPI.FirmwareUpdateInProgress Then Continue For
                             End If
 
                             If InvalidNode(zd.Node_ID) Then Continue For
@@ -737,7 +737,7 @@ alldone:
                 Catch exta As System.Threading.ThreadAbortException
                     ' In .NET Framework a ThreadAbortException is raised again at the end of this
                     ' Catch, so the loop ends unless the abort is reset.
-                    If Not MyRALVILOR.bShutDown Then 'Possible internal System.Threading or database error
+                    If Not MyHSPI.bShutDown Then 'Possible internal System.Threading or database error
                         LogError("Z-Wave Poll Thread abort exception: " & exta.Message)
                         LogDebug("Z-Wave Poll Thread abort exception: " & exta.Message)
                     End If

@@ -3,7 +3,7 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Basic
 Imports HomeSeerAPI.CAPI
-Namespace RensaTra
+Namespace HSPI_ZWave
 ''' <summary>
 ''' One queued command: its inputs plus the response fields filled in after it runs. Channel -1 and
 ''' ExecuteAfter or CommandStarted at DateTime.MinValue are the unset defaults.
