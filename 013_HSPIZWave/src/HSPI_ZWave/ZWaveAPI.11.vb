@@ -89,7 +89,6 @@ Partial Class ZWaveAPI
         End Try
     End Sub
 
-    Friend APIQueueCount As Integer
 
 #End Region
 

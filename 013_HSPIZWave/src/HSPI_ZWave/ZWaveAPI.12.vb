@@ -9,7 +9,6 @@ Imports Utils
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
-    Friend SOFT_RESET_TIME As Integer
 
     Friend Function Synchronize_This_Interface_with_Main(ByRef Res As ControllerFunction) As Boolean
         If (Res Is Nothing) Then Return False

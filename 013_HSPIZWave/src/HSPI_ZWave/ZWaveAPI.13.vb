@@ -2,7 +2,6 @@ Namespace HSPI_ZWave
 
 Partial Friend Class ZWaveAPI
 
-    Private initTime As DateTime
 
     ''' <summary>
     ''' Requires a non-Nothing Res and a non-blank HomeID string. Every failure fills
@@ -248,7 +247,6 @@ Partial Friend Class ZWaveAPI
     Private Sub GetControllerInfo_CheckNodeInMain()
     End Sub
 
-    Private inCGI As Boolean
     ''' <summary>
     ''' Reads the controller's identity, capabilities and node list and may start security. Returns
     ''' True only when every required step answered; any failure returns False and leaves InitFull

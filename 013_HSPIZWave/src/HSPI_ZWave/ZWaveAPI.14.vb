@@ -6,12 +6,8 @@ Imports System.Collections.Concurrent
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
-    Friend NormalTX As ZW_ControllerConst.transmit_options_values
 
-    Dim MASTER_Send_Data_REAL_Busy As Boolean
 
-    Private ZWaveAPIThread As Thread
-    Private ZWaveAPIThread_MRE As ManualResetEvent
 
 #Region "Zensys_API Definitions"
 

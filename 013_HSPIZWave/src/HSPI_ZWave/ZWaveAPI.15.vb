@@ -7,11 +7,6 @@ Imports Command_Classes = Zensys.ZWave.CommandClasses
 
 Namespace HSPI_ZWave
 Partial Class ZWaveAPI
-    ''' <summary>
-    ''' Counts how many times the 20-second wait for the serial transmit queue has run out. It is
-    ''' used to log only every third time.
-    ''' </summary>
-    Private TransmitInterval As Integer
 
 
     ' The main ZWave Interface Thread function, this thread function serves as the "gate" for Tx of commands 

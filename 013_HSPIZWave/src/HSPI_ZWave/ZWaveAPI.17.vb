@@ -13,14 +13,7 @@ Imports HSPI_ZWave.clsZWaveRoot_3dot0
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
-	Friend ControllerResetState As Controller_Reset_States
-	Friend zwCooperIndicatorQ As ConcurrentQueue(Of clsZWCI_Data)
-	Friend m_ControllerCaps As clsControllerCaps
-	Friend ControllerSupports As clsControllerSupports
 
-	Private FirstInit As Boolean
-	Friend InitProcDone As ManualResetEvent
-	Private MemoryBuffer() As Byte
 
 	Private Sub RequeueCommand(ByRef zq As zwque_entry, sType As String)
 		If (zq Is Nothing) Then Exit Sub

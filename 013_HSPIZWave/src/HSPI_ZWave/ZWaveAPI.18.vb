@@ -33,9 +33,7 @@ Namespace HSPI_ZWave
 		'the RESPONSE is received (the Byte(s) immediately following the function number
 		'indicating the FUNC value.)
 
-		Private inCheck_Devices As Boolean
 
-		Private WUN_Time() As Date
 
 		''' <summary>
 		''' Stores a reply to a MEMORY_PUT_BUFFER call. The pending entry in Response is keyed by

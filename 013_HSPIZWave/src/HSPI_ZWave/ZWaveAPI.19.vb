@@ -15,11 +15,8 @@ Imports Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
-    Private temporaryExchangeNodeId As Byte
-    Friend Nonces As Classes_Other_Security.ZWaveNonces
 
 #Region "Master_to_Slave_communication_over_MultiChannel_End_Point"
-    Dim bSecurityDone As Boolean
 #Region "Slave Nodes that require/request for Security keys (normal or s2)"
 
 

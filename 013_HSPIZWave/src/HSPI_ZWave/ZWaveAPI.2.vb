@@ -19,31 +19,20 @@ Partial Friend Class ZWaveAPI
 
 
 #Region "Variables"
-    Friend Response As Response_Manager
 
-    Friend Frame_Request_Count As Long
-    Friend Frame_Response_Count As Long
 
 #Region "Serial Port"
 
 #End Region
 
-    ''' <summary>
-    ''' This is the underlying queue. All access goes through the synchronized wrapper FramesQ.
-    ''' </summary>
-    Private FramesQReal As Queue
 
-    Private FramesQ As Queue
 
 #End Region
 
 #Region "Properties"
 
-    Private mvarCTRL_HomeID() As Byte
 
-    Private mvarCTRL_Node As Byte
 
-    Private RootSet As Boolean
 
 #End Region
 
@@ -53,9 +42,7 @@ Partial Friend Class ZWaveAPI
 
 
 #Region "Threading Receive / Serial Port"
-    Private AREV_ProcessFrame As Threading.AutoResetEvent
 
-    Private ProcessFrame_Thread As Threading.Thread
 
 #End Region
 

@@ -81,47 +81,21 @@ Partial Class ZWaveAPI
             _Unset_
         End Enum
 
-        Private mvarAPI As ZWaveAPI
 
-        ''' <summary>
-        ''' this is set by ZWaveAPI when an add/remove/replicate is progress. It is read by each of the organizations worker routines as it comes in off the queue.
-        ''' </summary>
-        ''' <remarks></remarks>
-        Public Operation As eAddRemRep_Op
-        ''' <summary>
-        ''' OpRet and OpResponse outlive a run, so an ABORT run on the same instance can reach the
-        ''' request that an earlier start run sent. The abort cases read them but never set them.
-        ''' </summary>
-        Friend OpResponse As Response_Frame_Object
-        Friend Finished As Boolean
-        Friend OpRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
-        Public ProcError As Boolean
-        Public NewRoot As clsZWaveRoot_3dot0
         '
         'FINISH_PROTOCOL
-        Private mvarFinishProtocol As Boolean
-        ''' <summary>
-        ''' This is the fallback send ID for the abort cases when neither OpRet nor OpResponse
-        ''' supplies one.
-        ''' </summary>
-        Private FinishFuncID As Byte
         '
         '###REPLICATE_SEND
         '$1 = mode and 0x0F If this is set to 0x05 (ADD_NODE_ANY), the controller will search for a node to include. If set to 0x01 (ADD_NODE_SLAVE), the controller will search for a new slave to include. If set to 0x03 (ADD_NODE_CONTROLLER), the controller will search for a new master to include. Otherwise, the include controller will be disabled.
         '$2 = $MY_NODE_ID
         '###ENDNODE
-        Private mvarANNmode As ZW_ControllerConst.ADD_NODE_NETWORK_mode
         '
         '###REMOVE_SEND
         '$1 = mode Whether the controller is in inclusion or exclusion mode.
         '$2 = $MY_NODE_ID 
-        Private mvarRNNmode As ZW_ControllerConst.REMOVE_NODE_NETWORK_mode
         '
-        Private mvarSLmode As ZW_ControllerConst.LEARN_MODE_Mode
         '
-        Private mvarCCmode As ZW_ControllerConst.CONTROLLER_CHANGE_mode
         '
-        Private MainProcThread As Thread
 
         ''' <summary>
         ''' This worker validates Operation and the mode that operation uses, then starts or aborts

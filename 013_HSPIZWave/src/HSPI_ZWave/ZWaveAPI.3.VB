@@ -19,27 +19,18 @@ Namespace HSPI_ZWave
 Partial Class ZWaveAPI
 
 	'Controller Variables
-	Friend m_replicationStatus As ZW_ControllerConst.HOMESEER_REPLICATION_Status
 
 #Region "Controller Properties"
-	Friend CTRL_SerialAPIVersion As Integer
 
-	Friend CTRL_NodeCountLocal As Integer
 
-	Private mvarChipType As ChipTypes
-	Private mvarChipVersion As Byte
 
 #End Region
 
 
 #Region " Functions - Serial Ports "
-	Friend LocalRoot() As clsZWaveRoot_3dot0
 
 	'Controller Function Request Frames
-	Private REMOVE_FAILED_NODE_FuncID As Byte
-	Private STORE_NODEINFO_FuncID As Byte
 
-	Private Const RELAXED_TIMING_DELAY As Integer = 35
 #End Region
 
 #Region "RR - TX Functions"

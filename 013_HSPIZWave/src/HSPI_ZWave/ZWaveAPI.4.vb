@@ -6,10 +6,8 @@ Imports Zensys.ZWave.DeviceClasses
 Imports Zensys.ZWave.Enums
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
-    Friend m_LibType As Libraries
 #Region "Classes"
 #Region "ZWave API CALLS"
-    Private ZW_RequestNetworkUpdate_FuncID As Byte
     ''' <summary>
     ''' Requests a network update from the SIS. Returns Nothing when this interface is not an
     ''' inclusion controller, or when an exception is thrown before the frame object exists, so
@@ -61,11 +59,6 @@ Partial Friend Class ZWaveAPI
         End Try
         Return Nothing
     End Function
-    ''' <summary>
-    ''' Node ID of the protocol-info request now outstanding, or 0 when none is. A request for node
-    ''' 0 would read as nothing pending.
-    ''' </summary>
-    Private GetNodeProtocolInfo As Byte
     Private Function FUNC_ID_ZW_GetNodeProtocolInfo(ByVal nodeid As Byte, Optional ByVal Priority As Boolean = False) As ZW_Response_Frame_Keys
         Dim OutgoingData(3) As Byte
         Dim O As Response_Frame_Object = Nothing
@@ -123,7 +116,6 @@ Partial Friend Class ZWaveAPI
     End Function
 #End Region
 #Region "RF Power API Calls"
-    Private ZW_RFPowerLevelSet_ReturnNormal_Date As Date
     Private Function FUNC_ID_ZW_RFPowerLevelRediscoverySet(ByVal PowerLevel As ZW_POWERLEVEL_Level, Optional ByVal Priority As Boolean = False) As ZW_Response_Frame_Keys
         Dim OutgoingData(3) As Byte
         Dim O As Response_Frame_Object = Nothing
@@ -359,7 +351,6 @@ Partial Friend Class ZWaveAPI
     End Sub
 #End Region
 #Region "Send Test API Calls"
-    Private SendTestFrame_FuncID As Byte
     Private Function FUNC_ID_ZW_SendTestFrame(ByVal NodeID As Byte, ByVal PowerLevel As ZW_POWERLEVEL_Level, Optional ByVal Priority As Boolean = False) As ZW_Response_Frame_Keys
         Dim OutgoingData(5) As Byte
         Dim O As Response_Frame_Object = Nothing
@@ -395,11 +386,6 @@ Partial Friend Class ZWaveAPI
         End Try
         Return Nothing
     End Function
-    ''' <summary>
-    ''' Shared result of the most recent send-test run. It is replaced at the start of each accepted
-    ''' run and updated while frames are sent.
-    ''' </summary>
-    Friend Test_Results As Class_NoObfuscation.clsSendTestNode
     ''' <summary>
     ''' Sends Count test frames to one node and tallies how many completed with
     ''' TRANSMIT_COMPLETE_OK. An argument that is not a clsSendTestNode ends the call silently.

@@ -12,16 +12,6 @@ Partial Class ZWaveAPI
 #Region "ZWave Memory 100 Series"
 
     ' Memory 100 Series 
-    ''' <summary>
-    ''' Callback id for the most recent SET_SUC_NODE_ID request, kept between calls so each request
-    ''' gets the next value.
-    ''' </summary>
-    Private SetSUCNodeID_FuncID As Byte
-    ''' <summary>
-    ''' Node passed to the most recent SET_SUC_NODE_ID request. It is overwritten on every call,
-    ''' even if building the frame then fails.
-    ''' </summary>
-    Private SetSUCNodeID_Node As Byte
 
 #End Region
 

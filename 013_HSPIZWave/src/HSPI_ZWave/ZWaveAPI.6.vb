@@ -2,15 +2,7 @@ Imports Zensys.ZWave.Enums
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
-    Friend App As ZWApplication
-    Private ADD_NODE_TO_NETWORK_FuncID As Byte
-    Private CONTROLLER_CHANGE_FuncID As Byte
-    Private REMOVE_NODE_FROM_NETWORK_FuncID As Byte
-    Private REQUEST_NODE_NEIGHBOR_UPDATE_FuncID As Byte
-    Private ASSIGN_RETURN_ROUTE_FuncID As Byte
-    Private ASSIGN_SUC_RETURN_ROUTE_FuncID As Byte
     '***** Memory and NVM Commands
-    Private MemID As Integer
 
     ''' <summary>
     ''' Offset is sent MSB first and NumBytes is one byte, so a single read returns at most 255

@@ -15,31 +15,13 @@ Namespace HSPI_ZWave
 
 
         '***NOW SETUP IN THIS API******************
-        Private DELETE_RETURN_ROUTE_FuncID As Byte
-        ''' <summary>
-        ''' Each function with a callback has its own counter. IDs repeat across functions and are
-        ''' matched together with FuncID.
-        ''' </summary>
-        Private DELETE_SUC_RETURN_ROUTE_FuncID As Byte
-        Private SET_LEARN_MODE_FuncID As Byte
-        Private SendSUCID_FuncID As Byte
         '***NOW SETUP IN THIS API******************
 
-        Dim zw_Send_ID As Byte 'unique value sent to the transmit command to try and match send node frame to callback
 
-        ''' <summary>
-        ''' Serialises FUNC_ID_ZW_SEND_DATA, so the shared zw_Send_ID and the frame built from it
-        ''' stay paired.
-        ''' </summary>
-        Private SendLock As Object
 
 
 #Region "Sorted/Not Categorized"
 
-        ''' <summary>
-        ''' The callback ID counter for FUNC_ID_ZW_SEND_NODE_INFORMATION_CONTROLLER, kept in 1..255.
-        ''' </summary>
-        Private SEND_NODE_INFORMATION_FuncID As Byte
 
         Private Function FUNC_ID_ZW_DeleteReturnRoute(ByVal NodeID As Byte, Optional ByVal Priority As Boolean = False) As ZW_ConstantsEnums.ZW_Response_Frame_Keys
             Dim OutB(4) As Byte

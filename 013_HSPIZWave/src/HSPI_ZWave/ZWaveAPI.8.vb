@@ -16,16 +16,8 @@ Partial Class ZWaveAPI
     ' Global variables
     '
 
-    ''' <summary>
-    ''' Commands and poll requests use concurrent queues. ClearZWQueues completes and empties the
-    ''' first and replaces the second.
-    ''' </summary>
-    Friend zwCmdQ As Collections.Concurrent.ConcurrentQueue(Of zwque_entry)
-    Friend zwPollDeviceQ As Collections.Concurrent.ConcurrentQueue(Of zwque_entry)
 
-    Friend AssociatedNodes As SortedList
 
-    Friend MCAssociatedNodesEndPoints As SortedList
 
 
     '
@@ -33,20 +25,12 @@ Partial Class ZWaveAPI
     ' or that we are cloning from the physical board when acting in the Slave mode
     ' 
     'Internal use only
-    Friend CTRL_MFG As UInt16
-    Friend CTRL_MFG_ProdID As UInt16
-    Friend CTRL_MFG_ProdType As UInt16
     'v2.8.0.14
-    Friend IsBridgeLib As Boolean
     'v2.8.0.33
 
 
-    Friend InitCOM As Boolean
-    Friend InitFull As Boolean
 
     '
-    Private ZWaveAPIThread_Queue As Queue
-    Private ZWaveAPIThread_Priority As Queue
 
 
     ''' <summary>

@@ -17,10 +17,6 @@ Partial Friend Class ZWaveAPI
 
 #Region "Functions/Subs in ZWaveAPI"
 
-    Private ACH_Thread As Thread
-    Private ACH_Queue As System.Collections.Concurrent.ConcurrentQueue(Of Byte())
-    Private ACH_MRE As System.Threading.ManualResetEvent
-    Public ARE As System.Threading.AutoResetEvent
 
 #End Region
 

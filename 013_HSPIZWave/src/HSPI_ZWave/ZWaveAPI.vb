@@ -2,33 +2,13 @@ Imports System.Threading
 
 Namespace HSPI_ZWave
 Partial Class ZWaveAPI
-    Friend gInterface As clsZW_IFace
 
-    Friend gEthernetPort As Integer
-    Friend gIPAddress As String
 
-    Private rs232 As System.IO.Ports.SerialPort
-    Private FrameBuffer As List(Of Byte)
-    Private rcount As Integer
-    Private GotAck As Boolean
-    Private GotNak As Boolean
-    Private GotSOF As Boolean
-    Private GotCount As Boolean
-    Private RThread As Thread
-    Private ExitReceiveThread As Boolean
 
-    Public PortInitStatus As String
 
-    Private ReceiveTimeout As Stopwatch
-    Private client As System.Net.Sockets.TcpClient
-    Private zstream As System.Net.Sockets.NetworkStream
 
-    Private TransmitQ As Concurrent.ConcurrentQueue(Of transmitq_item)
 
-    Private RThreadProc_ARE As Threading.AutoResetEvent
 
-    Private PortWentAway As Boolean
-    Private GotByte As Boolean
 
 
 #Region "Key Generation and Storage"

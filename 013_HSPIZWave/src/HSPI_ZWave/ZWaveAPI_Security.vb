@@ -18,18 +18,11 @@ Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
 #Region "Public Variables"
-    Public NetworkKeySecuritySchemeInheritReportRecieved As Boolean
 
 #End Region
 
 #Region "Private Variables - Security"
-    Private networkKey() As Byte
-    Friend m_AddedSecurely As Boolean
-    Private m_securityScheme As Byte
 
-    Private securitySequenceList As Dictionary(Of Byte, Byte())
-    Private securitySequence As Byte
-    Private sequenceCounter As Integer
 
 #End Region
 

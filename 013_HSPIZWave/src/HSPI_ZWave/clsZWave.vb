@@ -99,10 +99,6 @@ Partial Friend Class clsZwave
     Private AREV_NodeChangeEvent As New AutoResetEvent(False)
     Private NodeChangeEvent_Queue As New ConcurrentQueue(Of strNodeChangeEvent)
     Private NodeChangeEvent_Thread As Thread
-    Friend PollingSuspended As Boolean = False
-    Friend PollThread As Thread
-    Friend PollThread_MREV As New ManualResetEvent(False)
-    Friend OptomizeAllStatus As enumOptomizeAllStatus
     Private Set_New_Level_MRE As New ManualResetEvent(False)
     Private Set_New_Level_Thread As Thread
     Private SetLevelQ As Queue

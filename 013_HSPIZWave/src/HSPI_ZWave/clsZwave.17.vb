@@ -23,7 +23,6 @@ Partial Friend Class clsZwave
 
 #Region "Create HS Devices"
 
-    Friend colDevicesCreate As ArrayList
 
     ''' <summary>
     ''' Reads the Switch Multilevel version and, for version 3 or later, the supported switch types,

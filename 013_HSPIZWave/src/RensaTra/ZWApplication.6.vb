@@ -23,11 +23,6 @@ Imports ZWaveBasicApplication.ZWavePublic
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
-	''' <summary>
-	''' Every frame in this file goes through this object. If it is Nothing, each send throws inside
-	''' its Try, and the method returns its failure value.
-	''' </summary>
-	Dim mvarAPI As ZWaveBasicApplication.ZWaveAPI
 
 
 #Region "TIME_PARAMETERS Commands -------------------------------------------------------------------------------------------------"

@@ -23,7 +23,6 @@ Imports System.Web
 Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
-	Private mvarAPI As ZWaveAPI
 
 #Region "Message Processing ASSOCIATION_GRP_INFO"
 	'Handles when the node is requestion Association group info.  We need to respond with None but if we have some, we can return a NAME for the group.

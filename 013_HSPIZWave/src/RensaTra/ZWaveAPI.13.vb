@@ -430,10 +430,22 @@ Partial Friend Class ZWaveAPI
     Partial Friend Class clsAddRemReplicate
         'This class is used to hold the settings of add-remove-replicate operations
 
+        ''' <summary>
+        ''' this is set by ZWaveAPI when an add/remove/replicate is progress. It is read by each of the organizations worker routines as it comes in off the queue.
+        ''' </summary>
+        ''' <remarks></remarks>
         Dim mvarAPI As ZWaveAPI = Nothing : Public Operation As eAddRemRep_Op = eAddRemRep_Op._Unset_
+        ''' <summary>
+        ''' OpRet and OpResponse outlive a run, so an ABORT run on the same instance can reach the
+        ''' request that an earlier start run sent. The abort cases read them but never set them.
+        ''' </summary>
         Friend OpResponse As Response_Frame_Object = Nothing, Finished As Boolean, OpRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Public ProcError As Boolean = False
         Public NewRoot As clsZWaveRoot_3dot0 = Nothing
+        ''' <summary>
+        ''' This is the fallback send ID for the abort cases when neither OpRet nor OpResponse
+        ''' supplies one.
+        ''' </summary>
         Dim mvarFinishProtocol As Boolean = False, FinishFuncID As Byte = 0
         ''' <summary>
         ''' The four mode fields hold &amp;HFE until a setter or the matching Start_ call writes a

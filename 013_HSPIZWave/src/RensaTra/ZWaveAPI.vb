@@ -36,6 +36,10 @@ Namespace HSPI_ZWave
         Friend Response As Response_Manager = Nothing
         Friend ControllerResetState As ZW_ControllerConst.Controller_Reset_States
 
+        ''' <summary>
+        ''' Commands and poll requests use concurrent queues. ClearZWQueues completes and empties the
+        ''' first and replaces the second.
+        ''' </summary>
         Friend zwCmdQ As ConcurrentQueue(Of zwque_entry)
         Friend zwPollDeviceQ As ConcurrentQueue(Of zwque_entry)
 
@@ -148,6 +152,9 @@ Namespace HSPI_ZWave
         Dim mvarCOMPort As String = ""
         Private rs232 As System.IO.Ports.SerialPort
         Dim FrameBuffer As New List(Of Byte)
+        ''' <summary>
+        ''' This is the underlying queue. All access goes through the synchronized wrapper FramesQ.
+        ''' </summary>
         Dim FramesQReal As New System.Collections.Queue
         Dim FramesQ As Queue
         Dim initTime As DateTime = DateTime.MinValue
@@ -593,12 +600,28 @@ RESTART_GZWAVE_GET:
         Dim PortWentAway As Boolean = False
         Dim GotByte As Boolean = False
         Dim ZW_RequestNetworkUpdate_FuncID As Byte = 1
+        ''' <summary>
+        ''' Node ID of the protocol-info request now outstanding, or 0 when none is. A request for node
+        ''' 0 would read as nothing pending.
+        ''' </summary>
         Dim GetNodeProtocolInfo As Byte
         Dim ZW_RFPowerLevelSet_ReturnNormal_Date As DateTime = DateTime.MinValue
 
         Dim SendTestFrame_FuncID As Byte
+        ''' <summary>
+        ''' Shared result of the most recent send-test run. It is replaced at the start of each accepted
+        ''' run and updated while frames are sent.
+        ''' </summary>
         Friend Test_Results As Class_NoObfuscation.clsSendTestNode = Nothing
+        ''' <summary>
+        ''' Callback id for the most recent SET_SUC_NODE_ID request, kept between calls so each request
+        ''' gets the next value.
+        ''' </summary>
         Dim SetSUCNodeID_FuncID As Byte
+        ''' <summary>
+        ''' Node passed to the most recent SET_SUC_NODE_ID request. It is overwritten on every call,
+        ''' even if building the frame then fails.
+        ''' </summary>
         Dim SetSUCNodeID_Node As Byte
         Dim ADD_NODE_TO_NETWORK_FuncID As Byte = 0
         Dim CONTROLLER_CHANGE_FuncID As Byte = 0
@@ -608,12 +631,20 @@ RESTART_GZWAVE_GET:
         Dim ASSIGN_RETURN_ROUTE_FuncID As Byte = 0
         Dim ASSIGN_SUC_RETURN_ROUTE_FuncID As Byte = 0
         Dim DELETE_RETURN_ROUTE_FuncID As Byte = 0
+        ''' <summary>
+        ''' Each function with a callback has its own counter. IDs repeat across functions and are
+        ''' matched together with FuncID.
+        ''' </summary>
         Dim DELETE_SUC_RETURN_ROUTE_FuncID As Byte = 0
         Dim SET_LEARN_MODE_FuncID As Byte = 0
         Dim SendSUCID_FuncID As Byte = 0
         Const zw_SetDefault_FuncID As Byte = 69
         Dim STORE_NODEINFO_FuncID As Byte = 0
         Dim zw_Send_ID As Byte
+        ''' <summary>
+        ''' Serialises FUNC_ID_ZW_SEND_DATA, so the shared zw_Send_ID and the frame built from it
+        ''' stay paired.
+        ''' </summary>
         Private SendLock As New Object
         ''' <summary>
         ''' Indexed by a Byte session ID, so 256 slots cover every possible value.
@@ -630,6 +661,9 @@ RESTART_GZWAVE_GET:
         Private Const TransportSegmentCompleteCommand As Byte = &H1D
         Private Const TransportSegmentWaitCommand As Byte = &H1E
 
+        ''' <summary>
+        ''' The callback ID counter for FUNC_ID_ZW_SEND_NODE_INFORMATION_CONTROLLER, kept in 1..255.
+        ''' </summary>
         Dim SEND_NODE_INFORMATION_FuncID As Byte = 0
 
         Private MASTER_Send_Data_REAL_Busy As Boolean
@@ -652,6 +686,10 @@ RESTART_GZWAVE_GET:
         Dim ZWaveAPIThread_Priority As New System.Collections.Queue
 
         Friend APIQueueCount As Integer
+        ''' <summary>
+        ''' Counts how many times the 20-second wait for the serial transmit queue has run out. It is
+        ''' used to log only every third time.
+        ''' </summary>
         Dim TransmitInterval As Integer
         Public ARE As New System.Threading.AutoResetEvent(False)
         Friend InitProcDone As New System.Threading.ManualResetEvent(False)

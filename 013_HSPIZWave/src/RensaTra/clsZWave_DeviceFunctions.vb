@@ -32,9 +32,9 @@ Namespace HSPI_ZWave
         ''' <summary>
         ''' When the network's flag is True, the poll thread skips every pass but keeps running.
         ''' </summary>
-        Friend PollingSuspended As Boolean
+        Friend PollingSuspended As Boolean = False
         Friend PollThread As Thread
-        Friend PollThread_MREV As ManualResetEvent
+        Friend PollThread_MREV As New ManualResetEvent(False)
         ''' <summary>
         ''' Holds Inactive, Starting, a progress value above Any_Nodes_Left, Aborted,
         ''' Incomplete_Error or a Complete_ result.
