@@ -182,19 +182,4 @@ namespace Zensys.ZWave.Enums
         S2_AUTHENTICATED = 3,
         S2_ACCESS = 4
     }
-
-    /// <summary>The encapsulations a received command came in.</summary>
-    public class ReceiveFlags
-    {
-        public bool IsCRC16 { get; private set; }
-        public bool IsMultiChannel { get; private set; }
-        public bool IsMultiCommand { get; private set; }
-        public bool IsSecurity { get; private set; }
-        public bool IsTransport { get; private set; }
-        public void SetCRC16() { IsCRC16 = true; }
-        public void SetMultiChannel() { IsMultiChannel = true; }
-        public void SetMultiCommand() { IsMultiCommand = true; }
-        public void SetSecurity() { IsSecurity = true; }
-        public void SetTransport() { IsTransport = true; }
-    }
 }

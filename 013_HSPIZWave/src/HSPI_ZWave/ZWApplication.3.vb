@@ -106,7 +106,7 @@ Partial Friend Class ZWApplication
     ''' <param name="ReceiveFlags">The receive flags from the CLOCK GET request.</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Function CLOCK_CLOCK_REPORT(ByVal NodeID As Byte, ByRef ReceiveFlags As Zensys.ZWave.CommandClasses.ReceiveFlags) As Boolean
+    Friend Function CLOCK_CLOCK_REPORT(ByVal NodeID As Byte, ByRef ReceiveFlags As ReceiveFlags) As Boolean
 
         If ZWave_Utils.InvalidNode(NodeID) Then Return False
 

@@ -714,7 +714,7 @@ Partial Friend Class clsZwave
         Dim InterfaceNode As Byte
         Dim Instance As Byte
         Dim Payload() As Byte
-        Dim ReceiveFlags As Zensys.ZWave.ReceiveFlags
+        Dim ReceiveFlags As ReceiveFlags
     End Structure
 
 End Class
