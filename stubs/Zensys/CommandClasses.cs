@@ -82,7 +82,7 @@ namespace Zensys.ZWave.CommandClasses
         COMMAND_CLASS_SILENCE_ALARM = 0x9D,
         COMMAND_CLASS_SENSOR_CONFIGURATION = 0x9E,
         COMMAND_CLASS_SECURITY_2 = 0x9F,
-        MARK = 0xEF,
+        COMMAND_CLASS_MARK = 0xEF,
         COMMAND_CLASS_NON_INTEROPERABLE = 0xF0,
         ALARM = 0x71,
         APPLICATION_STATUS = 0x22,
@@ -228,6 +228,8 @@ namespace Zensys.ZWave.CommandClasses
         ctThermostatOperatingState = 0x42,
         ctThermostatSetback = 0x47,
         ctThermostatSetpoint = 0x43,
+        DoorLogging = 0x4C,
+        Time_Parameters = 0x8B,
     }
 
     public static class TimeCmd

@@ -72,3 +72,38 @@ namespace Zensys.ZWave.Xml
             BARRIER_OPERATOR_SIGNAL_SET = 0x06, BARRIER_OPERATOR_SIGNAL_GET = 0x07, BARRIER_OPERATOR_SIGNAL_REPORT = 0x08;
     }
 }
+
+namespace Zensys.ZWave
+{
+    public static class MeterV1
+    {
+        /// <summary>Scales of an electric meter report.</summary>
+        public enum ElectricMeterUnitTypes : byte
+        {
+            kWh = 0, KVAh = 1, Watt = 2, Pulses = 3, Voltage = 4, Amperes = 5, PowerFactor = 6
+        }
+    }
+
+    public static class AssociationV2
+    {
+        /// <summary>Role types of the Z-Wave Plus Info report.</summary>
+        public enum PlusRoleTypes : byte
+        {
+            PLUS_ROLE_TYPE_CENTRAL_STATIC_CONTROLLER = 0,
+            PLUS_ROLE_TYPE_SUB_STATIC_CONTROLLER = 1,
+            PLUS_ROLE_TYPE_PORTABLE_CONTROLLER = 2,
+            PLUS_ROLE_TYPE_PORTABLE_REPORTING_CONTROLLER = 3,
+            PLUS_ROLE_TYPE_PORTABLE_SLAVE = 4,
+            PLUS_ROLE_TYPE_ALWAYS_ON_SLAVE = 5,
+            PLUS_ROLE_TYPE_SLEEPING_REPORTING_SLAVE = 6,
+            PLUS_ROLE_TYPE_SLEEPING_LISTENING_SLAVE = 7
+        }
+
+        public enum PlusNodeTypes : byte
+        {
+            PLUS_NODE_TYPE_ZWAVEPLUS_NODE = 0,
+            PLUS_NODE_TYPE_ZWAVEPLUS_IP_ROUTER = 1,
+            PLUS_NODE_TYPE_ZWAVEPLUS_IP_GATEWAY = 2
+        }
+    }
+}

@@ -23,7 +23,7 @@ Partial Friend Class ZWApplication
         Dim responseData() As Byte = Nothing
 
         outData(0) = Types.POWERLEVEL
-        outData(1) = POWERLEVEL.TEST_NODE_SET
+        outData(1) = ZW_ConstantsEnums.POWERLEVEL.TEST_NODE_SET
         outData(2) = TestNode
         outData(3) = PowerLevel
         ' FrameCount goes high byte first. For example, 300 (&H012C) gives outData(4) = &H01 and

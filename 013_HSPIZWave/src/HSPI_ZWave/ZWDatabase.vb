@@ -229,6 +229,22 @@ Partial Friend Class ZWDatabase
 
 #Region " Connection and Opening. "
     ''' <summary>
+    ''' The same modes and lookup results as IRDatabase's: only Read opens read-only.
+    ''' </summary>
+    Friend Enum DBOpenMode
+        Unknown = 0
+        Read = 1
+        ReadWrite = 2
+        Exclusive = 3
+    End Enum
+
+    Friend Enum enumExistsDB
+        Yes
+        No
+        Error_Occurred
+    End Enum
+
+    ''' <summary>
     ''' Returns Nothing when the file is missing or fails to open. The caller owns the returned
     ''' connection and must close it.
     ''' </summary>

@@ -1100,6 +1100,156 @@ Friend Module ZW_ConstantsEnums
 #End Region
 
 
+#Region "Command ids of the command classes"
+    Friend Enum ZWMsg As Byte
+        ZW_REQUEST = &H0
+        ZW_RESPONSE = &H1
+    End Enum
+
+    Friend Enum SWITCH_BINARY_ENUM As Byte
+        SWITCH_BINARY_SET = &H1
+        SWITCH_BINARY_GET = &H2
+        SWITCH_BINARY_REPORT = &H3
+    End Enum
+
+    Friend Enum SWITCH_MULTILEVEL_ENUM As Byte
+        SWITCH_MULTILEVEL_SET = &H1
+        SWITCH_MULTILEVEL_GET = &H2
+        SWITCH_MULTILEVEL_REPORT = &H3
+        SWITCH_MULTILEVEL_START_LEVEL_CHANGE = &H4
+        SWITCH_MULTILEVEL_STOP_LEVEL_CHANGE = &H5
+        SWITCH_MULTILEVEL_SUPPORTED_GET = &H6
+        SWITCH_MULTILEVEL_SUPPORTED_REPORT = &H7
+    End Enum
+
+    Friend Enum Metering_Command As Byte
+        METER_GET = &H1
+        METER_REPORT = &H2
+        METER_RESET = &H5
+    End Enum
+
+    Friend Enum ZW_ThermostatModeCmd As Byte
+        MODE_SET = &H1
+        MODE_GET = &H2
+        MODE_REPORT = &H3
+        MODE_SUPPORTED_GET = &H4
+        MODE_SUPPORTED_REPORT = &H5
+    End Enum
+
+    Friend Enum ZW_ThermostatOperatingStateCmd As Byte
+        OPERATING_STATE_GET = &H2
+        OPERATING_STATE_REPORT = &H3
+    End Enum
+
+    Friend Enum ZW_ThermostatSetpointCmd As Byte
+        SETPOINT_SET = &H1
+        SETPOINT_GET = &H2
+        SETPOINT_REPORT = &H3
+        SETPOINT_SUPPORTED_GET = &H4
+        SETPOINT_SUPPORTED_REPORT = &H5
+    End Enum
+
+    Friend Enum ZW_ThermostatFanModeCmd As Byte
+        FAN_MODE_SET = &H1
+        FAN_MODE_GET = &H2
+        FAN_MODE_REPORT = &H3
+        FAN_MODE_SUPPORTED_GET = &H4
+        FAN_MODE_SUPPORTED_REPORT = &H5
+    End Enum
+
+    Friend Enum ZW_ThermostatFanStateCmd As Byte
+        FAN_STATE_GET = &H2
+        FAN_STATE_REPORT = &H3
+    End Enum
+
+    Friend Enum ScheduleCommand As Byte
+        SCHEDULE_CHANGED_GET = &H4
+        SCHEDULE_CHANGED_REPORT = &H5
+    End Enum
+
+    Friend Enum ZW_ThermostatSetbackCmd As Byte
+        SETBACK_SET = &H1
+        SETBACK_GET = &H2
+        SETBACK_REPORT = &H3
+    End Enum
+
+    Friend Enum ZW_ASSOCIATION_GRP_INFO As Byte
+        ASSOCIATION_GROUP_NAME_GET = &H1
+        ASSOCIATION_GROUP_NAME_REPORT = &H2
+        ASSOCIATION_GROUP_INFO_GET = &H3
+        ASSOCIATION_GROUP_INFO_REPORT = &H4
+        ASSOCIATION_GROUP_COMMAND_LIST_GET = &H5
+        ASSOCIATION_GROUP_COMMAND_LIST_REPORT = &H6
+    End Enum
+
+    Friend Enum ApplicationCommandHandler_Command As Byte
+        MANUFACTURER_SPECIFIC_GET = &H4
+        MANUFACTURER_SPECIFIC_REPORT = &H5
+    End Enum
+
+    Friend Enum NOTIFICATION_CMD As Byte
+        [GET] = &H4
+        REPORT = &H5
+    End Enum
+
+    Friend Enum POWERLEVEL As Byte
+        [SET] = &H1
+        [GET] = &H2
+        REPORT = &H3
+        TEST_NODE_SET = &H4
+        TEST_NODE_GET = &H5
+        TEST_NODE_REPORT = &H6
+    End Enum
+
+    Friend Enum PROTECTION As Byte
+        [SET] = &H1
+        [GET] = &H2
+        REPORT = &H3
+    End Enum
+
+    Friend Enum ClockCommand As Byte
+        Time_Date_Set = &H4
+        Time_Date_Get = &H5
+    End Enum
+
+    Friend Enum ClockReportCommand As Byte
+        Time_Date_Report = &H6
+    End Enum
+
+    Friend Enum ZW_ASSOCIATION As Byte
+        ASSOCIATION_SET = &H1
+        ASSOCIATION_GET = &H2
+        ASSOCIATION_REPORT = &H3
+        ASSOCIATION_REMOVE = &H4
+        ASSOCIATION_GROUPINGS_GET = &H5
+        ASSOCIATION_GROUPINGS_REPORT = &H6
+        ASSOCIATION_SPECIFIC_GROUP_GET = &HB
+        ASSOCIATION_SPECIFIC_GROUP_REPORT = &HC
+    End Enum
+
+    Friend Enum ZW_MULTI_CHANNEL_ASSOCIATION As Byte
+        MULTI_CHANNEL_ASSOCIATION_SET = &H1
+        MULTI_CHANNEL_ASSOCIATION_GET = &H2
+        MULTI_CHANNEL_ASSOCIATION_REPORT = &H3
+        MULTI_CHANNEL_ASSOCIATION_REMOVE = &H4
+        MULTI_CHANNEL_ASSOCIATION_GROUPINGS_GET = &H5
+        MULTI_CHANNEL_ASSOCIATION_GROUPINGS_REPORT = &H6
+    End Enum
+
+    Friend Enum SIMPLE_AV_COMMANDS As Byte
+        SIMPLE_AV_CONTROL_SET = &H1
+    End Enum
+
+    Friend Const CmdClassVersion_Version As Byte = &H86
+    Friend Const CmdVersion_Version_Get As Byte = &H11
+    Friend Const CmdVersion_Version_Report As Byte = &H12
+    Friend Const CmdClassWakeUp As Byte = &H84
+    Friend Const CmdWakeUp_Interval_Report As Byte = &H6
+    Friend Const CmdWakeUp_Capabilities_Report As Byte = &HA
+    Friend Const CmdClassZWavePlus As Byte = &H5E
+    Friend Const CmdZWavePlus_Info_Report As Byte = &H2
+#End Region
+
 #Region "Small structures"
     ''' <summary>Key of a pending Serial API request: the function id and the callback (send) id.</summary>
     Friend Structure ZW_Response_Frame_Keys
