@@ -260,6 +260,22 @@ Friend Module ZW_ConstantsEnums
         LAST_TRANSFER_SEND = 0
         LAST_TRANSFER_RECEIVE = 1
     End Enum
+    Friend Enum ZWave_Node_Speed
+        Unknown = 0
+        Speed_9600 = 9600
+        Speed_40000 = 40000
+        Speed_100000 = 100000
+    End Enum
+
+    Friend Enum enum_Get_Node_List
+        By_NodeNumber = 0
+        By_Name = 1
+    End Enum
+
+    ''' <summary>Chip series of a controller, as the Serial API reports it.</summary>
+    Friend Enum enumZWChipType As Byte
+        ZW_0500 = 5
+    End Enum
 #End Region
 
 #Region "Serial API and protocol values"

@@ -130,7 +130,7 @@ Partial Friend Class ZWaveAPI
             If gDebugLog Then
                 Try
                     ' If the payload cannot be formatted, the message is logged without it.
-                    Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & ", Payload=" & ZWave_Utils.Debug_Frame(payload), Nothing, "")
+                    Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & ", Payload=" & ZWaveAPI.Debug_Frame(payload), Nothing, "")
                 Catch
                     Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & " (no PL)", Nothing, "")
                 End Try
@@ -138,7 +138,7 @@ Partial Friend Class ZWaveAPI
 
             If Globals.gDeviceDebug Then
                 Util.LogInfo("ApplicationCommandHandler from Network: " & zwNetwork.HomeID & " Node: " & rnode.ToString & " HANDLING: " & gMyClass.ToString & " Frame(7)=" & frame(7).ToString, Nothing, "#008000")
-                Util.LogInfo("Frame: " & ZWave_Utils.Debug_Frame(payload), Nothing, "")
+                Util.LogInfo("Frame: " & ZWaveAPI.Debug_Frame(payload), Nothing, "")
 
             End If
 
