@@ -13,6 +13,8 @@ Module Globals
 	''' </summary>
 	Friend MyHSPI As HSPI = Nothing
 	Friend DM As clsZWDataManager = Nothing
+	''' <summary>Why the last Find_ZWave_Devices_Like_This found no devices.</summary>
+	Friend gMultiConfigResult As String = ""
 	Friend It As clsZWaveProductIS = Nothing
 	Friend CCUse As clsCommandClassUse = Nothing
 	Friend ZWEA_Thread As Thread

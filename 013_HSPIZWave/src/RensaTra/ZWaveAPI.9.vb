@@ -54,7 +54,7 @@ Partial Class ZWaveAPI
             ElseIf Date.Now.Subtract(initTime).TotalMilliseconds < 2000 Then
                 MayNotBeReady = True
             End If
-            If mvarShutDown Then GoTo ShutDown
+            If HSPI.mvarShutDown Then GoTo ShutDown
             If MayNotBeReady Then DoWait(2000)
             ' For a Date, Nothing equals Date.MinValue. So an init time that is still unset after
             ' the wait also ends here with False.
@@ -70,7 +70,7 @@ Partial Class ZWaveAPI
                 Do
                     DoWait(20)
                     Count += 1
-                    If mvarShutDown Then GoTo ShutDown
+                    If HSPI.mvarShutDown Then GoTo ShutDown
                 Loop Until FramesQ IsNot Nothing Or Count > 98
             End If
             If FramesQ Is Nothing Then
@@ -82,7 +82,7 @@ Partial Class ZWaveAPI
                 Dim LCount As Integer = 0
                 Do
                     DoWait(10)
-                    If mvarShutDown Then GoTo ShutDown
+                    If HSPI.mvarShutDown Then GoTo ShutDown
                     LCount += 1
                 Loop Until FramesQ.Count < 1 Or LCount > 98
             End If
@@ -126,7 +126,7 @@ Partial Class ZWaveAPI
                 End Try
             End If
             'Step 2
-            If mvarShutDown Then GoTo ShutDown
+            If HSPI.mvarShutDown Then GoTo ShutDown
             'We have the nodeid and homeid of this controller now.
             LogDebug(gFriendlyName & ": PROCEDURE: GetControllerInfo_Simple - FUNC_ID_SERIAL_API_GET_INIT_DATA")
             Temp = FUNC_ID_SERIAL_API_GET_INIT_DATA()
@@ -163,7 +163,7 @@ Partial Class ZWaveAPI
 
                 Do
 
-                    If mvarShutDown Then GoTo ShutDown
+                    If HSPI.mvarShutDown Then GoTo ShutDown
                     Try
                         ' The controller's own entry is taken from the network if present, or else
                         ' created from CTRL_Node and CTRL_HomeIDRaw. It is then queried even if
@@ -214,7 +214,7 @@ Partial Class ZWaveAPI
                 Dim i As Integer = clsNet.NodeCount
             Catch ex As Exception
             End Try
-            If mvarShutDown Then GoTo ShutDown
+            If HSPI.mvarShutDown Then GoTo ShutDown
             'Now, update the main interface object(if alive) and call a check for objects.
             GetControllerInfo_CheckNodeInMain()
             LogDebug(gFriendlyName & ": PROCEDURE: GetControllerInfo_Simple - FINISHED OK")
