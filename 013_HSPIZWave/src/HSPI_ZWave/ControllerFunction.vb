@@ -1498,9 +1498,9 @@ SyncDone:
                 ' NWI learn mode is used when supported or on chip type 5, and classic learn mode
                 ' otherwise.
                 If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = 5 Then
-                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.LEARN_MODE_NWI, Me)
+                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_NWI, Me)
                 Else
-                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.LEARN_MODE_CLASSIC, Me)
+                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_CLASSIC, Me)
                 End If
                 ' The receiver is put in learn mode and given 2 s before the SIS starts adding, so
                 ' it is already waiting when the add begins.
@@ -1965,9 +1965,9 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
                 APITarget.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_NOT_STARTED
                 Dim RC As New ZWaveAPI.clsAddRemReplicate(ARR_Target_API:=APITarget)
                 If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = 5 Then
-                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.LEARN_MODE_NWI, Me)
+                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_NWI, Me)
                 Else
-                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.LEARN_MODE_CLASSIC, Me)
+                    RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_CLASSIC, Me)
                 End If
                 WaitForARROStart(RC, APITarget)
 

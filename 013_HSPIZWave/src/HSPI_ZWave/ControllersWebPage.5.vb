@@ -249,7 +249,7 @@ visitazain:
             BUTT.imagePathNormal = "\images\HomeSeer\ui\Disable.png"
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Disabled. Click this to attempt to initialize this interface/controller and bring it On-Line."
-            hs.Append(AddNBSP(2) & "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build & "<-Click to Enable")
+            hs.Append(AddNBSP(2) & "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build & "<-Click to Enable")
             Return hs.ToString
 
         End If
@@ -259,7 +259,7 @@ visitazain:
             BUTT.imagePathNormal = "\images\HomeSeer\ui\Enable-Check.png"
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Enabled.  Click to take this interface/controller OFFLINE (It will not be usable.)"
-            hs.Append(AddNBSP(2) & "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build)
+            hs.Append(AddNBSP(2) & "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build)
             Return hs.ToString
 
         End If
@@ -270,7 +270,7 @@ visitazain:
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Trouble.  The interface is experiencing trouble initializing. Click to take this interface/controller OFFLINE " &
                 "(It will not be usable.)"
-            hs.Append(AddNBSP(2) & "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build)
+            hs.Append(AddNBSP(2) & "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build)
             Return hs.ToString
 
         End If
@@ -281,7 +281,7 @@ visitazain:
         BUTT.imagePathNormal = "\images\HomeSeer\ui\Disable.png"
         BUTT.imagePathPressed = BUTT.imagePathNormal
         BUTT.toolTip = "Disabled. Click this to attempt to initialize this interface/controller and bring it On-Line."
-        hs.Append(AddNBSP(2) & "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build)
+        hs.Append(AddNBSP(2) & "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build)
         Return hs.ToString
 
     End Function
@@ -303,7 +303,7 @@ visitazain:
             BUTT.imagePathNormal = "\images\HomeSeer\ui\Disable.png"
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Disabled. Click this to attempt to initialize this interface/controller and bring it On-Line."
-            Return "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build
+            Return "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build
         End If
 
         If ISet.API.InitFull Then
@@ -311,7 +311,7 @@ visitazain:
             BUTT.imagePathNormal = "\images\HomeSeer\ui\Enable-Check.png"
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Enabled.  Click to take this interface/controller OFFLINE (It will not be usable.)"
-            Return "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build
+            Return "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build
         End If
 
         If ISet.API.InitCOM Then
@@ -320,7 +320,7 @@ visitazain:
             BUTT.imagePathPressed = BUTT.imagePathNormal
             BUTT.toolTip = "Trouble.  The interface is experiencing trouble initializing. Click to take this interface/controller OFFLINE " &
                 "(It will not be usable.)"
-            Return "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build
+            Return "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build
         End If
 
         'if we get here, could mean it is currently still trying to initialize after being disabled
@@ -329,7 +329,7 @@ visitazain:
         BUTT.imagePathNormal = "\images\HomeSeer\ui\Disable.png"
         BUTT.imagePathPressed = BUTT.imagePathNormal
         BUTT.toolTip = "Disabled. Click this to attempt to initialize this interface/controller and bring it On-Line."
-        Return "Name: " & ISet.Name & AddNBSP(2) & BUTT.Build
+        Return "Name: " & ISet.FriendlyName & AddNBSP(2) & BUTT.Build
 
     End Function
 

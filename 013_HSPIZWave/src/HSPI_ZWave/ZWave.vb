@@ -93,6 +93,7 @@ Public Module ZW_ControllerConst
         ADD_NODE_OPTION_HIGH_POWER = &H80
         ADD_NODE_OPTION_NETWORK_WIDE = &H40
         ADD_NODE_SMART_START = &H9
+        ADD_NODE_ANY_S2 = &H8
         ''' <summary>
         ''' The mode sits in the low bits and the option bits are Or'ed onto it: 129 is &amp;H80 Or
         ''' &amp;H1, and 193 is &amp;H80 Or &amp;H40 Or &amp;H1.
@@ -245,6 +246,11 @@ Public Module ZW_ControllerConst
         SET_LEARN_MODE_NWI
     End Enum
 
+    ''' <summary>Security scheme numbers of the Security Scheme Get/Report/Inherit commands.</summary>
+    Friend Enum SECURITY_SCHEME As Byte
+        ZW_SECURITY_SCHEME_0 = &H0
+    End Enum
+
     Friend Enum LEARN_MODE_Status As Byte
         LEARN_MODE_STARTED = &H1                          ' Learn mode has started - can be used to display a message to the user that the action has begun
         LEARN_MODE_DONE = &H6                             ' done
@@ -313,6 +319,8 @@ Public Module ZW_ControllerConst
         ZW_SUC_UPDATE_WAIT = &H2
         ZW_SUC_UPDATE_DISABLED = &H3
         ZW_SUC_UPDATE_OVERFLOW = &H4
+        ''' <summary>No answer yet.</summary>
+        REQUEST_NETWORK_UPDATE_DUMMY_MAXINT = &HFF
     End Enum
 
     Friend Enum REMOVE_FAILED_NODE_Status As Byte

@@ -381,7 +381,7 @@ Partial Friend Class ZWaveAPI
 		' The node information frame is set only on a static-library ZW050x controller whose
 		' capabilities have been read.
 		If (m_ControllerCaps.CapsSet And Not (ControllerSupports Is Nothing)) Then
-			If (m_LibType = ZW_ControllerConst.Libraries.Static_Library_Controller) Then
+			If (m_LibType = Zensys.ZWave.Enums.Libraries.Static_Library_Controller) Then
 				If (CTRL_ChipType = ChipTypes.ZW050x) Then
 
 					Dim kVal As ZW_Response_Frame_Keys = Nothing
@@ -417,7 +417,7 @@ Partial Friend Class ZWaveAPI
 				LogInfo(gFriendlyName & " Controller chip type is ZW050x.", Nothing, "")
 				' this is a new controller
 
-				If (m_LibType = ZW_ControllerConst.Libraries.Static_Library_Controller) Then
+				If (m_LibType = Zensys.ZWave.Enums.Libraries.Static_Library_Controller) Then
 
 					Dim tSISDev As clsZWaveDevice = Nothing
 

@@ -310,7 +310,7 @@ Namespace HSPI_ZWave
                                 LogInfo("Requesting a network update from the SIS for interface " & zd.API.gFriendlyName)
                                 Dim nu_result As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                                 nu_result = zd.API.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
-                                If nu_result <> ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DONE Then
+                                If nu_result <> ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
                                     LogInfo(zd.API.gFriendlyName & " failed to get a network update but the optimization will continue.")
                                 Else
                                     LogInfo(zd.API.gFriendlyName & " received a network update successfully.")
