@@ -563,6 +563,30 @@ Friend Module ZW_ConstantsEnums
         Cooling_meter = 5
     End Enum
 
+    ''' <summary>Scale bits of the Meter Supported Report, by meter type.</summary>
+    Friend Enum ZW_METER_SUPPORTED_SCALE_electric_bit As Byte
+        ELECTRIC_kWh = &H1
+        ELECTRIC_kVAh = &H2
+        ELECTRIC_W = &H4
+        ELECTRIC_Pulse = &H8
+        ELECTRIC_V = &H10
+        ELECTRIC_A = &H20
+        ELECTRIC_PF = &H40
+    End Enum
+
+    Friend Enum ZW_METER_SUPPORTED_SCALE_gas_bit As Byte
+        GAS_cuM = &H1
+        GAS_cuF = &H2
+        GAS_Pulse = &H8
+    End Enum
+
+    Friend Enum ZW_METER_SUPPORTED_SCALE_water_bit As Byte
+        WATER_cuM = &H1
+        WATER_cuF = &H2
+        WATER_USGal = &H4
+        WATER_Pulse = &H8
+    End Enum
+
     Friend Enum ZW_SENSOR_ALARM_TYPES As Byte
         GENERAL_PURPOSE_ALARM = 0
         SMOKE_ALARM = 1
