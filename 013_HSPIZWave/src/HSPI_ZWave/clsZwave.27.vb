@@ -24,7 +24,7 @@ Partial Friend Class clsZwave
     ''' 12-hour wake-up interval, maker-specific settings, then the clock. Only the root instance is
     ''' handled, and nothing is sent in installation-only mode.
     ''' </summary>
-    Friend Sub Devices_94_EnableNotifications(ByVal zd As clsZWaveDevice, SyncScanType As ZW_ConstantsEnums.SyncType, ByVal Priority As Boolean, Optional ByRef Res As Enums.ControllerFunction = Nothing)
+    Friend Sub Devices_94_EnableNotifications(ByVal zd As clsZWaveDevice, SyncScanType As ZW_ConstantsEnums.SyncType, ByVal Priority As Boolean, Optional ByRef Res As ControllerFunction = Nothing)
         If zd Is Nothing Then Exit Sub
         ' Child instances share the root's node, so they get a warning and nothing is sent.
         If zd.[PARENT] Then

@@ -23,7 +23,7 @@ Partial Class clsZwave
     ''' Builds one block of report lines per scanned node in colDevicesCreate. The report reaches
     ''' disk only when debug logging is on; otherwise it is built and dropped.
     ''' </summary>
-    Friend Sub Devices_XX_DumpInfo(Optional ByRef Res As Scheduler.Classes.ControllerFunction = Nothing)
+    Friend Sub Devices_XX_DumpInfo(Optional ByRef Res As ControllerFunction = Nothing)
 
         ' An empty or missing scan collection logs through Res and returns. Any earlier report
         ' file is left as it was.

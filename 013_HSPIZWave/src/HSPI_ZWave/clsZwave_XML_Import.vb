@@ -20,7 +20,7 @@ Partial Friend Class clsZwave
     ''' and Z-Wave Plus details. Res, when given, is checked between steps so a user abort ends the
     ''' pass.
     ''' </summary>
-    Friend Sub Devices_05_XDS_AdditionalDetails(ByVal NoQueue As Boolean, ByVal SyncScanType As SyncType, ByRef Res As IZWaveController.ControllerFunction)
+    Friend Sub Devices_05_XDS_AdditionalDetails(ByVal NoQueue As Boolean, ByVal SyncScanType As SyncType, ByRef Res As ControllerFunction)
         'adds in any additional notes for something what we already added and checked
 
         'Add values to things we already added
@@ -531,7 +531,7 @@ Partial Friend Class clsZwave
     ''' associations fails. It also returns True for nodes without either association class, since
     ''' there is nothing to fetch.
     ''' </summary>
-    Friend Function Devices_05_XDS_AdditionalDetails_Util_Association(ByVal CDIndex As Integer, ByVal SyncScanType As SyncType, ByRef Res As IZWaveController.ControllerFunction, Optional ByVal Priority As Boolean = False) As Boolean
+    Friend Function Devices_05_XDS_AdditionalDetails_Util_Association(ByVal CDIndex As Integer, ByVal SyncScanType As SyncType, ByRef Res As ControllerFunction, Optional ByVal Priority As Boolean = False) As Boolean
         Dim clsDev As clsDevicesInfo = Nothing
 
         Const SubName As String = "Devices_05_AdditionalDetails_Util_Association"
@@ -648,7 +648,7 @@ Partial Friend Class clsZwave
     End Function
 
 
-    Private Sub Devices_09_XDS_ReCreate(ByVal NodeCollection As ArrayList, ByVal NoQueue As Boolean, ByVal SyncScanType As SyncType, ByRef Res As IZWaveController.ControllerFunction)
+    Private Sub Devices_09_XDS_ReCreate(ByVal NodeCollection As ArrayList, ByVal NoQueue As Boolean, ByVal SyncScanType As SyncType, ByRef Res As ControllerFunction)
         'i dont think i need 09 any more.  I think it was to reset things like 'added status'
         'but we will remove added status as well when we finish an XML
     End Sub
@@ -657,7 +657,7 @@ Partial Friend Class clsZwave
     ''' Returns True whenever no exception occurs, including for nodes without NODE_NAMING. Unlike
     ''' the other helpers, this one does not check NotListening or StopCreate.
     ''' </summary>
-    Friend Function Devices_05_XDS_AdditionalDetails_Util_NodeNaming(ByVal CDIndex As Integer, ByVal SyncScanType As SyncType, ByRef Res As IZWaveController.ControllerFunction, Optional ByVal NoQueue As Boolean = False) As Boolean
+    Friend Function Devices_05_XDS_AdditionalDetails_Util_NodeNaming(ByVal CDIndex As Integer, ByVal SyncScanType As SyncType, ByRef Res As ControllerFunction, Optional ByVal NoQueue As Boolean = False) As Boolean
         Dim clsDev As clsDevicesInfo = Nothing
         Dim objZW As ZWaveAPI = Nothing
 
@@ -743,7 +743,7 @@ Partial Friend Class clsZwave
     ''' Returns True early when a version is known and the sync is not full. It also returns True
     ''' when the node replies with no version, so callers must check _ZWave themselves.
     ''' </summary>
-    Friend Function Devices_05_XDS_AdditionalDetails_Util_Version(ByVal CDIndex As Integer, ByRef Res As IZWaveController.ControllerFunction, ByVal SyncScanType As SyncType, Optional ByVal NoQueue As Boolean = False) As Boolean
+    Friend Function Devices_05_XDS_AdditionalDetails_Util_Version(ByVal CDIndex As Integer, ByRef Res As ControllerFunction, ByVal SyncScanType As SyncType, Optional ByVal NoQueue As Boolean = False) As Boolean
         Dim clsDev As clsDevicesInfo = Nothing
         Dim objZW As ZWaveAPI = Nothing
 

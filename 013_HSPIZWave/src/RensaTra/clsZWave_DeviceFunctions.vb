@@ -81,7 +81,7 @@ Namespace HSPI_ZWave
         ''' Add Return Route DiscNode item will be removed first. There should only be one at a time.
         ''' </summary>
         ''' <param name="MSG">Optional message to output to the log (e.,g., I am queuing the item...etc.)</param>
-        Private Function Add_Return_Route_WakeUp_Enqueue(ByRef zd As clsZWaveDevice, MSG As String, ByRef Res As Scheduler.Classes.ControllerFunction) As Boolean
+        Private Function Add_Return_Route_WakeUp_Enqueue(ByRef zd As clsZWaveDevice, MSG As String, ByRef Res As ControllerFunction) As Boolean
             Dim i As Integer
             Dim wq() As clsWakeUp_Queue_Item = Nothing
             Dim wi As clsWakeUp_Queue_Item = Nothing
@@ -156,7 +156,7 @@ Namespace HSPI_ZWave
         ''' If you are having communication problems, try re-interviewing the device which usually solves the problem.  Re-interviewing the
         ''' device causes an Add Return Route to be done automatically for that device.
         ''' </param>
-        Friend Sub Optimize_All_Nodes_Real(SkipARR As Integer, ByRef Res As Scheduler.Classes.ControllerFunction, RunningInOwnThread As Boolean)
+        Friend Sub Optimize_All_Nodes_Real(SkipARR As Integer, ByRef Res As ControllerFunction, RunningInOwnThread As Boolean)
             Dim zd As clsZWaveDevice
             Dim NeedRebuild As String
             Dim clr As String = ""

@@ -1,0 +1,539 @@
+// HS3 SDK additions for part 013 (Z-Wave plug-in): the members it calls, with their stand-in host implementations.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Linq;
+using System.Net;
+using System.Text;
+using System.Web;
+using HomeSeer3.StandIn;
+using HomeSeerAPI;
+using Scheduler.Classes;
+
+namespace HSCF.Communication.ScsServices.Service
+{
+    /// <summary>The base of a remoted plug-in object; the stand-in host calls it in the same process.</summary>
+    public partial class ScsService { }
+}
+
+namespace Scheduler
+{
+    /// <summary>
+    /// HomeSeer's string encryption: AES-256 with a key from the password and salt, written as
+    /// "HSENC2" and Base64; Decrypt reads what Encrypt wrote with the same password.
+    /// </summary>
+    public partial class HSCompWebTable
+    {
+        const string Prefix = "HSENC2";
+
+        static System.Security.Cryptography.Aes Cipher(string password, string salt, string initVector)
+        {
+            var aes = System.Security.Cryptography.Aes.Create();
+            using (var sha = System.Security.Cryptography.SHA256.Create())
+            {
+                aes.Key = sha.ComputeHash(Encoding.UTF8.GetBytes((password ?? "") + "\0" + (salt ?? "")));
+                aes.IV = sha.ComputeHash(Encoding.UTF8.GetBytes(initVector ?? "")).Take(16).ToArray();
+            }
+            return aes;
+        }
+
+        public static string Encrypt(string data, string password, string salt, string initVector)
+        {
+            using (var aes = Cipher(password, salt, initVector))
+            using (var enc = aes.CreateEncryptor())
+            {
+                var plain = Encoding.UTF8.GetBytes(data ?? "");
+                return Prefix + Convert.ToBase64String(enc.TransformFinalBlock(plain, 0, plain.Length));
+            }
+        }
+
+        /// <summary>"" when the text is not one Encrypt wrote with this password.</summary>
+        public static string Decrypt(string data, string password, string salt, string initVector)
+        {
+            if (data == null || !data.StartsWith(Prefix, StringComparison.OrdinalIgnoreCase)) return "";
+            try
+            {
+                using (var aes = Cipher(password, salt, initVector))
+                using (var dec = aes.CreateDecryptor())
+                {
+                    var bytes = Convert.FromBase64String(data.Substring(Prefix.Length));
+                    return Encoding.UTF8.GetString(dec.TransformFinalBlock(bytes, 0, bytes.Length));
+                }
+            }
+            catch (Exception e) when (e is FormatException || e is System.Security.Cryptography.CryptographicException) { return ""; }
+        }
+
+        public static string Encrypt_Real(string data) => Encrypt(data, "", "", "");
+        public static string Decrypt_Real(string data) => Decrypt(data, "", "", "");
+    }
+
+    public static partial class Globals
+    {
+        public static HomeSeerAPI.IHSApplication hs => StandInHost.Current;
+    }
+}
+
+namespace HomeSeerAPI
+{
+    public partial interface IHSApplication
+    {
+        string DeviceName(int dvRef);
+        int DeviceCount { get; }
+        bool DeviceInvalidValue(int dvRef);
+        bool DeviceNoLog(int dvRef);
+        int GetDeviceParentRefByRef(int dvRef);
+        string GetNextVirtualCode();
+        bool DeviceVSP_ClearControl(int dvRef, double value);
+        bool DeviceVSP_ClearStatus(int dvRef, double value);
+        int DeviceVSP_CountAll(int dvRef);
+        int DeviceVSP_CountControl(int dvRef);
+        int DeviceVSP_CountStatus(int dvRef);
+        VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl);
+        string DeviceVSP_GetStatus(int dvRef, double value, ePairStatusControl statusControl);
+        bool DeviceVSP_ChangePair(int dvRef, VSVGPairs.VSPair pair, ePairStatusControl statusControl);
+        VSVGPairs.VGPair DeviceVGP_Get(int dvRef, double value);
+        bool DeviceVGP_Clear(int dvRef, double value);
+        CAPI.CAPIControl[] CAPIGetControlEx(int dvRef, bool singleRangeEntry);
+        CAPI.CAPIControl CAPIGetSingleControl(int dvRef, bool singleRangeEntry, string label, bool exactCase, bool contains);
+        string[] GetINISection(string section, string fileName);
+        void ClearINISection(string section, string fileName);
+        string GetURL(string host, string page, bool strip, int port, bool ssl);
+        void RegisterHelpLink(WebPageDesc link);
+        bool Energy_AddData(int dvRef, EnergyAPIModule.EnergyData data);
+        bool Energy_SetEnergyDevice(int dvRef, EnergyAPIModule.enumEnergyDevice kind);
+        string EventName(int evRef);
+        bool EventNoLog(int evRef);
+        int NewEventGetRef(string name, string group, string trigger);
+        string AddDeviceActionToEvent(int evRef, CAPI.CAPIControl control);
+        void DeleteAfterTrigger_Set(int evRef);
+        void EventSetTimeTrigger(int evRef, DateTime time);
+        int TriggerEventByRef(int evRef);
+    }
+
+    public partial interface IAppCallbackAPI
+    {
+        IPlugInAPI.strTrigActInfo[] GetActions(string plugName);
+        string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo actInfo);
+        SortedList GetLocationsList();
+        SortedList GetLocations2List();
+        void RegisterConfigLink(WebPageDesc link);
+        void UnRegisterAllLinks(string plugName);
+        void ConfigDivToUpdateAdd(string divId, string html);
+    }
+
+    public partial interface IPlugInAPI
+    {
+        public enum enumPollResult
+        {
+            Unknown = 0, OK = 1, Complete = 2, Complete_Polling_Later_Waiting = 3, No_Update = 4, Device_not_found = 5, Device_Asleep = 6,
+            Comm_Failure = 7, Error_Occurred = 8, Error_No_Support = 9, Error_Report_Status = 10, Not_implemented = 11,
+        }
+
+        public partial struct PollResultInfo
+        {
+            public enumPollResult Result;
+        }
+    }
+
+    public partial class Enums
+    {
+        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
+    }
+
+    public partial class CAPI
+    {
+        public partial class CAPIControl
+        {
+            /// <summary>The range of a range control (from its pair).</summary>
+            public VSVGPairs.VSPair Range;
+        }
+    }
+
+    public partial class VSVGPairs
+    {
+        public partial struct Location
+        {
+            public int ColumnSpan;
+        }
+
+        public partial class VSPair
+        {
+            public bool IncludeValues = true;
+            public bool HasAdditionalData;
+            public bool HasScale;
+            public bool ZeroPadding;
+            public double ValueOffset;
+            public int RangeStatusDecimals;
+            public double RangeStatusDivisor;
+
+            /// <summary>The place in a status text where additional display data item n goes.</summary>
+            public static string AddDataReplace(int n) => "@%" + n + "@";
+
+            /// <summary>The status text of a value of this range pair: offset, divisor, decimals, prefix and suffix, scale and additional data filled in.</summary>
+            public string GetRangePairString(double value, string scaleText, string[] additionalData)
+            {
+                var v = value + ValueOffset;
+                if (RangeStatusDivisor != 0) v /= RangeStatusDivisor;
+                var text = RangeStatusPrefix + v.ToString("F" + RangeStatusDecimals) + RangeStatusSuffix;
+                if (HasScale) text = text.Replace("@S@", scaleText ?? "");
+                if (HasAdditionalData && additionalData != null)
+                    for (var i = 0; i < additionalData.Length; i++) text = text.Replace(AddDataReplace(i), additionalData[i]);
+                return text;
+            }
+        }
+
+        public partial class VGPair
+        {
+            public double Value { get => Set_Value; set => Set_Value = value; }
+        }
+    }
+
+    public partial class PlugExtraData
+    {
+        public partial class clsPlugExtraData
+        {
+            public int NamedCount() => named.Count;
+            public string[] GetNamedKeys() => named.Keys.ToArray();
+        }
+    }
+
+    public partial class DeviceTypeInfo_m
+    {
+        public partial class DeviceTypeInfo
+        {
+            public enum eDeviceAPI { No_API = 0, Plug_In = 4, Thermostat = 16, Energy = 8 }
+            public enum eDeviceType_Thermostat
+            {
+                Operating_State = 1, Temperature = 2, Mode_Set = 3, Fan_Mode_Set = 4, Fan_Status = 5, Setpoint = 6, Runtime = 7, Setback = 8,
+            }
+            public eDeviceAPI Device_API_Description => (eDeviceAPI)Device_API;
+            public string Device_SubType_Description = "";
+        }
+    }
+
+    public partial class Pair
+    {
+        public string Name = "";
+        public string Value = "";
+    }
+
+    public partial class WebPageDesc
+    {
+        public string PluginID = "";
+        public bool IsJUI;
+        public int JUIPageType;
+    }
+
+    /// <summary>Energy readings a plug-in hands to HomeSeer's energy store.</summary>
+    public partial class EnergyAPIModule
+    {
+        public enum enumEnergyDirection { Consumed = 1, Produced = 2 }
+        public enum enumEnergyDevice { Not_Set = 0, Consumer = 1, Producer = 2, Both = 3 }
+
+        [Serializable]
+        public partial class EnergyData
+        {
+            public enumEnergyDirection Direction;
+            public int dvRef;
+            public double Amount;
+            public DateTime Amount_Start;
+            public DateTime Amount_End;
+            public double Rate;
+            public EnergyData(enumEnergyDirection direction) { Direction = direction; }
+        }
+    }
+}
+
+namespace Scheduler.Classes
+{
+    public partial class DeviceClass
+    {
+        public HSProperty<string> Location { get; } = new HSProperty<string>("");
+        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
+        public HSProperty<string> Image { get; } = new HSProperty<string>("");
+        public HSProperty<string> ImageLarge { get; } = new HSProperty<string>("");
+        public HSProperty<string> ScaleText { get; } = new HSProperty<string>("");
+        public HSProperty<string[]> AdditionalDisplayData { get; } = new HSProperty<string[]>();
+        public HSProperty<HomeSeerAPI.Enums.eRelationship> Relationship { get; } = new HSProperty<HomeSeerAPI.Enums.eRelationship>();
+        readonly List<int> associated = new List<int>();
+
+        public HomeSeerAPI.DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new HomeSeerAPI.DeviceTypeInfo_m.DeviceTypeInfo();
+        public double devValue(object hs) => Value;
+        public void set_Image(object hs, string path) => Image[hs] = path;
+        public void set_ImageLarge(object hs, string path) => ImageLarge[hs] = path;
+        public int[] AssociatedDevices(object hs) => associated.ToArray();
+        public int[] get_AssociatedDevices(object hs) => associated.ToArray();
+        public int AssociatedDevices_Count(object hs) => associated.Count;
+        public void AssociatedDevice_Add(object hs, int dvRef) { if (!associated.Contains(dvRef)) associated.Add(dvRef); }
+        public void AssociatedDevice_ClearAll(object hs) => associated.Clear();
+    }
+}
+
+namespace Scheduler
+{
+    public partial class clsJQuery
+    {
+        public static string AddDialog(string id, string title, string html) => $"<div id=\"{id}\" title=\"{HttpUtility.HtmlAttributeEncode(title)}\">{html}</div>";
+
+        public static partial class jqBlockUI
+        {
+            public static string functionDisplayMessage(string message) => $"$.blockUI({{ message: '{HttpUtility.JavaScriptStringEncode(message)}' }});";
+        }
+
+        public partial class jqButton
+        {
+            public string imagePathNormal = "", imagePathPressed = "", toolTip = "", style = "", url = "", hyperlink = "", functionToCallOnClick = "";
+            public bool enabled = true, includeClickFunction;
+        }
+
+        public partial class jqDropList
+        {
+            public string label = "", toolTip = "", style = "";
+            public bool enabled = true;
+            public List<string> items = new List<string>();
+        }
+
+        public partial class jqTextBox
+        {
+            public string label = "", toolTip = "";
+            public bool enabled = true, editable = true;
+        }
+
+        public partial class jqCheckBox
+        {
+            public string id, label, pageName, toolTip = "";
+            public bool submitForm, autoPostBack, @checked, enabled = true;
+            public jqCheckBox(string name, string label, string pageName, bool submitForm, bool autoPostBack)
+            { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; this.autoPostBack = autoPostBack; }
+            public string Build() => $"<label><input type=\"checkbox\" id=\"{id}\" name=\"{id}\"{(@checked ? " checked" : "")}{(enabled ? "" : " disabled")}>{HttpUtility.HtmlEncode(label)}</label>";
+        }
+
+        public partial class jqRadioButton
+        {
+            public string id, pageName, toolTip = "", @checked = "";
+            public bool submitForm, buttonset;
+            /// <summary>Label, then value, of each choice; the one whose label is @checked is selected.</summary>
+            public System.Collections.Specialized.NameValueCollection values = new System.Collections.Specialized.NameValueCollection();
+            public jqRadioButton(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => string.Concat(values.AllKeys.Select(k =>
+                $"<label><input type=\"radio\" name=\"{id}\" value=\"{HttpUtility.HtmlAttributeEncode(values[k])}\"{(k == @checked ? " checked" : "")}>{HttpUtility.HtmlEncode(k)}</label>"));
+        }
+
+        public partial class jqSlidingTab
+        {
+            public string id, pageName;
+            public bool submitForm, initiallyOpen, enabled = true;
+            public TabContent tab = new TabContent();
+            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"<div id=\"{id}\"><div>{HttpUtility.HtmlEncode(tab.tabName)}</div><div>{tab.tabContent}</div></div>";
+        }
+
+        /// <summary>Visual Basic sees it as tabContent, with its field tabContent.</summary>
+        public partial class TabContent
+        {
+            public string tabName = "", tabContent = "";
+            public void AddContent(string html) => tabContent += html;
+        }
+
+        public partial class jqScrollingRegion
+        {
+            public string id, content = "";
+            public jqScrollingRegion(string name) { id = name; }
+            public string Build() => $"<div id=\"{id}\" style=\"overflow:auto\">{content}</div>";
+        }
+
+        public partial class jqToolTip
+        {
+            public string text;
+            public jqToolTip(string text) { this.text = text; }
+            public string build() => $"<span title=\"{HttpUtility.HtmlAttributeEncode(text)}\">(?)</span>";
+        }
+
+        public partial class jqTimeSpanPicker
+        {
+            public string id, label, pageName, toolTip = "";
+            public bool submitForm, showDays, showSeconds = true;
+            public TimeSpan defaultTimeSpan;
+            public jqTimeSpanPicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"{HttpUtility.HtmlEncode(label)} <input type=\"text\" id=\"{id}\" name=\"{id}\" value=\"{defaultTimeSpan}\">";
+        }
+
+        public partial class jqTimePicker
+        {
+            public string id, label, pageName, defaultValue = "";
+            public bool submitForm, ampm, editable = true, showSeconds;
+            public jqTimePicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
+            public string Build() => $"{HttpUtility.HtmlEncode(label)} <input type=\"time\" id=\"{id}\" name=\"{id}\" value=\"{defaultValue}\">";
+        }
+
+        public partial class jqDynSpinner
+        {
+            public string id, style = "";
+            public int left, top;
+            public jqDynSpinner(string name) { id = name; }
+            public string Build() => $"<span id=\"{id}\"></span>";
+        }
+
+        public partial class jqSpinner
+        {
+            public string id, message;
+            public jqSpinner(string name, string message) { id = name; this.message = message; }
+            public string Build() => $"<span id=\"{id}\">{HttpUtility.HtmlEncode(message)}</span>";
+        }
+
+        public partial class jqFileUploader
+        {
+            public string id, pageName, label = "", toolTip = "", acceptFiles = "";
+            public System.Collections.Specialized.NameValueCollection values = new System.Collections.Specialized.NameValueCollection();
+            readonly List<string> extensions = new List<string>();
+            public jqFileUploader(string name, string pageName) { id = name; this.pageName = pageName; }
+            public void AddExtension(string pattern) => extensions.Add(pattern);
+            public string Build() => $"<input type=\"file\" id=\"{id}\" name=\"{id}\">";
+        }
+    }
+}
+
+namespace Scheduler.PageBuilderAndMenu
+{
+    public partial class clsPageBuilder
+    {
+        public enum HTML_Align { NotSet = 0, LEFT = 1, CENTER = 2, RIGHT = 3 }
+        public enum HTML_VertAlign { NotSet = 0, Top = 1, Middle = 2, Bottom = 3 }
+        public enum HTML_TableAlign { NotSet = 0, Left = 1, Center = 2, Right = 3 }
+
+        /// <summary>Element id, then what the browser does with it (for example "setcss=visibility=visible"), sent with the postback answer.</summary>
+        public System.Collections.Specialized.NameValueCollection propertySet = new System.Collections.Specialized.NameValueCollection();
+        public string PageUserName = "";
+        public bool UsesJqAll, UsesJqTabs, UsesJqTimePicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqScrollingRegion;
+        readonly List<string> ajaxHandlers = new List<string>();
+
+        public void AddAjaxHandlerPost(string data, string pageName) => ajaxHandlers.Add(pageName + ":" + data);
+
+        static string Attr(string name, string value) => string.IsNullOrEmpty(value) ? "" : $" {name}=\"{value}\"";
+        static string Align(object a) => Convert.ToInt32(a) == 0 ? "" : $" align=\"{a.ToString().ToLower()}\"";
+
+        public static string HTML_StartTable(int border, int cellPadding, int widthPercent, string cssClass = "", string style = "", HTML_TableAlign align = HTML_TableAlign.NotSet)
+            => $"<table border=\"{border}\" cellpadding=\"{cellPadding}\" width=\"{widthPercent}%\"{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}>";
+        public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", string extra = "")
+            => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
+        public static string HTML_StartCell(string cssClass, int colSpan, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
+            string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
+            => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"
+               + $"{Attr("style", style)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";
+        public static string HTML_Font(string color, string size) => $"<font{Attr("color", color)}{Attr("size", size)}>";
+        public static string FormStart(string name, string id, string method, string extra = "")
+            => $"<form name=\"{name}\" id=\"{id}\" method=\"{method}\"{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
+        public static string FormEnd() => "</form>";
+        public static string DivStart(string id, string style) => $"<div id=\"{id}\"{Attr("style", style)}>";
+        public static string DivEnd() => "</div>";
+        public static string AddHidden(string name, string value)
+            => $"<input type=\"hidden\" id=\"{name}\" name=\"{name}\" value=\"{HttpUtility.HtmlAttributeEncode(value ?? "")}\">";
+
+    }
+}
+
+namespace HomeSeer3.StandIn
+{
+    public partial class StandInHost
+    {
+        readonly Dictionary<int, string> events = new Dictionary<int, string>();
+
+        public string DeviceName(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.Name[this] : "";
+        public int DeviceCount => Devices.Count;
+        public bool DeviceInvalidValue(int dvRef) => false;
+        public bool DeviceNoLog(int dvRef) => Device(dvRef).MISC_Check(this, Enums.dvMISC.NO_LOG);
+        public int GetDeviceParentRefByRef(int dvRef)
+            => Devices.Values.Where(d => d.Relationship[this] == Enums.eRelationship.Parent_Root && d.AssociatedDevices(this).Contains(dvRef)).Select(d => d.Ref[this]).FirstOrDefault();
+        public string GetNextVirtualCode() => "Z" + (Devices.Count + 1);
+
+        public bool DeviceVSP_ClearControl(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => p.ControlStatus == ePairStatusControl.Control && p.Holds(value)) > 0;
+        public bool DeviceVSP_ClearStatus(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => p.ControlStatus == ePairStatusControl.Status && p.Holds(value)) > 0;
+        public int DeviceVSP_CountAll(int dvRef) => Device(dvRef).VSPairs.Count;
+        public int DeviceVSP_CountControl(int dvRef) => Device(dvRef).VSPairs.Count(p => p.ControlStatus != ePairStatusControl.Status);
+        public int DeviceVSP_CountStatus(int dvRef) => Device(dvRef).VSPairs.Count(p => p.ControlStatus != ePairStatusControl.Control);
+        public VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl)
+            => Device(dvRef).VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && p.Holds(value));
+        public string DeviceVSP_GetStatus(int dvRef, double value, ePairStatusControl statusControl) => DeviceVSP_Get(dvRef, value, statusControl)?.StatusText(value) ?? "";
+        public bool DeviceVSP_ChangePair(int dvRef, VSVGPairs.VSPair pair, ePairStatusControl statusControl)
+        {
+            var pairs = Device(dvRef).VSPairs;
+            var at = pairs.FindIndex(p => p.ControlStatus == statusControl && p.PairType == pair.PairType && (p.Holds(pair.Value) || p.Holds(pair.RangeStart)));
+            if (at < 0) return false;
+            pairs[at] = pair;
+            return true;
+        }
+        public VSVGPairs.VGPair DeviceVGP_Get(int dvRef, double value)
+            => Device(dvRef).VGPairs.FirstOrDefault(p => p.PairType == VSVGPairs.VSVGPairType.Range ? value >= p.RangeStart && value <= p.RangeEnd : p.Set_Value == value);
+        public bool DeviceVGP_Clear(int dvRef, double value) => Device(dvRef).VGPairs.Remove(DeviceVGP_Get(dvRef, value));
+
+        public CAPI.CAPIControl[] CAPIGetControlEx(int dvRef, bool singleRangeEntry)
+        {
+            var controls = CAPIGetControl(dvRef);
+            foreach (var c in controls) c.Range = Device(dvRef).VSPairs.FirstOrDefault(p => p.PairType == VSVGPairs.VSVGPairType.Range && p.Holds(c.ControlValue));
+            return controls;
+        }
+        public CAPI.CAPIControl CAPIGetSingleControl(int dvRef, bool singleRangeEntry, string label, bool exactCase, bool contains)
+            => CAPIGetControlEx(dvRef, singleRangeEntry).FirstOrDefault(c => contains
+                ? (c.Label ?? "").IndexOf(label, exactCase ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase) >= 0
+                : string.Equals(c.Label, label, exactCase ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase));
+
+        public string[] GetINISection(string section, string fileName)
+        {
+            var lines = IniLines(fileName);
+            var start = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
+            if (start < 0) return new string[0];
+            return lines.Skip(start + 1).TakeWhile(l => !l.TrimStart().StartsWith("[")).Where(l => l.Contains("=")).ToArray();
+        }
+
+        public void ClearINISection(string section, string fileName)
+        {
+            lock (gate)
+            {
+                var lines = IniLines(fileName);
+                var start = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
+                if (start < 0) return;
+                var end = start + 1;
+                while (end < lines.Count && !lines[end].TrimStart().StartsWith("[")) end++;
+                lines.RemoveRange(start + 1, end - start - 1);
+                System.IO.File.WriteAllLines(IniPath(fileName), lines);
+            }
+        }
+
+        /// <summary>Fetches a page from this machine only; any other host answers "" (the stand-in sends nothing off the machine).</summary>
+        public string GetURL(string host, string page, bool strip, int port, bool ssl)
+        {
+            if (host != "127.0.0.1" && host != "localhost") return "";
+            try { using (var web = new WebClient()) return web.DownloadString($"{(ssl ? "https" : "http")}://{host}:{port}{page}"); }
+            catch (WebException) { return ""; }
+        }
+
+        public void RegisterHelpLink(WebPageDesc link) { }
+        public void RegisterConfigLink(WebPageDesc link) { }
+        public void UnRegisterAllLinks(string plugName) { }
+        public void ConfigDivToUpdateAdd(string divId, string html) { }
+
+        public bool Energy_AddData(int dvRef, EnergyAPIModule.EnergyData data)
+        {
+            if (!Devices.ContainsKey(dvRef) || data == null) return false;
+            Console.WriteLine($"Host: energy {data.Direction} {data.Amount} for device {dvRef}");
+            return true;
+        }
+        public bool Energy_SetEnergyDevice(int dvRef, EnergyAPIModule.enumEnergyDevice kind) => Devices.ContainsKey(dvRef);
+
+        public string EventName(int evRef) { lock (gate) return events.TryGetValue(evRef, out var n) ? n : ""; }
+        public bool EventNoLog(int evRef) => false;
+        public int NewEventGetRef(string name, string group, string trigger)
+        {
+            lock (gate) { var evRef = events.Count == 0 ? 1 : events.Keys.Max() + 1; events[evRef] = name; return evRef; }
+        }
+        public string AddDeviceActionToEvent(int evRef, CAPI.CAPIControl control) => events.ContainsKey(evRef) ? "" : "No such event";
+        public void DeleteAfterTrigger_Set(int evRef) { }
+        public void EventSetTimeTrigger(int evRef, DateTime time) { }
+        public int TriggerEventByRef(int evRef) => events.ContainsKey(evRef) ? 1 : 0;
+
+        public IPlugInAPI.strTrigActInfo[] GetActions(string plugName) => new IPlugInAPI.strTrigActInfo[0];
+        public string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo actInfo) => "";
+        public SortedList GetLocationsList() => new SortedList(Devices.Values.Select(d => d.Location[this]).Where(l => l != "").Distinct().ToDictionary(l => l, l => (object)l));
+        public SortedList GetLocations2List() => new SortedList(Devices.Values.Select(d => d.Location2[this]).Where(l => l != "").Distinct().ToDictionary(l => l, l => (object)l));
+    }
+}
