@@ -1,0 +1,38 @@
+Namespace HSPI_ZWave
+<Serializable()> Friend Class clsZWNetwork_V3dot0
+End Class
+<Serializable()> Friend Class clsDevicesInfo
+End Class
+<Serializable()> Friend Class clsZWaveRoot_3dot0
+End Class
+<Serializable()> Friend Class clsZWaveDataV3dot0
+End Class
+Friend Class clsZWDataManager
+    Friend Class clsZWStuff
+    End Class
+End Class
+<Serializable()> Friend Class clsZWaveRootSTORAGE
+End Class
+<Serializable()> Friend Class clsZWaveRootSTORAGE_V2
+End Class
+<Serializable()> Friend Class clsZWaveRoot
+End Class
+<Serializable()> Friend Class clsZWaveDataSTORAGE
+End Class
+<Serializable()> Friend Class clsZWaveDataSTORAGE_2dot0
+End Class
+<Serializable()> Friend Class clsZWaveDataV2dot2
+End Class
+<Serializable()> Friend Class clsZWaveData
+End Class
+<Serializable()> Friend Class MIPacketSTORAGE
+End Class
+Friend Class RFNSObject
+End Class
+Friend Class clsRescanObject
+End Class
+Friend Class DelayedExecute_Obj
+End Class
+<Serializable()> Friend Class EvTrig_ZWAVE
+End Class
+End Namespace
