@@ -412,11 +412,11 @@ namespace Scheduler.PageBuilderAndMenu
         static string Attr(string name, string value) => string.IsNullOrEmpty(value) ? "" : $" {name}=\"{value}\"";
         static string Align(object a) => Convert.ToInt32(a) == 0 ? "" : $" align=\"{a.ToString().ToLower()}\"";
 
-        public static string HTML_StartTable(int border, int cellPadding, int widthPercent, string cssClass = "", string style = "", HTML_TableAlign align = HTML_TableAlign.NotSet)
-            => $"<table border=\"{border}\" cellpadding=\"{cellPadding}\" width=\"{widthPercent}%\"{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}>";
+        public static string HTML_StartTable(int border = 0, int cellPadding = -1, int widthPercent = -1, string cssClass = "", string style = "", HTML_TableAlign align = HTML_TableAlign.NotSet, int cellSpacing = -1, int widthPixels = -1)
+            => $"<table border=\"{border}\"{(cellPadding >= 0 ? $" cellpadding=\"{cellPadding}\"" : "")}{(cellSpacing >= 0 ? $" cellspacing=\"{cellSpacing}\"" : "")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : widthPixels > 0 ? $" width=\"{widthPixels}\"" : "")}{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}>";
         public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", string extra = "")
             => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
-        public static string HTML_StartCell(string cssClass, int colSpan, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
+        public static string HTML_StartCell(string cssClass = "", int colSpan = 1, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
             string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
             => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"
                + $"{Attr("style", style)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";
