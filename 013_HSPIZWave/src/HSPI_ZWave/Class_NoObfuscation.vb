@@ -62,19 +62,27 @@ Friend Module Class_NoObfuscation
         Return current.ChangeTo
     End Function
 
-    ''' <summary>Z-Wave library and application version of a node.</summary>
+    ''' <summary>The Version report of a node: library type, protocol and application versions, hardware and firmware targets.</summary>
     <Serializable()> Friend Class ZWaveVersionInfo
-        Public _Library As Byte
+        Public _LibType As Integer
         Public _ZWave As Single
-        Public _Application As Single
+        Public _App As Single
         Public _AppString As String = ""
+        Public _Hardware As Byte
+        Public _Firm_Sub_0 As Single
+        Public _Firm_Sub_1 As Single
+        Public _Firm_Sub_2 As Single
 
         Friend Sub CopyFrom(ByVal Other As ZWaveVersionInfo)
             If Other Is Nothing Then Exit Sub
-            _Library = Other._Library
+            _LibType = Other._LibType
             _ZWave = Other._ZWave
-            _Application = Other._Application
+            _App = Other._App
             _AppString = Other._AppString
+            _Hardware = Other._Hardware
+            _Firm_Sub_0 = Other._Firm_Sub_0
+            _Firm_Sub_1 = Other._Firm_Sub_1
+            _Firm_Sub_2 = Other._Firm_Sub_2
         End Sub
     End Class
 
@@ -106,10 +114,15 @@ Friend Module Class_NoObfuscation
         Public CC As List(Of Byte)
     End Class
 
-    ''' <summary>Number of instances of one command class (multi instance v1).</summary>
+    ''' <summary>Number of instances of a command class (multi instance v1).</summary>
     <Serializable()> Friend Class MIPacket
-        Public CC As Zensys.ZWave.CommandClasses.Types
-        Public Instances As Byte
+        Public MICC As Zensys.ZWave.CommandClasses.Types
+        Public MICCCount As Byte
+    End Class
+
+    <Serializable()> Friend Class MIPacketSTORAGE
+        Public MICC As Byte
+        Public MICCCount As Byte
     End Class
 
     ''' <summary>Arguments and results of a powerlevel node test.</summary>

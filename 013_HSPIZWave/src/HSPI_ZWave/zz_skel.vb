@@ -3,8 +3,6 @@ Namespace HSPI_ZWave
 End Class
 <Serializable()> Friend Class clsDevicesInfo
 End Class
-<Serializable()> Friend Class clsZWaveRoot_3dot0
-End Class
 <Serializable()> Friend Class clsZWaveDataV3dot0
 End Class
 Friend Class clsZWDataManager
@@ -24,8 +22,6 @@ End Class
 <Serializable()> Friend Class clsZWaveDataV2dot2
 End Class
 <Serializable()> Friend Class clsZWaveData
-End Class
-<Serializable()> Friend Class MIPacketSTORAGE
 End Class
 Friend Class RFNSObject
 End Class
