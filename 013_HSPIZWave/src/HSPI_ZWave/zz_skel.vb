@@ -3,8 +3,6 @@ Namespace HSPI_ZWave
 End Class
 <Serializable()> Friend Class clsDevicesInfo
 End Class
-<Serializable()> Friend Class clsZWaveDataV3dot0
-End Class
 Friend Class clsZWDataManager
     Friend Class clsZWStuff
     End Class
