@@ -1,8 +1,6 @@
 Namespace HSPI_ZWave
 <Serializable()> Friend Class clsZWNetwork_V3dot0
 End Class
-<Serializable()> Friend Class clsDevicesInfo
-End Class
 Friend Class clsZWDataManager
     Friend Class clsZWStuff
     End Class
