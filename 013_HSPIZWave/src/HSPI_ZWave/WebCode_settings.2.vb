@@ -1624,7 +1624,7 @@ Partial Public Class WebCode_Settings
     ''' It is created before the constructor body runs, so it exists when LockLoadPinCodes is
     ''' called.
     ''' </summary>
-    Dim LockPinCodesAll As New LockPinCodesList
+    Friend LockPinCodesAll As New LockPinCodesList
     
 End Class
 End Namespace
