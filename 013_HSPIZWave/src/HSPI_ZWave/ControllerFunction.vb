@@ -635,7 +635,7 @@ Namespace HSPI_ZWave
                 SW = New Stopwatch
                 SW.Start()
                 Try
-                    If Not clsZWDataManager.ValidHomeID(MoveToHomeIDRaw) Then
+                    If Not ZWave_Utils.ValidHomeID(MoveToHomeIDRaw) Then
                         ErrorString = "The 'Move To' Network HomeID is not valid for the move."
                         Result = False
                         Exit Try

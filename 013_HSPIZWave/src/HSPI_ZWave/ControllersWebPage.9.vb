@@ -716,7 +716,7 @@ Partial Public Class ControllersWebPage
                                 ' ValidHomeID is checked before MyManageModeMoveTo is converted
                                 ' for comparison. FileExists is reused to mean "the chosen target
                                 ' network is in the list".
-                                If clsZWDataManager.ValidHomeID(MyManageModeMoveTo) And TempNet.HomeID = Util.HomeIDRawToString(MyManageModeMoveTo) Then
+                                If ZWave_Utils.ValidHomeID(MyManageModeMoveTo) And TempNet.HomeID = Util.HomeIDRawToString(MyManageModeMoveTo) Then
                                     TempNetCheck = True
                                     FileExists = True   ' we are re-using this!
                                 End If
@@ -854,7 +854,7 @@ Partial Public Class ControllersWebPage
 
                                 ' FileExists is reused here to mean "the chosen network is in the
                                 ' list".
-                                If clsZWDataManager.ValidHomeID(MyManageInclusionTo) And TempNet.HomeID = Util.HomeIDRawToString(MyManageInclusionTo) Then
+                                If ZWave_Utils.ValidHomeID(MyManageInclusionTo) And TempNet.HomeID = Util.HomeIDRawToString(MyManageInclusionTo) Then
                                     TempNetCheck = True
                                     FileExists = True   ' we are re-using this!
                                 End If

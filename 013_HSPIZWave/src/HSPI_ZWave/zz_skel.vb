@@ -1,10 +1,4 @@
 Namespace HSPI_ZWave
-<Serializable()> Friend Class clsZWNetwork_V3dot0
-End Class
-Friend Class clsZWDataManager
-    Friend Class clsZWStuff
-    End Class
-End Class
 <Serializable()> Friend Class clsZWaveRootSTORAGE
 End Class
 <Serializable()> Friend Class clsZWaveRootSTORAGE_V2
