@@ -36,7 +36,7 @@ Partial Public Class HSPI
             stb.Append(clsPageBuilder.DivStart("functionmessage", ""))
             If Not String.IsNullOrEmpty(ConfigDeviceMessage) Then stb.Append(HTML_StartFont("#FF0000") & ConfigDeviceMessage & "</font><br>")
             If Not String.IsNullOrEmpty(FunctionMessage) AndAlso FunctionMessageNodeID = zd.Node_ID Then stb.Append(HTML_StartFont("#000080") & FunctionMessage & "</font><br>")
-            If Not String.IsNullOrEmpty(AuditResult) AndAlso zdFunction Is Nothing Then stb.Append(AuditResult & "<br>")
+            If Not String.IsNullOrEmpty(AuditResult) AndAlso zdFunction IsNot Nothing AndAlso zdFunction.dvRef = ref Then stb.Append(AuditResult & "<br>")
             If SpinnerSpinning Then stb.Append(New clsJQuery.jqSpinner("function_spinner", "Please wait...").Build & "<br>")
             stb.Append(clsPageBuilder.DivEnd())
 

@@ -13,7 +13,7 @@ Friend Module Web_UI_Util
         CENTER = 2
         RIGHT = 3
         JUSTIFY = 4
-        NONE = 5
+        NONE = 0
     End Enum
 
     Friend Enum HTML_VertAlign As Integer
@@ -21,7 +21,7 @@ Friend Module Web_UI_Util
         Top = 1
         Middle = 2
         Bottom = 3
-        NONE = 4
+        NONE = 0
     End Enum
 
     Friend Enum HTML_TableAlign As Integer
@@ -29,7 +29,7 @@ Friend Module Web_UI_Util
         Left = 1
         Center = 2
         Right = 3
-        None = 4
+        None = 0
     End Enum
 
     ''' <summary>
@@ -117,7 +117,7 @@ Friend Module Web_UI_Util
                                    Optional ByVal RowSpan As Integer = 0, Optional ByVal Style As String = "",
                                    Optional ByVal VAlign As HTML_VertAlign = HTML_VertAlign.NotSet, Optional ByVal WidthPercent As Integer = 0,
                                    Optional ByVal TextLeft As Boolean = False) As String
-        If TextLeft AndAlso (Align = HTML_Align.NotSet OrElse Align = HTML_Align.NONE) Then Align = HTML_Align.LEFT
+        If TextLeft AndAlso Align = HTML_Align.NotSet Then Align = HTML_Align.LEFT
         Dim s As New StringBuilder("<td")
         s.Append(Attr("class", ClassName))
         If ColSpan > 1 Then s.Append(" colspan=""" & ColSpan.ToString & """")
