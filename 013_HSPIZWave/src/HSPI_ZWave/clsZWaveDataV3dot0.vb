@@ -121,13 +121,20 @@ Namespace HSPI_ZWave
         End Get
     End Property
 
-    ''' <summary>The notification event ids reported for this device's notification type (ccs_Type).</summary>
-    Friend ReadOnly Property Notification_Event_Types As List(Of Byte)
+    ''' <summary>
+    ''' The notification event ids reported for a notification type; without one, for this
+    ''' device's notification type (ccs_Type). Nothing when none were reported.
+    ''' </summary>
+    Friend Property Notification_Event_Types(Optional ByVal NotificationType As Integer = -1) As Byte()
         Get
             Dim l As List(Of Byte) = Nothing
-            NotificationEvents.TryGetValue(ccs_Type, l)
-            Return l
+            If Not NotificationEvents.TryGetValue(CByte(If(NotificationType < 0, ccs_Type, NotificationType)), l) Then Return Nothing
+            Return l.ToArray
         End Get
+        Set(value As Byte())
+            Dim k As Byte = CByte(If(NotificationType < 0, ccs_Type, NotificationType))
+            If value Is Nothing Then NotificationEvents.Remove(k) Else NotificationEvents(k) = value.ToList
+        End Set
     End Property
 
     ''' <summary>The event ids reported for a notification type.</summary>
