@@ -102,7 +102,7 @@ Partial Public Class HSPI
                 infol.Add(tmp)
             End If
 
-            If zd.ZWRoot.CheckClass(Types.CC_Name) Then
+            If zd.ZWRoot.CheckClass(CommandClasses.Types.CC_Name) Then
                 'Gather the name and location
                 tmp = New InfoList
                 tmp.Description = "Node Name from Node"
@@ -131,7 +131,7 @@ Partial Public Class HSPI
 
             ' Z-Wave Plus nodes show the Plus node and role types instead of the generic node
             ' type. If the Plus info was never populated, a single notice row takes their place.
-            If zd.ZWRoot.CheckClass(Types.CC_ZWavePlusInfo) Then
+            If zd.ZWRoot.CheckClass(CommandClasses.Types.CC_ZWavePlusInfo) Then
                 If zd.ZWRoot.ZWPlusInfo.Populated_Valid Then
                     tmp = New InfoList
                     tmp.Description = "Z-Wave Plus Node Type"
@@ -165,7 +165,7 @@ Partial Public Class HSPI
 
                 ' The "Dimmable" row is shown only for these two node types, and only when a
                 ' HomeSeer device exists.
-                If zd.ZWRoot.Node_Type = Types.SWITCH_MULTILEVEL Or zd.ZWRoot.Node_Type = Types.SWITCH_REMOTE Then
+                If zd.ZWRoot.Node_Type = GenericDevices.Types.SWITCH_MULTILEVEL Or zd.ZWRoot.Node_Type = GenericDevices.Types.SWITCH_REMOTE Then
                     tmp = New InfoList
                     tmp.Description = "Dimmable"
                     tmp.Info = IIf(zd.HSDV.Can_Dim(hs), "Yes", "No")
@@ -465,7 +465,7 @@ Partial Public Class HSPI
 
             ' A scene button is listed only for Scene Controller Configuration devices, and only
             ' when the button number is above 0.
-            If zd.ZWData.CommandClass = Types.CC_SceneControllerConf Then
+            If zd.ZWData.CommandClass = CommandClasses.Types.CC_SceneControllerConf Then
                 If zd.ZWData.Scene_Button > 0 Then
                     tmp = New InfoList
                     tmp.Description = "Scene Activation Button"
@@ -485,11 +485,11 @@ Partial Public Class HSPI
                 End If
             End If
 
-            If zd.ZWRoot.CheckClass(Types.CC_FirmwareUpdateMeta) Then
+            If zd.ZWRoot.CheckClass(CommandClasses.Types.CC_FirmwareUpdateMeta) Then
                 If zd.ZWRoot IsNot Nothing Then
                     ' The version is read from the network's command class table. A result of 0
                     ' adds no row.
-                    Dim ccv As Byte = zd.API.MyNetwork.CCVersion(zd.Node_ID, Types.CC_FirmwareUpdateMeta)
+                    Dim ccv As Byte = zd.API.MyNetwork.CCVersion(zd.Node_ID, CommandClasses.Types.CC_FirmwareUpdateMeta)
                     If ccv > 0 Then
                         tmp = New InfoList
                         tmp.Description = "Firmware Update<br>" & vbCrLf & "Command Class Version"

@@ -38,7 +38,7 @@ Partial Friend Class ZWApplication
             ' The device's own command class instance is used here, where the multi-channel and
             ' power level calls pass -1. The send is accepted only when a Meter_Pulse reply with
             ' command &H5 is expected.
-            status = mvarAPI.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, frame, Util.IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False), Types.Meter_Pulse, {&H5}, response, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
+            status = mvarAPI.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, frame, Util.IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False), CommandClasses.Types.Meter_Pulse, {&H5}, response, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
 
             If status = False Then
                 Return System.Text.Encoding.ASCII.GetBytes("ERROR")
@@ -67,7 +67,7 @@ Partial Friend Class ZWApplication
 
         ' Only a Meter_Pulse report (command 5) is passed on; any other reply that reached here is
         ' turned into the "ERROR" marker.
-        If response(0) = Types.Meter_Pulse And response(1) = 5 And response.Length > 5 Then
+        If response(0) = CommandClasses.Types.Meter_Pulse And response(1) = 5 And response.Length > 5 Then
         Else
             Return System.Text.Encoding.ASCII.GetBytes("ERROR")
         End If
@@ -88,12 +88,12 @@ Partial Friend Class ZWApplication
 
         Try
             Dim DeviceEP As Byte = &H7F And EndPoint
-            DataSet(0) = Types.Multi_Channel
+            DataSet(0) = CommandClasses.Types.Multi_Channel
             DataSet(1) = 9
             DataSet(2) = EndPoint
             ' Waits for command 10, the capability report. Failure and exceptions both return
             ' Nothing here, not the "ERROR" marker used by the meter pulse call.
-            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, True, Types.Multi_Channel, {10}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, True, CommandClasses.Types.Multi_Channel, {10}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return Nothing
             End If
             Return DataReceived
@@ -115,10 +115,10 @@ Partial Friend Class ZWApplication
         Dim DataReceived As Byte() = Nothing
 
         Try
-            DataSet(0) = Types.Multi_Channel
+            DataSet(0) = CommandClasses.Types.Multi_Channel
             DataSet(1) = 7
             ' Command 7 is the request and command 8 the awaited reply; failures return Nothing.
-            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, True, Types.Multi_Channel, {8}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, True, CommandClasses.Types.Multi_Channel, {8}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return Nothing
             End If
             Return DataReceived
@@ -142,7 +142,7 @@ Partial Friend Class ZWApplication
             DataToSend = FrameGenerator.Zw_MultiInstanceGetFrame(Convert.ToByte(ZWCC))
             ' The reply filter is Multi_Channel command 5, although the frame comes from the
             ' multi-instance generator.
-            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataToSend, True, Types.Multi_Channel, {5}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataToSend, True, CommandClasses.Types.Multi_Channel, {5}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return Nothing
             End If
             Return DataReceived
@@ -193,14 +193,14 @@ Partial Friend Class ZWApplication
             Dim CCs As New List(Of Types)
 
             'First those in the above specific device type:
-            CCs.Add(Types.BASIC)
-            CCs.Add(Types.SWITCH_MULTILEVEL)
-            CCs.Add(Types.SWITCH_BINARY)
-            CCs.Add(Types.ASSOCIATION)
-            CCs.Add(Types.MULTI_INSTANCE_ASSOCIATION)
-            CCs.Add(Types.SCENE_ACTIVATION)
-            CCs.Add(Types.SCENE_ACTUATOR_CONF)
-            CCs.Add(Types.SCENE_CONTROLLER_CONF)
+            CCs.Add(CommandClasses.Types.BASIC)
+            CCs.Add(CommandClasses.Types.SWITCH_MULTILEVEL)
+            CCs.Add(CommandClasses.Types.SWITCH_BINARY)
+            CCs.Add(CommandClasses.Types.ASSOCIATION)
+            CCs.Add(CommandClasses.Types.MULTI_INSTANCE_ASSOCIATION)
+            CCs.Add(CommandClasses.Types.SCENE_ACTIVATION)
+            CCs.Add(CommandClasses.Types.SCENE_ACTUATOR_CONF)
+            CCs.Add(CommandClasses.Types.SCENE_CONTROLLER_CONF)
 
             'Now the Actual list we report:
             Dim Classes() As Types = CCs.ToArray()
@@ -209,7 +209,7 @@ Partial Friend Class ZWApplication
             ' specific key, then one byte per class. With the eight classes above that is 13
             ' bytes, and the classes fill indices 5 to 12.
             ReDim DataSet(3 + Classes.Length + 1)
-            DataSet(0) = Types.Multi_Channel
+            DataSet(0) = CommandClasses.Types.Multi_Channel
             DataSet(1) = 10 ' Command for Multi_Channel_Capability_Report
             DataSet(2) = EP
             DataSet(3) = GD.Key
@@ -218,7 +218,7 @@ Partial Friend Class ZWApplication
 
             ' This is a report, so no reply is awaited; True means only that the send call
             ' succeeded.
-            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, False, Types.Multi_Channel, Nothing, DataReceived, False, SC, CRC, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(NodeID, -1, DataSet, False, CommandClasses.Types.Multi_Channel, Nothing, DataReceived, False, SC, CRC, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return False
             End If
 
@@ -242,10 +242,10 @@ Partial Friend Class ZWApplication
         Dim result() As Byte = Nothing
 
         Try
-            msgTosend(0) = Types.NOP
+            msgTosend(0) = CommandClasses.Types.NOP
             ' A one-byte frame with no reply awaited. Failures are logged only when debug logging
             ' is on, and exceptions give False without any log entry.
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, msgTosend, False, Types.NOP, Nothing, result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, msgTosend, False, CommandClasses.Types.NOP, Nothing, result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority) Then
                 If gDebugLog = True Then Util.LogDebug("Unable to send a NULL command to Z-Wave device " & nodeid.ToString)
                 Return False
             End If
@@ -266,9 +266,9 @@ Partial Friend Class ZWApplication
         Dim result() As Byte = Nothing
 
         Try
-            msgTosend(0) = Types.NOP
+            msgTosend(0) = CommandClasses.Types.NOP
             ' Here the caller chooses the transmit options, and the priority flag is always False.
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, msgTosend, False, Types.NOP, Nothing, result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, txoption, False) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, msgTosend, False, CommandClasses.Types.NOP, Nothing, result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, txoption, False) Then
                 If gDebugLog = True Then Util.LogDebug("Unable to send a NULL command to Z-Wave device " & nodeid.ToString)
                 Return False
             End If
@@ -295,7 +295,7 @@ Partial Friend Class ZWApplication
 
         DataToSend = FrameGenerator.Zw_NodeNamingNodeLocationGetFrame()
         Try
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, True, Types.Node_Naming, {6}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, True, CommandClasses.Types.Node_Naming, {6}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return ""
             End If
             If DataReceived Is Nothing Then
@@ -361,7 +361,7 @@ Partial Friend Class ZWApplication
         DataToSend = FrameGenerator.Zw_NodeNamingNodeLocationSetFrame(btType, btLocationName)
         Try
             ' No reply is awaited; True means only that the send call succeeded.
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, False, Types.NOP, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, False, CommandClasses.Types.NOP, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return False
             End If
 
@@ -388,7 +388,7 @@ Partial Friend Class ZWApplication
 
         DataToSend = FrameGenerator.Zw_NodeNamingNodeNameGetFrame()
         Try
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, True, Types.Node_Naming, {3}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, True, CommandClasses.Types.Node_Naming, {3}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return ""
             End If
             If DataReceived Is Nothing Then
@@ -449,7 +449,7 @@ Partial Friend Class ZWApplication
         Try
             ' Fire-and-forget as with the location set; the device's acceptance of the name is not
             ' confirmed here.
-            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, False, Types.NOP, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+            If Not mvarAPI.MASTER_Send_Data(nodeid, -1, DataToSend, False, CommandClasses.Types.NOP, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Return False
             End If
             Return True
@@ -477,7 +477,7 @@ Partial Friend Class ZWApplication
             command_data(2) = Notify_Type
             ' The filter lists both the reply command and the requested type, so a report for a
             ' different notification type does not satisfy this wait.
-            status = mvarAPI.MASTER_Send_Data(node_id, Instance, command_data, True, Types.Notification, {Response, CType(Notify_Type, Byte)}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
+            status = mvarAPI.MASTER_Send_Data(node_id, Instance, command_data, True, CommandClasses.Types.Notification, {Response, CType(Notify_Type, Byte)}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
             If Not status Then Return byteZeroError
             If command_result Is Nothing Then Return byteZeroError
             If command_result.Length < 3 Then Return byteZeroError
@@ -533,7 +533,7 @@ Partial Friend Class ZWApplication
             Dim Reply As Byte = &H5
             ' The Boolean result of the send is not used. The caller gets command_result as it
             ' stands and must check it for Nothing and for content itself.
-            mvarAPI.MASTER_Send_Data(NodeID, Instance, Frame, True, Types.Notification, {Reply}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
+            mvarAPI.MASTER_Send_Data(NodeID, Instance, Frame, True, CommandClasses.Types.Notification, {Reply}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
             Return command_result
         Catch ex As Exception
         End Try
@@ -570,7 +570,7 @@ Partial Friend Class ZWApplication
         Try
             Dim Reply As Byte = &H5
             ' As in the V1 call, only the reply buffer is returned; the caller has to validate it.
-            mvarAPI.MASTER_Send_Data(NodeID, Instance, Frame, True, Types.Notification, {Reply}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
+            mvarAPI.MASTER_Send_Data(NodeID, Instance, Frame, True, CommandClasses.Types.Notification, {Reply}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, Priority)
             Return command_result
         Catch ex As Exception
             Return Nothing
@@ -586,7 +586,7 @@ Partial Friend Class ZWApplication
         If zd.ZWData Is Nothing Then Return False
         If ZWave_Utils.InvalidNode(zd.Node_ID) Then Return False
 
-        DataSet(0) = Types.Notification
+        DataSet(0) = CommandClasses.Types.Notification
         DataSet(1) = 6  'Notification_Report
         DataSet(2) = AlarmType
         DataSet(3) = AlarmStatus
@@ -594,7 +594,7 @@ Partial Friend Class ZWApplication
         Dim Dummy1 As Byte() = Nothing
         ' There is no Try here, so exceptions from the send reach the caller; the checks above
         ' cover only null and invalid-node input.
-        Return mvarAPI.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, DataSet, False, Types.Notification, Nothing, Dummy1, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
+        Return mvarAPI.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, DataSet, False, CommandClasses.Types.Notification, Nothing, Dummy1, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
 
     End Function
 
@@ -617,7 +617,7 @@ Partial Friend Class ZWApplication
 
             command_data(0) = &H71
             command_data(1) = &H7
-            status = mvarAPI.MASTER_Send_Data(node_id, Instance, command_data, True, Types.Notification, {Response}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
+            status = mvarAPI.MASTER_Send_Data(node_id, Instance, command_data, True, CommandClasses.Types.Notification, {Response}, command_result, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK)
             If Not status Then Return byteZeroError
             If command_result Is Nothing Then Return byteZeroError
             If command_result.Length < 3 Then Return byteZeroError
@@ -652,11 +652,11 @@ Partial Friend Class ZWApplication
         PowerLevel = 255
         Timeout = 0
 
-        DataToSend(0) = Types.Power_Level
+        DataToSend(0) = CommandClasses.Types.Power_Level
         DataToSend(1) = 2
-        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, True, Types.Power_Level, {3}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
+        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, True, CommandClasses.Types.Power_Level, {3}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
         If DataReceived Is Nothing Then Return False
-        If DataReceived(0) = Types.Power_Level And DataReceived(1) = 3 Then
+        If DataReceived(0) = CommandClasses.Types.Power_Level And DataReceived(1) = 3 Then
         Else
             Return False
         End If
@@ -686,13 +686,13 @@ Partial Friend Class ZWApplication
         If ZWave_Utils.InvalidNode(zd.Node_ID) Then Return False
         If zd.ZWData Is Nothing Then Return False
 
-        DataToSend(0) = Types.Power_Level
+        DataToSend(0) = CommandClasses.Types.Power_Level
         DataToSend(1) = 1
         DataToSend(2) = CType(PowerLevel, Byte)
         DataToSend(3) = Timeout
         ' The ByRef arguments are only read; no reply is awaited, so True does not confirm the
         ' node applied the level.
-        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, False, Types.Power_Level, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
+        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, False, CommandClasses.Types.Power_Level, Nothing, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
         Return True
     End Function
 
@@ -711,13 +711,13 @@ Partial Friend Class ZWApplication
         If ZWave_Utils.InvalidNode(zd.Node_ID) Then Return False
         If zd.ZWData Is Nothing Then Return False
 
-        DataToSend(0) = Types.Power_Level
+        DataToSend(0) = CommandClasses.Types.Power_Level
         DataToSend(1) = 5
         ' Command 5 is sent and command 6 awaited; Status and FramesAck are written only when
         ' every check below passes.
-        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, True, Types.Power_Level, {6}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
+        If Not mvarAPI.MASTER_Send_Data(zd.Node_ID, -1, DataToSend, True, CommandClasses.Types.Power_Level, {6}, DataReceived, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then Return False
         If DataReceived Is Nothing Then Return False
-        If DataReceived(0) = Types.Power_Level And DataReceived(1) = 6 Then
+        If DataReceived(0) = CommandClasses.Types.Power_Level And DataReceived(1) = 6 Then
         Else
             Return False
         End If

@@ -31,7 +31,7 @@ Partial Class ZWApplication
         Dim Mfg As String
         Try
             Select Case zd.ZWData.CommandClass
-                Case Types.COMMAND_CLASS_ALARM                  '113
+                Case CommandClasses.Types.COMMAND_CLASS_ALARM                  '113
                     If zd.ZWData.CommandClass_Version < 2 Then
                         ' Below version 2, manufacturer ID 59 gets the fixed type 144 frame only
                         ' when the decoded product is cKPD or cKPL. Other products from that
@@ -74,43 +74,43 @@ Partial Class ZWApplication
                         Return Nothing
                     End If
 
-                Case Types.COMMAND_CLASS_BARRIER_OPERATOR       '102
+                Case CommandClasses.Types.COMMAND_CLASS_BARRIER_OPERATOR       '102
                     ' Built by hand: the command class byte followed by command byte 2.
                     Dim retval(1) As Byte
-                    retval(0) = Types.COMMAND_CLASS_BARRIER_OPERATOR
+                    retval(0) = CommandClasses.Types.COMMAND_CLASS_BARRIER_OPERATOR
                     retval(1) = 2
                     Return retval
 
-                Case Types.COMMAND_CLASS_BATTERY                '128
+                Case CommandClasses.Types.COMMAND_CLASS_BATTERY                '128
                     Return Zensys.ZWave.FrameGenerator.Zw_BatteryGetFrame
 
-                Case Types.COMMAND_CLASS_CENTRAL_SCENE          '91
+                Case CommandClasses.Types.COMMAND_CLASS_CENTRAL_SCENE          '91
                     ' No GET frame is built for central scene; Nothing here is not an error.
                     Return Nothing
 
-                Case Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE  '70
+                Case CommandClasses.Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE  '70
                     Return Zensys.ZWave.FrameGenerator.Zw_ScheduleOverrideGetFrame
 
-                Case Types.COMMAND_CLASS_DOOR_LOCK                  '98
+                Case CommandClasses.Types.COMMAND_CLASS_DOOR_LOCK                  '98
                     Return Zensys.ZWave.FrameGenerator.Zw_DoorLockOperationGetFrame
 
-                Case Types.COMMAND_CLASS_DOOR_LOCK_LOGGING          '76
+                Case CommandClasses.Types.COMMAND_CLASS_DOOR_LOCK_LOGGING          '76
                     Return DOOR_LOCK_LOGGING_DOOR_LOCK_LOGGING_GET_Frame(0)
 
-                Case Types.COMMAND_CLASS_LOCK                       '118
+                Case CommandClasses.Types.COMMAND_CLASS_LOCK                       '118
                     Return Zensys.ZWave.FrameGenerator.Zw_LockGetFrame
 
-                Case Types.COMMAND_CLASS_METER                      '50
+                Case CommandClasses.Types.COMMAND_CLASS_METER                      '50
                     Return METER_METER_GET_Frame(zd.ZWData.ccs_Scale, 0, 0)
-                Case Types.ZWPULSE_METER                            '53
+                Case CommandClasses.Types.ZWPULSE_METER                            '53
                     Return Zensys.ZWave.FrameGenerator.Zw_MeterPulseGetFrame()
-                Case Types.COMMAND_CLASS_SENSOR_ALARM           '156
+                Case CommandClasses.Types.COMMAND_CLASS_SENSOR_ALARM           '156
                     Return Zensys.ZWave.FrameGenerator.Zw_SensorAlarmGetFrame(zd.ZWData.ccs_Type)
 
-                Case Types.COMMAND_CLASS_SENSOR_BINARY          '48
+                Case CommandClasses.Types.COMMAND_CLASS_SENSOR_BINARY          '48
                     Return Zensys.ZWave.FrameGenerator.Zw_SensorBinaryGetFrame()
 
-                Case Types.SENSOR_MULTILEVEL        '49
+                Case CommandClasses.Types.SENSOR_MULTILEVEL        '49
                     ' Below version 5, sensor type and scale are sent as 0. From version 5 on, the
                     ' stored ccs_Type and ccs_Scale are sent.
                     If zd.ZWData.CommandClass_Version < 5 Then
@@ -119,31 +119,31 @@ Partial Class ZWApplication
                         Return SENSOR_MULTILEVEL_SENSOR_MULTILEVEL_GET_Frame(zd.ZWData.CommandClass_Version, zd.ZWData.ccs_Type, zd.ZWData.ccs_Scale)
                     End If
 
-                Case Types.COMMAND_CLASS_SENSOR_PULSE_METER  '148
+                Case CommandClasses.Types.COMMAND_CLASS_SENSOR_PULSE_METER  '148
                     ' No GET frame is built for this class either; Nothing is the normal result.
                     Return Nothing
 
-                Case Types.SWITCH_BINARY                '37
+                Case CommandClasses.Types.SWITCH_BINARY                '37
                     Return Zensys.ZWave.FrameGenerator.Zw_SwitchBinaryGetFrame
 
-                Case Types.SWITCH_MULTILEVEL            '38
+                Case CommandClasses.Types.SWITCH_MULTILEVEL            '38
                     Return Zensys.ZWave.FrameGenerator.Zw_SwitchMultilevelGetFrame
-                Case Types.COMMAND_CLASS_THERMOSTAT_SETPOINT  '67
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETPOINT  '67
                     Return THERMOSTAT_THERMOSTAT_SETPOINT_GET_Frame(zd.ZWData.ccs_Type)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_MODE    '64
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_MODE    '64
                     Return Zensys.ZWave.FrameGenerator.Zw_ThermostatModeGetFrame()
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_SETBACK  '71
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETBACK  '71
                     Return Zensys.ZWave.FrameGenerator.Zw_ThermostatSetbackGetFrame()
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE  '66
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE  '66
                     Return Zensys.ZWave.FrameGenerator.Zw_ThermostatOperatingStateGetFrame()
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE  '68
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE  '68
                     Return Zensys.ZWave.FrameGenerator.Zw_ThermostatFanModeGetFrame()
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE  '69
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE  '69
                     Return Zensys.ZWave.FrameGenerator.Zw_ThermostatFanStateGetFrame()
 
                 Case Else
@@ -286,9 +286,9 @@ Partial Class ZWApplication
             Dim rawdata() As Byte = Nothing
 
             Select Case zd.ZWData.CommandClass
-                Case Types.COMMAND_CLASS_IRRIGATION_V2 '107
+                Case CommandClasses.Types.COMMAND_CLASS_IRRIGATION_V2 '107
                     GettingLevel = IRRIGATION_SYSTEM_STATUS_GET_Boolean(zd, eWait, Priority, Nothing)
-                Case Types.COMMAND_CLASS_ALARM
+                Case CommandClasses.Types.COMMAND_CLASS_ALARM
                     If zd IsNot Nothing Then
                         If zd.ZWData.CommandClass_Version < 2 Then
                             ' For manufacturer ID 59 with any other product, GettingLevel stays
@@ -327,21 +327,21 @@ Partial Class ZWApplication
                         End If
                     End If
 
-                Case Types.COMMAND_CLASS_BARRIER_OPERATOR       '102
+                Case CommandClasses.Types.COMMAND_CLASS_BARRIER_OPERATOR       '102
                     GettingLevel = BARRIER_OPERATOR_BARRIER_OPERATOR_GET(zd, Nothing, eWait)
 
-                Case Types.COMMAND_CLASS_BATTERY                '128
+                Case CommandClasses.Types.COMMAND_CLASS_BATTERY                '128
                     ' A negative return means failure; zero and above count as success.
                     GettingLevel = If(BATTERY_BATTERY_GET(zd, eWait, Priority) < 0, False, True)
 
-                Case Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE  '70
+                Case CommandClasses.Types.COMMAND_CLASS_CLIMATE_CONTROL_SCHEDULE  '70
                     rawdata = CLIMATE_CONTROL_SCHEDULE_SCHEDULE_OVERRIDE_GET(zd, Priority, True)
                     GettingLevel = If(rawdata IsNot Nothing AndAlso rawdata.Length > 0, True, False)
 
-                Case Types.COMMAND_CLASS_DOOR_LOCK                  '98
+                Case CommandClasses.Types.COMMAND_CLASS_DOOR_LOCK                  '98
                     GettingLevel = If(DOOR_LOCK_DOOR_LOCK_OPERATION_GET_Branch(zd, eWait, Priority) < 0, False, True)
 
-                Case Types.COMMAND_CLASS_DOOR_LOCK_LOGGING          '76
+                Case CommandClasses.Types.COMMAND_CLASS_DOOR_LOCK_LOGGING          '76
                     rawdata = DOOR_LOCK_LOGGING_DOOR_LOCK_LOGGING_GET(zd, eWait, 0, Priority)
 
                     ' A five-byte reply reading "ERROR" in any letter case is treated as a
@@ -352,13 +352,13 @@ Partial Class ZWApplication
                         GettingLevel = If(rawdata IsNot Nothing, True, False)
                     End If
 
-                Case Types.COMMAND_CLASS_LOCK                       '118
+                Case CommandClasses.Types.COMMAND_CLASS_LOCK                       '118
                     GettingLevel = LOCK_LOCK_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_METER                      '50
+                Case CommandClasses.Types.COMMAND_CLASS_METER                      '50
                     GettingLevel = METER_METER_GET_Boolean(zd, eWait, Priority)
 
-                Case Types.ZWPULSE_METER                            '53
+                Case CommandClasses.Types.ZWPULSE_METER                            '53
                     rawdata = METER_PULSE_METER_PULSE_GET(zd, eWait, Priority)
 
                     ' This is the same "ERROR" reply check as for door lock logging.
@@ -367,36 +367,36 @@ Partial Class ZWApplication
                     Else
                         GettingLevel = If(rawdata IsNot Nothing, True, False)
                     End If
-                Case Types.COMMAND_CLASS_SENSOR_ALARM           '156
+                Case CommandClasses.Types.COMMAND_CLASS_SENSOR_ALARM           '156
                     GettingLevel = SENSOR_ALARM_SENSOR_ALARM_GET_Boolean(zd, zd.ZWData.ccs_Type, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_SENSOR_BINARY          '48
+                Case CommandClasses.Types.COMMAND_CLASS_SENSOR_BINARY          '48
                     GettingLevel = SENSOR_BINARY_SENSOR_BINARY_GET_Boolean(zd, eWait, Priority, Nothing)
-                Case Types.SENSOR_MULTILEVEL        '49
+                Case CommandClasses.Types.SENSOR_MULTILEVEL        '49
                     GettingLevel = SENSOR_MULTILEVEL_SENSOR_MULTILEVEL_GET_Boolean(zd, eWait, Priority)
 
-                Case Types.SWITCH_BINARY                '37
+                Case CommandClasses.Types.SWITCH_BINARY                '37
                     GettingLevel = SWITCH_SWITCH_MULTILEVEL_BINARY_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.SWITCH_MULTILEVEL            '38
+                Case CommandClasses.Types.SWITCH_MULTILEVEL            '38
                     GettingLevel = SWITCH_SWITCH_MULTILEVEL_BINARY_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_SETPOINT  '67
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETPOINT  '67
                     GettingLevel = THERMOSTAT_THERMOSTAT_SETPOINT_GET_Boolean(zd, eWait, Priority)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_MODE    '64
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_MODE    '64
                     GettingLevel = THERMOSTAT_THERMOSTAT_MODE_GET_Boolean(zd, eWait, Priority)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_SETBACK  '71
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETBACK  '71
                     GettingLevel = THERMOSTAT_THERMOSTAT_SETBACK_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE  '66
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE  '66
                     GettingLevel = THERMOSTAT_THERMOSTAT_OPERATING_STATE_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE  '68
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE  '68
                     GettingLevel = THERMOSTAT_THERMOSTAT_FAN_MODE_GET_Boolean(zd, eWait, Priority, Nothing)
 
-                Case Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE  '69
+                Case CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE  '69
                     GettingLevel = THERMOSTAT_THERMOSTAT_FAN_STATE_GET_Boolean(zd, eWait, Priority, Nothing)
 
                 Case Else
@@ -518,7 +518,7 @@ Partial Class ZWApplication
             ' when the root supports multi-channel association.
             If Util.Associations_Need_Updating(Parent, 1) Then
                 Res = Nothing
-                Res = Parent.API.App.ASSOCIATION_ASSOCIATIONS_GET(Parent, 1, Parent.ZWRoot.CheckClass(Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION))
+                Res = Parent.API.App.ASSOCIATION_ASSOCIATIONS_GET(Parent, 1, Parent.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION))
             Else
                 Res.Success = True
                 Res.GroupID = 1
