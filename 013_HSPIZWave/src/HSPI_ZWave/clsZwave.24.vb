@@ -73,9 +73,9 @@ Partial Class clsZwave
 
                 Util.LogInfo("FINISHED enabling instant status on Aeon Labs panic button (Node " & zd.Node_ID.ToString & ").")
 
-                zd.HSDV.MISC_Clear(Globals.hs, dvMISC.STATUS_ONLY)
-                zd.HSDV.MISC_Clear(Globals.hs, dvMISC.AUTO_VOICE_COMMAND)
-                zd.HSDV.MISC_Set(Globals.hs, dvMISC.SHOW_VALUES)
+                zd.HSDV.MISC_Clear(Globals.hs, Enums.dvMISC.STATUS_ONLY)
+                zd.HSDV.MISC_Clear(Globals.hs, Enums.dvMISC.AUTO_VOICE_COMMAND)
+                zd.HSDV.MISC_Set(Globals.hs, Enums.dvMISC.SHOW_VALUES)
                 zd.HSDV.Can_Dim(Globals.hs) = True
                 Devices_92_VSVG_Pairs(zd)
             End If
@@ -222,9 +222,9 @@ Partial Class clsZwave
 
                 Util.LogInfo("FINISHED enabling instant status on Aeon Labs Minimote (Node " & zd.Node_ID.ToString & ").")
 
-                zd.HSDV.MISC_Clear(Globals.hs, dvMISC.STATUS_ONLY)
-                zd.HSDV.MISC_Clear(Globals.hs, dvMISC.AUTO_VOICE_COMMAND)
-                zd.HSDV.MISC_Set(Globals.hs, dvMISC.SHOW_VALUES)
+                zd.HSDV.MISC_Clear(Globals.hs, Enums.dvMISC.STATUS_ONLY)
+                zd.HSDV.MISC_Clear(Globals.hs, Enums.dvMISC.AUTO_VOICE_COMMAND)
+                zd.HSDV.MISC_Set(Globals.hs, Enums.dvMISC.SHOW_VALUES)
                 zd.HSDV.Can_Dim(Globals.hs) = True
                 Devices_92_VSVG_Pairs(zd)
             End If

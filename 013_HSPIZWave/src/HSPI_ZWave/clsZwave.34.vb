@@ -30,7 +30,7 @@ Partial Friend Class clsZwave
             ' Control-only, so pressing the button sends 255. Its displayed text comes from the
             ' Status-only pair added next.
             vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Control)
-            vsp.PairType = VSVGPairType.SingleValue
+            vsp.PairType = VSVGPairs.VSVGPairType.SingleValue
             vsp.ControlUse = ePairControlUse._On_Alternate
             vsp.Value = 255
             vsp.Status = "On Last Level"
@@ -40,7 +40,7 @@ Partial Friend Class clsZwave
             Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vsp)
 
             vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Status)
-            vsp.PairType = VSVGPairType.SingleValue
+            vsp.PairType = VSVGPairs.VSVGPairType.SingleValue
             vsp.Value = 255
             vsp.Status = "On"
             Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vsp)
@@ -48,7 +48,7 @@ Partial Friend Class clsZwave
             ' For a dimmer, the plain On button sends 99, the top of the level scale, rather than
             ' 255.
             vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
-            vsp.PairType = VSVGPairType.SingleValue
+            vsp.PairType = VSVGPairs.VSVGPairType.SingleValue
             vsp.ControlUse = ePairControlUse._On
             vsp.Value = 99
             vsp.Status = "On"
@@ -59,7 +59,7 @@ Partial Friend Class clsZwave
         Else
             ' Dimmable = False
             vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
-            vsp.PairType = VSVGPairType.SingleValue
+            vsp.PairType = VSVGPairs.VSVGPairType.SingleValue
             vsp.ControlUse = ePairControlUse._On
             vsp.Value = 255
             vsp.Status = "On"
@@ -70,7 +70,7 @@ Partial Friend Class clsZwave
         End If
 
         vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
-        vsp.PairType = VSVGPairType.SingleValue
+        vsp.PairType = VSVGPairs.VSVGPairType.SingleValue
         vsp.ControlUse = ePairControlUse._Off
         vsp.Value = 0
         vsp.Status = "Off"
@@ -83,7 +83,7 @@ Partial Friend Class clsZwave
             ' Range 1 to 98 sits between Off (0) and On (99). Widening it would overlap those
             ' single values. The slider fills row 2 under the three buttons in row 1.
             vsp = New HomeSeerAPI.VSVGPairs.VSPair(ePairStatusControl.Both)
-            vsp.PairType = VSVGPairType.Range
+            vsp.PairType = VSVGPairs.VSVGPairType.Range
             vsp.ControlUse = ePairControlUse._Dim
             vsp.RangeStart = 1
             vsp.RangeEnd = 98

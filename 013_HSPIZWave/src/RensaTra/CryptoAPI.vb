@@ -1,6 +1,6 @@
 Namespace HSPI_ZWave
 ''' <summary>
-''' Keyed strings and HSENC2-prefixed strings go to HSCompWebTable. Other strings use the legacy
+''' Keyed strings and HSENC2-prefixed strings go to Scheduler.HSCompWebTable. Other strings use the legacy
 ''' format: an 8-character number prefix followed by the payload.
 ''' </summary>
 Module CryptoAPI
@@ -39,7 +39,7 @@ Module CryptoAPI
 
             Try
 
-                EncryptData = HSCompWebTable.Encrypt_Real(data)
+                EncryptData = Scheduler.HSCompWebTable.Encrypt_Real(data)
 
             Catch ex As Exception
                 Console.WriteLine("Error", "Exception in E2: " + ex.Message)
@@ -50,7 +50,7 @@ Module CryptoAPI
 
             Try
 
-                EncryptData = HSCompWebTable.Encrypt(data, Password, SaltPhrase, InitVector)
+                EncryptData = Scheduler.HSCompWebTable.Encrypt(data, Password, SaltPhrase, InitVector)
 
             Catch ex As Exception
                 Console.WriteLine("Error", "Exception in E2: " + ex.Message)
@@ -77,9 +77,9 @@ Module CryptoAPI
         If data.ToUpper().StartsWith("HSENC2") Then
 
             If Password.Trim() = "" And SaltPhrase.Trim = "" And InitVector.Trim = "" Then
-                Return HSCompWebTable.Decrypt_Real(data)
+                Return Scheduler.HSCompWebTable.Decrypt_Real(data)
             Else
-                Return HSCompWebTable.Decrypt(data, Password, SaltPhrase, InitVector)
+                Return Scheduler.HSCompWebTable.Decrypt(data, Password, SaltPhrase, InitVector)
             End If
 
         Else
