@@ -273,7 +273,10 @@ namespace Scheduler
 {
     public partial class clsJQuery
     {
-        public static string AddDialog(string id, string title, string html) => $"<div id=\"{id}\" title=\"{HttpUtility.HtmlAttributeEncode(title)}\">{html}</div>";
+        /// <summary>A dialog box (hidden until the page opens it) with its content, title and button.</summary>
+        public static string AddDialog(string id, string html, int height, bool modal, string pageName, string extra, string title, string buttonText,
+            int width = -1, int height2 = -1, bool resizable = false, bool closeOnEscape = true, bool draggable = true)
+            => $"<div id=\"{id}\" title=\"{HttpUtility.HtmlAttributeEncode(title)}\" data-button=\"{HttpUtility.HtmlAttributeEncode(buttonText)}\" style=\"display:none\">{html}</div>";
 
         public static partial class jqBlockUI
         {
@@ -324,7 +327,7 @@ namespace Scheduler
             public string id, pageName;
             public bool submitForm, initiallyOpen, enabled = true;
             public TabContent tab = new TabContent();
-            public jqSlidingTab(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
+            public jqSlidingTab(string name, string pageName, bool submitForm = false) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
             public string Build() => $"<div id=\"{id}\"><div>{HttpUtility.HtmlEncode(tab.tabName)}</div><div>{tab.tabContent}</div></div>";
         }
 
@@ -412,11 +415,14 @@ namespace Scheduler.PageBuilderAndMenu
         static string Attr(string name, string value) => string.IsNullOrEmpty(value) ? "" : $" {name}=\"{value}\"";
         static string Align(object a) => Convert.ToInt32(a) == 0 ? "" : $" align=\"{a.ToString().ToLower()}\"";
 
-        public static string HTML_StartTable(int border, int cellPadding, int widthPercent, string cssClass = "", string style = "", HTML_TableAlign align = HTML_TableAlign.NotSet)
-            => $"<table border=\"{border}\" cellpadding=\"{cellPadding}\" width=\"{widthPercent}%\"{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}>";
+        /// <summary>A table start; -1 leaves a number out.</summary>
+        public static string HTML_StartTable(int border, int cellPadding = -1, int widthPercent = -1, string id = "", string cssClass = "",
+            HTML_TableAlign align = HTML_TableAlign.NotSet, int widthPx = -1, int heightPx = -1)
+            => $"<table border=\"{border}\"{(cellPadding >= 0 ? $" cellpadding=\"{cellPadding}\"" : "")}{(widthPercent >= 0 ? $" width=\"{widthPercent}%\"" : widthPx >= 0 ? $" width=\"{widthPx}\"" : "")}"
+               + $"{(heightPx >= 0 ? $" height=\"{heightPx}\"" : "")}{Attr("id", id)}{Attr("class", cssClass)}{Align(align)}>";
         public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", string extra = "")
             => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
-        public static string HTML_StartCell(string cssClass, int colSpan, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
+        public static string HTML_StartCell(string cssClass = "", int colSpan = 1, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
             string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
             => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"
                + $"{Attr("style", style)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";

@@ -10,7 +10,7 @@ Imports Zensys.ZWave
 
 
 Namespace HSPI_ZWave
-Partial Public Class clsZwave
+Partial Friend Class clsZwave
 
     ''' <summary>
     ''' Based on knowledge of which nodes can talk with which, return a list of nodes and ZWAPI pointers

@@ -46,9 +46,9 @@ Namespace HSPI_ZWave
                 SecureState = ZW_ConstantsEnums.ZWSecureTrans.Undefined
                 If SendSecure Then SecureState = ZW_ConstantsEnums.ZWSecureTrans.Secure
 
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Channel:=-1, Command:=Send_Command, WantsCallBack:=True,
-                                          ExpectedFrom:=CmdClassVersion_Version, StartOfReturnData:=New Byte() {CmdVersion_Version_Report},
-                                          ReceivedData:=Resp, ExpectMultipleReports:=False, SecureState:=SecureState) Then
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=True,
+                                          Resp_CC:=CmdClassVersion_Version, MoreMatch:=New Byte() {CmdVersion_Version_Report},
+                                          RespFrame:=Resp, META:=False, Secure:=SecureState) Then
                     Dim Msg As String = "Error getting version information for node " & NodeID.ToString & ", Send failed."
                     Util.LogWarning(Msg)
                     Return mvarResults
@@ -185,9 +185,9 @@ Namespace HSPI_ZWave
 
                     ' Reports are not acknowledged by a callback. True only means the send was
                     ' accepted.
-                    If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Channel:=-1, Command:=Send_Command, WantsCallBack:=False,
-                                                           ExpectedFrom:=CmdClassVersion_Version, StartOfReturnData:=Nothing,
-                                                           ReceivedData:=Resp, ExpectMultipleReports:=False, SecureState:=SecureState, CRC16:=SendCRC16) Then
+                    If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=False,
+                                                           Resp_CC:=CmdClassVersion_Version, MoreMatch:=Nothing,
+                                                           RespFrame:=Resp, META:=False, Secure:=SecureState, CRC16:=SendCRC16) Then
 
                         Dim Msg As String = "Error Sending VERSION_REPORT information to node " & NodeID.ToString & ", Send failed."
                         Util.LogWarning(Msg)
@@ -226,9 +226,9 @@ Namespace HSPI_ZWave
                     Send_Command(7) = 0 ' hardware version
                     Send_Command(8) = 0 ' number of firmware targets
 
-                    If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Channel:=-1, Command:=Send_Command, WantsCallBack:=False,
-                                                      ExpectedFrom:=CmdClassVersion_Version, StartOfReturnData:=Nothing,
-                                                      ReceivedData:=Resp, ExpectMultipleReports:=False, SecureState:=SecureState, CRC16:=SendCRC16) Then
+                    If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=False,
+                                                      Resp_CC:=CmdClassVersion_Version, MoreMatch:=Nothing,
+                                                      RespFrame:=Resp, META:=False, Secure:=SecureState, CRC16:=SendCRC16) Then
 
                         Dim Msg As String = "Error Sending VERSION_REPORT(V2) information to node " & NodeID.ToString & ", Send failed."
                         Util.LogWarning(Msg)
@@ -268,9 +268,9 @@ Namespace HSPI_ZWave
                 ' The fourth byte is whatever CCUse gives for the class asked about.
                 Send_Command(3) = CCUse(CC)
 
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Channel:=-1, Command:=Send_Command, WantsCallBack:=False,
-                                                  ExpectedFrom:=CmdClassVersion_Version, StartOfReturnData:=Nothing,
-                                                  ReceivedData:=Resp, ExpectMultipleReports:=False, SecureState:=SecureState, CRC16:=SendCRC16) Then
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=NodeID, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=False,
+                                                  Resp_CC:=CmdClassVersion_Version, MoreMatch:=Nothing,
+                                                  RespFrame:=Resp, META:=False, Secure:=SecureState, CRC16:=SendCRC16) Then
 
                     Dim Msg As String = "Error Sending VERSION_COMMAND_CLASS_REPORT information to node " & NodeID.ToString & ", Send failed."
                     Util.LogWarning(Msg)
@@ -309,10 +309,10 @@ Namespace HSPI_ZWave
                 Dim Rec_Command As String
 
                 Try
-                    If Not mvarAPI.MASTER_Send_Data(NodeID:=Node_ID, Channel:=Channel, Command:=Send_Command,
-                                                 WantsCallBack:=True, ExpectedFrom:=CmdClassWakeUp,
-                                                 StartOfReturnData:=New Byte() {CmdWakeUp_Capabilities_Report},
-                                                 ReceivedData:=Resp, ExpectMultipleReports:=False) Then Return False
+                    If Not mvarAPI.MASTER_Send_Data(NodeID:=Node_ID, Endpoint_Instance:=Channel, Frame:=Send_Command,
+                                                 WaitForResponse:=True, Resp_CC:=CmdClassWakeUp,
+                                                 MoreMatch:=New Byte() {CmdWakeUp_Capabilities_Report},
+                                                 RespFrame:=Resp, META:=False) Then Return False
 
                     If Resp Is Nothing Then Return False
                     Rec_Command = System.Text.Encoding.Default.GetString(Resp)
@@ -370,10 +370,10 @@ Namespace HSPI_ZWave
             Dim Rec_Command As String
 
             Try
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=CType(nodeid, Byte), Channel:=Channel, Command:=Send_Command,
-                                                 WantsCallBack:=True, ExpectedFrom:=CmdClassWakeUp,
-                                                 StartOfReturnData:=New Byte() {CmdWakeUp_Interval_Report},
-                                                 ReceivedData:=Resp, ExpectMultipleReports:=False) Then Return -1
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=CType(nodeid, Byte), Endpoint_Instance:=Channel, Frame:=Send_Command,
+                                                 WaitForResponse:=True, Resp_CC:=CmdClassWakeUp,
+                                                 MoreMatch:=New Byte() {CmdWakeUp_Interval_Report},
+                                                 RespFrame:=Resp, META:=False) Then Return -1
 
                 ' Send failure, no reply and an ERROR reply all return -1, so -1 means "unknown",
                 ' never an interval.
@@ -468,9 +468,9 @@ Namespace HSPI_ZWave
             Try
                 ' No report is awaited. Success means the frame was accepted for sending, not that
                 ' the device applied the interval.
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=zd.Node_ID, Channel:=Channel, Command:=Send_Command, WantsCallBack:=False,
-                                                 ExpectedFrom:=0, StartOfReturnData:=Nothing,
-                                                 ReceivedData:=Resp, ExpectMultipleReports:=False) Then
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=zd.Node_ID, Endpoint_Instance:=Channel, Frame:=Send_Command, WaitForResponse:=False,
+                                                 Resp_CC:=0, MoreMatch:=Nothing,
+                                                 RespFrame:=Resp, META:=False) Then
                     Return ZW_ConstantsEnums.eWakeUp_Interval_Set_Result.Failure
                 End If
             Catch ex As Exception
@@ -495,10 +495,10 @@ Namespace HSPI_ZWave
             Dim Rec_Command As String
 
             Try
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=CType(nodeid, Byte), Channel:=Channel, Command:=Send_Command,
-                                                  WantsCallBack:=True, ExpectedFrom:=CmdClassZWavePlus,
-                                                  StartOfReturnData:=New Byte() {CmdZWavePlus_Info_Report},
-                                                 ReceivedData:=Resp, ExpectMultipleReports:=False) Then Return ZP
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=CType(nodeid, Byte), Endpoint_Instance:=Channel, Frame:=Send_Command,
+                                                  WaitForResponse:=True, Resp_CC:=CmdClassZWavePlus,
+                                                  MoreMatch:=New Byte() {CmdZWavePlus_Info_Report},
+                                                 RespFrame:=Resp, META:=False) Then Return ZP
 
                 If Resp Is Nothing Then Return ZP
                 Rec_Command = System.Text.Encoding.Default.GetString(Resp)
@@ -559,8 +559,8 @@ Namespace HSPI_ZWave
             Send_Command(8) = 0  ' user icon LSB
 
             Try
-                If Not mvarAPI.MASTER_Send_Data(NodeID:=SendTo, Channel:=-1, Command:=Send_Command, WantsCallBack:=False,
-                                                 ExpectedFrom:=0, StartOfReturnData:=Nothing, ReceivedData:=Resp, SecureState:=SecureState, CRC16:=SendCRC16) Then
+                If Not mvarAPI.MASTER_Send_Data(NodeID:=SendTo, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=False,
+                                                 Resp_CC:=0, MoreMatch:=Nothing, RespFrame:=Resp, Secure:=SecureState, CRC16:=SendCRC16) Then
 
                     Return False
                 End If

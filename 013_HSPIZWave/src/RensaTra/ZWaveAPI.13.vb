@@ -456,10 +456,10 @@ Partial Friend Class ZWaveAPI
 
         Dim MainProcThread As Threading.Thread
 
-        Public Sub New(ByRef API As ZWaveAPI)
-            ' Throws when API is Nothing, so mvarAPI is always set once construction succeeds.
-            If API Is Nothing Then Throw New Exception("ZWaveAPI is required at initialization to use this class!")
-            mvarAPI = API : OpResponse = Nothing : OpRet = Nothing
+        Public Sub New(ByRef ARR_Target_API As ZWaveAPI)
+            ' Throws when ARR_Target_API is Nothing, so mvarAPI is always set once construction succeeds.
+            If ARR_Target_API Is Nothing Then Throw New Exception("ZWaveAPI is required at initialization to use this class!")
+            mvarAPI = ARR_Target_API : OpResponse = Nothing : OpRet = Nothing
         End Sub
 
         Public ReadOnly Property Priority() As Boolean
