@@ -1,7 +1,26 @@
 // Stand-in for the Z-Wave library's device class names: generic and basic device class ids of
 // the public Z-Wave specification, under the names the 013 plug-in uses.
-namespace Zensys.ZWave.GenericDevices
+using System;
+using System.Collections.Generic;
+using System.Linq;
+namespace Zensys.ZWave
 {
+    /// <summary>Basic device classes of the node information.</summary>
+    public static class BasicDevices
+    {
+        public enum Types : byte
+        {
+            BASIC_TYPE_CONTROLLER = 0x01,
+            BASIC_TYPE_STATIC_CONTROLLER = 0x02,
+            BASIC_TYPE_SLAVE = 0x03,
+            BASIC_TYPE_ROUTING_SLAVE = 0x04,
+            RoutingSlave = 0x04
+        }
+    }
+
+    /// <summary>Generic device classes and, for some, their specific device classes.</summary>
+    public static class GenericDevices
+    {
     public enum Types : byte
     {
         Not_Used = 0x00,
@@ -40,6 +59,58 @@ namespace Zensys.ZWave.GenericDevices
         Name_Semi_Interoperable = 0x50,
         Alarm_Sensor = 0xA1,
         Non_Interoperable = 0xFF
+    }
+
+        public enum SpecificDeviceTypes : byte
+        {
+            Multilevel_Remote_Controll = 0x02
+        }
+
+        public class SpecificDevice
+        {
+            public byte Key;
+            public string Name;
+            public SpecificDevice(byte key, string name) { Key = key; Name = name; }
+        }
+
+        public class GenericDevice
+        {
+            public byte Key;
+            public string Name;
+            public List<SpecificDevice> SpecificDevices = new List<SpecificDevice>();
+            public GenericDevice(byte key, string name, params string[] specifics)
+            {
+                Key = key; Name = name;
+                for (var i = 0; i < specifics.Length; i++)
+                    if (specifics[i] != null) SpecificDevices.Add(new SpecificDevice((byte)(i + 1), specifics[i]));
+            }
+            public SpecificDevice FindSpecificByName(SpecificDeviceTypes type) => FindSpecificByName(type.ToString());
+            public SpecificDevice FindSpecificByName(string name)
+                => SpecificDevices.FirstOrDefault(s => string.Equals(s.Name, "SPECIFIC_TYPE_" + name, StringComparison.OrdinalIgnoreCase) || string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase));
+        }
+
+        static readonly GenericDevice[] Known =
+        {
+            new GenericDevice(0x01, "GENERIC_TYPE_GENERIC_CONTROLLER", "SPECIFIC_TYPE_PORTABLE_REMOTE_CONTROLLER", "SPECIFIC_TYPE_PORTABLE_SCENE_CONTROLLER",
+                "SPECIFIC_TYPE_PORTABLE_INSTALLER_TOOL", "SPECIFIC_TYPE_REMOTE_CONTROL_AV", null, "SPECIFIC_TYPE_REMOTE_CONTROL_SIMPLE"),
+            new GenericDevice(0x02, "GENERIC_TYPE_STATIC_CONTROLLER", "SPECIFIC_TYPE_PC_CONTROLLER", "SPECIFIC_TYPE_SCENE_CONTROLLER",
+                "SPECIFIC_TYPE_STATIC_INSTALLER_TOOL", "SPECIFIC_TYPE_SET_TOP_BOX", "SPECIFIC_TYPE_SUB_SYSTEM_CONTROLLER", "SPECIFIC_TYPE_TV", "SPECIFIC_TYPE_GATEWAY"),
+            new GenericDevice(0x08, "GENERIC_TYPE_THERMOSTAT", "SPECIFIC_TYPE_THERMOSTAT_HEATING", "SPECIFIC_TYPE_THERMOSTAT_GENERAL",
+                "SPECIFIC_TYPE_SETBACK_SCHEDULE_THERMOSTAT", "SPECIFIC_TYPE_SETPOINT_THERMOSTAT", "SPECIFIC_TYPE_SETBACK_THERMOSTAT", "SPECIFIC_TYPE_THERMOSTAT_GENERAL_V2"),
+            new GenericDevice(0x10, "GENERIC_TYPE_SWITCH_BINARY", "SPECIFIC_TYPE_POWER_SWITCH_BINARY", null, "SPECIFIC_TYPE_SCENE_SWITCH_BINARY",
+                "SPECIFIC_TYPE_POWER_STRIP", "SPECIFIC_TYPE_SIREN", "SPECIFIC_TYPE_VALVE_OPEN_CLOSE", "SPECIFIC_TYPE_IRRIGATION_CONTROL"),
+            new GenericDevice(0x11, "GENERIC_TYPE_SWITCH_MULTILEVEL", "SPECIFIC_TYPE_POWER_SWITCH_MULTILEVEL", null, "SPECIFIC_TYPE_MOTOR_MULTIPOSITION",
+                "SPECIFIC_TYPE_SCENE_SWITCH_MULTILEVEL", "SPECIFIC_TYPE_CLASS_A_MOTOR_CONTROL", "SPECIFIC_TYPE_CLASS_B_MOTOR_CONTROL",
+                "SPECIFIC_TYPE_CLASS_C_MOTOR_CONTROL", "SPECIFIC_TYPE_FAN_SWITCH"),
+            new GenericDevice(0x12, "GENERIC_TYPE_SWITCH_REMOTE", "SPECIFIC_TYPE_SWITCH_REMOTE_BINARY", "SPECIFIC_TYPE_SWITCH_REMOTE_MULTILEVEL",
+                "SPECIFIC_TYPE_SWITCH_REMOTE_TOGGLE_BINARY", "SPECIFIC_TYPE_SWITCH_REMOTE_TOGGLE_MULTILEVEL"),
+            new GenericDevice(0x20, "GENERIC_TYPE_SENSOR_BINARY", "SPECIFIC_TYPE_ROUTING_SENSOR_BINARY"),
+            new GenericDevice(0x21, "GENERIC_TYPE_SENSOR_MULTILEVEL", "SPECIFIC_TYPE_ROUTING_SENSOR_MULTILEVEL", "SPECIFIC_TYPE_CHIMNEY_FAN"),
+            new GenericDevice(0x40, "GENERIC_TYPE_ENTRY_CONTROL", "SPECIFIC_TYPE_DOOR_LOCK", "SPECIFIC_TYPE_ADVANCED_DOOR_LOCK", "SPECIFIC_TYPE_SECURE_KEYPAD_DOOR_LOCK"),
+        };
+
+        /// <summary>The generic device class with that key, or null.</summary>
+        public static GenericDevice FindByKey(byte key) => Known.FirstOrDefault(g => g.Key == key);
     }
 }
 

@@ -560,7 +560,7 @@ Namespace HSPI_ZWave
 
             Try
                 If Not mvarAPI.MASTER_Send_Data(NodeID:=SendTo, Endpoint_Instance:=-1, Frame:=Send_Command, WaitForResponse:=False,
-                                                 Resp_CC:=0, MoreMatch:=Nothing, RespFrame:=Resp, Secure:=SecureState, CRC16:=SendCRC16) Then
+                                                 Resp_CC:=0, MoreMatch:=Nothing, RespFrame:=Resp, META:=False, Secure:=SecureState, CRC16:=SendCRC16) Then
 
                     Return False
                 End If
