@@ -328,13 +328,20 @@ namespace Scheduler
             public bool submitForm, initiallyOpen, enabled = true;
             public TabContent tab = new TabContent();
             public jqSlidingTab(string name, string pageName, bool submitForm = false) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<div id=\"{id}\"><div>{HttpUtility.HtmlEncode(tab.tabName)}</div><div>{tab.tabContent}</div></div>";
+            public string Build() => $"<div id=\"{id}\"><div>{(initiallyOpen ? tab.tabName.Selected : tab.tabName.Unselected)}</div><div{(initiallyOpen ? "" : " style=\"display:none\"")}>{tab.tabContent}</div></div>";
+        }
+
+        /// <summary>The title of a sliding tab when open (Selected) and closed (Unselected).</summary>
+        public partial class TabName
+        {
+            public string Selected = "", Unselected = "";
         }
 
         /// <summary>Visual Basic sees it as tabContent, with its field tabContent.</summary>
         public partial class TabContent
         {
-            public string tabName = "", tabContent = "";
+            public TabName tabName = new TabName();
+            public string tabContent = "";
             public void AddContent(string html) => tabContent += html;
         }
 

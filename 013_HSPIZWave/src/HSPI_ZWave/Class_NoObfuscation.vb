@@ -73,6 +73,11 @@ Friend Module Class_NoObfuscation
         Public _Firm_Sub_1 As Single
         Public _Firm_Sub_2 As Single
 
+        ''' <summary>For example "Lib 4.05, App 1.2".</summary>
+        Friend Function ToVersionString() As String
+            Return "Lib " & _ZWave.ToString("0.00", System.Globalization.CultureInfo.InvariantCulture) & ", App " & If(String.IsNullOrEmpty(_AppString), _App.ToString(System.Globalization.CultureInfo.InvariantCulture), _AppString)
+        End Function
+
         Friend Sub CopyFrom(ByVal Other As ZWaveVersionInfo)
             If Other Is Nothing Then Exit Sub
             _LibType = Other._LibType

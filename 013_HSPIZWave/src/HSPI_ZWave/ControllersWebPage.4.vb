@@ -70,9 +70,9 @@ Partial Public Class ControllersWebPage
                 Dim authRadio As New jqRadioButton("s2authradio", PageName, False)
                 ' Only the schemes marked as supported are offered. If none are, the dialog still
                 ' opens, but only Cancel can close it.
-                If S2SupportsUnAuthenticated Then authRadio.values.Add("UnAuthenticated", Global.ZWave.Enums.SecuritySchemes.S2_UNAUTHENTICATED.ToString)
-                If S2SupportsAuthenticated Then authRadio.values.Add("Authenticated", Global.ZWave.Enums.SecuritySchemes.S2_AUTHENTICATED.ToString)
-                If S2SupportsAccessControl Then authRadio.values.Add("Access Control", Global.ZWave.Enums.SecuritySchemes.S2_ACCESS.ToString)
+                If S2SupportsUnAuthenticated Then authRadio.values.Add("UnAuthenticated", Global.Zensys.ZWave.Enums.SecuritySchemes.S2_UNAUTHENTICATED.ToString)
+                If S2SupportsAuthenticated Then authRadio.values.Add("Authenticated", Global.Zensys.ZWave.Enums.SecuritySchemes.S2_AUTHENTICATED.ToString)
+                If S2SupportsAccessControl Then authRadio.values.Add("Access Control", Global.Zensys.ZWave.Enums.SecuritySchemes.S2_ACCESS.ToString)
                 authSB.Append(authRadio.Build)
                 authSB.Append("<br>" & vbCrLf & "UnAuthenticated=Less Secure")
                 authSB.Append("<br>" & vbCrLf & "Authenticated=Most Secure, Requires PIN from Device")

@@ -236,7 +236,7 @@ Namespace HSPI_ZWave
                                             ' When no settings entry matches the interface, IsMain
                                             ' keeps its default.
                                             If gCTlr IsNot Nothing Then
-                                                g.IsMain = gCTlr.IsMain()
+                                                g.IsMain = gCTlr.IsMain
                                             End If
 
                                             t.Interfaces.Add(g)

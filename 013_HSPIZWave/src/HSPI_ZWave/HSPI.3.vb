@@ -715,7 +715,7 @@ Partial Public Class HSPI
             Return DevicesFound
         End If
 
-        For Each net In nets
+        For Each net As clsZWNetwork_V3dot0 In nets
             Dim devs As List(Of clsZWaveDevice) = net.MyDevicesSortedName(False)
             If devs?.Count < 1 Then
                 Continue For

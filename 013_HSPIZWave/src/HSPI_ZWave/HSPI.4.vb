@@ -144,7 +144,7 @@ Partial Public Class HSPI
             Try
                 ' Resource messages follow the UI culture of the current thread. If the resource
                 ' manager fails to start, the error is only logged and start-up continues.
-                Dim C As Globalization.CultureInfo = Globalization.CultureInfo.CurrentUICulture
+                Dim C As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentUICulture
                 Try
                     RM = New HSResCode(C)
                 Catch ex As Exception

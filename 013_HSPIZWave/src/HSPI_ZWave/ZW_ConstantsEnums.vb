@@ -3,7 +3,7 @@ Namespace HSPI_ZWave
 ''' Z-Wave protocol values (command class, report and event numbers from the public Z-Wave
 ''' specification) and the plug-in's own enums and small structures.
 ''' </summary>
-Friend Module ZW_ConstantsEnums
+Public Module ZW_ConstantsEnums
 
 #Region "Plug-in enums"
     Friend Enum eWaitOrNot
@@ -813,12 +813,12 @@ Friend Module ZW_ConstantsEnums
         v2_Away_Heating = &H200
     End Enum
 
-    Friend Enum ZW_Therm_Modes As Byte
+    Friend Enum ZW_Therm_Modes
         Invalid_Mode = &HFE
         mode_not_supported = &HFF
     End Enum
 
-    Friend Enum ZW_Therm_Fan_Modes As Byte
+    Friend Enum ZW_Therm_Fan_Modes
         Not_Programmed = &HFE
         Mode_Not_Supported = &HFF
     End Enum
@@ -1280,6 +1280,8 @@ Friend Module ZW_ConstantsEnums
         SIMPLE_AV_CONTROL_SET = &H1
     End Enum
 
+    ''' <summary>Start of a Serial API frame.</summary>
+    Friend Const SOF As Byte = &H1
     Friend Const CmdClassVersion_Version As Byte = &H86
     Friend Const CmdVersion_Version_Get As Byte = &H11
     Friend Const CmdVersion_Version_Report As Byte = &H12

@@ -131,6 +131,8 @@ Public Module ZW_ControllerConst
         ADD_NODE_STATUS_DONE = &H6              ' = Send last message of add or remove process
         ADD_NODE_STATUS_FAILED = &H7            ' = failure somewhere in the add/remove dialogue 
         ADD_NODE_STATUS_NOT_PRIMARY = &H23      ' = Notification set telling the user that the primary controller must be used to complete this function
+        ''' <summary>The plug-in's own value for a node added while the controller was in learn ready; no controller sends it.</summary>
+        Node_Added_From_LearnReady = &H81
     End Enum
 
     Friend Enum Controller_Reset_States As Integer

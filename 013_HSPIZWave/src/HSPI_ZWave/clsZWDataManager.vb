@@ -144,14 +144,14 @@ Friend Class clsZWDataManager
         Return Device_Delete(zd.dvRef)
     End Function
 
-    Friend Function Device_Get_All() As List(Of clsZWaveDevice)
+    Friend Function Device_Get_All() As clsZWaveDevice()
         SyncLock Devices
-            Return Devices.Values.ToList
+            Return Devices.Values.ToArray
         End SyncLock
     End Function
 
-    Friend Function Device_Get_All_Collection() As clsZWaveDevice()
-        Return Device_Get_All.ToArray
+    Friend Function Device_Get_All_Collection() As List(Of clsZWaveDevice)
+        Return Device_Get_All.ToList
     End Function
 #End Region
 
@@ -240,6 +240,11 @@ Friend Class clsZWDataManager
             If Not Stuff.ContainsKey(Net.HomeID.ToUpper) Then Stuff(Net.HomeID.ToUpper) = New clsZWStuff(Net)
         End SyncLock
     End Sub
+
+    Friend Function IFStuff_Get(ByVal HomeIDRaw() As Byte) As clsZWStuff
+        If HomeIDRaw Is Nothing OrElse HomeIDRaw.Length <> 4 Then Return Nothing
+        Return IFStuff_Get(Util.HomeIDRawToString(HomeIDRaw))
+    End Function
 
     Friend Function IFStuff_Get(ByVal HomeID As String) As clsZWStuff
         If HomeID Is Nothing Then Return Nothing

@@ -36,6 +36,12 @@ Namespace HSPI_ZWave
     Friend ZWPlusInfo As Class_NoObfuscation.ZWavePlusInfo
     Private ConfigParameters As New SortedList(Of Integer, Class_NoObfuscation.clsConfigParameter)
 
+    Friend ReadOnly Property Version As Double
+        Get
+            Return 3.0
+        End Get
+    End Property
+
     Friend Sub New(ByVal Node As Byte, ByVal HomeIDRawIn As Byte())
         NodeID = Node
         HomeIDRaw = HomeIDRawIn
@@ -71,6 +77,16 @@ Namespace HSPI_ZWave
             Return Globals.DM.Network_Get(HomeIDRaw)
         End Get
     End Property
+
+    ''' <summary>Forgets the node's security: its scheme and the classes it supports securely.</summary>
+    Friend Sub ClearSecure()
+        SecuritySchemeDone = False
+        Dim net As clsZWNetwork_V3dot0 = Network
+        If net Is Nothing Then Exit Sub
+        net.Classes_Supported_Secure(NodeID) = Nothing
+        net.Classes_Controlled_Secure(NodeID) = Nothing
+        net.Secure_Classes_Present(NodeID) = False
+    End Sub
 
     ''' <summary>Whether the node supports the command class, secure or not.</summary>
     Friend Function CheckClass(ByVal CC As Zensys.ZWave.CommandClasses.Types) As Boolean

@@ -479,7 +479,7 @@ SkipV3plusConfig:
                     Else
 
                         ' The request goes to CI's own instance, not to the Instance parameter.
-                        If appLayer.App.BARRIER_OPERATOR_BARRIER_OPERATOR_SIGNAL_SUPPORTED_GET(Dev.Node_ID, CI.CommandClass_Instance, Bites, Zensys.ZWave.ZW_ConstantsEnums.eWaitOrNot.Wait) Then
+                        If appLayer.App.BARRIER_OPERATOR_BARRIER_OPERATOR_SIGNAL_SUPPORTED_GET(Dev.Node_ID, CI.CommandClass_Instance, Bites, ZW_ConstantsEnums.eWaitOrNot.Wait) Then
 
                             ' The reply must be longer than two bytes, so at least one subsystem
                             ' byte follows the header. The header is the Barrier Operator class
