@@ -149,7 +149,7 @@ Partial Module Util
     ''' even when zero. For 1 day 2:03:04 with seconds, this gives "1.2:03:04" without scales, "1d,
     ''' 2h, 3m, 4s" with short scales, and "1 Day, 2 Hours, 3 Minutes, 4 Seconds" with long scales.
     ''' </summary>
-    Friend Function FormatTimeSpan(ByVal TS As System.TimeSpan, ByVal IncludeSeconds As Boolean, ByVal Scales As Boolean, ByVal LongScales As Boolean) As String
+    Friend Function FormatTimeSpan(ByVal TS As System.TimeSpan, ByVal IncludeSeconds As Boolean, ByVal Scales As Boolean, Optional ByVal LongScales As Boolean = False) As String
         Dim Ret As String = ""
         Dim WroteSomething As Boolean = False
         Dim Yr As Integer

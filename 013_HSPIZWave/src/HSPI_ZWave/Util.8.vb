@@ -9,7 +9,7 @@ Partial Module Util
 	''' The invalid-value flag is cleared before the new value is written. The value is always
 	''' written, even when unchanged; only the device log entry depends on a change or ForceChange.
 	''' </summary>
-	Friend Sub UpdateValueMarkChange(ByRef dvIN As clsZWaveDevice, Value As Double, LogString As String, Optional ColorDev As String = "", Optional ColorSet As String = "", Optional ForceChange As Boolean = False)
+	Friend Sub UpdateValueMarkChange(ByRef dvIN As clsZWaveDevice, Value As Double, Optional LogString As String = "", Optional ColorDev As String = "", Optional ColorSet As String = "", Optional ForceChange As Boolean = False)
 		If dvIN Is Nothing Then Exit Sub
 		If dvIN.HSDV Is Nothing Then Exit Sub
 		If LogString Is Nothing Then LogString = ""
@@ -221,7 +221,7 @@ Partial Module Util
 	''' set to Nothing before deserializing, so on any failure after that point the caller's ByRef
 	''' object is lost, not kept.
 	''' </summary>
-	Friend Function DeSerializeObject(ByRef bteIn As Byte(), ByRef ObjOut As Object, Source As String, Optional Quiet As Boolean = False) As Boolean
+	Friend Function DeSerializeObject(ByRef bteIn As Byte(), ByRef ObjOut As Object, Optional Source As String = "", Optional Quiet As Boolean = False) As Boolean
 		If Source Is Nothing Then Source = "(Unknown)"
 		If String.IsNullOrEmpty(Source.Trim) Then Source = "(Unknown)"
 		If bteIn Is Nothing Then Return False
@@ -378,7 +378,7 @@ Partial Module Util
 
 	End Function
 
-	Friend Sub ZWave_MultiConfig_Type_Config(ByRef zd As clsZWaveDevice, ConfigParm As Integer, ConfigValue As Integer, QueueFailure As Boolean)
+	Friend Sub ZWave_MultiConfig_Type_Config(ByRef zd As clsZWaveDevice, ConfigParm As Integer, ConfigValue As Integer, Optional QueueFailure As Boolean = False)
 
 	End Sub
 

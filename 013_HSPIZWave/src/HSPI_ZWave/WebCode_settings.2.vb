@@ -1613,18 +1613,18 @@ Partial Public Class WebCode_Settings
     ''' <summary>
     ''' This is filled only by the constructor above and starts empty for each page instance.
     ''' </summary>
-    Dim zwave_settings_all As New ZwaveSettings
+    Friend zwave_settings_all As New ZwaveSettings
 
     ''' <summary>
     ''' It is created before the constructor body runs, so it exists when LoadParmWrites is called.
     ''' </summary>
-    Dim ParmWritesAll As New ParmWritesList
+    Friend ParmWritesAll As New ParmWritesList
 
     ''' <summary>
     ''' It is created before the constructor body runs, so it exists when LockLoadPinCodes is
     ''' called.
     ''' </summary>
-    Dim LockPinCodesAll As New LockPinCodesList
+    Friend LockPinCodesAll As New LockPinCodesList
     
 End Class
 End Namespace

@@ -264,7 +264,7 @@ Partial Class ZWApplication
     ''' With DoNotQueueCommand the indicator is set directly. Otherwise the call goes through the
     ''' API command queue and blocks until the entry completes.
     ''' </summary>
-    Friend Function INDICATOR_INDICATOR_SET_Queued(ByVal nodeid As Integer, ByVal value As Byte, ByVal DoNotQueueCommand As Boolean) As Boolean
+    Friend Function INDICATOR_INDICATOR_SET_Queued(ByVal nodeid As Integer, ByVal value As Byte, Optional ByVal DoNotQueueCommand As Boolean = False) As Boolean
         LogDebug("Set_Indicator_Real, nodeid: " & nodeid.ToString & " DoNotQ=" & DoNotQueueCommand.ToString)
 
         If DoNotQueueCommand = True Then

@@ -223,7 +223,7 @@ Partial Friend Class ZWApplication
 
     End Function
 
-    Friend Function INDICATOR_INDICATOR_GET_queued(nodeid As Byte, eWait As ZW_ConstantsEnums.eWaitOrNot, DoNotQueueCommand As Boolean) As Integer
+    Friend Function INDICATOR_INDICATOR_GET_queued(nodeid As Byte, eWait As ZW_ConstantsEnums.eWaitOrNot, Optional DoNotQueueCommand As Boolean = False) As Integer
         Dim lmsg As String = "Get_Indicator_Real, nodeid: " & nodeid.ToString & ", DoNotQ=" & DoNotQueueCommand.ToString
         LogDebug(lmsg, Nothing, "")
         If DoNotQueueCommand Then

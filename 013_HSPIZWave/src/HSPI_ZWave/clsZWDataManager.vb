@@ -28,7 +28,7 @@ Friend Class clsZWDataManager
         End Function
 
         ''' <summary>Adds an interface (the main one goes first), in place of one with its name.</summary>
-        Friend Sub IFace_Add(ByVal API As ZWaveAPI, ByVal IsMain As Boolean)
+        Friend Sub IFace_Add(ByVal API As ZWaveAPI, Optional ByVal IsMain As Boolean = False)
             If API Is Nothing Then Exit Sub
             SyncLock IFaces
                 IFaces.RemoveAll(Function(a) a Is API OrElse a.gFriendlyName = API.gFriendlyName)

@@ -299,7 +299,7 @@ Namespace HSPI_ZWave
         Return MyDevices.Where(Function(d) Not ParentsOnly OrElse d.PARENT).OrderBy(Function(d) d.Node_ID).ThenBy(Function(d) d.dvRef).ToList
     End Function
 
-    Friend Function MyDevicesSortedName(ByVal ParentsOnly As Boolean) As List(Of clsZWaveDevice)
+    Friend Function MyDevicesSortedName(Optional ByVal ParentsOnly As Boolean = False) As List(Of clsZWaveDevice)
         Return MyDevices.Where(Function(d) Not ParentsOnly OrElse d.PARENT).OrderBy(Function(d) Util.DeviceName(d)).ToList
     End Function
 

@@ -250,7 +250,7 @@ Partial Friend Class clsZwave
     ''' directly, and thermostat settings apply only when activating. Returns False for a missing or
     ''' empty scene, an unresolvable scene ID, or a negative combined result.
     ''' </summary>
-    Friend Function Execute_ZWave_Saved_Scene(ByRef Scene As clsZWScene, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, ByVal No_Queue As Boolean, Optional ByVal OKToLogLocal As Boolean = True) As Boolean
+    Friend Function Execute_ZWave_Saved_Scene(ByRef Scene As clsZWScene, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, Optional ByVal No_Queue As Boolean = False, Optional ByVal OKToLogLocal As Boolean = True) As Boolean
         If Scene Is Nothing Then
             Return False
         ElseIf Scene.AllSceneData_Array Is Nothing Then

@@ -218,7 +218,7 @@ Partial Class clsZwave
     ''' <summary>
     ''' cd may be Nothing; in that case only the generic name is returned.
     ''' </summary>
-    Friend Function Get_Alarm_Sensor_Type_String(ByVal ASS As ZW_SENSOR_ALARM_TYPES, ByRef cd As clsDevicesInfo) As String
+    Friend Function Get_Alarm_Sensor_Type_String(ByVal ASS As ZW_SENSOR_ALARM_TYPES, Optional ByRef cd As clsDevicesInfo = Nothing) As String
 
         Select Case ASS
             Case ZW_SENSOR_ALARM_TYPES.CO_ALARM

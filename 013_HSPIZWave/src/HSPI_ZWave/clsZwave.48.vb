@@ -26,7 +26,7 @@ Imports ZWaveBasicApplication
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave
 
-	Friend Function Execute_ZWave_Controller_Scene(ByRef zd As clsZWaveDevice, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, ByRef dstat As Integer, ByVal No_Queue As Boolean) As Boolean
+	Friend Function Execute_ZWave_Controller_Scene(ByRef zd As clsZWaveDevice, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, ByRef dstat As Integer, Optional ByVal No_Queue As Boolean = False) As Boolean
 		If zd Is Nothing Then Return False
 		Const Opf As String = "Execute_ZWave_Controller_Scene"
 

@@ -168,7 +168,7 @@ Partial Class ZWApplication
     ''' <param name="SkipHSM100Motion">If set, HSM100/HSM101 children with sensor type 2 are not polled.</param>
     ''' <param name="Res"></param>
     ''' <remarks></remarks>
-    Friend Sub GetAllLevels(ByRef zd As clsZWaveDevice, eWait As eWaitOrNot, Optional Priority As Boolean = False, Optional SkipHSM100Motion As Boolean = False, Optional ByRef Res As ControllerFunction = Nothing)
+    Friend Sub GetAllLevels(ByRef zd As clsZWaveDevice, Optional eWait As eWaitOrNot = eWaitOrNot.NoWait, Optional Priority As Boolean = False, Optional SkipHSM100Motion As Boolean = False, Optional ByRef Res As ControllerFunction = Nothing)
         If zd Is Nothing Then Exit Sub
         Dim Parent As clsZWaveDevice = Nothing
         Dim IsHSM100 As Boolean = False

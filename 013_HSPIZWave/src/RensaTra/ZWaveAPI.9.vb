@@ -20,7 +20,7 @@ Partial Class ZWaveAPI
     ''' of NodeAdded only. Returns False if another call is still busy after 3 s, on shutdown, or if
     ''' the controller gives no answer. It returns True only after the main-interface check has run.
     ''' </summary>
-    Friend Function GetControllerInfo_SimpleUpdate(ResetAllNodes As Boolean, NodeAdded As Byte) As Boolean
+    Friend Function GetControllerInfo_SimpleUpdate(ResetAllNodes As Boolean, Optional NodeAdded As Byte = 0) As Boolean
 
         ' This function gets the basic initialization information (Z-Wave HomeID, NodeID), and the
         ' static data from the NodeInfo table in the EEPROM, which is vales that don't change during runtime.

@@ -388,7 +388,7 @@ Partial Friend Class ZWaveAPI
     ''' multi-channel or multi-instance frame and unwraps the reply into RespFrame. Each send holds
     ''' the busy flag while MASTER_Send_Data_REAL runs.
     ''' </summary>
-    Friend Function MASTER_Send_Data(NodeID As Byte, Endpoint_Instance As Integer, Frame As Byte(), WaitForResponse As Boolean, Resp_CC As Zensys.ZWave.CommandClasses.Types, MoreMatch As Byte(), ByRef RespFrame As Byte(), META As Boolean, _
+    Friend Function MASTER_Send_Data(NodeID As Byte, Endpoint_Instance As Integer, Frame As Byte(), WaitForResponse As Boolean, Optional Resp_CC As Zensys.ZWave.CommandClasses.Types = Nothing, Optional MoreMatch As Byte() = Nothing, Optional ByRef RespFrame As Byte() = Nothing, Optional META As Boolean = False, _
                                      Optional Secure As ZW_ConstantsEnums.ZWSecureTrans = ZW_ConstantsEnums.ZWSecureTrans.Undefined, _
                                      Optional CRC16 As ZW_ConstantsEnums.ZWCRC16Trans = ZW_ConstantsEnums.ZWCRC16Trans.Undefined, _
                                      Optional SendHow As ZW_ControllerConst.transmit_options_values = ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, _
