@@ -75,11 +75,13 @@ namespace Scheduler
 
 namespace HomeSeerAPI
 {
-    public partial interface IHSApplication
+    /// <summary>Visual Basic sees it as the property DeviceInvalidValue(dvRef) of IHSApplication.</summary>
+    public partial interface IHSApplication_DeviceInvalidValue { [System.Runtime.CompilerServices.IndexerName("DeviceInvalidValue")] bool this[int dvRef] { get; set; } }
+
+    public partial interface IHSApplication : IHSApplication_DeviceInvalidValue
     {
         string DeviceName(int dvRef);
         int DeviceCount { get; }
-        bool DeviceInvalidValue(int dvRef);
         bool DeviceNoLog(int dvRef);
         int GetDeviceParentRefByRef(int dvRef);
         string GetNextVirtualCode();
@@ -93,9 +95,9 @@ namespace HomeSeerAPI
         bool DeviceVSP_ChangePair(int dvRef, VSVGPairs.VSPair pair, ePairStatusControl statusControl);
         VSVGPairs.VGPair DeviceVGP_Get(int dvRef, double value);
         bool DeviceVGP_Clear(int dvRef, double value);
-        CAPI.CAPIControl[] CAPIGetControlEx(int dvRef, bool singleRangeEntry);
         CAPI.CAPIControl CAPIGetSingleControl(int dvRef, bool singleRangeEntry, string label, bool exactCase, bool contains);
-        string[] GetINISection(string section, string fileName);
+        /// <summary>The section's key=value lines, separated by a null character.</summary>
+        string GetINISection(string section, string fileName);
         void ClearINISection(string section, string fileName);
         string GetURL(string host, string page, bool strip, int port, bool ssl);
         void RegisterHelpLink(WebPageDesc link);
@@ -107,7 +109,6 @@ namespace HomeSeerAPI
         string AddDeviceActionToEvent(int evRef, CAPI.CAPIControl control);
         void DeleteAfterTrigger_Set(int evRef);
         void EventSetTimeTrigger(int evRef, DateTime time);
-        int TriggerEventByRef(int evRef);
     }
 
     public partial interface IAppCallbackAPI
@@ -116,7 +117,6 @@ namespace HomeSeerAPI
         string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo actInfo);
         SortedList GetLocationsList();
         SortedList GetLocations2List();
-        void RegisterConfigLink(WebPageDesc link);
         void UnRegisterAllLinks(string plugName);
         void ConfigDivToUpdateAdd(string divId, string html);
     }
@@ -132,20 +132,6 @@ namespace HomeSeerAPI
         public partial struct PollResultInfo
         {
             public enumPollResult Result;
-        }
-    }
-
-    public partial class Enums
-    {
-        public enum eRelationship { Not_Set = 0, Indeterminate = 1, Parent_Root = 2, Standalone = 3, Child = 4 }
-    }
-
-    public partial class CAPI
-    {
-        public partial class CAPIControl
-        {
-            /// <summary>The range of a range control (from its pair).</summary>
-            public VSVGPairs.VSPair Range;
         }
     }
 
@@ -201,7 +187,6 @@ namespace HomeSeerAPI
     {
         public partial class DeviceTypeInfo
         {
-            public enum eDeviceAPI { No_API = 0, Plug_In = 4, Thermostat = 16, Energy = 8 }
             public enum eDeviceType_Thermostat
             {
                 Operating_State = 1, Temperature = 2, Mode_Set = 3, Fan_Mode_Set = 4, Fan_Status = 5, Setpoint = 6, Runtime = 7, Setback = 8,
@@ -209,12 +194,6 @@ namespace HomeSeerAPI
             public eDeviceAPI Device_API_Description => (eDeviceAPI)Device_API;
             public string Device_SubType_Description = "";
         }
-    }
-
-    public partial class Pair
-    {
-        public string Name = "";
-        public string Value = "";
     }
 
     public partial class WebPageDesc
@@ -248,24 +227,15 @@ namespace Scheduler.Classes
 {
     public partial class DeviceClass
     {
-        public HSProperty<string> Location { get; } = new HSProperty<string>("");
-        public HSProperty<string> Location2 { get; } = new HSProperty<string>("");
-        public HSProperty<string> Image { get; } = new HSProperty<string>("");
         public HSProperty<string> ImageLarge { get; } = new HSProperty<string>("");
         public HSProperty<string> ScaleText { get; } = new HSProperty<string>("");
         public HSProperty<string[]> AdditionalDisplayData { get; } = new HSProperty<string[]>();
-        public HSProperty<HomeSeerAPI.Enums.eRelationship> Relationship { get; } = new HSProperty<HomeSeerAPI.Enums.eRelationship>();
-        readonly List<int> associated = new List<int>();
-
-        public HomeSeerAPI.DeviceTypeInfo_m.DeviceTypeInfo DeviceType_Get(object hs) => DeviceType_Set[hs] ?? new HomeSeerAPI.DeviceTypeInfo_m.DeviceTypeInfo();
-        public double devValue(object hs) => Value;
         public void set_Image(object hs, string path) => Image[hs] = path;
         public void set_ImageLarge(object hs, string path) => ImageLarge[hs] = path;
-        public int[] AssociatedDevices(object hs) => associated.ToArray();
-        public int[] get_AssociatedDevices(object hs) => associated.ToArray();
-        public int AssociatedDevices_Count(object hs) => associated.Count;
-        public void AssociatedDevice_Add(object hs, int dvRef) { if (!associated.Contains(dvRef)) associated.Add(dvRef); }
-        public void AssociatedDevice_ClearAll(object hs) => associated.Clear();
+        public int[] get_AssociatedDevices(object hs) => AssociatedDevices[hs];
+        public int AssociatedDevices_Count(object hs) => AssociatedDevices[hs].Length;
+        public void AssociatedDevice_Add(object hs, int dvRef) { if (!AssociatedDevices[hs].Contains(dvRef)) AssociatedDevices[hs] = AssociatedDevices[hs].Concat(new[] { dvRef }).ToArray(); }
+        public void AssociatedDevice_ClearAll(object hs) => AssociatedDevices[hs] = new int[0];
     }
 }
 
@@ -285,7 +255,7 @@ namespace Scheduler
 
         public partial class jqButton
         {
-            public string imagePathNormal = "", imagePathPressed = "", toolTip = "", style = "", url = "", hyperlink = "", functionToCallOnClick = "";
+            public string imagePathPressed = "", style = "", url = "", hyperlink = "", functionToCallOnClick = "";
             public bool enabled = true, includeClickFunction;
         }
 
@@ -304,11 +274,8 @@ namespace Scheduler
 
         public partial class jqCheckBox
         {
-            public string id, label, pageName, toolTip = "";
-            public bool submitForm, autoPostBack, @checked, enabled = true;
-            public jqCheckBox(string name, string label, string pageName, bool submitForm, bool autoPostBack)
-            { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; this.autoPostBack = autoPostBack; }
-            public string Build() => $"<label><input type=\"checkbox\" id=\"{id}\" name=\"{id}\"{(@checked ? " checked" : "")}{(enabled ? "" : " disabled")}>{HttpUtility.HtmlEncode(label)}</label>";
+            public string toolTip = "";
+            public bool enabled = true;
         }
 
         public partial class jqRadioButton
@@ -324,25 +291,13 @@ namespace Scheduler
 
         public partial class jqSlidingTab
         {
-            public string id, pageName;
-            public bool submitForm, initiallyOpen, enabled = true;
-            public TabContent tab = new TabContent();
-            public jqSlidingTab(string name, string pageName, bool submitForm = false) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<div id=\"{id}\"><div>{(initiallyOpen ? tab.tabName.Selected : tab.tabName.Unselected)}</div><div{(initiallyOpen ? "" : " style=\"display:none\"")}>{tab.tabContent}</div></div>";
-        }
+            public bool initiallyOpen, enabled = true;
+            public jqSlidingTab(string name, string pageName) : this(name, pageName, false) { }
 
-        /// <summary>The title of a sliding tab when open (Selected) and closed (Unselected).</summary>
-        public partial class TabName
-        {
-            public string Selected = "", Unselected = "";
-        }
-
-        /// <summary>Visual Basic sees it as tabContent, with its field tabContent.</summary>
-        public partial class TabContent
-        {
-            public TabName tabName = new TabName();
-            public string tabContent = "";
-            public void AddContent(string html) => tabContent += html;
+            public partial class SlidingTab
+            {
+                public string tabContent { get => content.ToString(); set { content.Clear(); content.Append(value); } }
+            }
         }
 
         public partial class jqScrollingRegion
@@ -415,9 +370,10 @@ namespace Scheduler.PageBuilderAndMenu
         public System.Collections.Specialized.NameValueCollection propertySet = new System.Collections.Specialized.NameValueCollection();
         public string PageUserName = "";
         public bool UsesJqAll, UsesJqTabs, UsesJqTimePicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqScrollingRegion;
-        readonly List<string> ajaxHandlers = new List<string>();
 
-        public void AddAjaxHandlerPost(string data, string pageName) => ajaxHandlers.Add(pageName + ":" + data);
+        /// <summary>A script that posts data to the page every RefreshIntervalMilliSeconds (also in part 008's Part008.cs: once merged, one goes).</summary>
+        public string AddAjaxHandlerPost(string data, string pageName)
+            => $"<script>setInterval(function(){{$.post('/{pageName}','{HttpUtility.JavaScriptStringEncode(data)}');}},{(RefreshIntervalMilliSeconds > 0 ? RefreshIntervalMilliSeconds : 1000)});</script>";
 
         static string Attr(string name, string value) => string.IsNullOrEmpty(value) ? "" : $" {name}=\"{value}\"";
         static string Align(object a) => Convert.ToInt32(a) == 0 ? "" : $" align=\"{a.ToString().ToLower()}\"";
@@ -437,8 +393,6 @@ namespace Scheduler.PageBuilderAndMenu
         public static string FormStart(string name, string id, string method, string extra = "")
             => $"<form name=\"{name}\" id=\"{id}\" method=\"{method}\"{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
         public static string FormEnd() => "</form>";
-        public static string DivStart(string id, string style) => $"<div id=\"{id}\"{Attr("style", style)}>";
-        public static string DivEnd() => "</div>";
         public static string AddHidden(string name, string value)
             => $"<input type=\"hidden\" id=\"{name}\" name=\"{name}\" value=\"{HttpUtility.HtmlAttributeEncode(value ?? "")}\">";
 
@@ -449,14 +403,18 @@ namespace HomeSeer3.StandIn
 {
     public partial class StandInHost
     {
-        readonly Dictionary<int, string> events = new Dictionary<int, string>();
 
         public string DeviceName(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv.Name[this] : "";
         public int DeviceCount => Devices.Count;
-        public bool DeviceInvalidValue(int dvRef) => false;
+        readonly HashSet<int> invalidValue = new HashSet<int>();
+        public bool this[int dvRef]
+        {
+            get { lock (gate) return invalidValue.Contains(dvRef); }
+            set { lock (gate) { if (value) invalidValue.Add(dvRef); else invalidValue.Remove(dvRef); } }
+        }
         public bool DeviceNoLog(int dvRef) => Device(dvRef).MISC_Check(this, Enums.dvMISC.NO_LOG);
         public int GetDeviceParentRefByRef(int dvRef)
-            => Devices.Values.Where(d => d.Relationship[this] == Enums.eRelationship.Parent_Root && d.AssociatedDevices(this).Contains(dvRef)).Select(d => d.Ref[this]).FirstOrDefault();
+            => Devices.Values.Where(d => d.Relationship[this] == Enums.eRelationship.Parent_Root && d.AssociatedDevices[this].Contains(dvRef)).Select(d => d.Ref[this]).FirstOrDefault();
         public string GetNextVirtualCode() => "Z" + (Devices.Count + 1);
 
         public bool DeviceVSP_ClearControl(int dvRef, double value) => Device(dvRef).VSPairs.RemoveAll(p => p.ControlStatus == ePairStatusControl.Control && p.Holds(value)) > 0;
@@ -479,24 +437,12 @@ namespace HomeSeer3.StandIn
             => Device(dvRef).VGPairs.FirstOrDefault(p => p.PairType == VSVGPairs.VSVGPairType.Range ? value >= p.RangeStart && value <= p.RangeEnd : p.Set_Value == value);
         public bool DeviceVGP_Clear(int dvRef, double value) => Device(dvRef).VGPairs.Remove(DeviceVGP_Get(dvRef, value));
 
-        public CAPI.CAPIControl[] CAPIGetControlEx(int dvRef, bool singleRangeEntry)
-        {
-            var controls = CAPIGetControl(dvRef);
-            foreach (var c in controls) c.Range = Device(dvRef).VSPairs.FirstOrDefault(p => p.PairType == VSVGPairs.VSVGPairType.Range && p.Holds(c.ControlValue));
-            return controls;
-        }
         public CAPI.CAPIControl CAPIGetSingleControl(int dvRef, bool singleRangeEntry, string label, bool exactCase, bool contains)
             => CAPIGetControlEx(dvRef, singleRangeEntry).FirstOrDefault(c => contains
                 ? (c.Label ?? "").IndexOf(label, exactCase ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase) >= 0
                 : string.Equals(c.Label, label, exactCase ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase));
 
-        public string[] GetINISection(string section, string fileName)
-        {
-            var lines = IniLines(fileName);
-            var start = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
-            if (start < 0) return new string[0];
-            return lines.Skip(start + 1).TakeWhile(l => !l.TrimStart().StartsWith("[")).Where(l => l.Contains("=")).ToArray();
-        }
+        public string GetINISection(string section, string fileName) => string.Join("\0", GetINISectionEx(section, fileName));
 
         public void ClearINISection(string section, string fileName)
         {
@@ -521,7 +467,6 @@ namespace HomeSeer3.StandIn
         }
 
         public void RegisterHelpLink(WebPageDesc link) { }
-        public void RegisterConfigLink(WebPageDesc link) { }
         public void UnRegisterAllLinks(string plugName) { }
         public void ConfigDivToUpdateAdd(string divId, string html) { }
 
@@ -533,16 +478,12 @@ namespace HomeSeer3.StandIn
         }
         public bool Energy_SetEnergyDevice(int dvRef, EnergyAPIModule.enumEnergyDevice kind) => Devices.ContainsKey(dvRef);
 
-        public string EventName(int evRef) { lock (gate) return events.TryGetValue(evRef, out var n) ? n : ""; }
+        public string EventName(int evRef) { lock (gate) return Events.FirstOrDefault(e => e.Event_Ref == evRef).Event_Name ?? ""; }
         public bool EventNoLog(int evRef) => false;
-        public int NewEventGetRef(string name, string group, string trigger)
-        {
-            lock (gate) { var evRef = events.Count == 0 ? 1 : events.Keys.Max() + 1; events[evRef] = name; return evRef; }
-        }
-        public string AddDeviceActionToEvent(int evRef, CAPI.CAPIControl control) => events.ContainsKey(evRef) ? "" : "No such event";
+        public int NewEventGetRef(string name, string group, string trigger) => AddEvent(group, name);
+        public string AddDeviceActionToEvent(int evRef, CAPI.CAPIControl control) => Events.Any(e => e.Event_Ref == evRef) ? "" : "No such event";
         public void DeleteAfterTrigger_Set(int evRef) { }
         public void EventSetTimeTrigger(int evRef, DateTime time) { }
-        public int TriggerEventByRef(int evRef) => events.ContainsKey(evRef) ? 1 : 0;
 
         public IPlugInAPI.strTrigActInfo[] GetActions(string plugName) => new IPlugInAPI.strTrigActInfo[0];
         public string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo actInfo) => "";

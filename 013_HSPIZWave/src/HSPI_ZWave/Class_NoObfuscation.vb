@@ -216,6 +216,20 @@ Friend Module Class_NoObfuscation
             If Item(Group) Is Nothing Then Return Nothing
             Return Item(Group).Associations.ToArray
         End Function
+
+        ''' <summary>The first form's plain node ids become nodes at endpoint 0.</summary>
+        Public Shared Widening Operator CType(ByVal v1 As clsAssInformation) As clsAssInformationV2
+            If v1 Is Nothing Then Return Nothing
+            Dim v2 As New clsAssInformationV2 With {.Num_Ass_Groups_Reported = v1.Num_Ass_Groups_Reported}
+            For Each grp As Byte In v1.AssGroupList
+                Dim d As New clsAssDetailMulti With {.MaxThisGroup = v1(grp).MaxThisGroup}
+                For Each n As Byte In v1(grp).Associations
+                    d.Associations.Add(New AssNodeEnd With {.Node = n, .Endpoint = 0})
+                Next
+                v2.Groups.Add(grp, d)
+            Next
+            Return v2
+        End Operator
     End Class
 
     ''' <summary>

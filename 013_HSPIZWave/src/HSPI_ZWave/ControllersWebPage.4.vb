@@ -23,7 +23,7 @@ Imports HSZWLib
 
 Namespace HSPI_ZWave
 Partial Public Class ControllersWebPage
-    Inherits clsPageBuilder
+    Inherits Scheduler.PageBuilderAndMenu.clsPageBuilder
 
     ''' <summary>
     ''' Handles every postback from the controllers page, in a fixed order. First it answers or

@@ -17,7 +17,7 @@ Partial Public Class WebCode_Settings
     ''' recognised device branch runs. When Rube is True, no device read happens and every setting
     ''' gets the no-response row.
     ''' </summary>
-    Private Sub ModDevice_ZWave_AeonLabs(ByRef zd As Zensys.ZWave.Devices.clsZWaveDevice, ByRef zNet As Zensys.ZWave.clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
+    Private Sub ModDevice_ZWave_AeonLabs(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As System.Text.StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByRef DidConfig As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
         Dim dRetVal As Boolean
         Dim j As clsJQuery.jqButton = Nothing
         Dim dl As clsJQuery.jqDropList = Nothing

@@ -135,7 +135,7 @@ Partial Friend Class ZWApplication
     ''' <param name="NodeID"></param>
     ''' <param name="ZWCC"></param>
     ''' <returns></returns>
-    Friend Function MULTI_INSTANCE_MULTI_INSTANCE_GET(ByVal NodeID As Integer, ByVal ZWCC As Types) As Byte()
+    Friend Function MULTI_INSTANCE_MULTI_INSTANCE_GET(ByVal NodeID As Integer, ByVal ZWCC As CommandClasses.Types) As Byte()
         Dim DataReceived As Byte() = Nothing
         Dim DataToSend As Byte()
         Try
@@ -190,7 +190,7 @@ Partial Friend Class ZWApplication
             If SD Is Nothing Then Return False
 
             ' First make a list of supported classes:
-            Dim CCs As New List(Of Types)
+            Dim CCs As New List(Of CommandClasses.Types)
 
             'First those in the above specific device type:
             CCs.Add(CommandClasses.Types.BASIC)
@@ -203,7 +203,7 @@ Partial Friend Class ZWApplication
             CCs.Add(CommandClasses.Types.SCENE_CONTROLLER_CONF)
 
             'Now the Actual list we report:
-            Dim Classes() As Types = CCs.ToArray()
+            Dim Classes() As CommandClasses.Types = CCs.ToArray()
 
             ' The upper bound 3 + n + 1 gives 5 + n bytes: class, command, EP, generic key,
             ' specific key, then one byte per class. With the eight classes above that is 13

@@ -6,6 +6,17 @@ Namespace HSPI_ZWave
 Public Module ZW_ConstantsEnums
 
 #Region "Plug-in enums"
+    ''' <summary>The SkipARR value of a node optimisation that still assigns return routes.</summary>
+    Friend Enum enumAddReturnRoute
+        Add_Return_No_Excl = 0
+    End Enum
+
+    ''' <summary>Generic device classes (Z-Wave specification values).</summary>
+    Friend Enum eGenericClassType As Byte
+        SwitchBinary = &H10
+        SwitchMultiLevel = &H11
+    End Enum
+
     Friend Enum eWaitOrNot
         DoNotWait = 0
         NoWait = 0

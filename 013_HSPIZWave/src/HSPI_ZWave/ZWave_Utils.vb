@@ -1418,7 +1418,7 @@ Module ZWave_Utils
             Return False
         End If
         Dim s1 As New IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(sR))
-        Dim r1 As New FileIO.TextFieldParser(s1)
+        Dim r1 As New Microsoft.VisualBasic.FileIO.TextFieldParser(s1)
         r1.TextFieldType = FileIO.FieldType.Delimited
         Dim delimiters(0) As String
         delimiters(0) = ","
@@ -1459,7 +1459,7 @@ Module ZWave_Utils
                 Else
                     Continue While
                 End If
-            Catch ex As FileIO.MalformedLineException
+            Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
                 LogDebug("Simple AV Command Data File Line " & ex.Message & "is not valid and will be skipped.")
             End Try
         End While

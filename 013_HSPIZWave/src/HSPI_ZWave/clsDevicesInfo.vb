@@ -81,7 +81,7 @@ Namespace HSPI_ZWave
     End Property
 
     ''' <summary>The child for a class, endpoint, type, subtype and scale.</summary>
-    Default Friend Property Data6(ByVal CC As Integer, ByVal Instance As Integer, ByVal SType As Integer, ByVal SubType As Integer, ByVal Scale As Integer) As clsZWaveDataV3dot0
+    Default Friend Property Data6(ByVal CC As Integer, ByVal Instance As Integer, Optional ByVal SType As Integer = -1, Optional ByVal SubType As Integer = -1, Optional ByVal Scale As Integer = -1) As clsZWaveDataV3dot0
         Get
             Return Child({0, CC, Instance, SType, SubType, Scale})
         End Get

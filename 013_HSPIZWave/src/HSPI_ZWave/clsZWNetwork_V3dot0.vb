@@ -55,7 +55,7 @@ Namespace HSPI_ZWave
     Friend gLogZWPollErrors As Boolean
     Friend gNoHSZWave As Boolean
     Friend gZwavePollFailures As Integer = 5
-    Friend AlwaysAllowNonSceneDevices As Boolean
+    Friend Property AlwaysAllowNonSceneDevices As Boolean
     ' Which kinds of event action the network's devices allow.
     Friend bConfigSet As Boolean
     Friend bCooperPanic As Boolean

@@ -64,7 +64,7 @@ End Class
 <Serializable()> Friend Class clsZWaveDataSTORAGE
     Friend AdditionalDisplayData As String()
     Friend Alarm_Types As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE()
-    Friend Associations As Class_NoObfuscation.clsAssInformationV2
+    Friend Associations As Class_NoObfuscation.clsAssInformation
     Friend CCBasic As Boolean
     Friend Climate_Control_Setback As Byte
     Friend CommandClass As Byte

@@ -20,7 +20,7 @@ Namespace HSPI_ZWave
     Friend Set_Remote_Interface As Boolean
     Friend Got_Assoc_Group_Limits As Boolean
     Friend Manufacturer_ID As Integer
-    Friend Manufacturer_Prod_ID As UShort
+    Friend Property Manufacturer_Prod_ID As UShort
     Friend Manufacturer_Prod_Type As UShort
     Friend Multi_Channel_Endpoint_Caps As List(Of Class_NoObfuscation.MCPacket)
     Friend Multi_Instance_Info As New Class_NoObfuscation.MIPacket

@@ -331,13 +331,13 @@ Partial Friend Class clsZwave
                     If IsHomeSeerDimmer(dvChild) Or IsHomeSeerSwitch(dvChild) Then
                         Dim AssDevice As clsZWaveDevice = Nothing
                         If IsHomeSeerDimmer(dvChild) Then
-                            AssDevice = Find_Associated_Device_by_ccType(dvChild.Node_ID, COMMAND_CLASS_SWITCH_MULTILEVEL, 0)
+                            AssDevice = Find_Associated_Device_by_ccType(dvChild.Node_ID, CommandClass.COMMAND_CLASS_SWITCH_MULTILEVEL, 0)
                             If AssDevice IsNot Nothing Then
                                 Dim NewCmd As New zwque_entry
                                 NewCmd.zd = AssDevice
                                 NewCmd.NodeID = AssDevice.Node_ID
                                 NewCmd.command_type = ZW_ConstantsEnums.command_type_values.GET_NODE_LEVEL
-                                If AssDevice.ZWRoot.CheckClass(COMMAND_CLASS_MULTI_CHANNEL_V2) Then
+                                If AssDevice.ZWRoot.CheckClass(CommandClass.COMMAND_CLASS_MULTI_CHANNEL_V2) Then
                                     ' When the root supports multi channel v2, the level query
                                     ' waits 3 seconds before it runs.
                                     NewCmd.ExecuteAfter = DateTime.Now.AddSeconds(3)
@@ -364,7 +364,7 @@ Partial Friend Class clsZwave
                                 End Try
                             End If
                         Else
-                            AssDevice = Find_Associated_Device_by_ccType(dvChild.Node_ID, COMMAND_CLASS_SWITCH_BINARY, 0)
+                            AssDevice = Find_Associated_Device_by_ccType(dvChild.Node_ID, CommandClass.COMMAND_CLASS_SWITCH_BINARY, 0)
                             ' 1000 and 2000 are scenes 1 and 2 with attribute 0. They drive the
                             ' binary switch device to 255 and 0.
                             Select Case sceneval

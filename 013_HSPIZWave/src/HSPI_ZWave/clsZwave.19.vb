@@ -148,7 +148,7 @@ Partial Class clsZwave
                 If CurZWChildClass.CommandClass = Types.Notification Then
                     If Not CurZWChildClass.Notification_Event_Types Is Nothing Then
                         If CurZWChildClass.Notification_Event_Types.Count > 0 Then
-                            If CurZWChildClass.Notification_Event_Types(0) = 1 Then
+                            If CurZWChildClass.Notification_Event_Types()(0) = 1 Then
                                 Total -= 1
                                 Continue For
                             End If

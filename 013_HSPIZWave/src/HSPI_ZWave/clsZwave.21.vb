@@ -100,7 +100,7 @@ Partial Friend Class clsZwave
                     ' Both notification queries are sent only when the node advertises the
                     ' Notification command class. Their Boolean results are not checked.
                     If IsFortrezZSiren(zd) Then
-                        If MyNetwork().NodeSupportsClass(zd, COMMAND_CLASS_NOTIFICATION) Then
+                        If MyNetwork().NodeSupportsClass(zd, CommandClass.COMMAND_CLASS_NOTIFICATION) Then
                             zd.API.App.NOTIFICATION_NOTIFICATION_GET_V2_Boolean(zd, &H8, &H5, Priority) 'Siren-Siren
                             zd.API.App.NOTIFICATION_NOTIFICATION_GET_V2_Boolean(zd, &H8, &H1, Priority) 'Siren-Siren
 
@@ -132,7 +132,7 @@ Partial Friend Class clsZwave
                 Case 134
                     If zd.ZWRoot.Manufacturer_Prod_Type = 2 Then
                         IsMultiChannelRootNoEndPoint = True
-                        If zd.ZWRoot.CheckClass(COMMAND_CLASS_WAKE_UP) Then
+                        If zd.ZWRoot.CheckClass(CommandClass.COMMAND_CLASS_WAKE_UP) Then
                             EnableHomeSeerNotifications = True
                         End If
                     End If
@@ -424,7 +424,7 @@ Partial Friend Class clsZwave
                         IsMultiChannelRootNoEndPoint = False
                     End If
                     If IsFortrezZSiren(zd) Then
-                        If MyNetwork().NodeSupportsClass(zd, COMMAND_CLASS_NOTIFICATION) Then
+                        If MyNetwork().NodeSupportsClass(zd, CommandClass.COMMAND_CLASS_NOTIFICATION) Then
                             zd.API.App.NOTIFICATION_NOTIFICATION_GET_V2_Boolean(zd, &H8, &H5, Priority) 'Siren-Siren
                             zd.API.App.NOTIFICATION_NOTIFICATION_GET_V2_Boolean(zd, &H8, &H1, Priority) 'Siren-Siren
 
@@ -452,7 +452,7 @@ Partial Friend Class clsZwave
                 Case 134
                     If zd.ZWRoot.Manufacturer_Prod_Type = 2 Then
                         IsMultiChannelRootNoEndPoint = True
-                        If zd.ZWRoot.CheckClass(COMMAND_CLASS_WAKE_UP) Then
+                        If zd.ZWRoot.CheckClass(CommandClass.COMMAND_CLASS_WAKE_UP) Then
                             EnableHomeSeerNotifications = True
                         End If
                     End If

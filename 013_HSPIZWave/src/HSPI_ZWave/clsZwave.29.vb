@@ -643,7 +643,7 @@ ExitCreate_Now:
             Util.LogDebug("Devices_01_Classes_Util for node " & CDI.Node_ID.ToString & ", Setting classes from ZWInterface.")
             ' Once the interface holds class data for the node, CDI takes the interface's root
             ' object and drops the one it had before.
-            CDI.ZWRoot = ZWIFNode.LocalRoot.Item(CDI.Node_ID)
+            CDI.ZWRoot = ZWIFNode.LocalRoot(CDI.Node_ID)
             HaveNodeInfo = True
          Else
             ' A controller whose classes are still missing is marked NotListening.

@@ -343,7 +343,7 @@ Partial Class clsZwave
                             End Select
 
                             'Add the values and graphics
-                            For Each p In vPair
+                            For Each p As VSVGPairs.VSPair In vPair
                                 If Not p Is Nothing Then Default_VS_Pairs_AddUpdateUtil(zd.dvRef, p)
                             Next
 

@@ -819,7 +819,7 @@ Partial Friend Class clsZwave
                             End If
                             ' ZWRoot is taken again from LocalRoot so this entry reflects the
                             ' replaced secure classes.
-                            clsDev.ZWRoot = objZW.LocalRoot.Item(clsDev.Node_ID)
+                            clsDev.ZWRoot = objZW.LocalRoot(clsDev.Node_ID)
 
 
                         End If

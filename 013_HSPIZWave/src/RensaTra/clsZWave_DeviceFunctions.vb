@@ -296,7 +296,7 @@ Namespace HSPI_ZWave
 
                     ' Binary and multilevel switches always start from Add_Return_No_Excl,
                     ' whatever SkipARR asks for.
-                    If zd.API.LocalRoot.Node(zd.Node_ID).GenericType = eGenericClassType.SwitchMultiLevel Or zd.API.LocalRoot.Node(zd.Node_ID).GenericType = eGenericClassType.SwitchBinary Then
+                    If zd.API.LocalRoot(zd.Node_ID).GenericType = eGenericClassType.SwitchMultiLevel Or zd.API.LocalRoot(zd.Node_ID).GenericType = eGenericClassType.SwitchBinary Then
                         myifacestart = enumAddReturnRoute.Add_Return_No_Excl
                     End If
 
