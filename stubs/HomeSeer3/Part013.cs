@@ -300,6 +300,16 @@ namespace Scheduler
             }
         }
 
+        /// <summary>A sliding tab's tab, under the name Visual Basic callers give its type (tabContent).</summary>
+        public partial class TabContent
+        {
+            readonly jqSlidingTab.SlidingTab tab;
+            TabContent(jqSlidingTab.SlidingTab tab) { this.tab = tab; }
+            public jqSlidingTab.TabName tabName => tab.tabName;
+            public string tabContent { get => tab.tabContent; set => tab.tabContent = value; }
+            public static implicit operator TabContent(jqSlidingTab.SlidingTab tab) => new TabContent(tab);
+        }
+
         public partial class jqScrollingRegion
         {
             public string id, content = "";

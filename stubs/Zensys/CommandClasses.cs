@@ -301,13 +301,13 @@ namespace Zensys.ZWave.CommandClasses
         /// <summary>Segment Request: asks the sender to send the segment at datagram offset again.</summary>
         public class COMMAND_SEGMENT_REQUEST
         {
-            public class Properties2
+            public class SessionFields
             {
                 public byte sessionId;
                 public byte datagramOffset1;
             }
 
-            public Properties2 properties2 = new Properties2();
+            public SessionFields properties2 = new SessionFields();
             public byte datagramOffset2;
 
             public static implicit operator byte[](COMMAND_SEGMENT_REQUEST r)
@@ -317,5 +317,42 @@ namespace Zensys.ZWave.CommandClasses
                     r.datagramOffset2 };
             }
         }
+
+        /// <summary>Segment Complete: tells the sender that every segment of the session arrived.</summary>
+        public class COMMAND_SEGMENT_COMPLETE
+        {
+            public class SessionFields
+            {
+                public byte sessionId;
+            }
+
+            public SessionFields properties2 = new SessionFields();
+
+            public static implicit operator byte[](COMMAND_SEGMENT_COMPLETE c)
+            {
+                return new byte[] { 0x55, 0xE8, (byte)((c.properties2.sessionId & 0x0F) << 4) };
+            }
+        }
     }
+
+    public static class COMMAND_CLASS_INCLUSION_CONTROLLER
+    {
+        /// <summary>Complete: the step that was asked for and its status.</summary>
+        public class COMPLETE
+        {
+            public byte stepId;
+            public byte status;
+
+            public static implicit operator byte[](COMPLETE c)
+            {
+                return new byte[] { 0x74, 0x02, c.stepId, c.status };
+            }
+        }
+    }
+}
+
+namespace Zensys.ZWave.BasicApplication.Security
+{
+    /// <summary>The S2 message extensions to add to an encapsulated frame.</summary>
+    public class Extensions { }
 }

@@ -341,10 +341,19 @@ Friend Module Class_NoObfuscation
             Last_Modified = Date.Now
         End Sub
 
-        Friend Function Max_For_Group(ByVal Group As Byte) As Integer
-            If Item(Group) Is Nothing Then Return 0
-            Return Item(Group).MaxThisGroup
-        End Function
+        ''' <summary>The group's size; setting it empties the group's node list.</summary>
+        Friend Property Max_For_Group(ByVal Group As Byte) As Integer
+            Get
+                If Item(Group) Is Nothing Then Return 0
+                Return Item(Group).MaxThisGroup
+            End Get
+            Set(value As Integer)
+                If Item(Group) Is Nothing Then AddGroup(Group)
+                Item(Group).MaxThisGroup = value
+                Item(Group).ClearAssNodes()
+                Last_Modified = Date.Now
+            End Set
+        End Property
 
         Friend Function AssGroup_GetAssociations(ByVal Group As Byte) As AssNodeEnd()
             If Item(Group) Is Nothing Then Return Nothing

@@ -16,7 +16,7 @@ Partial Public Class HSPI
     Inherits HSCF.Communication.ScsServices.Service.ScsService
     Implements HomeSeerAPI.IPlugInAPI
 
-    Public Function GenPage(ByVal link As String) As String
+    Public Function GenPage(ByVal link As String) As String Implements IPlugInAPI.GenPage
         Return ""
     End Function
 
