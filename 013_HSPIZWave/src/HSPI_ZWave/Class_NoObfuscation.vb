@@ -216,6 +216,20 @@ Friend Module Class_NoObfuscation
             If Item(Group) Is Nothing Then Return Nothing
             Return Item(Group).Associations.ToArray
         End Function
+
+        ''' <summary>The first form's plain node ids become nodes at endpoint 0.</summary>
+        Public Shared Widening Operator CType(ByVal v1 As clsAssInformation) As clsAssInformationV2
+            If v1 Is Nothing Then Return Nothing
+            Dim v2 As New clsAssInformationV2 With {.Num_Ass_Groups_Reported = v1.Num_Ass_Groups_Reported}
+            For Each grp As Byte In v1.AssGroupList
+                Dim d As New clsAssDetailMulti With {.MaxThisGroup = v1(grp).MaxThisGroup}
+                For Each n As Byte In v1(grp).Associations
+                    d.Associations.Add(New AssNodeEnd With {.Node = n, .Endpoint = 0})
+                Next
+                v2.Groups.Add(grp, d)
+            Next
+            Return v2
+        End Operator
     End Class
 
     ''' <summary>
@@ -327,10 +341,19 @@ Friend Module Class_NoObfuscation
             Last_Modified = Date.Now
         End Sub
 
-        Friend Function Max_For_Group(ByVal Group As Byte) As Integer
-            If Item(Group) Is Nothing Then Return 0
-            Return Item(Group).MaxThisGroup
-        End Function
+        ''' <summary>The group's size; setting it empties the group's node list.</summary>
+        Friend Property Max_For_Group(ByVal Group As Byte) As Integer
+            Get
+                If Item(Group) Is Nothing Then Return 0
+                Return Item(Group).MaxThisGroup
+            End Get
+            Set(value As Integer)
+                If Item(Group) Is Nothing Then AddGroup(Group)
+                Item(Group).MaxThisGroup = value
+                Item(Group).ClearAssNodes()
+                Last_Modified = Date.Now
+            End Set
+        End Property
 
         Friend Function AssGroup_GetAssociations(ByVal Group As Byte) As AssNodeEnd()
             If Item(Group) Is Nothing Then Return Nothing
