@@ -55,7 +55,7 @@ Partial Public Class HSPI
                 stb.Append("</td></tr></table>" & vbCrLf)
 
                 stb.Append(Slider("node_settings_slider", "Settings", NodeSettingsDisplayed AndAlso NodeSettingsRef = ref,
-                                  Function() SettingsPage.ZWave_Settings(zNet, zd, "deviceutility") & AddHidden("ZWCONFIG", "TRUE")))
+                                  Function() SettingsPage.ZWave_Settings(zNet, zd, "deviceutility")))
                 stb.Append(Slider("node_associations_slider", "Associations", NodeAssociationsDisplayed AndAlso NodeAssocRef = ref,
                                   Function() AssPage.Manage_ZWave_Ass(zd, zNet)))
                 stb.Append(Slider("firmware_update_slider", "Firmware Update", NodeFirmwareUpdateDisplayed AndAlso NodeFirmwareUpdateRef = ref,
