@@ -11,6 +11,7 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.Physical
 Imports Zensys.ZWave.Library
 Imports Zensys.ZWave.Library.CommandClasses
+Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Devices
 
 Imports ZWaveBasicApplication
@@ -35,6 +36,7 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.Physical
 Imports Zensys.ZWave.Library
 Imports Zensys.ZWave.Library.CommandClasses
+Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Devices
 Imports ZWaveBasicApplication
 Imports System.Numerics

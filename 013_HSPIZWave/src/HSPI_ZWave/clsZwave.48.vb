@@ -623,7 +623,7 @@ Partial Friend Class clsZwave
 	End Sub
 
 
-	Friend Function Set_Cooper_LEDs(ByRef zd As clsZWaveDevice, ByRef Activate As Boolean, ByVal QueryOnly As Boolean, ByVal DoNotQueueCommand As Boolean) As Boolean
+	Friend Function Set_Cooper_LEDs(ByRef zd As clsZWaveDevice, ByRef Activate As Boolean, Optional ByVal QueryOnly As Boolean = False, Optional ByVal DoNotQueueCommand As Boolean = False) As Boolean
 		'This device supports the DeviceActions / Configuration variable tricks...returns TRUE if handled.
 		Const Opf As String = "Set_Cooper_LEDs"
 		Try

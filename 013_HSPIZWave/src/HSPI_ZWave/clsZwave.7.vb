@@ -9,6 +9,7 @@ Imports HSPI_ZWave.Utils
 Imports HSZWLib
 Imports HSZWLib.Utils
 Imports HSPI_ZWave.ZWaveAPI
+Imports HSPI_ZWave.ZWApplication
 Imports HSPI_ZWave.ZWave_Utils
 Imports System.Linq
 Imports Newtonsoft.Json
@@ -165,7 +166,7 @@ Partial Friend Class clsZwave
                             ' and the add is tried once more; a second failure only logs a
                             ' warning.
                             If Not hs.Energy_AddData(dvChild.dvRef, NewEnergyData) Then
-                                DoEnergyDevice(dvChild)
+                                Devices_70_DoEnergyDevice(dvChild)
                                 If Not hs.Energy_AddData(dvChild.dvRef, NewEnergyData) Then
                                     LogWarning("Failed to add energy data received for " & DeviceName(dvChild) & " to HomeSeer.", Nothing, "")
                                 End If
