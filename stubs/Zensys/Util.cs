@@ -70,3 +70,30 @@ namespace Zensys.Utils
         }
     }
 }
+
+namespace Zensys.ZWave
+{
+    public static class Tools
+    {
+        /// <summary>The CRC-16 of the first headerLength bytes of header followed by the first payloadLength bytes of payload.</summary>
+        public static ushort ZW_CreateCrc16(byte[] header, byte headerLength, byte[] payload, byte payloadLength)
+        {
+            var data = new List<byte>();
+            if (header != null) data.AddRange(new ArraySegment<byte>(header, 0, headerLength));
+            if (payload != null) data.AddRange(new ArraySegment<byte>(payload, 0, payloadLength));
+            return unchecked((ushort)Zensys.Utils.Util.CalcCrc16(data));
+        }
+    }
+}
+
+namespace Zensys.ZWave.Xml.Application
+{
+    public static class XmlConfigData
+    {
+        public static class cConfigDataIndex
+        {
+            /// <summary>The status of a sent frame before its callback arrives (no transmit status uses 0xFF).</summary>
+            public enum zStatusTypes : byte { WAIT = 0xFF }
+        }
+    }
+}

@@ -98,4 +98,8 @@ End Class
         Return ZW_ConstantsEnums.ZW_METER_SCALE_SUPPORTED_VALUES.ACCUMULATED
     End Function
 End Class
+''' <summary>A node's Z-Wave health statistics (clsZwave keeps one per node).</summary>
+Friend Class ZHealthStat
+End Class
+
 End Namespace

@@ -235,7 +235,7 @@ Partial Friend Class ZWaveAPI
                                 o(0) = rnode
                                 o(1) = payload
                                 o(2) = ReceiveFlags
-                                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf Me.App.FIRMWARE_UPDATE_MD_GET, o)
+                                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf Me.App.FIRMWARE_UPDATE_MD_FIRMWARE_UPDATE_MD_REPORT_HELPER, o)
                             End If
                             Exit Sub
                         ElseIf frame(7) = 7 Then
