@@ -399,7 +399,7 @@ namespace Scheduler.PageBuilderAndMenu
             string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
             => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"
                + $"{Attr("style", style)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";
-        public static string HTML_Font(string color, string size) => $"<font{Attr("color", color)}{Attr("size", size)}>";
+        public static string HTML_Font(string color, string style) => $"<font{Attr("color", color)}{Attr("style", style)}>";
         public static string FormStart(string name, string id, string method, string extra = "")
             => $"<form name=\"{name}\" id=\"{id}\" method=\"{method}\"{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
         public static string FormEnd() => "</form>";

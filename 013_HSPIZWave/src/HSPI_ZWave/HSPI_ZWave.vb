@@ -21,6 +21,7 @@ Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
 Imports HSPI_ZWave.ZW_HS_Constants
 Imports System.Text.Encoding
+Imports Convert = System.Convert
 
 
 
@@ -393,7 +394,7 @@ Partial Public Class HSPI
                                             Catch ex As Exception
                                                 dummy_dev = Nothing
                                             End Try
-                                            If (dummy_dev IsNot Nothing) AndAlso IsSceneControllerButton(dummy_dev) Then
+                                            If (dummy_dev IsNot Nothing) AndAlso clsZwave.IsSceneControllerButton(dummy_dev) Then
                                                 If (dummy_dev.ZWData IsNot Nothing) Then
                                                     evZ.ZA_int = dummy_dev.ZWData.Scene_Button
 
