@@ -312,8 +312,9 @@ namespace ZWaveController
                     case CONTROLLER_CHANGE:
                         if ((Arg(0) & 0x0F) == 0x05)
                         {
+                            // add and remove share one network-management state: either stop ends both
                             bool wasAdding = adding;
-                            adding = false;
+                            adding = removing = false;
                             if (wasAdding || addedNode != 0) Callback(s, func, Arg(1), 0x06, addedNode, 0x00);
                             addedNode = 0;
                         }
@@ -327,6 +328,7 @@ namespace ZWaveController
                         break;
                     case REMOVE_NODE:
                         removing = (Arg(0) & 0x0F) != 0x05;
+                        adding = false;
                         removeCallback = Arg(1);
                         Callback(s, func, removeCallback, (byte)(removing ? 0x01 : 0x06), 0x00, 0x00);
                         break;
