@@ -28,23 +28,26 @@ namespace ZWaveController
             DELETE_SUC_RETURN_ROUTE = 0x55, GET_SUC_NODE_ID = 0x56, IS_NODE_WITHIN_DIRECT_RANGE = 0x5D,
             REQUEST_NODE_INFO = 0x60, REMOVE_FAILED_NODE_ID = 0x61, IS_FAILED_NODE_ID = 0x62, GET_ROUTING_INFO = 0x80,
             STORE_NODEINFO = 0x83, RF_POWER_LEVEL_GET = 0xBA, GET_NEIGHBOR_COUNT = 0xBB, ARE_NODES_NEIGHBOURS = 0xBC,
-            SEND_TEST_FRAME = 0xBE;
+            SEND_TEST_FRAME = 0xBE, SERIAL_API_SETUP = 0x0B, SEND_DATA_META = 0x18, STORE_HOMEID = 0x84, SEND_SUC_ID = 0x57,
+            REPLACE_FAILED_NODE = 0x63, GET_LAST_WORKING_ROUTE = 0x92, SET_LAST_WORKING_ROUTE = 0x93;
         static readonly byte[] Supported = { GET_INIT_DATA, APPL_NODE_INFORMATION, GET_CONTROLLER_CAPABILITIES, GET_CAPABILITIES,
             SEND_NODE_INFORMATION, SEND_DATA, SEND_DATA_MULTI, GET_VERSION, RF_POWER_LEVEL_SET, GET_RANDOM, MEMORY_GET_ID,
             MEMORY_GET_BUFFER, MEMORY_PUT_BUFFER, NVM_BACKUP_RESTORE, GET_NODE_PROTOCOL_INFO, SET_DEFAULT, ASSIGN_RETURN_ROUTE,
             DELETE_RETURN_ROUTE, REQUEST_NODE_NEIGHBOR_UPDATE, ADD_NODE, REMOVE_NODE, CONTROLLER_CHANGE, ASSIGN_SUC_RETURN_ROUTE,
             REQUEST_NETWORK_UPDATE, SET_SUC_NODE_ID, DELETE_SUC_RETURN_ROUTE, GET_SUC_NODE_ID, IS_NODE_WITHIN_DIRECT_RANGE,
             REQUEST_NODE_INFO, REMOVE_FAILED_NODE_ID, IS_FAILED_NODE_ID, GET_ROUTING_INFO, STORE_NODEINFO, RF_POWER_LEVEL_GET,
-            GET_NEIGHBOR_COUNT, ARE_NODES_NEIGHBOURS, SEND_TEST_FRAME };
+            GET_NEIGHBOR_COUNT, ARE_NODES_NEIGHBOURS, SEND_TEST_FRAME, SERIAL_API_SETUP, SEND_DATA_META, STORE_HOMEID, SEND_SUC_ID,
+            REPLACE_FAILED_NODE, GET_LAST_WORKING_ROUTE, SET_LAST_WORKING_ROUTE };
 
         readonly TcpListener listener;
         readonly object sync = new object();
         readonly Random random = new Random();
         readonly SortedDictionary<byte, StandInNode> nodes = new SortedDictionary<byte, StandInNode>();
         readonly byte[] nvm = new byte[16384];
+        readonly Dictionary<byte, byte[]> routes = new Dictionary<byte, byte[]>(); // node -> 4 repeaters and speed
         NetworkStream client;
         uint homeId;
-        byte ownNode = 1, sucNode, powerLevel, lastAssigned;
+        byte ownNode = 1, sucNode, powerLevel, lastAssigned, region;
         byte addCallback, removeCallback, addedNode;
         bool adding, removing;
 
@@ -200,6 +203,24 @@ namespace ZWaveController
                     case APPL_NODE_INFORMATION:
                         // listening flag, generic, specific, class count, classes
                         nodes[ownNode].ControllerInfo = new[] { Arg(1), Arg(2) }.Concat(p.Skip(4).Take(Arg(3))).ToArray();
+                        break; // no response: the host marks it done once sent
+                    case STORE_HOMEID:
+                        homeId = (uint)(Arg(0) << 24 | Arg(1) << 16 | Arg(2) << 8 | Arg(3));
+                        var own = nodes[ownNode];
+                        nodes.Remove(ownNode);
+                        ownNode = Arg(4);
+                        nodes[ownNode] = new StandInNode(ownNode, NodeKind.Controller) { ControllerInfo = own.ControllerInfo };
+                        break;
+                    case SERIAL_API_SETUP:
+                        if (Arg(0) == 0x40) region = Arg(1);
+                        Send(s, RESPONSE, func, Arg(0), Arg(0) == 0x40 ? (byte)0x01 : region);
+                        break;
+                    case GET_LAST_WORKING_ROUTE:
+                        var route = routes.TryGetValue(Arg(0), out var r) ? r : new byte[] { 0, 0, 0, 0, 0x03 };
+                        Send(s, RESPONSE, func, new[] { Arg(0) }.Concat(route).Concat(new[] { (byte)(nodes.ContainsKey(Arg(0)) ? 1 : 0) }).ToArray());
+                        break;
+                    case SET_LAST_WORKING_ROUTE:
+                        routes[Arg(0)] = p.Skip(1).Take(5).ToArray();
                         Send(s, RESPONSE, func, 0x01);
                         break;
                     case GET_SUC_NODE_ID:
@@ -230,6 +251,7 @@ namespace ZWaveController
                         else Send(s, REQUEST, APPLICATION_CONTROLLER_UPDATE, 0x81, 0x00, 0x00);
                         break;
                     case SEND_DATA:
+                    case SEND_DATA_META:
                         Send(s, RESPONSE, func, 0x01);
                         SendData(s, func, new[] { Arg(0) }, p.Skip(2).Take(Arg(1)).ToArray(), last);
                         break;
@@ -260,6 +282,7 @@ namespace ZWaveController
                     case ASSIGN_SUC_RETURN_ROUTE:
                     case DELETE_SUC_RETURN_ROUTE:
                     case SEND_NODE_INFORMATION:
+                    case SEND_SUC_ID:
                         Send(s, RESPONSE, func, 0x01);
                         Callback(s, func, last, (byte)(nodes.ContainsKey(Arg(0)) || func == SEND_NODE_INFORMATION ? 0 : 1));
                         break;
@@ -272,6 +295,7 @@ namespace ZWaveController
                         Callback(s, func, last, 0x00);
                         break;
                     case REMOVE_FAILED_NODE_ID:
+                    case REPLACE_FAILED_NODE:
                         // a node that answers is not failed, so it stays (ZW_NODE_OK)
                         bool present = nodes.ContainsKey(Arg(0)) && Arg(0) != ownNode;
                         Send(s, RESPONSE, func, (byte)(present ? 0x00 : 0x04));
