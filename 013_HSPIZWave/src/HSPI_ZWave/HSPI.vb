@@ -81,7 +81,7 @@ Partial Public Class HSPI
         End Set
     End Property
 
-    Public Property bShutDown As Boolean Implements IPlugInAPI.bShutDown
+    Public Property bShutDown As Boolean
         Get
             Return mvarShutDown
         End Get
@@ -105,13 +105,13 @@ Partial Public Class HSPI
         End Set
     End Property
 
-    ReadOnly Property HSOwned As String Implements HomeSeerAPI.IPlugInAPI.HSOwned
+    ReadOnly Property HSOwned As String
         Get
             Return "HSENC2Rxp3Yf8IlqN8485NA/mwPw=="
         End Get
     End Property
 
-    Public Function Version() As String Implements HomeSeerAPI.IPlugInAPI.Version
+    Public Function Version() As String
         Return My.Application.Info.Version.ToString
     End Function
 
@@ -293,7 +293,7 @@ Partial Public Class HSPI
     ''' Reflects only the most recent Configuration_Get call on this instance. Read it straight
     ''' after the call, because the next call resets it to False first.
     ''' </summary>
-    Public ReadOnly Property Configuration_Get_Result As Boolean Implements HomeSeerAPI.IPlugInAPI.Configuration_Get_Result
+    Public ReadOnly Property Configuration_Get_Result As Boolean
         Get
             Return mvarConfiguration_Get_Result
         End Get
@@ -301,7 +301,7 @@ Partial Public Class HSPI
     ''' <summary>
     ''' Returns -1 on any lookup or validation failure, with Configuration_Get_Result left False.
     ''' </summary>
-    Public Function Configuration_Get(ByVal HomeID As String, ByVal NodeID As Byte, ByVal Param As Byte) As Integer Implements HomeSeerAPI.IPlugInAPI.Configuration_Get
+    Public Function Configuration_Get(ByVal HomeID As String, ByVal NodeID As Byte, ByVal Param As Byte) As Integer
 
         Dim dow_result As ConfigResult = ConfigResult.Unknown
 
