@@ -15,6 +15,8 @@ namespace HomeSeer3.StandIn
     public partial class StandInHost : IHSApplication, IAppCallbackAPI
     {
         public static StandInHost Current { get; private set; }
+        /// <summary>The typed commands' user is an admin (rights bit 2; 1 is a guest, 8 a normal user).</summary>
+        const int AdminRights = 2;
         public static readonly string ConfigFolder = Path.Combine(Environment.CurrentDirectory, "Config");
         static readonly string DevicesFile = Path.Combine(ConfigFolder, "devices.bin");
 
@@ -97,19 +99,19 @@ namespace HomeSeer3.StandIn
                         o.AppendLine(CAPIControlHandler(control).ToString());
                         break;
                     case "page":
-                        o.AppendLine(Plugin.GetPagePlugin(Arg(1), "admin", 255, Arg(2)));
+                        o.AppendLine(Plugin.GetPagePlugin(Arg(1), "admin", AdminRights, Arg(2)));
                         break;
                     case "post":
-                        o.AppendLine(Plugin.PostBackProc(Arg(1), Arg(2), "admin", 255));
+                        o.AppendLine(Plugin.PostBackProc(Arg(1), Arg(2), "admin", AdminRights));
                         break;
                     case "config":
                         var isNew = !Devices.ContainsKey(Number(1));
                         if (isNew && !(Plugin.SupportsAddDevice() && Number(1) > 0)) return "no such device\n";
                         if (isNew) AddDevice(Number(1), "New Device");
-                        o.AppendLine(Plugin.ConfigDevice(Number(1), "admin", 255, isNew));
+                        o.AppendLine(Plugin.ConfigDevice(Number(1), "admin", AdminRights, isNew));
                         break;
                     case "configpost":
-                        o.AppendLine(Plugin.ConfigDevicePost(Number(1), Arg(2), "admin", 255).ToString());
+                        o.AppendLine(Plugin.ConfigDevicePost(Number(1), Arg(2), "admin", AdminRights).ToString());
                         break;
                     case "actions":
                         for (var i = 1; i <= Plugin.ActionCount(); i++) o.AppendLine($"{i}\t{((IPlugInAPI_ActionName)Plugin)[i]}");
