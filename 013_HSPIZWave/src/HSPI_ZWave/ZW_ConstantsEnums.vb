@@ -1332,7 +1332,7 @@ Public Module ZW_ConstantsEnums
     End Class
 
     ''' <summary>A Z-Wave library version: major and minor number, beta and patch text, and SDK number.</summary>
-    Friend Structure ZWVersionInfo
+    <Serializable()> Friend Structure ZWVersionInfo
         Public VerMajor As Single
         Public VerMinor As Integer
         Public Beta As String
@@ -1361,7 +1361,7 @@ Public Module ZW_ConstantsEnums
         Public Prod_Image_Large As String
     End Structure
 
-    Friend Structure strNeighbor_Rating
+    <Serializable()> Friend Structure strNeighbor_Rating
         Public Rating As eNeighbor_Rating
         Public NetNodes As Integer
         Public NetNodesSameIF As Byte
@@ -1371,7 +1371,7 @@ Public Module ZW_ConstantsEnums
     End Structure
 
     ''' <summary>Wake Up intervals a device reports, in seconds.</summary>
-    Friend Structure strWakeUp_Supported
+    <Serializable()> Friend Structure strWakeUp_Supported
         Public ValidData As Boolean
         Public Version As Integer
         Public Interval_Time As Integer
@@ -1380,14 +1380,14 @@ Public Module ZW_ConstantsEnums
         Public Default_Time As Integer
     End Structure
 
-    Friend Structure Get_Associations_Return
+    <Serializable()> Friend Structure Get_Associations_Return
         Public Success As Boolean
         Public GroupID As Byte
         Public MaxNodes As Integer
         Public NodeList As Class_NoObfuscation.AssNodeEnd()
     End Structure
 
-    Friend Structure ZW_CLIMATE_CONTROL_SCHEDULE_SETBACK_REPORT
+    <Serializable()> Friend Structure ZW_CLIMATE_CONTROL_SCHEDULE_SETBACK_REPORT
         Public ValidReport As Boolean
         Public SBType As ZW_CLIMATE_CONTROL_SCHEDULE_Type
         Public Setback As String

@@ -589,6 +589,14 @@ Partial Class ZWaveAPI
 
 				If Globals.gDebugLog Then Util.LogDebug(gFriendlyName & ": REQUEST: ZW_APPLICATION_CONTROLLER_UPDATE, Frame=" & Debug_Frame(Frame))
 
+				' A node information request waits on this entry: node info received completes it, and 81 (request failed) aborts it.
+				Dim Waiting As Response_Frame_Object = Response.Item(ResponseKey(FUNC.ZW_APPLICATION_CONTROLLER_UPDATE, 0))
+				If Waiting IsNot Nothing AndAlso (Frame(3) = &H84 Or Frame(3) = &H81) Then
+					Waiting.Frame = Frame
+					Waiting.Received = True
+					If Frame(3) = &H84 Then Waiting.Complete = True Else Waiting.Error_Abort = True
+				End If
+
 				If Frame(3) = &H84 Then
 					If (Frame(2) = (&H49)) Or (Frame(2) = (&H60)) Then
 
