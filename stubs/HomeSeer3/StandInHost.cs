@@ -246,7 +246,16 @@ namespace HomeSeer3.StandIn
 
         public DeviceClass GetDeviceByRef(int dvRef) => Devices.TryGetValue(dvRef, out var dv) ? dv : null;
         public object GetDeviceEnumerator() { lock (gate) return new clsDeviceEnumeration(Devices.Values); }
-        public int NewDeviceRef(string name) { lock (gate) return AddDevice(Devices.Count == 0 ? 1 : Devices.Keys.Max() + 1, name).Ref[this]; }
+        /// <summary>As HomeSeer does, the reference of a deleted device is not given again.</summary>
+        int lastRef;
+        public int NewDeviceRef(string name)
+        {
+            lock (gate)
+            {
+                lastRef = Math.Max(lastRef, Devices.Count == 0 ? 0 : Devices.Keys.Max()) + 1;
+                return AddDevice(lastRef, name).Ref[this];
+            }
+        }
         public bool DeleteDevice(int dvRef) { lock (gate) return Devices.Remove(dvRef); }
         public bool DeviceExistsRef(int dvRef) => Devices.ContainsKey(dvRef);
 

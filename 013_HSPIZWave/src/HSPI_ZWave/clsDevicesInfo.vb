@@ -62,13 +62,14 @@ Namespace HSPI_ZWave
     End Function
 
     ''' <summary>
-    ''' The child whose key matches (-1 matches anything); setting Nothing removes every match,
-    ''' setting a value replaces the first exact match or adds it.
+    ''' The child whose key matches (-1 matches anything), else a new one of the node that its
+    ''' caller fills and sets; setting Nothing removes every match, setting a value replaces the
+    ''' first exact match or adds it.
     ''' </summary>
     Private Property Child(ByVal Wanted() As Integer) As clsZWaveDataV3dot0
         Get
             Dim e As ChildEntry = Children.FirstOrDefault(Function(c) Matches(c.Key, Wanted))
-            Return If(e Is Nothing, Nothing, e.Data)
+            Return If(e Is Nothing, New clsZWaveDataV3dot0(ZWRoot, 0), e.Data)
         End Get
         Set(value As clsZWaveDataV3dot0)
             If value Is Nothing Then

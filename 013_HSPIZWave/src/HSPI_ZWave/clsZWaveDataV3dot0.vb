@@ -51,7 +51,7 @@ Namespace HSPI_ZWave
     Friend PollRate As Integer
     Friend PollCounter As Integer
     Friend Poll_Failures As Integer
-    Friend PollChanges As List(Of Class_NoObfuscation.PollChange)
+    Friend PollChanges As New List(Of Class_NoObfuscation.PollChange)
     Friend Scene As clsZWScene
     Friend SceneName As String = ""
     Friend Scene_Button As Byte
