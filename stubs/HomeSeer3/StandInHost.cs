@@ -15,8 +15,8 @@ namespace HomeSeer3.StandIn
     public partial class StandInHost : IHSApplication, IAppCallbackAPI
     {
         public static StandInHost Current { get; private set; }
-        /// <summary>The typed commands' user is an admin (rights bit 2; 1 is a guest, 8 a normal user).</summary>
-        const int AdminRights = 2;
+        /// <summary>The user rights of the typed commands: admin (2) and local (4); guest (1) and normal (8) are the users that admin pages refuse.</summary>
+        const int AdminRights = 6;
         public static readonly string ConfigFolder = Path.Combine(Environment.CurrentDirectory, "Config");
         static readonly string DevicesFile = Path.Combine(ConfigFolder, "devices.bin");
 
