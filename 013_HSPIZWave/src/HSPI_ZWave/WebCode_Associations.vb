@@ -65,6 +65,7 @@ Public Class WebCode_Associations
                 Dim nodes() As AssNodeEnd = A.AssGroup_GetAssociations(g)
                 If nodes IsNot Nothing Then
                     For Each ANE As AssNodeEnd In nodes
+                        If ZWave_Utils.InvalidNode(ANE.Node) Then Continue For
                         stb.Append(NodeEndText(ANE) & " ")
                         stb.Append(New clsJQuery.jqButton("del_" & g.ToString & "_" & ANE.Node.ToString & "_" & ANE.Endpoint.ToString, "Remove", PageName, True).Build)
                         stb.Append(Web_UI_Util.AddNBSP(2))
