@@ -19,27 +19,18 @@ Namespace HSPI_ZWave
 Partial Class ZWaveAPI
 
 	'Controller Variables
-	Friend m_replicationStatus As ZW_ControllerConst.HOMESEER_REPLICATION_Status
 
 #Region "Controller Properties"
-	Friend CTRL_SerialAPIVersion As Integer
 
-	Friend CTRL_NodeCountLocal As Integer
 
-	Private mvarChipType As ChipTypes
-	Private mvarChipVersion As Byte
 
 #End Region
 
 
 #Region " Functions - Serial Ports "
-	Friend LocalRoot() As clsZWaveRoot_3dot0
 
 	'Controller Function Request Frames
-	Private REMOVE_FAILED_NODE_FuncID As Byte
-	Private STORE_NODEINFO_FuncID As Byte
 
-	Private Const RELAXED_TIMING_DELAY As Integer = 35
 #End Region
 
 #Region "RR - TX Functions"
@@ -597,6 +588,14 @@ Partial Class ZWaveAPI
 			If RR = ZW_ControllerConst.RR.Request Then
 
 				If Globals.gDebugLog Then Util.LogDebug(gFriendlyName & ": REQUEST: ZW_APPLICATION_CONTROLLER_UPDATE, Frame=" & Debug_Frame(Frame))
+
+				' A node information request waits on this entry: node info received completes it, and 81 (request failed) aborts it.
+				Dim Waiting As Response_Frame_Object = Response.Item(ResponseKey(FUNC.ZW_APPLICATION_CONTROLLER_UPDATE, 0))
+				If Waiting IsNot Nothing AndAlso (Frame(3) = &H84 Or Frame(3) = &H81) Then
+					Waiting.Frame = Frame
+					Waiting.Received = True
+					If Frame(3) = &H84 Then Waiting.Complete = True Else Waiting.Error_Abort = True
+				End If
 
 				If Frame(3) = &H84 Then
 					If (Frame(2) = (&H49)) Or (Frame(2) = (&H60)) Then

@@ -26,7 +26,7 @@ Imports ZWaveBasicApplication
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave
 
-	Friend Function Execute_ZWave_Controller_Scene(ByRef zd As clsZWaveDevice, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, ByRef dstat As Integer, ByVal No_Queue As Boolean) As Boolean
+	Friend Function Execute_ZWave_Controller_Scene(ByRef zd As clsZWaveDevice, ByVal Activate As Boolean, ByRef SEND_OPTIONS As Long, ByRef dstat As Integer, Optional ByVal No_Queue As Boolean = False) As Boolean
 		If zd Is Nothing Then Return False
 		Const Opf As String = "Execute_ZWave_Controller_Scene"
 
@@ -623,7 +623,7 @@ Partial Friend Class clsZwave
 	End Sub
 
 
-	Friend Function Set_Cooper_LEDs(ByRef zd As clsZWaveDevice, ByRef Activate As Boolean, ByVal QueryOnly As Boolean, ByVal DoNotQueueCommand As Boolean) As Boolean
+	Friend Function Set_Cooper_LEDs(ByRef zd As clsZWaveDevice, ByRef Activate As Boolean, Optional ByVal QueryOnly As Boolean = False, Optional ByVal DoNotQueueCommand As Boolean = False) As Boolean
 		'This device supports the DeviceActions / Configuration variable tricks...returns TRUE if handled.
 		Const Opf As String = "Set_Cooper_LEDs"
 		Try

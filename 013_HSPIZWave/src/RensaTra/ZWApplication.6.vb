@@ -21,13 +21,8 @@ Imports ZW_ConstantsEnums
 Imports ZWaveBasicApplication
 Imports ZWaveBasicApplication.ZWavePublic
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
-	''' <summary>
-	''' Every frame in this file goes through this object. If it is Nothing, each send throws inside
-	''' its Try, and the method returns its failure value.
-	''' </summary>
-	Dim mvarAPI As ZWaveBasicApplication.ZWaveAPI
 
 
 #Region "TIME_PARAMETERS Commands -------------------------------------------------------------------------------------------------"

@@ -15,15 +15,14 @@ Imports Zensys.ZWave.Classes
 Imports Zensys.ZWave.Devices
 Imports Command_Classes = Zensys.ZWave.CommandClasses.Types
 
-Imports RensaTra.Enums
-Imports RensaTra.Class_NoObfuscation '- Friend access class
-Imports RensaTra.ZW_ConstantsEnums '- Z-Wave Protocol values Constants & Enums
+Imports HSPI_ZWave.Enums
+Imports HSPI_ZWave.Class_NoObfuscation '- Friend access class
+Imports HSPI_ZWave.ZW_ConstantsEnums '- Z-Wave Protocol values Constants & Enums
 Imports System.Web
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
-	Private mvarAPI As ZWaveAPI
 
 #Region "Message Processing ASSOCIATION_GRP_INFO"
 	'Handles when the node is requestion Association group info.  We need to respond with None but if we have some, we can return a NAME for the group.
@@ -137,7 +136,7 @@ Partial Friend Class ZWApplication
 		Dim bteReturn() As Byte
 
 		Try
-			If TypeOf obj Is RensaTra.clsZWaveDevice Then
+			If TypeOf obj Is HSPI_ZWave.clsZWaveDevice Then
 				zdParent = CType(obj, clsZWaveDevice)
 				If zdParent Is Nothing Then Return False
 				' A child device is resolved to its parent only to get the node ID. The AGI table
@@ -149,7 +148,7 @@ Partial Friend Class ZWApplication
 				End If
 				Node_ID = zd.Node_ID
 				If zd.ZWData Is Nothing Then Return False
-			ElseIf TypeOf obj Is RensaTra.clsDevicesInfo Then
+			ElseIf TypeOf obj Is HSPI_ZWave.clsDevicesInfo Then
 				DevicesInfo = CType(obj, clsDevicesInfo)
 				If DevicesInfo Is Nothing Then Return False
 				Node_ID = DevicesInfo.Node_ID
@@ -335,7 +334,7 @@ Partial Friend Class ZWApplication
 		Dim DevicesInfo As clsDevicesInfo = Nothing
 
 		Try
-			If TypeOf obj Is RensaTra.clsZWaveDevice Then
+			If TypeOf obj Is HSPI_ZWave.clsZWaveDevice Then
 				zdParent = CType(obj, clsZWaveDevice)
 				If zdParent Is Nothing Then Return False
 				If zdParent.PARENT Then
@@ -345,7 +344,7 @@ Partial Friend Class ZWApplication
 				End If
 				Node_ID = zd.Node_ID
 				If zd.ZWData Is Nothing Then Return False
-			ElseIf TypeOf obj Is RensaTra.clsDevicesInfo Then
+			ElseIf TypeOf obj Is HSPI_ZWave.clsDevicesInfo Then
 				DevicesInfo = CType(obj, clsDevicesInfo)
 				If DevicesInfo Is Nothing Then Return False
 				Node_ID = DevicesInfo.Node_ID

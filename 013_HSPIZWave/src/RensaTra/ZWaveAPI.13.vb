@@ -4,11 +4,11 @@ Option Explicit On
 
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.ZWaveLib
-Imports RensaTra.ZWaveAPI
+Imports HSPI_ZWave.ZWaveAPI
 Imports Scheduler
 Imports System.Convert
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 
 Partial Friend Class ZWaveAPI
     Inherits Object
@@ -430,10 +430,22 @@ Partial Friend Class ZWaveAPI
     Partial Friend Class clsAddRemReplicate
         'This class is used to hold the settings of add-remove-replicate operations
 
+        ''' <summary>
+        ''' this is set by ZWaveAPI when an add/remove/replicate is progress. It is read by each of the organizations worker routines as it comes in off the queue.
+        ''' </summary>
+        ''' <remarks></remarks>
         Dim mvarAPI As ZWaveAPI = Nothing : Public Operation As eAddRemRep_Op = eAddRemRep_Op._Unset_
+        ''' <summary>
+        ''' OpRet and OpResponse outlive a run, so an ABORT run on the same instance can reach the
+        ''' request that an earlier start run sent. The abort cases read them but never set them.
+        ''' </summary>
         Friend OpResponse As Response_Frame_Object = Nothing, Finished As Boolean, OpRet As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Public ProcError As Boolean = False
         Public NewRoot As clsZWaveRoot_3dot0 = Nothing
+        ''' <summary>
+        ''' This is the fallback send ID for the abort cases when neither OpRet nor OpResponse
+        ''' supplies one.
+        ''' </summary>
         Dim mvarFinishProtocol As Boolean = False, FinishFuncID As Byte = 0
         ''' <summary>
         ''' The four mode fields hold &amp;HFE until a setter or the matching Start_ call writes a
@@ -444,10 +456,10 @@ Partial Friend Class ZWaveAPI
 
         Dim MainProcThread As Threading.Thread
 
-        Public Sub New(ByRef API As ZWaveAPI)
-            ' Throws when API is Nothing, so mvarAPI is always set once construction succeeds.
-            If API Is Nothing Then Throw New Exception("ZWaveAPI is required at initialization to use this class!")
-            mvarAPI = API : OpResponse = Nothing : OpRet = Nothing
+        Public Sub New(ByRef ARR_Target_API As ZWaveAPI)
+            ' Throws when ARR_Target_API is Nothing, so mvarAPI is always set once construction succeeds.
+            If ARR_Target_API Is Nothing Then Throw New Exception("ZWaveAPI is required at initialization to use this class!")
+            mvarAPI = ARR_Target_API : OpResponse = Nothing : OpRet = Nothing
         End Sub
 
         Public ReadOnly Property Priority() As Boolean

@@ -3,12 +3,13 @@ Imports Zensys.ZWave
 Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
 Imports Utils
+Imports HSPI_ZWave.BackupRestoreNodes
 Imports ZWaveBasicApplication.ZWaveDevice
 Imports System.Runtime.CompilerServices
 Imports System.Threading
 Imports System.Text
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     '**********************************************************************************************************

@@ -1,5 +1,5 @@
 Imports HomeSeerAPI
-Imports RensaTra.Globals
+Imports HSPI_ZWave.Globals
 Imports System.Threading
 Imports System.Web
 Imports System.Web.Script.Serialization
@@ -10,7 +10,7 @@ Imports Zensys.ZWave.Custom
 Imports ZWaveAPI
 Imports ZWave_Utils
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 
     ''' <summary>
@@ -130,7 +130,7 @@ Partial Friend Class ZWaveAPI
             If gDebugLog Then
                 Try
                     ' If the payload cannot be formatted, the message is logged without it.
-                    Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & ", Payload=" & ZWave_Utils.Debug_Frame(payload), Nothing, "")
+                    Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & ", Payload=" & ZWaveAPI.Debug_Frame(payload), Nothing, "")
                 Catch
                     Util.LogDebug(gFriendlyName & ": Network: " & zwNetwork.HomeID & ": " & "ApplicationCommandHandler from node " & rnode.ToString & " HANDLING: " & gMyClass.ToString & " (no PL)", Nothing, "")
                 End Try
@@ -138,7 +138,7 @@ Partial Friend Class ZWaveAPI
 
             If Globals.gDeviceDebug Then
                 Util.LogInfo("ApplicationCommandHandler from Network: " & zwNetwork.HomeID & " Node: " & rnode.ToString & " HANDLING: " & gMyClass.ToString & " Frame(7)=" & frame(7).ToString, Nothing, "#008000")
-                Util.LogInfo("Frame: " & ZWave_Utils.Debug_Frame(payload), Nothing, "")
+                Util.LogInfo("Frame: " & ZWaveAPI.Debug_Frame(payload), Nothing, "")
 
             End If
 
@@ -235,7 +235,7 @@ Partial Friend Class ZWaveAPI
                                 o(0) = rnode
                                 o(1) = payload
                                 o(2) = ReceiveFlags
-                                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf Me.App.FIRMWARE_UPDATE_MD_GET, o)
+                                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf Me.App.FIRMWARE_UPDATE_MD_FIRMWARE_UPDATE_MD_REPORT_HELPER, o)
                             End If
                             Exit Sub
                         ElseIf frame(7) = 7 Then

@@ -16,14 +16,14 @@ Imports ZWaveBasicApplication.Base
 Imports ZWaveBasicApplication.ZWApplication
 Imports ZWaveBasicApplication.ZWApplication.JSON_Notifications
 Imports ZWaveBasicApplication.ZWApplication.API_Wrapper
-Imports RensaTra.ZW_ConstantsEnums
+Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports System.Data.SQLite
-Imports RensaTra.clsZwave.clsZWNetwork_V3dot0
+Imports HSPI_ZWave.clsZwave.clsZWNetwork_V3dot0
 Imports ZWaveBasicApplication.ZWApplication.Enterprise_Network_Topology
 
 #End Region
 
-Namespace RensaTra
+Namespace HSPI_ZWave
 #Region "clsZwave Related Code"
 
     Partial Class clsZwave
@@ -32,9 +32,9 @@ Namespace RensaTra
         ''' <summary>
         ''' When the network's flag is True, the poll thread skips every pass but keeps running.
         ''' </summary>
-        Friend PollingSuspended As Boolean
+        Friend PollingSuspended As Boolean = False
         Friend PollThread As Thread
-        Friend PollThread_MREV As ManualResetEvent
+        Friend PollThread_MREV As New ManualResetEvent(False)
         ''' <summary>
         ''' Holds Inactive, Starting, a progress value above Any_Nodes_Left, Aborted,
         ''' Incomplete_Error or a Complete_ result.
@@ -81,7 +81,7 @@ Namespace RensaTra
         ''' Add Return Route DiscNode item will be removed first. There should only be one at a time.
         ''' </summary>
         ''' <param name="MSG">Optional message to output to the log (e.,g., I am queuing the item...etc.)</param>
-        Private Function Add_Return_Route_WakeUp_Enqueue(ByRef zd As clsZWaveDevice, MSG As String, ByRef Res As Scheduler.Classes.ControllerFunction) As Boolean
+        Private Function Add_Return_Route_WakeUp_Enqueue(ByRef zd As clsZWaveDevice, MSG As String, ByRef Res As ControllerFunction) As Boolean
             Dim i As Integer
             Dim wq() As clsWakeUp_Queue_Item = Nothing
             Dim wi As clsWakeUp_Queue_Item = Nothing
@@ -156,7 +156,7 @@ Namespace RensaTra
         ''' If you are having communication problems, try re-interviewing the device which usually solves the problem.  Re-interviewing the
         ''' device causes an Add Return Route to be done automatically for that device.
         ''' </param>
-        Friend Sub Optimize_All_Nodes_Real(SkipARR As Integer, ByRef Res As Scheduler.Classes.ControllerFunction, RunningInOwnThread As Boolean)
+        Friend Sub Optimize_All_Nodes_Real(SkipARR As Integer, ByRef Res As ControllerFunction, RunningInOwnThread As Boolean)
             Dim zd As clsZWaveDevice
             Dim NeedRebuild As String
             Dim clr As String = ""
@@ -296,7 +296,7 @@ Namespace RensaTra
 
                     ' Binary and multilevel switches always start from Add_Return_No_Excl,
                     ' whatever SkipARR asks for.
-                    If zd.API.LocalRoot.Node(zd.Node_ID).GenericType = eGenericClassType.SwitchMultiLevel Or zd.API.LocalRoot.Node(zd.Node_ID).GenericType = eGenericClassType.SwitchBinary Then
+                    If zd.API.LocalRoot(zd.Node_ID).GenericType = eGenericClassType.SwitchMultiLevel Or zd.API.LocalRoot(zd.Node_ID).GenericType = eGenericClassType.SwitchBinary Then
                         myifacestart = enumAddReturnRoute.Add_Return_No_Excl
                     End If
 
@@ -310,7 +310,7 @@ Namespace RensaTra
                                 LogInfo("Requesting a network update from the SIS for interface " & zd.API.gFriendlyName)
                                 Dim nu_result As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                                 nu_result = zd.API.Friend_FUNC_ID_ZW_RequestNetworkUpdate()
-                                If nu_result <> ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DONE Then
+                                If nu_result <> ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
                                     LogInfo(zd.API.gFriendlyName & " failed to get a network update but the optimization will continue.")
                                 Else
                                     LogInfo(zd.API.gFriendlyName & " received a network update successfully.")
@@ -579,7 +579,7 @@ alldone:
             Do
                 ' Shutdown is checked only at the top of each pass, so the thread can take about
                 ' one wait interval to stop.
-                If MyRALVILOR.bShutDown Then Exit Sub
+                If MyHSPI.bShutDown Then Exit Sub
 
                 If MyNetwork() Is Nothing Then GoTo nextintervalpart
                 If MyNetwork.gZWave Is Nothing Then GoTo nextintervalpart
@@ -611,8 +611,8 @@ alldone:
                             If zd.API Is Nothing Then Continue For
                             If zd.API.Disabled Then Continue For
                             If Not zd.API.InitFull Then Continue For
-                            If Not MyRALVILOR Is Nothing Then
-                                If MyRALVILOR.FirmwareUpdateInProgress Then Continue For
+                            If Not MyHSPI Is Nothing Then
+                                If MyHSPI.FirmwareUpdateInProgress Then Continue For
                             End If
 
                             If InvalidNode(zd.Node_ID) Then Continue For
@@ -737,7 +737,7 @@ alldone:
                 Catch exta As System.Threading.ThreadAbortException
                     ' In .NET Framework a ThreadAbortException is raised again at the end of this
                     ' Catch, so the loop ends unless the abort is reset.
-                    If Not MyRALVILOR.bShutDown Then 'Possible internal System.Threading or database error
+                    If Not MyHSPI.bShutDown Then 'Possible internal System.Threading or database error
                         LogError("Z-Wave Poll Thread abort exception: " & exta.Message)
                         LogDebug("Z-Wave Poll Thread abort exception: " & exta.Message)
                     End If
