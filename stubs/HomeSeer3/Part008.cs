@@ -15,19 +15,14 @@ namespace HomeSeerAPI
         bool WEBCheckUserRights(int rights);
         DateTime SunriseDt { get; }
         DateTime SunsetDt { get; }
-        VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl);
         bool DeviceVSP_ClearAny(int dvRef, double value);
         void SetDeviceLastChange(int dvRef, DateTime when);
-        void RegisterHelpLink(WebPageDesc link);
         strEventData Event_Info(int evRef);
-        void ClearINISection(string section, string fileName);
     }
 
     public partial interface IAppCallbackAPI
     {
         IPlugInAPI.strTrigActInfo[] TriggerMatches(string plugName, int TANumber, int SubTANumber);
-        IPlugInAPI.strTrigActInfo[] GetActions(string plugName);
-        string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo ActionInfo);
     }
 
     public partial interface IPlugInAPI
@@ -35,31 +30,7 @@ namespace HomeSeerAPI
         public partial struct strTrigActInfo { public string Instance; }
     }
 
-    public partial class VSVGPairs
-    {
-        public partial struct Location { public int ColumnSpan; }
-        public partial class VSPair { public int RangeStatusDecimals; }
-    }
-
-    public partial class PlugExtraData
-    {
-        public partial class clsPlugExtraData
-        {
-            public int NamedCount => named.Count;
-            public string[] GetNamedKeys() => named.Keys.ToArray();
-        }
-    }
-
     public partial class WebPageDesc { public string plugInInstance; }
-}
-
-namespace Scheduler.Classes
-{
-    public partial class DeviceClass
-    {
-        public HSProperty<string> ImageLarge { get; } = new HSProperty<string>("");
-        public void AssociatedDevice_Add(object hs, int dvRef) { if (!AssociatedDevices[hs].Contains(dvRef)) AssociatedDevices[hs] = AssociatedDevices[hs].Concat(new[] { dvRef }).ToArray(); }
-    }
 }
 
 namespace Scheduler
@@ -77,18 +48,10 @@ namespace Scheduler
                 + (style != "" || width > 0 ? $" style=\"{(width > 0 ? $"width:{width}px;" : "")}{HttpUtility.HtmlAttributeEncode(style)}\"" : "");
         }
 
-        public partial class jqButton : jqControl { public string imagePathPressed = ""; }
+        public partial class jqButton : jqControl { }
         public partial class jqTextBox : jqControl { }
         public partial class jqDropList : jqControl { }
-
-        public partial class jqRadioButton : jqControl
-        {
-            public string buttonset = "", @checked = "";
-            public bool autoPostBack;
-            public Dictionary<string, string> values = new Dictionary<string, string>();
-            public jqRadioButton(string name, string pageName, bool autoPostBack) { id = name; this.pageName = pageName; this.autoPostBack = autoPostBack; }
-            public string Build() => string.Concat(values.Select(v => $"<input type=\"radio\" name=\"{id}\" id=\"{id}_{v.Value}\" value=\"{HttpUtility.HtmlAttributeEncode(v.Value)}\"{(v.Value == @checked ? " checked" : "")}><label for=\"{id}_{v.Value}\">{HttpUtility.HtmlEncode(v.Key)}</label>"));
-        }
+        public partial class jqRadioButton : jqControl { }
 
         public partial class jqSelector : jqControl
         {
@@ -99,23 +62,6 @@ namespace Scheduler
             public void AddItem(string text, string value, bool selected)
                 => items.Append($"<option value=\"{HttpUtility.HtmlAttributeEncode(value)}\"{(selected ? " selected" : "")}>{HttpUtility.HtmlEncode(text)}</option>");
             public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><select multiple{Attributes()}>{items}</select>";
-        }
-
-        public partial class jqTimeSpanPicker : jqControl
-        {
-            public string label;
-            public TimeSpan defaultTimeSpan;
-            public bool showDays = true, showSeconds = true;
-            public jqTimeSpanPicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><input type=\"text\"{Attributes()} value=\"{defaultTimeSpan}\">";
-        }
-
-        public partial class jqTimePicker : jqControl
-        {
-            public string label, defaultValue = "";
-            public bool ampm, showSeconds;
-            public jqTimePicker(string name, string label, string pageName, bool submitForm) { id = name; this.label = label; this.pageName = pageName; this.submitForm = submitForm; }
-            public string Build() => $"<label>{HttpUtility.HtmlEncode(label)}</label><input type=\"time\"{Attributes()} value=\"{HttpUtility.HtmlAttributeEncode(defaultValue)}\">";
         }
 
         public partial class jqDatePicker : jqControl
@@ -135,14 +81,8 @@ namespace Scheduler
             public string Build() => $"<input type=\"color\"{Attributes()} value=\"#{HttpUtility.HtmlAttributeEncode(color)}\">";
         }
 
-        public partial class jqDynSpinner : jqControl
-        {
-            public string label = "";
-            public double min, max, step = 1, value;
-            public int radius, left;
-            public jqDynSpinner(string name) { id = name; }
-            public string Build() => $"<input type=\"number\"{Attributes()} min=\"{min}\" max=\"{max}\" step=\"{step}\" value=\"{value}\">";
-        }
+        /// <summary>The spinner's size; part 013's Part013.cs has the rest of it.</summary>
+        public partial class jqDynSpinner { public int radius; }
 
         public partial class jqOverlay : jqControl
         {
@@ -164,12 +104,12 @@ namespace Scheduler
                 + "</ul>" + string.Concat(tabs.Select(t => $"<div id=\"{t.tabDIVID}\">{t.tabContent}</div>")) + "</div>";
         }
 
-        public partial class jqCheckBox { public string name, toolTip = ""; }
+        public partial class jqCheckBox { public string name; }
 
         public partial class jqSlidingTab
         {
             public string name, toolTip = "", style = "";
-            public bool initiallyOpen, debug, callGetOnOpenClose;
+            public bool debug, callGetOnOpenClose;
             public partial class SlidingTab { public string name = ""; }
         }
     }
@@ -179,12 +119,9 @@ namespace Scheduler.PageBuilderAndMenu
 {
     public partial class clsPageBuilder
     {
-        public bool UsesJqAll, UsesJqTabs, UsesJqDatePicker, UsesJqTimePicker, UsesJqColorPicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqBlockUI,
-            UsesjqFileUploader, UsesjqListBox, UsesjqLocalFileSelector, UsesjqMultiSelect, UsesjqScrollingRegion, UsesjqTimeSpanPicker;
+        public bool UsesJqDatePicker, UsesJqColorPicker, UsesjqBlockUI, UsesjqFileUploader, UsesjqListBox, UsesjqLocalFileSelector, UsesjqMultiSelect, UsesjqTimeSpanPicker;
         public static string SpanStart(string id, string attributes) => $"<span id=\"{id}\" {attributes}>";
         public static string SpanEnd() => "</span>";
-        /// <summary>The script a page adds to post "data" back to itself.</summary>
-        public string AddAjaxHandlerPost(string data, string pageName) => $"<script>function ajaxPost(){{fetch('/{pageName}',{{method:'POST',body:'{data}'}});}}</script>";
     }
 }
 
@@ -192,50 +129,17 @@ namespace HomeSeer3.StandIn
 {
     public partial class StandInHost
     {
-        readonly List<IPlugInAPI.strTrigActInfo> actions = new List<IPlugInAPI.strTrigActInfo>();
-
         /// <summary>The host's web user is a local administrator: rights 2 (admin) and 4 (local), not 1 (guest).</summary>
         public bool WEBCheckUserRights(int rights) => (rights & 6) != 0;
         /// <summary>Sunrise and sunset of today as the host's settings fix them: 07:00 and 19:00.</summary>
         public DateTime SunriseDt => DateTime.Today.AddHours(7);
         public DateTime SunsetDt => DateTime.Today.AddHours(19);
-        /// <summary>A value of -1 takes any pair; a ref without a device has none.</summary>
-        public VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl)
-            => Devices.TryGetValue(dvRef, out var dv) ? dv.VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && (value == -1 || p.Holds(value))) : null;
         public bool DeviceVSP_ClearAny(int dvRef, double value) => Devices.TryGetValue(dvRef, out var dv) && dv.VSPairs.RemoveAll(p => value == -1 || p.Holds(value)) > 0;
         public void SetDeviceLastChange(int dvRef, DateTime when) => Device(dvRef).Last_Change[this] = when;
-        public void RegisterHelpLink(WebPageDesc link) { }
         public strEventData Event_Info(int evRef) { lock (gate) return Events.FirstOrDefault(e => e.Event_Ref == evRef); }
-
-        public void ClearINISection(string section, string fileName)
-        {
-            lock (gate)
-            {
-                var lines = IniLines(fileName);
-                var at = lines.FindIndex(l => l.Trim().Equals($"[{section}]", StringComparison.OrdinalIgnoreCase));
-                if (at < 0) return;
-                var end = at + 1;
-                while (end < lines.Count && !lines[end].TrimStart().StartsWith("[")) end++;
-                lines.RemoveRange(at, end - at);
-                System.IO.File.WriteAllLines(IniPath(fileName), lines);
-            }
-        }
 
         /// <summary>The plug-in's triggers of one kind (a SubTANumber of -1 takes every subtype).</summary>
         public IPlugInAPI.strTrigActInfo[] TriggerMatches(string plugName, int TANumber, int SubTANumber)
             => GetTriggers(plugName).Where(t => t.TANumber == TANumber && (SubTANumber == -1 || t.SubTANumber == SubTANumber)).ToArray();
-
-        public IPlugInAPI.strTrigActInfo[] GetActions(string plugName) { lock (gate) return plugName == PluginName ? actions.ToArray() : new IPlugInAPI.strTrigActInfo[0]; }
-
-        public string UpdatePlugAction(string plugName, int evRef, IPlugInAPI.strTrigActInfo ActionInfo)
-        {
-            lock (gate)
-            {
-                var at = actions.FindIndex(a => a.UID == ActionInfo.UID);
-                if (at < 0) return "no such action";
-                actions[at] = ActionInfo;
-                return "";
-            }
-        }
     }
 }

@@ -282,11 +282,11 @@ namespace Scheduler
         {
             public string id, pageName, toolTip = "", @checked = "";
             public bool submitForm, buttonset;
-            /// <summary>Label, then value, of each choice; the one whose label is @checked is selected.</summary>
+            /// <summary>Label, then value, of each choice; the one whose label or value is @checked is selected.</summary>
             public System.Collections.Specialized.NameValueCollection values = new System.Collections.Specialized.NameValueCollection();
             public jqRadioButton(string name, string pageName, bool submitForm) { id = name; this.pageName = pageName; this.submitForm = submitForm; }
             public string Build() => string.Concat(values.AllKeys.Select(k =>
-                $"<label><input type=\"radio\" name=\"{id}\" value=\"{HttpUtility.HtmlAttributeEncode(values[k])}\"{(k == @checked ? " checked" : "")}>{HttpUtility.HtmlEncode(k)}</label>"));
+                $"<label><input type=\"radio\" name=\"{id}\" value=\"{HttpUtility.HtmlAttributeEncode(values[k])}\"{(k == @checked || values[k] == @checked ? " checked" : "")}>{HttpUtility.HtmlEncode(k)}</label>"));
         }
 
         public partial class jqSlidingTab
@@ -432,8 +432,13 @@ namespace HomeSeer3.StandIn
         public int DeviceVSP_CountAll(int dvRef) => Device(dvRef).VSPairs.Count;
         public int DeviceVSP_CountControl(int dvRef) => Device(dvRef).VSPairs.Count(p => p.ControlStatus != ePairStatusControl.Status);
         public int DeviceVSP_CountStatus(int dvRef) => Device(dvRef).VSPairs.Count(p => p.ControlStatus != ePairStatusControl.Control);
+        /// <summary>A value of -1 takes any pair when no pair holds it; a ref without a device has none.</summary>
         public VSVGPairs.VSPair DeviceVSP_Get(int dvRef, double value, ePairStatusControl statusControl)
-            => Device(dvRef).VSPairs.FirstOrDefault(p => (p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both) && p.Holds(value));
+        {
+            if (!Devices.TryGetValue(dvRef, out var dv)) return null;
+            var pairs = dv.VSPairs.Where(p => p.ControlStatus == statusControl || p.ControlStatus == ePairStatusControl.Both).ToList();
+            return pairs.FirstOrDefault(p => p.Holds(value)) ?? (value == -1 ? pairs.FirstOrDefault() : null);
+        }
         public string DeviceVSP_GetStatus(int dvRef, double value, ePairStatusControl statusControl) => DeviceVSP_Get(dvRef, value, statusControl)?.StatusText(value) ?? "";
         public bool DeviceVSP_ChangePair(int dvRef, VSVGPairs.VSPair pair, ePairStatusControl statusControl)
         {

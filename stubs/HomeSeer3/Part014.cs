@@ -79,12 +79,6 @@ namespace HomeSeer3.StandIn
 
 namespace HomeSeerAPI
 {
-    public partial class WebPageDesc
-    {
-        /// <summary>The HS4 plug-in whose page the link is; "" for the plug-in's own.</summary>
-        public string PluginID = "";
-    }
-
     public partial class PlugExtraData
     {
         public partial class clsPlugExtraData
