@@ -116,6 +116,19 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub SetReachesTheSwitchAndTheDimmer()
+        f.Import()
+        f.Run("set 2 255", "device 2 Sigma Designs Switch = 255")
+        f.Run("set 3 40", "device 3 Sigma Designs Light = 40")
+        Dim until As Date = Now.AddSeconds(10)
+        While (f.Controller.Node(2).Level <> 255 OrElse f.Controller.Node(3).Level <> 40) AndAlso Now < until
+            Thread.Sleep(100)
+        End While
+        Assert.Equal(255, CInt(f.Controller.Node(2).Level))
+        Assert.Equal(40, CInt(f.Controller.Node(3).Level))
+    End Sub
+
+    <Fact>
     Public Sub ScriptCallsByNameAnswerWithTheInterfaces()
         Dim interfaces As String = f.Run("function ZwaveFunction interfaces x", "}]}")
         Assert.Contains("""IPAddress"":""127.0.0.1""", interfaces)
