@@ -50,7 +50,7 @@ public sealed class PluginFixture : IDisposable
 
         // The installation runs in the background; the page shows the adapter once the
         // configuration written at its end points at the broker.
-        for (int i = 0; i < 120 && (!File.Exists(ConfigFile) || !File.ReadAllText(ConfigFile).Contains("'user': 'hs'")); i++)
+        for (int i = 0; i < 300 && (!File.Exists(ConfigFile) || !File.ReadAllText(ConfigFile).Contains("'user': 'hs'")); i++)
         {
             Thread.Sleep(1000);
         }

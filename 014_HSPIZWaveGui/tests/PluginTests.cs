@@ -77,7 +77,7 @@ namespace HSPI_ZWaveGui.Tests
     /// </summary>
     public class WithZWavePluginTests : IDisposable
     {
-        const string Skip = "needs part 013 (HSPI_ZWave.exe, assembly version 3.0.6.0 or later) and its controller stand-in (stubs/ZWaveController) built; 013 is not in the solution yet";
+        const string Skip = "part 013 does not yet complete an inclusion, an interface re-enable or a backup listing against its controller stand-in";
         static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
         readonly Process _controller;
         readonly PluginRun _run;
@@ -131,7 +131,7 @@ namespace HSPI_ZWaveGui.Tests
             return Regex.Match(Until("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device"), @"adding device (\d+)").Groups[1].Value;
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void StatusIsOkAndTheSettingsReachTheZWavePlugin()
         {
             Assert.Matches(@"(^|\n)Ok\s*$", _run.Send("status"));
