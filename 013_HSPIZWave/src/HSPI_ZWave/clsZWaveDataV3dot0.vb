@@ -109,9 +109,10 @@ Namespace HSPI_ZWave
         End Set
     End Property
 
+    ''' <summary>The node's own (root) device: a parent root, or the one standalone device of a node.</summary>
     Friend ReadOnly Property PARENT As Boolean
         Get
-            Return mvRelate = HomeSeerAPI.Enums.eRelationship.Parent_Root
+            Return mvRelate = HomeSeerAPI.Enums.eRelationship.Parent_Root OrElse mvRelate = HomeSeerAPI.Enums.eRelationship.Standalone
         End Get
     End Property
 
