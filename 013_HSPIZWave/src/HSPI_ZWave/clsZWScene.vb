@@ -179,7 +179,7 @@ Class clsZWScene
             For i As Integer = 0 To colData.Count - 1
                 ' The array holds the same objects as the scene, so editing an element edits the
                 ' scene data.
-                AllSceneData_Array(i) = colData.Item(i)
+                AllSceneData_Array.SetValue(colData.Item(i), i)
             Next i
         End Get
     End Property
