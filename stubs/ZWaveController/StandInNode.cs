@@ -123,6 +123,7 @@ namespace ZWaveController
                         var code = UserCodes.TryGetValue(Arg(2), out var c) ? c : new byte[] { 0 };
                         return new byte[] { cc, 0x03, Arg(2) }.Concat(code).ToArray();
                     }
+                    else if (op == 0x04) return new byte[] { cc, 0x05, 32 }; // users number report: 32 codes
                     else if (op == 0x04) return new byte[] { cc, 0x05, 30 };
                     return null;
                 case CONFIGURATION:

@@ -1,0 +1,63 @@
+Imports System.Threading
+Imports Xunit
+
+''' <summary>The plug-in's pages (job 4) and its event action and trigger (job 5), typed on the stand-in host.</summary>
+<Collection("plugin")>
+Public Class PagesAndEventsTests
+    Private ReadOnly f As PluginFixture
+
+    Public Sub New(ByVal fixture As PluginFixture)
+        f = fixture
+    End Sub
+
+    Private Shared Sub Until(ByVal what As String, ByVal done As Func(Of Boolean))
+        Dim limit As Date = Now.AddSeconds(20)
+        While Not done() AndAlso Now < limit
+            Thread.Sleep(100)
+        End While
+        Assert.True(done(), what)
+    End Sub
+
+    ''' <summary>A device config post that starts a function; the host's timer then calls again until it is done.</summary>
+    Private Sub ConfigPost(ByVal data As String)
+        f.Run("configpost 4 " & data, "Callback")
+        f.Run("configpost 4", "CallbackOnce", 60)
+    End Sub
+
+    <Fact>
+    Public Sub PagesShowAndSave()
+        f.Import()
+        f.Run("post ZWaveConfig id=gSendTimeout&gSendTimeout=9000", "gSendTimeout_div")
+        f.Run("page ZWaveConfig", "value=""9000""")
+        f.Run("page ZWaveWho", "Multilevel Sensor")
+        f.Run("post ZWaveScenes scene_name_add=Evening&Network=C0DE0001&id=scene_name_add", "REFRESH")
+        f.Run("page ZWaveScenes", ">Evening<")
+        f.Run("post ZWaveLocks ConfirmAddCode=Yes&ConfirmAddCodeHomeID=C0DE0001&ConfirmAddCodeNodeID=5&lockuser=Ann&lockpin=1234", "REFRESH")
+        f.Run("page ZWaveLocks", "DeletePinCode_C0DE0001_5_")
+        ' The node's associations and settings show in the sliders of its device's config page (ZWaveAssoc, ZWaveNodeSettings).
+        ConfigPost("node_associations_slider=tab_open")
+        ConfigPost("assoc_node=4&assoc_group=1&zwave_destination=1&add_association=Submit")
+        f.Run("config 4", "del_1_1_0")
+        ConfigPost("node_settings_slider=tab_open")
+        ConfigPost("ZWCONFIG=TRUE&parm_GENERIC=3&value_GENERIC=7&size_GENERIC=1&id=set_GENERIC")
+        Until("setting", Function() f.Controller.Node(4).Parameters.ContainsKey(3) AndAlso f.Controller.Node(4).Parameters(3)(0) = 7)
+        f.Run("config 4", "set_GENERIC")
+    End Sub
+
+    <Fact>
+    Public Sub ActionsReachTheNodesAndASceneReportFiresTheTrigger()
+        f.Import()
+        Dim act As String = "action 1 Network=C0DE0001&ZWAType="
+        f.Run(act & "1&Location1=All&Location2=All", "HandleAction: True")
+        Until("all off", Function() f.Controller.Node(2).Level = 0 AndAlso f.Controller.Node(3).Level = 0)
+        f.Run(act & "2&Location1=All&Location2=All", "HandleAction: True")
+        Until("all on", Function() f.Controller.Node(2).Level = 255 AndAlso f.Controller.Node(3).Level > 0)
+        f.Run(act & "7&PollNodeRoot=2", "device 2 Sigma Designs Switch = 255")
+        f.Run(act & "17&ConfigParamDevice=4&ConfigSetParm=9&ConfigSetSize=1&ConfigSetVal=42", "HandleAction: True")
+        Until("parameter", Function() f.Controller.Node(4).Parameters.ContainsKey(9) AndAlso f.Controller.Node(4).Parameters(9)(0) = 42)
+        f.Run("trigger 1 Network=C0DE0001&TrigSceneID=5", "is ACTIVATED")
+        Dim from As Integer = f.Log.Length
+        f.Controller.Command("scene 4 5")
+        f.WaitFor(from, "Host: trigger fired: Z-Wave trigger 1", 20)
+    End Sub
+End Class
