@@ -19,9 +19,9 @@ Public Class PagesAndEventsTests
     End Sub
 
     ''' <summary>A device config post that starts a function; the host's timer then calls again until it is done.</summary>
-    Private Sub ConfigPost(ByVal data As String)
-        f.Run("configpost 4 " & data, "Callback")
-        f.Run("configpost 4", "CallbackOnce", 60)
+    Private Sub ConfigPost(ByVal data As String, Optional ByVal ref As Integer = 4)
+        f.Run("configpost " & ref & " " & data, "Callback")
+        f.Run("configpost " & ref, "CallbackOnce", 60)
     End Sub
 
     <Fact>
@@ -55,6 +55,11 @@ Public Class PagesAndEventsTests
         f.Run(act & "7&PollNodeRoot=2", "device 2 Sigma Designs Switch = 255")
         f.Run(act & "17&ConfigParamDevice=4&ConfigSetParm=9&ConfigSetSize=1&ConfigSetVal=42", "HandleAction: True")
         Until("parameter", Function() f.Controller.Node(4).Parameters.ContainsKey(9) AndAlso f.Controller.Node(4).Parameters(9)(0) = 42)
+        ' The lock's settings page reads how many user codes it holds; a code can then be set in one of them.
+        ConfigPost("node_settings_slider=tab_open", 8)
+        f.Run("config 8", "User Codes and Status")
+        f.Run(act & "16&UserDevice=8&UserCodeLocation=3&UserCode=4321", "HandleAction: True")
+        Until("user code", Function() f.Controller.Node(5).UserCodes.ContainsKey(3))
         f.Run("trigger 1 Network=C0DE0001&TrigSceneID=5", "is ACTIVATED")
         Dim from As Integer = f.Log.Length
         f.Controller.Command("scene 4 5")
