@@ -31,7 +31,8 @@ Public Class PagesAndEventsTests
         f.Run("page ZWaveConfig", "value=""9000""")
         f.Run("page ZWaveWho", "Multilevel Sensor")
         f.Run("post ZWaveScenes scene_name_add=Evening&Network=C0DE0001&id=scene_name_add", "REFRESH")
-        f.Run("page ZWaveScenes", ">Evening<")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Evening&scene_device_add=3", "REFRESH")
+        f.Run("page ZWaveScenes", "delete_device_3")
         f.Run("post ZWaveLocks ConfirmAddCode=Yes&ConfirmAddCodeHomeID=C0DE0001&ConfirmAddCodeNodeID=5&lockuser=Ann&lockpin=1234", "REFRESH")
         f.Run("page ZWaveLocks", "DeletePinCode_C0DE0001_5_")
         ' The node's associations and settings show in the sliders of its device's config page (ZWaveAssoc, ZWaveNodeSettings).
