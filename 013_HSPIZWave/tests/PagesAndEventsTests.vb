@@ -40,9 +40,10 @@ Public Class PagesAndEventsTests
         ConfigPost("assoc_node=4&assoc_group=1&zwave_destination=1&add_association=Submit")
         f.Run("config 4", "del_1_1_0")
         ConfigPost("node_settings_slider=tab_open")
+        f.Run("config 4", "set_GENERIC")
         ConfigPost("ZWCONFIG=TRUE&parm_GENERIC=3&value_GENERIC=7&size_GENERIC=1&id=set_GENERIC")
         Until("setting", Function() f.Controller.Node(4).Parameters.ContainsKey(3) AndAlso f.Controller.Node(4).Parameters(3)(0) = 7)
-        f.Run("config 4", "set_GENERIC")
+        f.Run("config 4", "id=""value_GENERIC"" name=""value_GENERIC"" size=""4"" value=""7""")
     End Sub
 
     <Fact>
