@@ -96,7 +96,7 @@ namespace HSPI_ZWaveGui.Tests
                 "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
             _run.Restart();
-            Until("function GetInterfacesList", "\"Disabled\":false");
+            Until("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false");
             Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
         }
 
@@ -143,7 +143,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("zwg-target-interface-unique=" + _unique, _run.Ini);
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void AddDeviceIncludesAndNamesADeviceAndRemoveDeviceExcludesIt()
         {
             string devRef = IncludeDimmer();
