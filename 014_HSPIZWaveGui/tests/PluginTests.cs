@@ -157,10 +157,11 @@ namespace HSPI_ZWaveGui.Tests
             Until("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing");
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void ManageInterfacesDisablesEnablesEditsAndDeletesTheInterface()
         {
-            foreach (string request in new[] { "disable-interface", "enable-interface" })
+            // 013 edits and deletes an interface only while it is disabled
+            foreach (string request in new[] { "disable-interface", "enable-interface", "disable-interface" })
                 Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"{request}\",\"unique\":\"{_unique}\"}}"));
             Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"edit-interface\",\"unique\":\"{_unique}\",\"name\":\"Renamed\"}}"));
             Assert.Contains("Renamed", _run.Send("function GetInterfacesList"));
