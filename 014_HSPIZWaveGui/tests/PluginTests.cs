@@ -169,7 +169,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.DoesNotContain(_unique, _run.Send("function GetInterfacesList"));
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void DiagnosticsAndFirmwareUpdateStartAndAbort()
         {
             string devRef = IncludeDimmer();
@@ -179,7 +179,7 @@ namespace HSPI_ZWaveGui.Tests
             string upload = Path.Combine(_run.Folder, "upload.tmp");
             File.WriteAllText(upload, ":00000001FF\n");
             Post("update-device-firmware.html", "qqfile=device.hex&FirmwareFileUpload_Temp_File=" + Uri.EscapeDataString(upload));
-            Assert.Contains("next_step", Post("update-device-firmware.html", "{\"request\":\"check-firmware-file\",\"firmware-file-name\":\"device.hex\"}"));
+            Assert.Contains("next_step", Post("update-device-firmware.html", $"{{\"request\":\"check-firmware-file\",\"ref\":\"{devRef}\",\"firmware-file-name\":\"device.hex\"}}"));
             Post("update-device-firmware.html", $"{{\"request\":\"start-firmware-update\",\"ref\":\"{devRef}\"}}");
             Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));
         }
