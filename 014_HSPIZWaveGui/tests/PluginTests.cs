@@ -184,13 +184,14 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void AdvancedFunctionsBackUpRestoreAndRunAControllerFunction()
         {
             string name = Regex.Match(Post("adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"), "#backup-input\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", $"{{\"request\":\"start-backup\",\"file-name\":\"{name}\"}}"));
             Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
             Assert.Contains(name, Post("adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
+            IncludeDimmer(); // 013 optimizes only when there are devices; without any its wait runs to the deadline
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
             Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
         }
