@@ -77,7 +77,6 @@ namespace HSPI_ZWaveGui.Tests
     /// </summary>
     public class WithZWavePluginTests : IDisposable
     {
-        const string Skip = "part 013 does not yet complete an inclusion, an interface re-enable or a backup listing against its controller stand-in";
         static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
         readonly Process _controller;
         readonly PluginRun _run;
@@ -196,7 +195,7 @@ namespace HSPI_ZWaveGui.Tests
             Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
         {
             string devRef = IncludeDimmer();

@@ -13,7 +13,7 @@ namespace HomeSeer.PluginSdk.Devices
     /// <summary>Named string values a plug-in keeps on a device or feature.</summary>
     public partial class PlugExtraData
     {
-        private readonly Dictionary<string, string> _named = new Dictionary<string, string>();
+        private readonly Dictionary<string, string> _named = new Dictionary<string, string>(System.StringComparer.OrdinalIgnoreCase);
 
         public bool AddNamed(string key, string value)
         {
