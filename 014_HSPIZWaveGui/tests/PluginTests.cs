@@ -77,7 +77,6 @@ namespace HSPI_ZWaveGui.Tests
     /// </summary>
     public class WithZWavePluginTests : IDisposable
     {
-        const string Skip = "part 013 does not yet complete an inclusion, an interface re-enable or a backup listing against its controller stand-in";
         static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
         readonly Process _controller;
         readonly PluginRun _run;
@@ -96,7 +95,7 @@ namespace HSPI_ZWaveGui.Tests
                 "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
             _run.Restart();
-            Until("function GetInterfacesList", "\"Disabled\":false");
+            Until("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false");
             Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
         }
 
@@ -143,7 +142,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("zwg-target-interface-unique=" + _unique, _run.Ini);
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void AddDeviceIncludesAndNamesADeviceAndRemoveDeviceExcludesIt()
         {
             string devRef = IncludeDimmer();
@@ -157,10 +156,11 @@ namespace HSPI_ZWaveGui.Tests
             Until("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing");
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void ManageInterfacesDisablesEnablesEditsAndDeletesTheInterface()
         {
-            foreach (string request in new[] { "disable-interface", "enable-interface" })
+            // 013 edits and deletes an interface only while it is disabled
+            foreach (string request in new[] { "disable-interface", "enable-interface", "disable-interface" })
                 Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"{request}\",\"unique\":\"{_unique}\"}}"));
             Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"edit-interface\",\"unique\":\"{_unique}\",\"name\":\"Renamed\"}}"));
             Assert.Contains("Renamed", _run.Send("function GetInterfacesList"));
@@ -168,7 +168,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.DoesNotContain(_unique, _run.Send("function GetInterfacesList"));
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void DiagnosticsAndFirmwareUpdateStartAndAbort()
         {
             string devRef = IncludeDimmer();
@@ -178,23 +178,24 @@ namespace HSPI_ZWaveGui.Tests
             string upload = Path.Combine(_run.Folder, "upload.tmp");
             File.WriteAllText(upload, ":00000001FF\n");
             Post("update-device-firmware.html", "qqfile=device.hex&FirmwareFileUpload_Temp_File=" + Uri.EscapeDataString(upload));
-            Assert.Contains("next_step", Post("update-device-firmware.html", "{\"request\":\"check-firmware-file\",\"firmware-file-name\":\"device.hex\"}"));
+            Assert.Contains("next_step", Post("update-device-firmware.html", $"{{\"request\":\"check-firmware-file\",\"ref\":\"{devRef}\",\"firmware-file-name\":\"device.hex\"}}"));
             Post("update-device-firmware.html", $"{{\"request\":\"start-firmware-update\",\"ref\":\"{devRef}\"}}");
             Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void AdvancedFunctionsBackUpRestoreAndRunAControllerFunction()
         {
             string name = Regex.Match(Post("adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"), "#backup-input\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", $"{{\"request\":\"start-backup\",\"file-name\":\"{name}\"}}"));
             Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
             Assert.Contains(name, Post("adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
+            IncludeDimmer(); // 013 optimizes only when there are devices; without any its wait runs to the deadline
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
             Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
         }
 
-        [Fact(Skip = Skip)]
+        [Fact]
         public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
         {
             string devRef = IncludeDimmer();
