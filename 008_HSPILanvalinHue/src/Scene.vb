@@ -109,8 +109,9 @@ Friend NotInheritable Class MyScenes
     End Function
     'load scene from db
     Friend Shared Function RowtoScene(ByVal SceneName As String) As Scene
-        ' An unknown name makes this Nothing, and the next line then throws.
+        ' An unknown name gives Nothing, which the callers check for.
         Dim MyDataRow As HueDataSet.MyScenesTableRow = GetScene(SceneName)
+        If MyDataRow Is Nothing Then Return Nothing
         Dim scene As New Scene
         scene.Group = MyDataRow.Group
         scene.Name = MyDataRow.Name

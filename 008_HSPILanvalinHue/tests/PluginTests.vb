@@ -132,6 +132,8 @@ Public Class PluginTests
         PluginFixture.WaitFor(Function() f.Light("2")("state")("on").Value(Of Boolean)() = False)
         f.Host.Execute("set " & f.Ref("Hue color lamp 2 (Hue)") & " 20000")
         PluginFixture.WaitFor(Function() f.Light("2")("state")("hue").Value(Of Integer)() = 20000)
+        f.Host.Execute("setstring " & f.Ref("Hue color lamp 2 (Hue)") & " #ff0000")
+        PluginFixture.WaitFor(Function() f.Light("2")("state")("colormode").ToString() = "xy")
     End Sub
 
     <Fact>
@@ -152,6 +154,19 @@ Public Class PluginTests
             Dim group = f.Bridge.State("groups").Children(Of JProperty)().Single(Function(g) g.Value("name").ToString() = "New Group").Value
             Assert.Equal({"1", "3"}, group("lights").Values(Of String)())
         End SyncLock
+        Dim id As String = f.Bridge.State("groups").Children(Of JProperty)().Single(Function(g) g.Value("name").ToString() = "New Group").Name
+        PluginFixture.WaitFor(Function() f.Host.Devices.Values.Any(Function(d) d.Name(Nothing) = "New Group"), 30)
+        f.Host.Execute(String.Format("post Bridge_Maintenance id=oGroupName_{0}_{1}&GroupName_{0}_{1}=Den", s, id))
+        PluginFixture.WaitFor(Function() f.Bridge.State("groups")(id)("name").ToString() = "Den")
+        f.Host.Execute(String.Format("post Bridge_Maintenance id=oDeleteGrp__{0}_{1}", s, id))
+        PluginFixture.WaitFor(Function() f.Bridge.State("groups")(id) Is Nothing)
+        SyncLock f.Bridge.State
+            f.Bridge.State("config")("whitelist")("otheruser") = New JObject From {{"name", "phone"}}
+        End SyncLock
+        f.Host.Execute("post Bridge_Maintenance id=oUserDelete_" & s & "_otheruser")
+        Assert.Null(f.Bridge.State("config")("whitelist")("otheruser"))
+        f.Host.Execute("post Bridge_Maintenance id=oSceneDelete_" & s & "_sc1")
+        Assert.Null(f.Bridge.State("scenes")("sc1"))
     End Sub
 
     <Fact>
@@ -178,11 +193,18 @@ Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub ScriptCallsListLightsAndSwitchThemOff()
+    Public Sub ScriptCallsListLightsSetThemAndStartScenes()
         Dim lights = CType(f.Host.Plugin.PluginFunction("GetLights", New Object() {}), String())
         Assert.Contains("Hue color lamp 1", lights)
         f.Host.Plugin.PluginFunction("SetLightsOff", New Object() {False, "Hue color lamp 1"})
         PluginFixture.WaitFor(Function() f.Light("1")("state")("on").Value(Of Boolean)() = False)
+        f.Host.Plugin.PluginFunction("SetLightsRGB", New Object() {True, "Living room", 50, "#0000ff", -1})
+        PluginFixture.WaitFor(Function() f.Host.DeviceValue(f.Ref("Hue color lamp 1")) = 50)
+        f.Host.Execute("post LanvalinHue_Configuration id=oDemoLight_" & PluginFixture.Serial & "_1&DemoLight_" & PluginFixture.Serial & "_1=checked")
+        f.Host.Execute("post LanvalinHue_Configuration id=DemoBtn")
+        f.Host.Plugin.PluginFunction("StartScene", New Object() {"Demo Roll Scene 1"})
+        PluginFixture.WaitFor(Function() f.Light("1")("state")("hue").Value(Of Integer)() = 47000)
+        Assert.Equal("False", f.Host.Execute("function StartScene Unknown").Trim())
     End Sub
 
     <Fact>

@@ -99,6 +99,16 @@ namespace HomeSeer3.StandIn
                         };
                         o.AppendLine(CAPIControlHandler(control).ToString());
                         break;
+                    case "setstring":
+                        // A colour picker sends its colour as the control string of its own pair.
+                        if (!Devices.ContainsKey(Number(1))) return "usage: setstring REF TEXT (REF a device)\n";
+                        var picker = Device(Number(1)).VSPairs.FirstOrDefault(p => p.ControlStatus != ePairStatusControl.Status && p.Render == Enums.CAPIControlType.Color_Picker);
+                        o.AppendLine(CAPIControlHandler(new CAPI.CAPIControl
+                        {
+                            Ref = Number(1), ControlString = Arg(2), ControlValue = picker?.Value ?? 0, Label = picker?.Status,
+                            ControlType = picker?.Render ?? Enums.CAPIControlType.Values, ControlUse = picker?.ControlUse ?? ePairControlUse.Not_Specified,
+                        }).ToString());
+                        break;
                     case "page":
                         o.AppendLine(Plugin.GetPagePlugin(Arg(1), "admin", AdminRights, Arg(2)));
                         break;
@@ -166,7 +176,7 @@ namespace HomeSeer3.StandIn
                         Stopping?.Invoke(this, EventArgs.Empty);
                         break;
                     default:
-                        o.AppendLine("commands: devices | set REF VALUE | page NAME [QUERY] | post NAME DATA | config REF | configpost REF DATA | actions | triggers | action N [DATA] | trigger N [DATA] | function NAME [ARGS...] | status | quit");
+                        o.AppendLine("commands: devices | set REF VALUE | setstring REF TEXT | page NAME [QUERY] | post NAME DATA | config REF | configpost REF DATA | actions | triggers | action N [DATA] | trigger N [DATA] | function NAME [ARGS...] | status | quit");
                         break;
                 }
             }
