@@ -129,7 +129,7 @@ Public Class PluginTests
         f.Mochad.Send("Rx PL HouseUnit: K12 Func: On")
         Assert.True(PluginFixture.WaitFor(Function() f.Host.DeviceValueEx(31) = 100))
         Assert.Equal(0.0, f.Host.DeviceValueEx(32))
-        Dim x15 As HSPI_CM15A.Classes.X15_Device = HSPI_CM15A.utils.PEDGet(f.Host.GetDeviceByRef(31).PlugExtraData_Get(Nothing), "X15Device")
-        Assert.Equal(100.0, x15.Value)
+        ' The plug-in stores the device's own record after it sets the host's value.
+        Assert.True(PluginFixture.WaitFor(Function() CType(HSPI_CM15A.utils.PEDGet(f.Host.GetDeviceByRef(31).PlugExtraData_Get(Nothing), "X15Device"), HSPI_CM15A.Classes.X15_Device).Value = 100))
     End Sub
 End Class
