@@ -47,6 +47,13 @@ Public Class PagesAndEventsTests
     End Sub
 
     <Fact>
+    Public Sub PollBringsTheNodesOwnChange()
+        f.Import()
+        f.Controller.Node(3).SetLevel(25)
+        f.Run("poll 3", "device 3 Sigma Designs Light = 25")
+    End Sub
+
+    <Fact>
     Public Sub ActionsReachTheNodesAndASceneReportFiresTheTrigger()
         f.Import()
         Dim act As String = "action 1 Network=C0DE0001&ZWAType="
@@ -54,13 +61,22 @@ Public Class PagesAndEventsTests
         Until("all off", Function() f.Controller.Node(2).Level = 0 AndAlso f.Controller.Node(3).Level = 0)
         f.Run(act & "2&Location1=All&Location2=All", "HandleAction: True")
         Until("all on", Function() f.Controller.Node(2).Level = 255 AndAlso f.Controller.Node(3).Level > 0)
-        f.Run(act & "7&PollNodeRoot=2", "device 2 Sigma Designs Switch = 255")
-        f.Run(act & "17&ConfigParamDevice=4&ConfigSetParm=9&ConfigSetSize=1&ConfigSetVal=42", "HandleAction: True")
+        ' A scene made and deployed on the Scenes page is picked in the action's scene list (its first entry).
+        f.Run("post ZWaveScenes scene_name_add=Morning&Network=C0DE0001&id=scene_name_add", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&home_scene_number=2&scene_device_add=3", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&scene_level_3=30", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&home_scene_number=2&savereprogram=Save", "REFRESH")
+        f.Run(act & "4&ZWSceneSelect=K0", "HandleAction: True")
+        Until("scene on", Function() f.Controller.Node(3).Level = 30)
+        f.Run(act & "3&ZWSceneSelect=K0", "HandleAction: True")
+        Until("scene off", Function() f.Controller.Node(3).Level = 0)
+        f.Run(act & "6&PollNodeRoot=2", "device 2 Sigma Designs Switch = 255")
+        f.Run(act & "14&ConfigParamDevice=4&ConfigSetParm=9&ConfigSetSize=1&ConfigSetVal=42", "HandleAction: True")
         Until("parameter", Function() f.Controller.Node(4).Parameters.ContainsKey(9) AndAlso f.Controller.Node(4).Parameters(9)(0) = 42)
         ' The lock's settings page reads how many user codes it holds; a code can then be set in one of them.
         ConfigPost("node_settings_slider=tab_open", 8)
         f.Run("config 8", "User Codes and Status")
-        f.Run(act & "16&UserDevice=8&UserCodeLocation=3&UserCode=4321", "HandleAction: True")
+        f.Run(act & "9&UserDevice=8&UserCodeLocation=3&UserCode=4321", "HandleAction: True")
         Until("user code", Function() f.Controller.Node(5).UserCodes.ContainsKey(3))
         f.Run("trigger 1 Network=C0DE0001&TrigSceneID=5", "is ACTIVATED")
         Dim from As Integer = f.Log.Length

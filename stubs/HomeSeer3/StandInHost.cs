@@ -109,6 +109,10 @@ namespace HomeSeer3.StandIn
                             ControlType = picker?.Render ?? Enums.CAPIControlType.Values, ControlUse = picker?.ControlUse ?? ePairControlUse.Not_Specified,
                         }).ToString());
                         break;
+                    case "poll":
+                        var poll = Plugin.PollDevice(Number(1));
+                        o.AppendLine($"{poll.Result} {poll.Value}");
+                        break;
                     case "page":
                         o.AppendLine(Plugin.GetPagePlugin(Arg(1), "admin", AdminRights, Arg(2)));
                         break;
@@ -150,6 +154,8 @@ namespace HomeSeer3.StandIn
                         if (result.TrigActInfo.SubTANumber != info.SubTANumber)
                         {
                             info.SubTANumber = result.TrigActInfo.SubTANumber;
+                            // Shown with a suffix for its field names, the form fills the lists that the next post picks from.
+                            if (isAction) Plugin.ActionBuildUI($"_{info.UID}", info); else Plugin.TriggerBuildUI($"_{info.UID}", info);
                             result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                             if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
                             info.DataIn = result.DataOut;
@@ -176,7 +182,7 @@ namespace HomeSeer3.StandIn
                         Stopping?.Invoke(this, EventArgs.Empty);
                         break;
                     default:
-                        o.AppendLine("commands: devices | set REF VALUE | setstring REF TEXT | page NAME [QUERY] | post NAME DATA | config REF | configpost REF DATA | actions | triggers | action N [DATA] | trigger N [DATA] | function NAME [ARGS...] | status | quit");
+                        o.AppendLine("commands: devices | set REF VALUE | setstring REF TEXT | poll REF | page NAME [QUERY] | post NAME DATA | config REF | configpost REF DATA | actions | triggers | action N [DATA] | trigger N [DATA] | function NAME [ARGS...] | status | quit");
                         break;
                 }
             }

@@ -75,29 +75,29 @@ Public Module ZW_ConstantsEnums
     Friend Enum ZWave_EventAction_Type
         ZW_All_Off = 1
         ZW_All_On = 2
-        ZW_LED_Off = 3
-        ZW_LED_On = 4
-        ZW_Panic_Mode_Off = 5
-        ZW_Panic_Mode_On = 6
-        ZW_PollNode = 7
-        ZW_Suspend_Polling = 8
-        ZW_Resume_Polling = 9
-        ZW_Protection = 10
-        ZW_Reset_Meter = 11
-        ZW_Set_Meter_Rate = 12
-        ZW_Scene_Off = 13
-        ZW_Scene_On = 14
+        ZW_LED_Off = 100
+        ZW_LED_On = 101
+        ZW_Panic_Mode_Off = 17
+        ZW_Panic_Mode_On = 18
+        ZW_PollNode = 6
+        ZW_Suspend_Polling = 11
+        ZW_Resume_Polling = 12
+        ZW_Protection = 5
+        ZW_Reset_Meter = 7
+        ZW_Set_Meter_Rate = 8
+        ZW_Scene_Off = 3
+        ZW_Scene_On = 4
         ZW_Send_Infrared = 15
-        ZW_Set_User_Code = 16
-        ZW_Set_Configuration = 17
-        ZW_Remove_User_Code = 18
-        ZW_HSWX200_Actions = 19
-        ZW_CooperTech_PanicMode = 20
-        ZW_CooperTech_PanelMode = 21
-        ZW_Get_Meter_Values = 22
-        ZW_Set_Indicator = 23
-        ZW_Set_Indicator_Dimming = 24
-        ZW_UpdateNode = 25
+        ZW_Set_User_Code = 9
+        ZW_Set_Configuration = 14
+        ZW_Remove_User_Code = 10
+        ZW_HSWX200_Actions = 16
+        ZW_CooperTech_PanicMode = 19
+        ZW_CooperTech_PanelMode = 20
+        ZW_Get_Meter_Values = 21
+        ZW_Set_Indicator = 22
+        ZW_Set_Indicator_Dimming = 23
+        ZW_UpdateNode = 13
     End Enum
 
     Friend Enum HSWX200_Action_Types
@@ -1321,7 +1321,7 @@ Public Module ZW_ConstantsEnums
     End Structure
 
     ''' <summary>One device command: the device, its HS control and the value to record on success.</summary>
-    Friend Class ZWExecSet
+    Friend Structure ZWExecSet
         Public zd As clsZWaveDevice
         Public CAPI As HomeSeerAPI.CAPI.CAPIControl
         Public Node As Byte
@@ -1329,7 +1329,7 @@ Public Module ZW_ConstantsEnums
         Public CC As Zensys.ZWave.CommandClasses.Types
         Public SetValueSuccess As Double
         Public Do_Update As Boolean
-    End Class
+    End Structure
 
     ''' <summary>A Z-Wave library version: major and minor number, beta and patch text, and SDK number.</summary>
     <Serializable()> Friend Structure ZWVersionInfo
