@@ -298,7 +298,7 @@ namespace ZWaveController
                     case REPLACE_FAILED_NODE:
                         // a node that answers is not failed, so it stays (ZW_NODE_OK)
                         bool present = nodes.ContainsKey(Arg(0)) && Arg(0) != ownNode;
-                        Send(s, RESPONSE, func, (byte)(present ? 0x00 : 0x04));
+                        Send(s, RESPONSE, func, (byte)(present ? 0x00 : 0x08));
                         if (present) Callback(s, func, last, 0x00);
                         break;
                     case GET_RANDOM:

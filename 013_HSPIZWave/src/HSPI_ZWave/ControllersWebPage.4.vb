@@ -416,7 +416,7 @@ Partial Public Class ControllersWebPage
                         InterfaceToDelete = Mid(value, 8).Trim
                         MakeMainYes = True
                     ElseIf (value.StartsWith("INIT_")) Then
-                        InterfaceToDelete = Mid(value, 5).Trim
+                        InterfaceToDelete = Mid(value, 6).Trim
                         MakeMainYes = True
                     ElseIf (value.StartsWith("OFFLINE_")) Then
                         InterfaceToDelete = Mid(value, 9).Trim
