@@ -91,8 +91,8 @@ Friend Module Class_NoObfuscation
         End Sub
     End Class
 
-    ''' <summary>The Z-Wave Plus Info report of a node.</summary>
-    <Serializable()> Friend Class ZWavePlusInfo
+    ''' <summary>The Z-Wave Plus Info report of a node: a value, as ZWAVEPLUS_INFO_GET fills a Nothing one.</summary>
+    <Serializable()> Friend Structure ZWavePlusInfo
         Public Populated_Valid As Boolean
         Public ZWP_Version As Byte
         Public ZWP_Role_Type As Byte
@@ -101,7 +101,7 @@ Friend Module Class_NoObfuscation
         Public ZWP_Installer_Icon_LSB As Byte
         Public ZWP_User_Icon_MSB As Byte
         Public ZWP_User_Icon_LSB As Byte
-    End Class
+    End Structure
 
     ''' <summary>Capabilities of one multi channel endpoint.</summary>
     <Serializable()> Friend Class MCPacket
