@@ -71,13 +71,11 @@ End Class
 ''' Rebuilds a bridge scene row, and the scene on its bridge, from a plug-in scene.
 ''' </summary>
 Friend Class ConvertToBridgeSceneTable
-    Private ReadOnly scene As HueDataSet.MyScenesTableRow
-    Private ReadOnly bridgescene As HueDataSet.MyBridgeSceneTableRow
+    Inherits updateScene
     Friend Sub New(scene As HueDataSet.MyScenesTableRow, bridgescene As HueDataSet.MyBridgeSceneTableRow)
-        Me.scene = scene
-        Me.bridgescene = bridgescene
+        MyBase.New(scene, bridgescene)
     End Sub
     Friend Sub AddToBridgeSceneTable()
-        MyBridgeScenes.SaveSceneBridge(scene, bridgescene.BridgeSerial)
+        StartUpdate()
     End Sub
 End Class
