@@ -62,15 +62,24 @@ Partial Public Class HueDataSet
         Protected Sub SetValue(ByVal column As String, ByVal value As Object)
             Me(column) = If(value, DBNull.Value)
         End Sub
+        ''' <summary>
+        ''' The row of type T that this row points at through one of its table's parent relations.
+        ''' </summary>
+        Protected Function Parent(Of T As DataRow)() As T
+            For Each relation As DataRelation In Me.Table.ParentRelations
+                If TypeOf relation.ParentTable Is TypedTable(Of T) Then Return CType(Me.GetParentRow(relation), T)
+            Next
+            Return Nothing
+        End Function
     End Class
 
-    Public Class MyLightsTableDataTable
-        Inherits TypedTable(Of MyLightsTableRow)
-        Public Sub New()
-            MyBase.New("MyLightsTable", {"BridgeSerial", "ID"}, {"BridgeSerial", "ID", "Name", "Type", "Modelid", "Uniqueid", "LuminaireUniqueID", "manufacturername", "swversion", "Ref", "RefBri", "RefCT", "RefHue", "RefSat", "state", "RecoverUnreachable", "SuspectAfterDeRegistration"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(State), GetType(Boolean), GetType(Boolean)})
-        End Sub
-        Friend Sub New(ByVal table As DataTable)
-            Me.New()
+    ''' <summary>
+    ''' A table of a bridge's lights, groups, sensors, scenes or saved light states, keyed by bridge and ID.
+    ''' </summary>
+    Public MustInherit Class BridgeTable(Of TRow As DataRow)
+        Inherits TypedTable(Of TRow)
+        Protected Sub New(ByVal name As String, ByVal columns() As String, ByVal types() As Type)
+            MyBase.New(name, {"BridgeSerial", "ID"}, columns, types)
         End Sub
         Public ReadOnly Property BridgeSerialColumn As DataColumn
             Get
@@ -82,35 +91,17 @@ Partial Public Class HueDataSet
                 Return Me.Columns("ID")
             End Get
         End Property
-        Public ReadOnly Property TypeColumn As DataColumn
-            Get
-                Return Me.Columns("Type")
-            End Get
-        End Property
-        Public ReadOnly Property ModelidColumn As DataColumn
-            Get
-                Return Me.Columns("Modelid")
-            End Get
-        End Property
-        Public ReadOnly Property UniqueidColumn As DataColumn
-            Get
-                Return Me.Columns("Uniqueid")
-            End Get
-        End Property
-        Public Function NewMyLightsTableRow() As MyLightsTableRow
-            Return CType(Me.NewRow(), MyLightsTableRow)
-        End Function
-        Public Sub AddMyLightsTableRow(ByVal row As MyLightsTableRow)
-            Me.Rows.Add(row)
-        End Sub
-        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As MyLightsTableRow
-            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), MyLightsTableRow)
+        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As TRow
+            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), TRow)
         End Function
     End Class
 
-    Public Class MyLightsTableRow
+    ''' <summary>
+    ''' A row of one of a bridge's lights, groups, sensors, rules or scenes.
+    ''' </summary>
+    Public MustInherit Class BridgeRow
         Inherits TypedRow
-        Friend Sub New(ByVal rb As DataRowBuilder)
+        Protected Sub New(ByVal rb As DataRowBuilder)
             MyBase.New(rb)
         End Sub
         Public Property BridgeSerial As String
@@ -137,6 +128,21 @@ Partial Public Class HueDataSet
                 SetValue("Name", value)
             End Set
         End Property
+        Public ReadOnly Property MyBridgesTableRow As MyBridgesTableRow
+            Get
+                Return Parent(Of MyBridgesTableRow)()
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' A light, group or sensor row: what it is and the HomeSeer device that shows it.
+    ''' </summary>
+    Public MustInherit Class DeviceRow
+        Inherits BridgeRow
+        Protected Sub New(ByVal rb As DataRowBuilder)
+            MyBase.New(rb)
+        End Sub
         Public Property Type As String
             Get
                 Return GetValue("Type")
@@ -161,30 +167,6 @@ Partial Public Class HueDataSet
                 SetValue("Uniqueid", value)
             End Set
         End Property
-        Public Property LuminaireUniqueID As String
-            Get
-                Return GetValue("LuminaireUniqueID")
-            End Get
-            Set(ByVal value As String)
-                SetValue("LuminaireUniqueID", value)
-            End Set
-        End Property
-        Public Property manufacturername As String
-            Get
-                Return GetValue("manufacturername")
-            End Get
-            Set(ByVal value As String)
-                SetValue("manufacturername", value)
-            End Set
-        End Property
-        Public Property swversion As String
-            Get
-                Return GetValue("swversion")
-            End Get
-            Set(ByVal value As String)
-                SetValue("swversion", value)
-            End Set
-        End Property
         Public Property Ref As Integer
             Get
                 Return GetValue("Ref")
@@ -193,6 +175,16 @@ Partial Public Class HueDataSet
                 SetValue("Ref", value)
             End Set
         End Property
+    End Class
+
+    ''' <summary>
+    ''' A light or group row: its state and the devices of its brightness, colour temperature, hue and saturation.
+    ''' </summary>
+    Public MustInherit Class LampRow
+        Inherits DeviceRow
+        Protected Sub New(ByVal rb As DataRowBuilder)
+            MyBase.New(rb)
+        End Sub
         Public Property RefBri As Integer
             Get
                 Return GetValue("RefBri")
@@ -233,6 +225,63 @@ Partial Public Class HueDataSet
                 SetValue("state", value)
             End Set
         End Property
+    End Class
+
+    Public Class MyLightsTableDataTable
+        Inherits BridgeTable(Of MyLightsTableRow)
+        Public Sub New()
+            MyBase.New("MyLightsTable", {"BridgeSerial", "ID", "Name", "Type", "Modelid", "Uniqueid", "LuminaireUniqueID", "manufacturername", "swversion", "Ref", "RefBri", "RefCT", "RefHue", "RefSat", "state", "RecoverUnreachable", "SuspectAfterDeRegistration"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(State), GetType(Boolean), GetType(Boolean)})
+        End Sub
+        Friend Sub New(ByVal table As DataTable)
+            Me.New()
+        End Sub
+        Public ReadOnly Property ModelidColumn As DataColumn
+            Get
+                Return Me.Columns("Modelid")
+            End Get
+        End Property
+        Public ReadOnly Property UniqueidColumn As DataColumn
+            Get
+                Return Me.Columns("Uniqueid")
+            End Get
+        End Property
+        Public Function NewMyLightsTableRow() As MyLightsTableRow
+            Return CType(Me.NewRow(), MyLightsTableRow)
+        End Function
+        Public Sub AddMyLightsTableRow(ByVal row As MyLightsTableRow)
+            Me.Rows.Add(row)
+        End Sub
+    End Class
+
+    Public Class MyLightsTableRow
+        Inherits LampRow
+        Friend Sub New(ByVal rb As DataRowBuilder)
+            MyBase.New(rb)
+        End Sub
+        Public Property LuminaireUniqueID As String
+            Get
+                Return GetValue("LuminaireUniqueID")
+            End Get
+            Set(ByVal value As String)
+                SetValue("LuminaireUniqueID", value)
+            End Set
+        End Property
+        Public Property manufacturername As String
+            Get
+                Return GetValue("manufacturername")
+            End Get
+            Set(ByVal value As String)
+                SetValue("manufacturername", value)
+            End Set
+        End Property
+        Public Property swversion As String
+            Get
+                Return GetValue("swversion")
+            End Get
+            Set(ByVal value As String)
+                SetValue("swversion", value)
+            End Set
+        End Property
         Public Property RecoverUnreachable As Boolean
             Get
                 Return GetValue("RecoverUnreachable")
@@ -249,37 +298,15 @@ Partial Public Class HueDataSet
                 SetValue("SuspectAfterDeRegistration", value)
             End Set
         End Property
-        Public Property MyBridgesTableRow As MyBridgesTableRow
+        Public ReadOnly Property UsageTableRow As UsageTableRow
             Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("MyBridges_MyLightsTable")), MyBridgesTableRow)
+                Return Parent(Of UsageTableRow)()
             End Get
-            Set(ByVal value As MyBridgesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("MyBridges_MyLightsTable"))
-            End Set
         End Property
-        Public Property UsageTableRow As UsageTableRow
+        Public ReadOnly Property LampTypesTableRow As LampTypesTableRow
             Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("UsageTable_MyLightsTable")), UsageTableRow)
+                Return Parent(Of LampTypesTableRow)()
             End Get
-            Set(ByVal value As UsageTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("UsageTable_MyLightsTable"))
-            End Set
-        End Property
-        Public Property LampTypesTableRow As LampTypesTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("LampTypesTabl_MyLightsTable")), LampTypesTableRow)
-            End Get
-            Set(ByVal value As LampTypesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("LampTypesTabl_MyLightsTable"))
-            End Set
-        End Property
-        Public Property RecoverLightTableRow As RecoverLightTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("RecoverLightTable_MyLightsTable")), RecoverLightTableRow)
-            End Get
-            Set(ByVal value As RecoverLightTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("RecoverLightTable_MyLightsTable"))
-            End Set
         End Property
     End Class
 
@@ -475,86 +502,26 @@ Partial Public Class HueDataSet
     End Class
 
     Public Class MyGroupsTableDataTable
-        Inherits TypedTable(Of MyGroupsTableRow)
+        Inherits BridgeTable(Of MyGroupsTableRow)
         Public Sub New()
-            MyBase.New("MyGroupsTable", {"BridgeSerial", "ID"}, {"BridgeSerial", "ID", "Name", "Type", "_class", "Lights", "Modelid", "Uniqueid", "devicemembership", "Ref", "RefBri", "RefCT", "RefHue", "RefSat", "state", "action"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(List(Of String)), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(State), GetType(StateSet)})
+            MyBase.New("MyGroupsTable", {"BridgeSerial", "ID", "Name", "Type", "_class", "Lights", "Modelid", "Uniqueid", "devicemembership", "Ref", "RefBri", "RefCT", "RefHue", "RefSat", "state", "action"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(List(Of String)), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(State), GetType(StateSet)})
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property BridgeSerialColumn As DataColumn
-            Get
-                Return Me.Columns("BridgeSerial")
-            End Get
-        End Property
-        Public ReadOnly Property IDColumn As DataColumn
-            Get
-                Return Me.Columns("ID")
-            End Get
-        End Property
-        Public ReadOnly Property TypeColumn As DataColumn
-            Get
-                Return Me.Columns("Type")
-            End Get
-        End Property
-        Public ReadOnly Property ModelidColumn As DataColumn
-            Get
-                Return Me.Columns("Modelid")
-            End Get
-        End Property
-        Public ReadOnly Property UniqueidColumn As DataColumn
-            Get
-                Return Me.Columns("Uniqueid")
-            End Get
-        End Property
         Public Function NewMyGroupsTableRow() As MyGroupsTableRow
             Return CType(Me.NewRow(), MyGroupsTableRow)
         End Function
         Public Sub AddMyGroupsTableRow(ByVal row As MyGroupsTableRow)
             Me.Rows.Add(row)
         End Sub
-        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As MyGroupsTableRow
-            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), MyGroupsTableRow)
-        End Function
     End Class
 
     Public Class MyGroupsTableRow
-        Inherits TypedRow
+        Inherits LampRow
         Friend Sub New(ByVal rb As DataRowBuilder)
             MyBase.New(rb)
         End Sub
-        Public Property BridgeSerial As String
-            Get
-                Return GetValue("BridgeSerial")
-            End Get
-            Set(ByVal value As String)
-                SetValue("BridgeSerial", value)
-            End Set
-        End Property
-        Public Property ID As String
-            Get
-                Return GetValue("ID")
-            End Get
-            Set(ByVal value As String)
-                SetValue("ID", value)
-            End Set
-        End Property
-        Public Property Name As String
-            Get
-                Return GetValue("Name")
-            End Get
-            Set(ByVal value As String)
-                SetValue("Name", value)
-            End Set
-        End Property
-        Public Property Type As String
-            Get
-                Return GetValue("Type")
-            End Get
-            Set(ByVal value As String)
-                SetValue("Type", value)
-            End Set
-        End Property
         Public Property _class As String
             Get
                 Return GetValue("_class")
@@ -571,22 +538,6 @@ Partial Public Class HueDataSet
                 SetValue("Lights", value)
             End Set
         End Property
-        Public Property Modelid As String
-            Get
-                Return GetValue("Modelid")
-            End Get
-            Set(ByVal value As String)
-                SetValue("Modelid", value)
-            End Set
-        End Property
-        Public Property Uniqueid As String
-            Get
-                Return GetValue("Uniqueid")
-            End Get
-            Set(ByVal value As String)
-                SetValue("Uniqueid", value)
-            End Set
-        End Property
         Public Property devicemembership As String
             Get
                 Return GetValue("devicemembership")
@@ -595,68 +546,12 @@ Partial Public Class HueDataSet
                 SetValue("devicemembership", value)
             End Set
         End Property
-        Public Property Ref As Integer
-            Get
-                Return GetValue("Ref")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("Ref", value)
-            End Set
-        End Property
-        Public Property RefBri As Integer
-            Get
-                Return GetValue("RefBri")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("RefBri", value)
-            End Set
-        End Property
-        Public Property RefCT As Integer
-            Get
-                Return GetValue("RefCT")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("RefCT", value)
-            End Set
-        End Property
-        Public Property RefHue As Integer
-            Get
-                Return GetValue("RefHue")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("RefHue", value)
-            End Set
-        End Property
-        Public Property RefSat As Integer
-            Get
-                Return GetValue("RefSat")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("RefSat", value)
-            End Set
-        End Property
-        Friend Property state As State
-            Get
-                Return GetValue("state")
-            End Get
-            Set(ByVal value As State)
-                SetValue("state", value)
-            End Set
-        End Property
         Friend Property action As StateSet
             Get
                 Return GetValue("action")
             End Get
             Set(ByVal value As StateSet)
                 SetValue("action", value)
-            End Set
-        End Property
-        Public Property MyBridgesTableRow As MyBridgesTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("MyBridgesTable_MyGroupsTable")), MyBridgesTableRow)
-            End Get
-            Set(ByVal value As MyBridgesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("MyBridgesTable_MyGroupsTable"))
             End Set
         End Property
     End Class
@@ -669,11 +564,6 @@ Partial Public Class HueDataSet
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property NameColumn As DataColumn
-            Get
-                Return Me.Columns("Name")
-            End Get
-        End Property
         Public Function NewMyScenesTableRow() As MyScenesTableRow
             Return CType(Me.NewRow(), MyScenesTableRow)
         End Function
@@ -733,23 +623,13 @@ Partial Public Class HueDataSet
     End Class
 
     Public Class MySensorsTableDataTable
-        Inherits TypedTable(Of MySensorsTableRow)
+        Inherits BridgeTable(Of MySensorsTableRow)
         Public Sub New()
-            MyBase.New("MySensorsTable", {"BridgeSerial", "ID"}, {"BridgeSerial", "ID", "name", "type", "modelid", "productid", "manufacturer", "swversion", "uniqueid", "ref", "batteryref", "correction", "sensorconfig", "sensorstate"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Object), GetType(SensorConfig), GetType(Sensorstate)})
+            MyBase.New("MySensorsTable", {"BridgeSerial", "ID", "name", "type", "modelid", "productid", "manufacturer", "swversion", "uniqueid", "ref", "batteryref", "correction", "sensorconfig", "sensorstate"}, {GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Object), GetType(SensorConfig), GetType(Sensorstate)})
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property BridgeSerialColumn As DataColumn
-            Get
-                Return Me.Columns("BridgeSerial")
-            End Get
-        End Property
-        Public ReadOnly Property IDColumn As DataColumn
-            Get
-                Return Me.Columns("ID")
-            End Get
-        End Property
         Public ReadOnly Property typeColumn As DataColumn
             Get
                 Return Me.Columns("type")
@@ -761,56 +641,13 @@ Partial Public Class HueDataSet
         Public Sub AddMySensorsTableRow(ByVal row As MySensorsTableRow)
             Me.Rows.Add(row)
         End Sub
-        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As MySensorsTableRow
-            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), MySensorsTableRow)
-        End Function
     End Class
 
     Public Class MySensorsTableRow
-        Inherits TypedRow
+        Inherits DeviceRow
         Friend Sub New(ByVal rb As DataRowBuilder)
             MyBase.New(rb)
         End Sub
-        Public Property BridgeSerial As String
-            Get
-                Return GetValue("BridgeSerial")
-            End Get
-            Set(ByVal value As String)
-                SetValue("BridgeSerial", value)
-            End Set
-        End Property
-        Public Property ID As String
-            Get
-                Return GetValue("ID")
-            End Get
-            Set(ByVal value As String)
-                SetValue("ID", value)
-            End Set
-        End Property
-        Public Property name As String
-            Get
-                Return GetValue("name")
-            End Get
-            Set(ByVal value As String)
-                SetValue("name", value)
-            End Set
-        End Property
-        Public Property type As String
-            Get
-                Return GetValue("type")
-            End Get
-            Set(ByVal value As String)
-                SetValue("type", value)
-            End Set
-        End Property
-        Public Property modelid As String
-            Get
-                Return GetValue("modelid")
-            End Get
-            Set(ByVal value As String)
-                SetValue("modelid", value)
-            End Set
-        End Property
         Public Property productid As String
             Get
                 Return GetValue("productid")
@@ -833,22 +670,6 @@ Partial Public Class HueDataSet
             End Get
             Set(ByVal value As String)
                 SetValue("swversion", value)
-            End Set
-        End Property
-        Public Property uniqueid As String
-            Get
-                Return GetValue("uniqueid")
-            End Get
-            Set(ByVal value As String)
-                SetValue("uniqueid", value)
-            End Set
-        End Property
-        Public Property ref As Integer
-            Get
-                Return GetValue("ref")
-            End Get
-            Set(ByVal value As Integer)
-                SetValue("ref", value)
             End Set
         End Property
         Public Property batteryref As Integer
@@ -883,21 +704,10 @@ Partial Public Class HueDataSet
                 SetValue("sensorstate", value)
             End Set
         End Property
-        Public Property MyBridgesTableRow As MyBridgesTableRow
+        Public ReadOnly Property SensorTypesTableRow As SensorTypesTableRow
             Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("MyBridgesTable_MySensorsTable")), MyBridgesTableRow)
+                Return Parent(Of SensorTypesTableRow)()
             End Get
-            Set(ByVal value As MyBridgesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("MyBridgesTable_MySensorsTable"))
-            End Set
-        End Property
-        Public Property SensorTypesTableRow As SensorTypesTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("SensorTypesTable_MySensorsTable")), SensorTypesTableRow)
-            End Get
-            Set(ByVal value As SensorTypesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("SensorTypesTable_MySensorsTable"))
-            End Set
         End Property
     End Class
 
@@ -909,11 +719,6 @@ Partial Public Class HueDataSet
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property IDColumn As DataColumn
-            Get
-                Return Me.Columns("ID")
-            End Get
-        End Property
         Public ReadOnly Property BridgeSerialColumn As DataColumn
             Get
                 Return Me.Columns("BridgeSerial")
@@ -931,34 +736,10 @@ Partial Public Class HueDataSet
     End Class
 
     Public Class MyRulesTableRow
-        Inherits TypedRow
+        Inherits BridgeRow
         Friend Sub New(ByVal rb As DataRowBuilder)
             MyBase.New(rb)
         End Sub
-        Public Property ID As String
-            Get
-                Return GetValue("ID")
-            End Get
-            Set(ByVal value As String)
-                SetValue("ID", value)
-            End Set
-        End Property
-        Public Property BridgeSerial As String
-            Get
-                Return GetValue("BridgeSerial")
-            End Get
-            Set(ByVal value As String)
-                SetValue("BridgeSerial", value)
-            End Set
-        End Property
-        Public Property name As String
-            Get
-                Return GetValue("name")
-            End Get
-            Set(ByVal value As String)
-                SetValue("name", value)
-            End Set
-        End Property
         Public Property owner As String
             Get
                 Return GetValue("owner")
@@ -1015,74 +796,29 @@ Partial Public Class HueDataSet
                 SetValue("conditions", value)
             End Set
         End Property
-        Public Property MyBridgesTableRow As MyBridgesTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("MyBridgesTable_MyRulesTabel")), MyBridgesTableRow)
-            End Get
-            Set(ByVal value As MyBridgesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("MyBridgesTable_MyRulesTabel"))
-            End Set
-        End Property
     End Class
 
     Public Class MyBridgeSceneTableDataTable
-        Inherits TypedTable(Of MyBridgeSceneTableRow)
+        Inherits BridgeTable(Of MyBridgeSceneTableRow)
         Public Sub New()
-            MyBase.New("MyBridgeSceneTable", {"BridgeSerial", "ID"}, {"BridgeSerial", "ID", "name", "lights", "owner", "recycle", "locked", "appdata", "picture", "lastupdated", "version"}, {GetType(String), GetType(String), GetType(String), GetType(Object), GetType(String), GetType(Boolean), GetType(Boolean), GetType(Object), GetType(String), GetType(String), GetType(Integer)})
+            MyBase.New("MyBridgeSceneTable", {"BridgeSerial", "ID", "name", "lights", "owner", "recycle", "locked", "appdata", "picture", "lastupdated", "version"}, {GetType(String), GetType(String), GetType(String), GetType(Object), GetType(String), GetType(Boolean), GetType(Boolean), GetType(Object), GetType(String), GetType(String), GetType(Integer)})
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property BridgeSerialColumn As DataColumn
-            Get
-                Return Me.Columns("BridgeSerial")
-            End Get
-        End Property
-        Public ReadOnly Property IDColumn As DataColumn
-            Get
-                Return Me.Columns("ID")
-            End Get
-        End Property
         Public Function NewMyBridgeSceneTableRow() As MyBridgeSceneTableRow
             Return CType(Me.NewRow(), MyBridgeSceneTableRow)
         End Function
         Public Sub AddMyBridgeSceneTableRow(ByVal row As MyBridgeSceneTableRow)
             Me.Rows.Add(row)
         End Sub
-        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As MyBridgeSceneTableRow
-            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), MyBridgeSceneTableRow)
-        End Function
     End Class
 
     Public Class MyBridgeSceneTableRow
-        Inherits TypedRow
+        Inherits BridgeRow
         Friend Sub New(ByVal rb As DataRowBuilder)
             MyBase.New(rb)
         End Sub
-        Public Property BridgeSerial As String
-            Get
-                Return GetValue("BridgeSerial")
-            End Get
-            Set(ByVal value As String)
-                SetValue("BridgeSerial", value)
-            End Set
-        End Property
-        Public Property ID As String
-            Get
-                Return GetValue("ID")
-            End Get
-            Set(ByVal value As String)
-                SetValue("ID", value)
-            End Set
-        End Property
-        Public Property name As String
-            Get
-                Return GetValue("name")
-            End Get
-            Set(ByVal value As String)
-                SetValue("name", value)
-            End Set
-        End Property
         Public Property lights As Object
             Get
                 Return GetValue("lights")
@@ -1147,14 +883,6 @@ Partial Public Class HueDataSet
                 SetValue("version", value)
             End Set
         End Property
-        Public Property MyBridgesTableRow As MyBridgesTableRow
-            Get
-                Return CType(Me.GetParentRow(Me.Table.ParentRelations("BridgeSerial_BridgeScenes")), MyBridgesTableRow)
-            End Get
-            Set(ByVal value As MyBridgesTableRow)
-                Me.SetParentRow(value, Me.Table.ParentRelations("BridgeSerial_BridgeScenes"))
-            End Set
-        End Property
     End Class
 
     Public Class MyPresetsTableDataTable
@@ -1165,11 +893,6 @@ Partial Public Class HueDataSet
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property NameColumn As DataColumn
-            Get
-                Return Me.Columns("Name")
-            End Get
-        End Property
         Public Function NewMyPresetsTableRow() As MyPresetsTableRow
             Return CType(Me.NewRow(), MyPresetsTableRow)
         End Function
@@ -1261,32 +984,19 @@ Partial Public Class HueDataSet
     End Class
 
     Public Class RecoverLightTableDataTable
-        Inherits TypedTable(Of RecoverLightTableRow)
+        Inherits BridgeTable(Of RecoverLightTableRow)
         Public Sub New()
-            MyBase.New("RecoverLightTable", {"BridgeSerial", "ID"}, {"BridgeSerial", "ID", "_On", "Bri", "Hue", "Sat", "ct", "TimeStamp"}, {GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(String)})
+            MyBase.New("RecoverLightTable", {"BridgeSerial", "ID", "_On", "Bri", "Hue", "Sat", "ct", "TimeStamp"}, {GetType(String), GetType(String), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(Integer), GetType(String)})
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()
         End Sub
-        Public ReadOnly Property BridgeSerialColumn As DataColumn
-            Get
-                Return Me.Columns("BridgeSerial")
-            End Get
-        End Property
-        Public ReadOnly Property IDColumn As DataColumn
-            Get
-                Return Me.Columns("ID")
-            End Get
-        End Property
         Public Function NewRecoverLightTableRow() As RecoverLightTableRow
             Return CType(Me.NewRow(), RecoverLightTableRow)
         End Function
         Public Sub AddRecoverLightTableRow(ByVal row As RecoverLightTableRow)
             Me.Rows.Add(row)
         End Sub
-        Public Function FindByBridgeSerialID(ByVal BridgeSerial As String, ByVal ID As String) As RecoverLightTableRow
-            Return CType(Me.Rows.Find(New Object() {BridgeSerial, ID}), RecoverLightTableRow)
-        End Function
     End Class
 
     Public Class RecoverLightTableRow
