@@ -5,57 +5,38 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using System.Net;
-using System.Text;
-using System.Threading;
 using System.Web;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
 namespace GoogleNestCloud
 {
-    public class CloudServer
+    public class CloudServer : StandIn.HttpStandIn
     {
-        class CloudError : Exception
+        class CloudError : Failure
         {
-            public int Code;
-            public JObject Body;
-            public CloudError(int code, string status, string message) : base(message)
+            public CloudError(int code, string status, string message)
+                : base(code, message, new JObject { ["error"] = new JObject { ["code"] = code, ["message"] = message, ["status"] = status } }.ToString(Formatting.None))
             {
-                Code = code;
-                Body = new JObject { ["error"] = new JObject { ["code"] = code, ["message"] = message, ["status"] = status } };
             }
         }
 
         private const string Traits = "sdm.devices.traits.";
-        private readonly HttpListener _listener = new HttpListener();
         private readonly JObject _home;
         private readonly HashSet<string> _codes = new HashSet<string>();
         private readonly HashSet<string> _refreshTokens = new HashSet<string>();
         private readonly HashSet<string> _accessTokens = new HashSet<string>();
         private readonly object _lock = new object();
 
-        public string Url { get; private set; }
-
         /// <summary>Every device command received, as "ID COMMAND PARAMS".</summary>
         public List<string> Commands { get; } = new List<string>();
 
-        public CloudServer(int port, string homeFile = null)
+        public CloudServer(int port, string homeFile = null) : base(port)
         {
             _home = JObject.Parse(File.ReadAllText(homeFile ?? Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "home.json")));
-            Url = "http://127.0.0.1:" + port;
-            _listener.Prefixes.Add(Url + "/");
         }
-
-        public void Start()
-        {
-            _listener.Start();
-            new Thread(Serve) { IsBackground = true }.Start();
-        }
-
-        public void Stop() => _listener.Close();
 
         /// <summary>The sign-in: an authorization code that the token endpoint takes once.</summary>
         public string IssueCode()
@@ -99,61 +80,12 @@ namespace GoogleNestCloud
             _home["devices"].Cast<JObject>().FirstOrDefault(d => (string)d["name"] == "devices/" + id)
             ?? throw new CloudError(404, "NOT_FOUND", "Device not found: " + id);
 
-        private void Serve()
+        protected override string Answer(HttpListenerRequest request, string body, HttpListenerResponse response)
         {
-            while (true)
-            {
-                HttpListenerContext context;
-                try
-                {
-                    context = _listener.GetContext();
-                }
-                catch (Exception)
-                {
-                    return;
-                }
-                ThreadPool.QueueUserWorkItem(_ => Handle(context));
-            }
+            lock (_lock) return Route(request, body).ToString(Formatting.None);
         }
 
-        private void Handle(HttpListenerContext context)
-        {
-            int code = 200;
-            JToken reply;
-            try
-            {
-                Stream input = context.Request.InputStream;
-                if (context.Request.Headers["Content-Encoding"] == "gzip")
-                    input = new GZipStream(input, CompressionMode.Decompress);
-                string body = new StreamReader(input).ReadToEnd();
-                lock (_lock)
-                {
-                    reply = Route(context.Request, body);
-                }
-            }
-            catch (CloudError e)
-            {
-                code = e.Code;
-                reply = e.Body;
-            }
-            catch (Exception e)
-            {
-                code = 400;
-                reply = new CloudError(400, "INVALID_ARGUMENT", e.Message).Body;
-            }
-            try
-            {
-                var bytes = Encoding.UTF8.GetBytes(reply.ToString(Formatting.None));
-                context.Response.StatusCode = code;
-                context.Response.ContentType = "application/json";
-                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                context.Response.Close();
-            }
-            catch (Exception)
-            {
-                // the client is gone
-            }
-        }
+        protected override Failure Fault(Exception e) => new CloudError(400, "INVALID_ARGUMENT", e.Message);
 
         private JToken Route(HttpListenerRequest request, string body)
         {
@@ -220,7 +152,7 @@ namespace GoogleNestCloud
         private static CloudError TokenError(string description)
         {
             var e = new CloudError(400, "", description);
-            e.Body = new JObject { ["error"] = "invalid_grant", ["error_description"] = description };
+            e.Body = new JObject { ["error"] = "invalid_grant", ["error_description"] = description }.ToString(Formatting.None);
             return e;
         }
 

@@ -2,7 +2,6 @@
 // On standard input: "code" prints a new authorization code, "revoke" takes every token back, and
 // "set DEVICE TRAIT FIELD VALUE" changes a trait as the device would report it.
 using System;
-using System.Threading;
 
 namespace GoogleNestCloud
 {
@@ -12,9 +11,7 @@ namespace GoogleNestCloud
         {
             var server = new CloudServer(args.Length > 0 ? Convert.ToInt32(args[0]) : 8091, args.Length > 1 ? args[1] : null);
             server.Start();
-            Console.WriteLine("Google Nest cloud stand-in: API {0}/, token endpoint {0}/token", server.Url);
-            string line;
-            while ((line = Console.ReadLine()) != null)
+            server.Run("Google Nest cloud stand-in: API {0}/, token endpoint {0}/token", line =>
             {
                 var w = line.Split(new[] { ' ' }, 5);
                 if (w[0] == "code")
@@ -26,8 +23,7 @@ namespace GoogleNestCloud
                     server.SetTrait(w[1], w[2], w[3], Newtonsoft.Json.Linq.JToken.Parse(w[4]));
                     Console.WriteLine(server.Trait(w[1], w[2]).ToString(Newtonsoft.Json.Formatting.None));
                 }
-            }
-            Thread.Sleep(Timeout.Infinite);
+            });
         }
     }
 }

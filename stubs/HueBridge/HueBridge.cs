@@ -15,19 +15,18 @@ using Newtonsoft.Json.Linq;
 
 namespace HueBridgeStandIn
 {
-    public class HueBridge
+    public class HueBridge : StandIn.HttpStandIn
     {
         public readonly int Port;
         public readonly bool DeConz;
         public readonly JObject State;
         public int WebsocketPort;
-        readonly HttpListener listener = new HttpListener();
         readonly List<Stream> sockets = new List<Stream>();
         TcpListener wsListener;
         DateTime linkUntil = DateTime.MinValue;
         int nextUser = 1;
 
-        public HueBridge(int port, bool deconz = false)
+        public HueBridge(int port, bool deconz = false) : base(port)
         {
             Port = port;
             DeConz = deconz;
@@ -61,11 +60,9 @@ namespace HueBridgeStandIn
             }
         }
 
-        public void Start()
+        public override void Start()
         {
-            listener.Prefixes.Add("http://127.0.0.1:" + Port + "/");
-            listener.Start();
-            new Thread(Serve) { IsBackground = true }.Start();
+            base.Start();
             if (DeConz)
             {
                 wsListener = new TcpListener(IPAddress.Loopback, 0);
@@ -76,40 +73,26 @@ namespace HueBridgeStandIn
             }
         }
 
-        public void Stop()
+        public override void Stop()
         {
-            listener.Close();
+            base.Stop();
             if (wsListener != null) wsListener.Stop();
         }
 
         /// <summary>The link button stays pressed for 30 seconds, as on a bridge.</summary>
         public void PressLinkButton() { lock (State) linkUntil = DateTime.Now.AddSeconds(30); }
 
-        void Serve()
+        protected override string Answer(HttpListenerRequest request, string body, HttpListenerResponse response)
         {
-            while (listener.IsListening)
-            {
-                HttpListenerContext ctx;
-                try { ctx = listener.GetContext(); } catch { return; }
-                ThreadPool.QueueUserWorkItem(_ => Handle(ctx));
-            }
-        }
-
-        void Handle(HttpListenerContext ctx)
-        {
-            string body = new StreamReader(ctx.Request.InputStream).ReadToEnd();
             string type = "application/json", reply;
             try
             {
-                lock (State) reply = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, body, ref type);
+                lock (State) reply = Answer(request.HttpMethod, request.Url.AbsolutePath, body, ref type);
             }
-            catch (Exception ex) { reply = Error(2, ctx.Request.Url.AbsolutePath, "body contains invalid json: " + ex.Message); }
+            catch (Exception ex) { reply = Error(2, request.Url.AbsolutePath, "body contains invalid json: " + ex.Message); }
             if (type == "application/json") reply = JToken.Parse(reply).ToString(Newtonsoft.Json.Formatting.None);
-            byte[] data = Encoding.UTF8.GetBytes(reply);
-            ctx.Response.ContentType = type;
-            ctx.Response.ContentLength64 = data.Length;
-            ctx.Response.OutputStream.Write(data, 0, data.Length);
-            ctx.Response.Close();
+            response.ContentType = type;
+            return reply;
         }
 
         static string Error(int type, string address, string description) =>

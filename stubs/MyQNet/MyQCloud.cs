@@ -2,19 +2,16 @@
 // user name and password, keeps its gateway, doors and lamps, and moves a door to open or closed after a travel time.
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Text.RegularExpressions;
-using System.Threading;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
 namespace MyQNet
 {
-    public class MyQCloud : IDisposable
+    public class MyQCloud : StandIn.HttpStandIn, IDisposable
     {
-        private readonly HttpListener _listener = new HttpListener();
         private readonly object _lock = new object();
         private readonly HashSet<string> _tokens = new HashSet<string>();
         private readonly string _accountId = Guid.NewGuid().ToString("N");
@@ -22,7 +19,6 @@ namespace MyQNet
         public string Username { get; set; } = "user@example.com";
         public string Password { get; set; } = "secret";
         public TimeSpan TravelTime { get; set; } = TimeSpan.FromSeconds(4);
-        public string Url { get; }
 
         /// <summary>A gateway, a garage door (closed) and a lamp (off).</summary>
         public List<Device> Devices { get; } = new List<Device>
@@ -32,21 +28,16 @@ namespace MyQNet
             new Device { SerialNmuber = "LP0001", Name = "Garage Light", DeviceFamily = "lamp", State = new DeviceState { LampState = "off" } }
         };
 
-        public MyQCloud(int port = 8090)
+        public MyQCloud(int port = 8090) : base(port)
         {
-            Url = $"http://127.0.0.1:{port}/";
-            _listener.Prefixes.Add(Url);
-            _listener.Start();
-            _listener.BeginGetContext(OnContext, null);
+            Start();
         }
 
         /// <summary>Runs until killed; typed "devices", "door SERIAL STATE" or "lamp SERIAL on|off" show or change them.</summary>
         public static void Main(string[] args)
         {
             var cloud = new MyQCloud(args.Length > 0 ? int.Parse(args[0]) : 8090);
-            Console.WriteLine($"MyQ cloud stand-in on {cloud.Url}, user {cloud.Username}, password {cloud.Password}");
-            string line;
-            while ((line = Console.ReadLine()) != null)
+            cloud.Run($"MyQ cloud stand-in on {{0}}/, user {cloud.Username}, password {cloud.Password}", line =>
             {
                 string[] words = line.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
                 lock (cloud._lock)
@@ -57,25 +48,14 @@ namespace MyQNet
                     else if (words[0] == "door") device.State.DoorState = words[2];
                     else if (words[0] == "lamp") device.State.LampState = words[2];
                 }
-            }
-            Thread.Sleep(Timeout.Infinite);
+            });
         }
 
-        private void OnContext(IAsyncResult result)
+        protected override string Answer(HttpListenerRequest request, string body, HttpListenerResponse response)
         {
-            HttpListenerContext context;
-            try
-            {
-                context = _listener.EndGetContext(result);
-                _listener.BeginGetContext(OnContext, null);
-            }
-            catch (Exception) { return; }
-            int status;
             object reply;
-            lock (_lock) status = Answer(context.Request, new StreamReader(context.Request.InputStream).ReadToEnd(), out reply);
-            context.Response.StatusCode = status;
-            using (var writer = new StreamWriter(context.Response.OutputStream))
-                if (reply != null) writer.Write(JsonConvert.SerializeObject(reply));
+            lock (_lock) response.StatusCode = Answer(request, body, out reply);
+            return reply == null ? null : JsonConvert.SerializeObject(reply);
         }
 
         private int Answer(HttpListenerRequest request, string body, out object reply)
@@ -137,6 +117,6 @@ namespace MyQNet
             return true;
         }
 
-        public void Dispose() => _listener.Close();
+        public void Dispose() => Stop();
     }
 }

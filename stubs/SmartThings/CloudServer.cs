@@ -8,8 +8,6 @@ using System.Collections.Specialized;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Text;
-using System.Threading;
 using System.Web;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
@@ -17,44 +15,27 @@ using STApi;
 
 namespace SmartThingsCloud
 {
-    public class CloudServer
+    public class CloudServer : StandIn.HttpStandIn
     {
-        class CloudError : Exception
+        class CloudError : Failure
         {
-            public int Code;
-            public string Name;
-            public CloudError(int code, string name, string message) : base(message) { Code = code; Name = name; }
+            public CloudError(int code, string name, string message)
+                : base(code, message, new JObject { ["error"] = new JObject { ["code"] = name, ["message"] = message } }.ToString(Formatting.None)) { }
         }
 
-        private readonly HttpListener _listener = new HttpListener();
         private readonly JObject _home;
         private readonly HashSet<string> _tokens = new HashSet<string>();
         private readonly Dictionary<string, STCapability> _capabilities = new STCapabilities().Capabilities;
         private readonly object _lock = new object();
-
-        public string Url { get; private set; }
 
         /// <summary>
         /// Items per page of every list.
         /// </summary>
         public int PageSize { get; set; } = 200;
 
-        public CloudServer(int port, string homeFile = null)
+        public CloudServer(int port, string homeFile = null) : base(port)
         {
             _home = JObject.Parse(File.ReadAllText(homeFile ?? Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "home.json")));
-            Url = "http://127.0.0.1:" + port;
-            _listener.Prefixes.Add(Url + "/");
-        }
-
-        public void Start()
-        {
-            _listener.Start();
-            new Thread(Serve) { IsBackground = true }.Start();
-        }
-
-        public void Stop()
-        {
-            _listener.Close();
         }
 
         /// <summary>
@@ -93,58 +74,12 @@ namespace SmartThingsCloud
             }
         }
 
-        private void Serve()
+        protected override string Answer(HttpListenerRequest request, string body, HttpListenerResponse response)
         {
-            while (true)
-            {
-                HttpListenerContext context;
-                try
-                {
-                    context = _listener.GetContext();
-                }
-                catch (Exception)
-                {
-                    return;
-                }
-                ThreadPool.QueueUserWorkItem(_ => Handle(context));
-            }
+            lock (_lock) return Route(request, body).ToString(Formatting.None);
         }
 
-        private void Handle(HttpListenerContext context)
-        {
-            int code = 200;
-            JToken reply;
-            try
-            {
-                string body = new StreamReader(context.Request.InputStream).ReadToEnd();
-                lock (_lock)
-                {
-                    reply = Route(context.Request, body);
-                }
-            }
-            catch (CloudError e)
-            {
-                code = e.Code;
-                reply = new JObject { ["error"] = new JObject { ["code"] = e.Name, ["message"] = e.Message } };
-            }
-            catch (Exception e)
-            {
-                code = 400;
-                reply = new JObject { ["error"] = new JObject { ["code"] = "BadRequest", ["message"] = e.Message } };
-            }
-            try
-            {
-                var bytes = Encoding.UTF8.GetBytes(reply.ToString(Formatting.None));
-                context.Response.StatusCode = code;
-                context.Response.ContentType = "application/json";
-                context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                context.Response.Close();
-            }
-            catch (Exception)
-            {
-                // the client is gone
-            }
-        }
+        protected override Failure Fault(Exception e) => new CloudError(400, "BadRequest", e.Message);
 
         private JToken Route(HttpListenerRequest request, string body)
         {

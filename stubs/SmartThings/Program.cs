@@ -2,7 +2,6 @@
 // Each line "set DEVICE COMPONENT CAPABILITY ATTRIBUTE VALUE" on standard input changes a status
 // as the device would report it.
 using System;
-using System.Threading;
 
 namespace SmartThingsCloud
 {
@@ -12,9 +11,7 @@ namespace SmartThingsCloud
         {
             var server = new CloudServer(args.Length > 0 ? Convert.ToInt32(args[0]) : 8090, args.Length > 1 ? args[1] : null);
             server.Start();
-            Console.WriteLine("SmartThings cloud stand-in: API {0}/v1, POST {0}/tokens for a personal access token", server.Url);
-            string line;
-            while ((line = Console.ReadLine()) != null)
+            server.Run("SmartThings cloud stand-in: API {0}/v1, POST {0}/tokens for a personal access token", line =>
             {
                 var w = line.Split(new[] { ' ' }, 6);
                 if (w.Length == 6 && w[0] == "set")
@@ -22,8 +19,7 @@ namespace SmartThingsCloud
                     server.SetAttribute(w[1], w[2], w[3], w[4], Newtonsoft.Json.Linq.JToken.Parse(w[5]));
                     Console.WriteLine(server.Status(w[1]).ToString(Newtonsoft.Json.Formatting.None));
                 }
-            }
-            Thread.Sleep(Timeout.Infinite);
+            });
         }
     }
 }

@@ -3,7 +3,6 @@
 // request's signature and access token, and keeps the devices' status in memory.
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Net;
 using System.Security.Cryptography;
@@ -13,9 +12,8 @@ using Newtonsoft.Json.Linq;
 
 namespace TuyaCloud
 {
-    public class TuyaCloudServer : IDisposable
+    public class TuyaCloudServer : StandIn.HttpStandIn, IDisposable
     {
-        readonly HttpListener _listener = new HttpListener();
         readonly string _secret;
         readonly Dictionary<string, long> _accessTokens = new Dictionary<string, long>();
         readonly HashSet<string> _refreshTokens = new HashSet<string>();
@@ -23,37 +21,16 @@ namespace TuyaCloud
         public JArray Devices { get; private set; }
         public string Uid { get; set; } = "standin-user";
         public int ExpireTime { get; set; } = 7200;
-        public string Url { get; private set; }
 
-        public TuyaCloudServer(int port, string secret, string devicesJson)
+        public TuyaCloudServer(int port, string secret, string devicesJson) : base(port)
         {
             _secret = secret;
             Devices = JArray.Parse(devicesJson);
-            Url = "http://127.0.0.1:" + port;
-            _listener.Prefixes.Add(Url + "/");
-        }
-
-        public void Start()
-        {
-            _listener.Start();
-            _listener.BeginGetContext(OnContext, null);
-        }
-
-        void OnContext(IAsyncResult result)
-        {
-            HttpListenerContext context;
-            try
-            {
-                context = _listener.EndGetContext(result);
-                _listener.BeginGetContext(OnContext, null);
-            }
-            catch (Exception) { return; }
-            Handle(context);
         }
 
         public void Dispose()
         {
-            _listener.Close();
+            Stop();
         }
 
         public JObject FindDevice(string id)
@@ -61,10 +38,8 @@ namespace TuyaCloud
             return Devices.OfType<JObject>().FirstOrDefault(d => (string)d["id"] == id);
         }
 
-        void Handle(HttpListenerContext context)
+        protected override string Answer(HttpListenerRequest request, string body, HttpListenerResponse response)
         {
-            var request = context.Request;
-            string body = new StreamReader(request.InputStream).ReadToEnd();
             JObject reply;
             try
             {
@@ -76,15 +51,11 @@ namespace TuyaCloud
             }
             if (reply == null)
             {
-                context.Response.StatusCode = 404;
-                context.Response.Close();
-                return;
+                response.StatusCode = 404;
+                return null;
             }
             reply["t"] = Now();
-            var bytes = Encoding.UTF8.GetBytes(reply.ToString(Formatting.None));
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-            context.Response.Close();
+            return reply.ToString(Formatting.None);
         }
 
         JObject Answer(HttpListenerRequest request, string body)
