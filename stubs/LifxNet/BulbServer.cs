@@ -88,27 +88,14 @@ namespace LifxNet
             Thread.Sleep(Timeout.Infinite);
         }
 
-        private async Task Receive()
+        private Task Receive() => Packet.Receive(_socket, () => _disposed, (request, from) =>
         {
-            while (true)
+            lock (_lock)
             {
-                UdpReceiveResult received;
-                Packet request;
-                try
-                {
-                    received = await _socket.ReceiveAsync();
-                    request = Packet.Parse(received.Buffer);
-                }
-                catch (FormatException) { continue; }
-                catch (Exception) when (!_disposed) { continue; }
-                catch (Exception) { return; }
-                lock (_lock)
-                {
-                    foreach (Bulb bulb in Bulbs.Where(b => b.Online && (request.Tagged || b.Target.SequenceEqual(request.Target))))
-                        Answer(bulb, request, received.RemoteEndPoint);
-                }
+                foreach (Bulb bulb in Bulbs.Where(b => b.Online && (request.Tagged || b.Target.SequenceEqual(request.Target))))
+                    Answer(bulb, request, from);
             }
-        }
+        });
 
         private void Answer(Bulb bulb, Packet request, IPEndPoint from)
         {

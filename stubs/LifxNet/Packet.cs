@@ -1,6 +1,9 @@
-// Stand-in for the LifxNet library: one message of the LIFX LAN protocol (header and payload), as the client and the bulb stand-in send it.
+// Stand-in for the LifxNet library: one message of the LIFX LAN protocol (header and payload), as the client and the bulb stand-in send and receive it.
 using System;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading.Tasks;
 
 namespace LifxNet
 {
@@ -58,6 +61,25 @@ namespace LifxNet
                 Type = BitConverter.ToUInt16(data, 32),
                 Payload = data.Skip(HeaderSize).ToArray()
             };
+        }
+
+        /// <summary>Hands each LIFX message that comes to the socket, with its sender, to handle (others are dropped), until the socket is disposed.</summary>
+        public static async Task Receive(UdpClient socket, Func<bool> disposed, Action<Packet, IPEndPoint> handle)
+        {
+            while (true)
+            {
+                UdpReceiveResult received;
+                Packet packet;
+                try
+                {
+                    received = await socket.ReceiveAsync();
+                    packet = Parse(received.Buffer);
+                }
+                catch (FormatException) { continue; }
+                catch (Exception) when (!disposed()) { continue; }
+                catch (Exception) { return; }
+                handle(packet, received.RemoteEndPoint);
+            }
         }
     }
 }
