@@ -85,13 +85,21 @@ namespace Google.Apis.SmartDeviceManagement.v1
 
         public virtual StructuresResource Structures { get; }
 
-        public class DevicesResource
+        /// <summary>A resource of the API, whose requests go through the service.</summary>
+        public abstract class ServiceResource
         {
-            private readonly IClientService _service;
+            protected readonly IClientService _service;
 
-            public DevicesResource(IClientService service)
+            protected ServiceResource(IClientService service)
             {
                 _service = service;
+            }
+        }
+
+        public class DevicesResource : ServiceResource
+        {
+            public DevicesResource(IClientService service) : base(service)
+            {
             }
 
             /// <summary>The devices of an enterprise ("enterprises/PROJECT").</summary>
@@ -103,13 +111,10 @@ namespace Google.Apis.SmartDeviceManagement.v1
                 new SmartDeviceManagementRequest<GoogleHomeEnterpriseSdmV1ExecuteDeviceCommandResponse>(_service, "executeCommand", "POST", "v1/{+resource}:executeCommand", name, body);
         }
 
-        public class StructuresResource
+        public class StructuresResource : ServiceResource
         {
-            private readonly IClientService _service;
-
-            public StructuresResource(IClientService service)
+            public StructuresResource(IClientService service) : base(service)
             {
-                _service = service;
             }
 
             /// <summary>The structures (homes) of an enterprise.</summary>
