@@ -260,10 +260,6 @@ namespace ZWaveController
                         int count = Arg(0);
                         SendData(s, func, p.Skip(1).Take(count).ToArray(), p.Skip(count + 2).Take(Arg(count + 1)).ToArray(), last);
                         break;
-                    case SEND_TEST_FRAME:
-                        Send(s, RESPONSE, func, 0x01);
-                        Callback(s, func, last, (byte)(nodes.ContainsKey(Arg(0)) ? 0 : 1));
-                        break;
                     case IS_FAILED_NODE_ID:
                         Send(s, RESPONSE, func, 0x00);
                         break;
@@ -283,6 +279,7 @@ namespace ZWaveController
                     case DELETE_SUC_RETURN_ROUTE:
                     case SEND_NODE_INFORMATION:
                     case SEND_SUC_ID:
+                    case SEND_TEST_FRAME:
                         Send(s, RESPONSE, func, 0x01);
                         Callback(s, func, last, (byte)(nodes.ContainsKey(Arg(0)) || func == SEND_NODE_INFORMATION ? 0 : 1));
                         break;
