@@ -164,10 +164,17 @@ namespace STApi
         public string Name { get; set; }
     }
 
-    public class PagedLocations
+    /// <summary>
+    /// One page of a list; _links.next points to the next page.
+    /// </summary>
+    public class Paged<T>
     {
-        public List<PagedLocation> Items { get; set; }
+        public List<T> Items { get; set; }
         public Links _links { get; set; }
+    }
+
+    public class PagedLocations : Paged<PagedLocation>
+    {
     }
 
     public class Room
@@ -177,10 +184,8 @@ namespace STApi
         public string Name { get; set; }
     }
 
-    public class PagedRooms
+    public class PagedRooms : Paged<Room>
     {
-        public List<Room> Items { get; set; }
-        public Links _links { get; set; }
     }
 
     public class SceneSummary
@@ -190,10 +195,8 @@ namespace STApi
         public string LocationId { get; set; }
     }
 
-    public class PagedScenes
+    public class PagedScenes : Paged<SceneSummary>
     {
-        public List<SceneSummary> Items { get; set; }
-        public Links _links { get; set; }
     }
 
     public enum DeviceIntegrationType
@@ -237,10 +240,8 @@ namespace STApi
         public List<Component> Components { get; set; }
     }
 
-    public class PagedDevices
+    public class PagedDevices : Paged<Device>
     {
-        public List<Device> Items { get; set; }
-        public Links _links { get; set; }
     }
 
     public class AttributeState
