@@ -77,23 +77,23 @@ namespace StandIn
 
         private void Handle(HttpListenerContext context)
         {
-            Stream input = context.Request.InputStream;
-            if (context.Request.Headers["Content-Encoding"] == "gzip")
-                input = new GZipStream(input, CompressionMode.Decompress);
-            context.Response.ContentType = "application/json";
-            string reply;
             try
             {
-                reply = Answer(context.Request, new StreamReader(input).ReadToEnd(), context.Response);
-            }
-            catch (Exception e)
-            {
-                var failure = e as Failure ?? Fault(e);
-                context.Response.StatusCode = failure.Code;
-                reply = failure.Body;
-            }
-            try
-            {
+                context.Response.ContentType = "application/json";
+                string reply;
+                try
+                {
+                    Stream input = context.Request.InputStream;
+                    if (context.Request.Headers["Content-Encoding"] == "gzip")
+                        input = new GZipStream(input, CompressionMode.Decompress);
+                    reply = Answer(context.Request, new StreamReader(input).ReadToEnd(), context.Response);
+                }
+                catch (Exception e)
+                {
+                    var failure = e as Failure ?? Fault(e);
+                    context.Response.StatusCode = failure.Code;
+                    reply = failure.Body;
+                }
                 if (reply != null)
                 {
                     var bytes = Encoding.UTF8.GetBytes(reply);
