@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 Imports HomeSeer3.StandIn
 Imports Mochad
 Imports Xunit
@@ -8,30 +7,16 @@ Imports Xunit
 ''' Starts the mochad stand-in and then the plug-in's own Main, which connects to the stand-in host in
 ''' this process; the tests type host commands and read what reaches the interface.
 ''' </summary>
-Public Class PluginFixture
+Partial Public Class PluginFixture
     Public ReadOnly Mochad As New MochadStandIn()
     Public ReadOnly Host As StandInHost
 
     Public Sub New()
         If Directory.Exists(StandInHost.ConfigFolder) Then Directory.Delete(StandInHost.ConfigFolder, True)
         Mochad.Start()
-        Console.SetIn(New StringReader(""))
-        Dim main As New Thread(Sub() GetType(HSPI_CM15A.HSPI).Assembly.EntryPoint.Invoke(Nothing, Nothing))
-        main.IsBackground = True
-        main.Start()
-        Host = WaitFor(Function() If(StandInHost.Current IsNot Nothing AndAlso StandInHost.Current.PluginName = "CM15A" AndAlso Mochad.ClientCount > 0, StandInHost.Current, Nothing))
+        Host = StartMain(GetType(HSPI_CM15A.HSPI), "CM15A")
+        WaitFor(Function() Mochad.ClientCount > 0)
     End Sub
-
-    Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T)) As T
-        Dim until As Date = Now.AddSeconds(10)
-        Dim result As T = found()
-        While result Is Nothing OrElse result.Equals(False)
-            If Now > until Then Throw New TimeoutException()
-            Thread.Sleep(50)
-            result = found()
-        End While
-        Return result
-    End Function
 
     ''' <summary>Runs a host command and returns the lines that reach the interface from it.</summary>
     Public Function Sent(ByVal command As String, ByVal lines As Integer) As List(Of String)
@@ -48,19 +33,7 @@ Public Class PluginFixture
     End Function
 End Class
 
-<CollectionDefinition("plugin")>
-Public Class PluginCollection
-    Implements ICollectionFixture(Of PluginFixture)
-End Class
-
-<Collection("plugin")>
-Public Class PluginTests
-    Private ReadOnly f As PluginFixture
-
-    Public Sub New(ByVal fixture As PluginFixture)
-        f = fixture
-    End Sub
-
+Partial Public Class PluginTests
     ' The action and trigger commands with the form fields that the event page posts.
     Private Function Action(ByVal house As String, ByVal unit As String, ByVal command As Integer, ByVal value As String) As String
         Return String.Format("action 1 HouseCodes_{0}={1}&DeviceCodes_{0}={2}&Commands_{0}={3}&Value_{0}={4}", f.Host.NextUID, house, unit, command, value)

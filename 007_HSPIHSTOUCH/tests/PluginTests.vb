@@ -12,7 +12,7 @@ Imports Xunit
 ''' Writes the plug-in's settings (camera discovery off, a test port), starts the plug-in's own Main,
 ''' which connects to the stand-in host in this process, and adds a lamp device as HomeSeer holds it.
 ''' </summary>
-Public Class PluginFixture
+Partial Public Class PluginFixture
     Public Const Port As Integer = 10212
     Public ReadOnly Host As StandInHost
     Public ReadOnly Lamp As Integer
@@ -35,11 +35,7 @@ Public Class PluginFixture
         Dim server As New Thread(AddressOf ServeImages) With {.IsBackground = True}
         server.Start()
 
-        Console.SetIn(New StringReader(""))
-        Dim main As New Thread(Sub() GetType(HSPI_HSTOUCH.HSPI).Assembly.EntryPoint.Invoke(Nothing, Nothing))
-        main.IsBackground = True
-        main.Start()
-        Host = WaitFor(Function() If(StandInHost.Current IsNot Nothing AndAlso StandInHost.Current.PluginName = "HSTouch Server", StandInHost.Current, Nothing))
+        Host = StartMain(GetType(HSPI_HSTOUCH.HSPI), "HSTouch Server")
         Lamp = Host.NewDeviceRef("Lamp")
         Host.DeviceVSP_AddPair(Lamp, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 0, .Status = "Off", .ControlUse = ePairControlUse._Off})
         Host.DeviceVSP_AddPair(Lamp, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 100, .Status = "On", .ControlUse = ePairControlUse._On})
@@ -73,17 +69,6 @@ Public Class PluginFixture
         Catch ex As SocketException
             Return False
         End Try
-    End Function
-
-    Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T)) As T
-        Dim until As Date = Now.AddSeconds(15)
-        Dim result As T = found()
-        While result Is Nothing OrElse result.Equals(False)
-            If Now > until Then Throw New TimeoutException()
-            Thread.Sleep(50)
-            result = found()
-        End While
-        Return result
     End Function
 
     ''' <summary>A connected panel, logged in when a password is given.</summary>
@@ -163,19 +148,7 @@ Public Class TouchClient
     End Sub
 End Class
 
-<CollectionDefinition("plugin")>
-Public Class PluginCollection
-    Implements ICollectionFixture(Of PluginFixture)
-End Class
-
-<Collection("plugin")>
-Public Class PluginTests
-    Private ReadOnly f As PluginFixture
-
-    Public Sub New(ByVal fixture As PluginFixture)
-        f = fixture
-    End Sub
-
+Partial Public Class PluginTests
     <Fact>
     Public Sub ConnectAndAuthenticate()
         Using c As TouchClient = f.Panel("Hall:1", "")

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 Imports HomeSeer3.StandIn
 Imports HueBridgeStandIn
 Imports Newtonsoft.Json.Linq
@@ -10,7 +9,7 @@ Imports Xunit
 ''' stand-in host uses as HomeSeer's folder; the plug-in finds the bridge through its INI entry and
 ''' is registered with the link button, as a user does on the configuration page.
 ''' </summary>
-Public Class PluginFixture
+Partial Public Class PluginFixture
     Public ReadOnly Bridge As HueBridge
     Public ReadOnly Host As StandInHost
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "LanvalinHue" & Guid.NewGuid().ToString("N"))
@@ -38,38 +37,12 @@ Public Class PluginFixture
         ' a map points it at the copy in the test's folder.
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
         File.WriteAllText(Path.Combine(bin, "System.Data.SQLite.dll.config"), "<configuration><dllmap dll=""SQLite.Interop.dll"" target=""" & Path.Combine(bin, "SQLite.Interop.dll") & """/></configuration>")
-        Console.SetIn(New StringReader(""))
-        Dim main As New Thread(Sub()
-                                   Try
-                                       GetType(HSPI_LanvalinHue.HSPI).Assembly.EntryPoint.Invoke(Nothing, Nothing)
-                                   Catch ex As Exception
-                                       Console.WriteLine(ex.ToString())
-                                   End Try
-                               End Sub)
-        main.IsBackground = True
-        main.Start()
-        Host = WaitFor(Function() If(StandInHost.Current IsNot Nothing AndAlso StandInHost.Current.PluginName = "LanvalinHue", StandInHost.Current, Nothing))
+        Host = StartMain(GetType(HSPI_LanvalinHue.HSPI), "LanvalinHue")
         WaitFor(Function() Host.Execute("page LanvalinHue_Configuration").Contains("oBridgeReg_btnBridge_" & Serial))
         Bridge.PressLinkButton()
         Host.Execute("post LanvalinHue_Configuration id=oBridgeReg_btnBridge_" & Serial)
         WaitFor(Function() Host.Devices.Values.Any(Function(d) d.Name(Nothing) = "Living room"), 30)
     End Sub
-
-    ''' <summary>Asks until the answer is there; the host's device list may change while it is read.</summary>
-    Public Shared Function WaitFor(Of T)(ByVal found As Func(Of T), Optional ByVal seconds As Integer = 15) As T
-        Dim until As Date = Now.AddSeconds(seconds)
-        Dim result As T = Nothing
-        Do
-            Try
-                result = found()
-            Catch ex As InvalidOperationException
-                result = Nothing
-            End Try
-            If result IsNot Nothing AndAlso Not result.Equals(False) Then Return result
-            If Now > until Then Throw New TimeoutException()
-            Thread.Sleep(100)
-        Loop
-    End Function
 
     Public Function Ref(ByVal name As String) As Integer
         Return Host.Devices.Values.First(Function(d) d.Name(Nothing) = name).Ref(Nothing)
@@ -90,19 +63,7 @@ Public Class PluginFixture
     End Function
 End Class
 
-<CollectionDefinition("plugin")>
-Public Class PluginCollection
-    Implements ICollectionFixture(Of PluginFixture)
-End Class
-
-<Collection("plugin")>
-Public Class PluginTests
-    Private ReadOnly f As PluginFixture
-
-    Public Sub New(ByVal fixture As PluginFixture)
-        f = fixture
-    End Sub
-
+Partial Public Class PluginTests
     <Fact>
     Public Sub ConfigPageSavesSettingsAndDumpsTheBridge()
         f.Host.Execute("post LanvalinHue_Configuration id=oRefreshRate&RefreshRate=3")

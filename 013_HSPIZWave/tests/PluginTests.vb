@@ -7,7 +7,7 @@ Imports Xunit
 ''' its port, and runs the plug-in (HSPI_ZWave.exe, Main from its start) under Mono in a folder of
 ''' its own; the tests type the HS3 stand-in host's commands and read what it prints.
 ''' </summary>
-Public Class PluginFixture
+Partial Public Class PluginFixture
     Implements IDisposable
     Public Const Unique As String = "0123456789AB"
     Public ReadOnly Controller As New ZWaveController.Controller(0)
@@ -85,19 +85,7 @@ Public Class PluginFixture
     End Sub
 End Class
 
-<CollectionDefinition("plugin")>
-Public Class PluginCollection
-    Implements ICollectionFixture(Of PluginFixture)
-End Class
-
-<Collection("plugin")>
-Public Class PluginTests
-    Private ReadOnly f As PluginFixture
-
-    Public Sub New(ByVal fixture As PluginFixture)
-        f = fixture
-    End Sub
-
+Partial Public Class PluginTests
     <Fact>
     Public Sub StartCreatesDatabaseAndInitializesTheEthernetInterface()
         Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(f.Exe), "Data", "Z-Wave", "Z-Wave2.db")))
