@@ -22,23 +22,8 @@ namespace HarmonyHub.Tests
         [Fact]
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
-            string folder;
             using (var s = new PluginSession("HarmonyHub"))
-            {
-                folder = s.Folder;
-                Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
-                s.Send("setting settings-logging.maxfilesize 500");
-                s.Send("setting settings-logging.maxarchivefiles 5");
-                Assert.Contains("loglevel=Debug", s.Ini);
-            }
-            using (var s = new PluginSession("HarmonyHub", null, folder))
-            {
-                string settings = s.Send("settings");
-                Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
-                Assert.Contains("(Max File Size  (1MB to 100MB)) = 10", settings);
-                Assert.Contains("(Max Number of Archive Files  (1 to 10)) = 5", settings);
-                Assert.Contains("[Debug] HarmonyHub: PostBackProc", s.Send("post add-hub.html action=none"));
-            }
+                s.CheckLoggingSettingsKeptAcrossRestart("post add-hub.html action=none");
         }
 
         [Fact]
@@ -146,17 +131,13 @@ namespace HarmonyHub.Tests
         [Fact]
         public void StatusLinksToAddHubUntilAHubExistsAndSavedHubsReconnectAtStart()
         {
-            string folder;
             using (var s = new PluginSession("HarmonyHub"))
             {
-                folder = s.Folder;
                 Assert.Contains("href='/HarmonyHub/add-hub.html'", s.Send("status"));
                 Assert.Equal("[]", s.Send("function GetHubs").Trim());
                 s.Send(AddHub);
                 Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
-            }
-            using (var s = new PluginSession("HarmonyHub", null, folder))
-            {
+                s.Restart();
                 Assert.Contains("Ok", s.Send("status").Split('\n').Select(line => line.Trim()));
                 Assert.Contains("\"IpAddress\":\"127.0.0.1\",\"Name\":\"Harmony Hub\",\"IsConnected\":true", s.WaitFor("function GetHubs", "IsConnected\":true"));
                 s.WaitFor("devices", "Sleep Timer = -1 Not Set");

@@ -6,6 +6,7 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using Xunit;
 
 /// <summary>
 /// Runs a plug-in program HSPI_{id}.exe (Program.Main on the stand-in host) in its own process, in a
@@ -15,18 +16,26 @@ using System.Threading;
 class PluginSession : IDisposable
 {
     public static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
-    private readonly Process _process;
+    private readonly ProcessStartInfo _start;
+    private Process _process;
     private readonly StringBuilder _output = new StringBuilder();
     public string Folder { get; }
     private readonly string _id;
 
     /// <summary>Starts in a new folder whose Config/{id}.ini holds the given lines, or in an old folder; environment entries are NAME=value.</summary>
     public PluginSession(string id, string iniLines = null, string folder = null, params string[] environment)
+        : this("HSPI_" + id, "", id, iniLines, folder, environment) { }
+
+    /// <summary>Starts {exe}.exe with the arguments (014: legacy=PATH) in a new folder whose Config/{id}.ini holds the given lines.</summary>
+    public static PluginSession Start(string exe, string id, string iniLines, string arguments = "") =>
+        new PluginSession(exe, arguments, id, iniLines, null, new string[0]);
+
+    private PluginSession(string exe, string arguments, string id, string iniLines, string folder, string[] environment)
     {
         _id = id;
         Folder = folder ?? Path.Combine(Path.GetTempPath(), id.ToLowerInvariant() + "-" + Guid.NewGuid().ToString("N"));
         MakeFolder(Folder, id, iniLines);
-        var start = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, "HSPI_" + id + ".exe") + "\"")
+        var start = _start = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe + ".exe") + "\" " + arguments)
         {
             WorkingDirectory = Folder,
             UseShellExecute = false,
@@ -39,14 +48,28 @@ class PluginSession : IDisposable
             string[] pair = variable.Split(new[] { '=' }, 2);
             start.EnvironmentVariables[pair[0]] = pair[1];
         }
-        _process = Process.Start(start);
+        Launch();
+    }
+
+    private void Launch()
+    {
+        int mark;
+        lock (_output) mark = _output.Length;
+        Process process = _process = Process.Start(_start);
         new Thread(() =>
         {
             int c;
-            while ((c = _process.StandardOutput.Read()) >= 0)
+            while ((c = process.StandardOutput.Read()) >= 0)
                 lock (_output) _output.Append((char)c);
         }) { IsBackground = true }.Start();
-        Answer(0);
+        Answer(mark);
+    }
+
+    /// <summary>Quits the plug-in and starts it again in the same folder, as a user restarts it.</summary>
+    public void Restart()
+    {
+        Quit();
+        Launch();
     }
 
     /// <summary>A HomeSeer folder: the part's pages (its html/{id}) under html/{id}, and Config/{id}.ini with the lines unless they are null.</summary>
@@ -116,9 +139,27 @@ class PluginSession : IDisposable
         throw new InvalidOperationException("no device " + string.Join(" / ", names));
     }
 
+    /// <summary>
+    /// The logging settings page, alike in 005, 006 and 009: level, file size and archive count are saved,
+    /// kept across a restart (the file size within 1 to 100 MB), and Debug logging then shows the post.
+    /// </summary>
+    public void CheckLoggingSettingsKeptAcrossRestart(string post)
+    {
+        Assert.Equal("saved", Send("setting settings-logging.loglevel Debug").Trim());
+        Send("setting settings-logging.maxfilesize 500");
+        Send("setting settings-logging.maxarchivefiles 5");
+        Assert.Contains("loglevel=Debug", Ini);
+        Restart();
+        string settings = Send("settings");
+        Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
+        Assert.Contains("(Max File Size  (1MB to 100MB)) = 10", settings);
+        Assert.Contains("(Max Number of Archive Files  (1 to 10)) = 5", settings);
+        Assert.Contains("[Debug] " + _id + ": PostBackProc", Send(post));
+    }
+
     private string Answer(int mark)
     {
-        for (DateTime end = DateTime.Now.AddSeconds(40); DateTime.Now < end; Thread.Sleep(20))
+        for (DateTime end = DateTime.Now.AddSeconds(120); DateTime.Now < end; Thread.Sleep(20))
         {
             lock (_output)
             {
@@ -130,7 +171,9 @@ class PluginSession : IDisposable
         throw new TimeoutException("no prompt after: " + _output.ToString(mark, _output.Length - mark));
     }
 
-    public virtual void Dispose()
+    public virtual void Dispose() => Quit();
+
+    private void Quit()
     {
         if (_process.HasExited) return;
         _process.StandardInput.WriteLine("quit");

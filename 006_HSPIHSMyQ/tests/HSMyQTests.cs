@@ -12,9 +12,9 @@ namespace HSMyQ.Tests
 
         private static MyQCloud NewCloud() => new MyQCloud(PluginSession.FreePort());
 
-        /// <summary>The plug-in with the MyQ client sent to the cloud stand-in, in a new folder whose HSMyQ.ini holds the given lines, or in an old folder.</summary>
-        private static PluginSession Start(string cloudUrl, string iniLines = null, string folder = null) =>
-            new PluginSession("HSMyQ", iniLines, folder, "MYQ_URL=" + cloudUrl);
+        /// <summary>The plug-in with the MyQ client sent to the cloud stand-in, in a new folder whose HSMyQ.ini holds the given lines.</summary>
+        private static PluginSession Start(string cloudUrl, string iniLines = null) =>
+            new PluginSession("HSMyQ", iniLines, null, "MYQ_URL=" + cloudUrl);
 
         private static Device Find(MyQCloud cloud, string serialNumber) => cloud.Devices.First(d => d.SerialNmuber == serialNumber);
 
@@ -42,23 +42,8 @@ namespace HSMyQ.Tests
         [Fact]
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
-            string folder;
             using (var s = Start("http://127.0.0.1:1/"))
-            {
-                folder = s.Folder;
-                Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
-                s.Send("setting settings-logging.maxfilesize 500");
-                s.Send("setting settings-logging.maxarchivefiles 5");
-                Assert.Contains("loglevel=Debug", s.Ini);
-            }
-            using (var s = Start("http://127.0.0.1:1/", null, folder))
-            {
-                string settings = s.Send("settings");
-                Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
-                Assert.Contains("(Max File Size  (1MB to 100MB)) = 10", settings);
-                Assert.Contains("(Max Number of Archive Files  (1 to 10)) = 5", settings);
-                Assert.Contains("[Debug] HSMyQ: PostBackProc", s.Send("post none action=none"));
-            }
+                s.CheckLoggingSettingsKeptAcrossRestart("post none action=none");
         }
 
         [Fact]

@@ -18,23 +18,8 @@ namespace LIFX.Tests
         [Fact]
         public void LoggingSettingsAreSavedAndKeptAcrossRestart()
         {
-            string folder;
             using (var s = Start(0))
-            {
-                folder = s.Folder;
-                Assert.Equal("saved", s.Send("setting settings-logging.loglevel Debug").Trim());
-                s.Send("setting settings-logging.maxfilesize 500");
-                s.Send("setting settings-logging.maxarchivefiles 5");
-                Assert.Contains("loglevel=Debug", s.Ini);
-            }
-            using (var s = Start(0, null, folder))
-            {
-                string settings = s.Send("settings");
-                Assert.Contains("settings-logging.loglevel (Log Level) = Debug", settings);
-                Assert.Contains("(Max File Size  (1MB to 100MB)) = 10", settings);
-                Assert.Contains("(Max Number of Archive Files  (1 to 10)) = 5", settings);
-                Assert.Contains("[Debug] LIFX: PostBackProc", s.Send("post manage-devices.html action=none"));
-            }
+                s.CheckLoggingSettingsKeptAcrossRestart("post manage-devices.html action=none");
         }
 
         [Fact]

@@ -1,8 +1,6 @@
 using System;
 using System.Diagnostics;
 using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.Text.RegularExpressions;
 using HomeSeer.Jui.Views;
 using HomeSeer.PluginSdk;
@@ -14,10 +12,14 @@ namespace HSPI_ZWaveGui.Tests
 {
     public class PluginTests
     {
+        /// <summary>The plug-in in a new folder whose z-wave-gui.ini holds the settings, started with the arguments.</summary>
+        internal static PluginSession Run(string settings = "", string arguments = "") =>
+            PluginSession.Start("HSPI_ZWaveGui", "z-wave-gui", "[Settings]\n" + settings, arguments);
+
         [Fact]
         public void WithoutTheZWavePluginStatusIsCriticalAndPagesAreRefused()
         {
-            using (var run = new PluginRun())
+            using (var run = Run())
             {
                 Assert.Contains("Critical: This application requires the Z-Wave plugin version 3.0.6.0", run.Send("status"));
                 Assert.Contains("Page add-device.html does not exist", run.Send("post add-device.html {\"request\":\"load-page\"}"));
@@ -27,7 +29,7 @@ namespace HSPI_ZWaveGui.Tests
         [Fact]
         public void SettingsPageShowsTheSavedTogglesAndSavesAChange()
         {
-            using (var run = new PluginRun("zwg-show-legacy-menu=True\n"))
+            using (var run = Run("zwg-show-legacy-menu=True\n"))
             {
                 string page = run.Send("settings");
                 Assert.Contains("no-interfaces-lbl", page);
@@ -79,23 +81,20 @@ namespace HSPI_ZWaveGui.Tests
     {
         static string Built(string part, string exe) => Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", part, "bin", "Debug", "net48", exe));
         readonly Process _controller;
-        readonly PluginRun _run;
+        readonly PluginSession _run;
         readonly string _unique;
 
         public WithZWavePluginTests()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
+            int port = PluginSession.FreePort();
             _controller = Process.Start(new ProcessStartInfo("mono", $"\"{Built("stubs/ZWaveController", "ZWaveController.exe")}\" {port}") { UseShellExecute = false, RedirectStandardInput = true });
-            _run = new PluginRun("", "legacy=" + Built("013_HSPIZWave/src", "HSPI_ZWave.exe"));
+            _run = PluginTests.Run("", "legacy=" + Built("013_HSPIZWave/src", "HSPI_ZWave.exe"));
             Post("add-interface.html", "{\"request\":\"load-page\"}");
             _unique = Regex.Match(Post("add-interface.html", $"{{\"request\":\"add\",\"model-type\":\"3\",\"name\":\"Stick\",\"config1\":\"127.0.0.1\",\"config2\":\"{port}\"}}"),
                 "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
             _run.Restart();
-            Until("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false");
+            _run.WaitFor("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false", 60);
             Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
         }
 
@@ -107,27 +106,13 @@ namespace HSPI_ZWaveGui.Tests
 
         string Post(string page, string json) => _run.Send($"post {page} {json}");
 
-        /// <summary>Types a command every 2 s until its answer matches, for at most a minute.</summary>
-        string Until(string line, string pattern)
-        {
-            for (var end = DateTime.Now.AddMinutes(1); ; System.Threading.Thread.Sleep(2000))
-            {
-                string answer = _run.Send(line);
-                if (Regex.IsMatch(answer, pattern) || DateTime.Now > end)
-                {
-                    Assert.Matches(pattern, answer);
-                    return answer;
-                }
-            }
-        }
-
         /// <summary>Includes a dimmer through the add device wizard and returns its ref.</summary>
         string IncludeDimmer()
         {
             Assert.Contains("\"callback\"", Post("add-device.html", "{\"request\":\"start-include\"}"));
             System.Threading.Thread.Sleep(3000);
             _controller.StandardInput.WriteLine("include dimmer");
-            return Regex.Match(Until("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device"), @"adding device (\d+)").Groups[1].Value;
+            return Regex.Match(_run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device", 60), @"adding device (\d+)").Groups[1].Value;
         }
 
         [Fact]
@@ -153,7 +138,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("\"callback\"", Post("remove-device.html", "{\"request\":\"start-exclude\"}"));
             System.Threading.Thread.Sleep(3000);
             _controller.StandardInput.WriteLine("exclude 6");
-            Until("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing");
+            _run.WaitFor("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing", 60);
         }
 
         [Fact]
@@ -188,11 +173,11 @@ namespace HSPI_ZWaveGui.Tests
         {
             string name = Regex.Match(Post("adv-controller-functions.html", "{\"request\":\"get-backup-file-name\"}"), "#backup-input\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", $"{{\"request\":\"start-backup\",\"file-name\":\"{name}\"}}"));
-            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
+            _run.WaitFor("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt", 60);
             Assert.Contains(name, Post("adv-controller-functions.html", "{\"request\":\"get-restore-files\"}"));
             IncludeDimmer(); // 013 optimizes only when there are devices; without any its wait runs to the deadline
             Assert.Contains("\"callback\"", Post("adv-controller-functions.html", "{\"request\":\"start-func\",\"controller-func\":\"optimize\"}"));
-            Until("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt");
+            _run.WaitFor("post adv-controller-functions.html {\"request\":\"get-func-status\"}", "f-step-summary-txt", 60);
         }
 
         [Fact]
