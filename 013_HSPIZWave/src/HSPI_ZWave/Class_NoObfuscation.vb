@@ -6,6 +6,13 @@ Namespace HSPI_ZWave
 ''' </summary>
 Friend Module Class_NoObfuscation
 
+    ''' <summary>The value under a key, or Nothing when the key is not there.</summary>
+    Friend Function FindOrNothing(Of TKey, TValue)(ByVal Items As IDictionary(Of TKey, TValue), ByVal Key As TKey) As TValue
+        Dim Found As TValue = Nothing
+        Items.TryGetValue(Key, Found)
+        Return Found
+    End Function
+
     ''' <summary>One association member: a node and its endpoint (0 for the node itself).</summary>
     <Serializable()> Friend Structure AssNodeEnd
         Public Node As Byte
@@ -176,9 +183,7 @@ Friend Module Class_NoObfuscation
 
         Default Friend ReadOnly Property Item(ByVal Group As Byte) As clsAssDetail
             Get
-                Dim d As clsAssDetail = Nothing
-                Groups.TryGetValue(Group, d)
-                Return d
+                Return FindOrNothing(Groups, Group)
             End Get
         End Property
 
@@ -206,9 +211,7 @@ Friend Module Class_NoObfuscation
 
         Default Friend ReadOnly Property Item(ByVal Group As Byte) As clsAssDetailMulti
             Get
-                Dim d As clsAssDetailMulti = Nothing
-                Groups.TryGetValue(Group, d)
-                Return d
+                Return FindOrNothing(Groups, Group)
             End Get
         End Property
 
@@ -303,9 +306,7 @@ Friend Module Class_NoObfuscation
 
         Default Friend Property Item(ByVal Group As Byte) As clsAssDetailMultiV2
             Get
-                Dim d As clsAssDetailMultiV2 = Nothing
-                Groups.TryGetValue(Group, d)
-                Return d
+                Return FindOrNothing(Groups, Group)
             End Get
             Set(value As clsAssDetailMultiV2)
                 Groups(Group) = value
@@ -315,9 +316,7 @@ Friend Module Class_NoObfuscation
 
         Friend Property AGIEndPoint(ByVal EP As Integer, ByVal Group As Byte) As clsAGITable
             Get
-                Dim t As clsAGITable = Nothing
-                AGI.TryGetValue(EP * 256 + Group, t)
-                Return t
+                Return FindOrNothing(AGI, EP * 256 + Group)
             End Get
             Set(value As clsAGITable)
                 AGI(EP * 256 + Group) = value

@@ -293,9 +293,7 @@ Friend Class Response_Manager
     Default Friend Property Item(ByVal Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys) As Response_Frame_Object
         Get
             SyncLock Pending
-                Dim r As Response_Frame_Object = Nothing
-                Pending.TryGetValue(Key, r)
-                Return r
+                Return FindOrNothing(Pending, Key)
             End SyncLock
         End Get
         Set(value As Response_Frame_Object)

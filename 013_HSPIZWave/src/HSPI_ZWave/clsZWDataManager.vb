@@ -94,9 +94,7 @@ Friend Class clsZWDataManager
     Default Friend Property Item(ByVal dvRef As Integer) As clsZWaveDataV3dot0
         Get
             SyncLock Datas
-                Dim d As clsZWaveDataV3dot0 = Nothing
-                Datas.TryGetValue(dvRef, d)
-                Return d
+                Return FindOrNothing(Datas, dvRef)
             End SyncLock
         End Get
         Set(value As clsZWaveDataV3dot0)
@@ -116,9 +114,7 @@ Friend Class clsZWDataManager
 
     Friend Function Device_Get(ByVal dvRef As Integer) As clsZWaveDevice
         SyncLock Devices
-            Dim d As clsZWaveDevice = Nothing
-            Devices.TryGetValue(dvRef, d)
-            Return d
+            Return FindOrNothing(Devices, dvRef)
         End SyncLock
     End Function
 
@@ -249,9 +245,7 @@ Friend Class clsZWDataManager
     Friend Function IFStuff_Get(ByVal HomeID As String) As clsZWStuff
         If HomeID Is Nothing Then Return Nothing
         SyncLock Stuff
-            Dim s As clsZWStuff = Nothing
-            Stuff.TryGetValue(HomeID.Trim.ToUpper, s)
-            Return s
+            Return FindOrNothing(Stuff, HomeID.Trim.ToUpper)
         End SyncLock
     End Function
 

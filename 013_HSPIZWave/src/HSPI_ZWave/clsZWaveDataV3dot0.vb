@@ -141,27 +141,20 @@ Namespace HSPI_ZWave
     ''' <summary>The event ids reported for a notification type.</summary>
     Default Friend Property Item(ByVal NotificationType As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE) As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE()
         Get
-            Dim l As List(Of Byte) = Nothing
-            If Not NotificationEvents.TryGetValue(CByte(NotificationType), l) Then Return Nothing
-            Return l.Select(Function(b) CType(b, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE)).ToArray
+            Dim l As Byte() = Notification_Event_Types(NotificationType)
+            Return If(l Is Nothing, Nothing, l.Select(Function(b) CType(b, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE)).ToArray)
         End Get
         Set(value As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE())
-            If value Is Nothing Then
-                NotificationEvents.Remove(CByte(NotificationType))
-            Else
-                NotificationEvents(CByte(NotificationType)) = value.Select(Function(v) CByte(v)).ToList
-            End If
+            Notification_Event_Types(NotificationType) = If(value Is Nothing, Nothing, value.Select(Function(v) CByte(v)).ToArray)
         End Set
     End Property
 
     Friend Property Notification_Event_Types_Any(ByVal NotificationType As Byte) As Byte()
         Get
-            Dim l As List(Of Byte) = Nothing
-            If Not NotificationEvents.TryGetValue(NotificationType, l) Then Return Nothing
-            Return l.ToArray
+            Return Notification_Event_Types(NotificationType)
         End Get
         Set(value As Byte())
-            If value Is Nothing Then NotificationEvents.Remove(NotificationType) Else NotificationEvents(NotificationType) = value.ToList
+            Notification_Event_Types(NotificationType) = value
         End Set
     End Property
 

@@ -326,27 +326,5 @@ End Class
             Return Util.HomeIDRawToString(HomeIDRaw)
         End Get
     End Property
-
-    Friend ReadOnly Property PARENT As Boolean
-        Get
-            Return mvRelate = HomeSeerAPI.Enums.eRelationship.Parent_Root
-        End Get
-    End Property
-
-    Friend Property Relationship As HomeSeerAPI.Enums.eRelationship
-        Get
-            Return mvRelate
-        End Get
-        Set(value As HomeSeerAPI.Enums.eRelationship)
-            mvRelate = value
-        End Set
-    End Property
-
-    ''' <summary>The event ids of a notification type; the record keeps those of its own type (ccs_Type).</summary>
-    Default Friend WriteOnly Property Item(ByVal NotificationType As ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE) As Byte()
-        Set(value As Byte())
-            If CByte(NotificationType) = ccs_Type Then Notification_Event_Types = If(value Is Nothing, Nothing, value.ToList)
-        End Set
-    End Property
 End Class
 End Namespace

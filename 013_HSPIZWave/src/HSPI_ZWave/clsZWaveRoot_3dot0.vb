@@ -56,9 +56,7 @@ Namespace HSPI_ZWave
     ''' <summary>A configuration parameter the node reported, by its number; Nothing if unknown.</summary>
     Default Friend Property Item(ByVal Parameter As Integer) As Class_NoObfuscation.clsConfigParameter
         Get
-            Dim c As Class_NoObfuscation.clsConfigParameter = Nothing
-            ConfigParameters.TryGetValue(Parameter, c)
-            Return c
+            Return FindOrNothing(ConfigParameters, Parameter)
         End Get
         Set(value As Class_NoObfuscation.clsConfigParameter)
             If value Is Nothing Then ConfigParameters.Remove(Parameter) Else ConfigParameters(Parameter) = value
