@@ -78,11 +78,20 @@ Namespace HSPI_ZWave
         Return Node >= 1 AndAlso Node <= MaxNode
     End Function
 
+    ''' <summary>A node's entry of a per-node array; the type's default for a node out of range.</summary>
+    Private Shared Function NodeGet(Of T)(ByVal Values As T(), ByVal Node As Integer) As T
+        Return If(Valid(Node), Values(Node), Nothing)
+    End Function
+
+    ''' <summary>Sets a node's entry of a per-node array and marks the network modified.</summary>
+    Private Sub NodeSet(Of T)(ByVal Values As T(), ByVal Node As Integer, ByVal value As T)
+        If Valid(Node) Then Values(Node) = value : Modified = True
+    End Sub
+
     ''' <summary>The node id of the interface that reaches a node (0 when none is known).</summary>
     Default Friend Property Item(ByVal Node As Integer) As Byte
         Get
-            If Not Valid(Node) Then Return 0
-            Return mvarRID(Node)
+            Return NodeGet(mvarRID, Node)
         End Get
         Set(value As Byte)
             If Not Valid(Node) Then Exit Property
@@ -99,91 +108,82 @@ Namespace HSPI_ZWave
 
     Friend Property ZWRoot(ByVal Node As Integer) As clsZWaveRoot_3dot0
         Get
-            If Not Valid(Node) Then Return Nothing
-            Return mvarZWRoot(Node)
+            Return NodeGet(mvarZWRoot, Node)
         End Get
         Set(value As clsZWaveRoot_3dot0)
-            If Not Valid(Node) Then Exit Property
-            mvarZWRoot(Node) = value
-            Modified = True
+            NodeSet(mvarZWRoot, Node, value)
         End Set
     End Property
 
     Friend Property Multi_Channel(ByVal Node As Integer) As ZW_ConstantsEnums.Multi_Channel_Status
         Get
-            If Not Valid(Node) Then Return ZW_ConstantsEnums.Multi_Channel_Status.Unknown
-            Return mvarMulti_Channel(Node)
+            Return NodeGet(mvarMulti_Channel, Node)
         End Get
         Set(value As ZW_ConstantsEnums.Multi_Channel_Status)
-            If Valid(Node) Then mvarMulti_Channel(Node) = value : Modified = True
+            NodeSet(mvarMulti_Channel, Node, value)
         End Set
     End Property
 
     Friend Property Multi_Channel_Endpoints(ByVal Node As Integer) As Byte
         Get
-            If Not Valid(Node) Then Return 0
-            Return mvarMulti_Channel_Endpoints(Node)
+            Return NodeGet(mvarMulti_Channel_Endpoints, Node)
         End Get
         Set(value As Byte)
-            If Valid(Node) Then mvarMulti_Channel_Endpoints(Node) = value : Modified = True
+            NodeSet(mvarMulti_Channel_Endpoints, Node, value)
         End Set
     End Property
 
     Friend Property Classes_Present(ByVal Node As Integer) As Boolean
         Get
-            Return Valid(Node) AndAlso mvarClasses_Present(Node)
+            Return NodeGet(mvarClasses_Present, Node)
         End Get
         Set(value As Boolean)
-            If Valid(Node) Then mvarClasses_Present(Node) = value : Modified = True
+            NodeSet(mvarClasses_Present, Node, value)
         End Set
     End Property
 
     Friend Property Secure_Classes_Present(ByVal Node As Integer) As Boolean
         Get
-            Return Valid(Node) AndAlso mvarSecure_Classes_Present(Node)
+            Return NodeGet(mvarSecure_Classes_Present, Node)
         End Get
         Set(value As Boolean)
-            If Valid(Node) Then mvarSecure_Classes_Present(Node) = value : Modified = True
+            NodeSet(mvarSecure_Classes_Present, Node, value)
         End Set
     End Property
 
     Friend Property Classes_Supported(ByVal Node As Integer) As Zensys.ZWave.CommandClasses.Types()
         Get
-            If Not Valid(Node) Then Return Nothing
-            Return mvarClasses_Supported(Node)
+            Return NodeGet(mvarClasses_Supported, Node)
         End Get
         Set(value As Zensys.ZWave.CommandClasses.Types())
-            If Valid(Node) Then mvarClasses_Supported(Node) = value : Modified = True
+            NodeSet(mvarClasses_Supported, Node, value)
         End Set
     End Property
 
     Friend Property Classes_Supported_Secure(ByVal Node As Integer) As Zensys.ZWave.CommandClasses.Types()
         Get
-            If Not Valid(Node) Then Return Nothing
-            Return mvarClasses_Supported_Secure(Node)
+            Return NodeGet(mvarClasses_Supported_Secure, Node)
         End Get
         Set(value As Zensys.ZWave.CommandClasses.Types())
-            If Valid(Node) Then mvarClasses_Supported_Secure(Node) = value : Modified = True
+            NodeSet(mvarClasses_Supported_Secure, Node, value)
         End Set
     End Property
 
     Friend Property Classes_Controlled(ByVal Node As Integer) As Zensys.ZWave.CommandClasses.Types()
         Get
-            If Not Valid(Node) Then Return Nothing
-            Return mvarClasses_Controlled(Node)
+            Return NodeGet(mvarClasses_Controlled, Node)
         End Get
         Set(value As Zensys.ZWave.CommandClasses.Types())
-            If Valid(Node) Then mvarClasses_Controlled(Node) = value : Modified = True
+            NodeSet(mvarClasses_Controlled, Node, value)
         End Set
     End Property
 
     Friend Property Classes_Controlled_Secure(ByVal Node As Integer) As Zensys.ZWave.CommandClasses.Types()
         Get
-            If Not Valid(Node) Then Return Nothing
-            Return mvarClasses_Controlled_Secure(Node)
+            Return NodeGet(mvarClasses_Controlled_Secure, Node)
         End Get
         Set(value As Zensys.ZWave.CommandClasses.Types())
-            If Valid(Node) Then mvarClasses_Controlled_Secure(Node) = value : Modified = True
+            NodeSet(mvarClasses_Controlled_Secure, Node, value)
         End Set
     End Property
 
@@ -219,8 +219,7 @@ Namespace HSPI_ZWave
 
     Friend Property LastComm(ByVal Node As Integer) As Date
         Get
-            If Not Valid(Node) Then Return Date.MinValue
-            Return mvarLastComm(Node)
+            Return NodeGet(mvarLastComm, Node)
         End Get
         Set(value As Date)
             If Valid(Node) Then mvarLastComm(Node) = value
