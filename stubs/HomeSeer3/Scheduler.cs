@@ -45,10 +45,11 @@ namespace Scheduler.Classes
         public void MISC_Clear(object hs, Enums.dvMISC flag) => MISC &= ~flag;
         public bool MISC_Check(object hs, Enums.dvMISC flag) => (MISC & flag) != 0;
 
-        /// <summary>The status text HomeSeer shows: the status pair that holds the value, else the device string, else the value.</summary>
+        /// <summary>The status text HomeSeer shows: the status pair that holds the value (with the device's scale where it has one), else the device string, else the value.</summary>
         public string StatusText()
         {
             var pair = VSPairs.FirstOrDefault(p => p.ControlStatus != ePairStatusControl.Control && p.Holds(Value));
+            if (pair != null && pair.HasScale) return pair.StatusText(Value).Replace("@S@", ScaleText[null]);
             return pair != null ? pair.StatusText(Value) : DeviceString != "" ? DeviceString : Value.ToString();
         }
     }

@@ -31,10 +31,12 @@ Namespace HSPI_ZWave
     Private mvarMulti_Channel_Endpoints(MaxNode) As Byte
     Private mvarClasses_Present(MaxNode) As Boolean
     Private mvarSecure_Classes_Present(MaxNode) As Boolean
-    Private mvarClasses_Supported(MaxNode)() As Zensys.ZWave.CommandClasses.Types
-    Private mvarClasses_Supported_Secure(MaxNode)() As Zensys.ZWave.CommandClasses.Types
-    Private mvarClasses_Controlled(MaxNode)() As Zensys.ZWave.CommandClasses.Types
-    Private mvarClasses_Controlled_Secure(MaxNode)() As Zensys.ZWave.CommandClasses.Types
+    ' The class lists are held as Array: the database and import code hand in Byte() arrays, which Mono
+    ' won't store in a Types()() array.
+    Private mvarClasses_Supported(MaxNode) As Array
+    Private mvarClasses_Supported_Secure(MaxNode) As Array
+    Private mvarClasses_Controlled(MaxNode) As Array
+    Private mvarClasses_Controlled_Secure(MaxNode) As Array
     Private mvarLastComm(MaxNode) As Date
     ''' <summary>The command class versions each node reported.</summary>
     Friend mvarCCVer(MaxNode) As List(Of Class_NoObfuscation.strCCVer)
@@ -190,8 +192,8 @@ Namespace HSPI_ZWave
     ''' <summary>Whether a node supports a command class, secure or not.</summary>
     Friend Function NodeSupportsClass(ByVal NodeID As Integer, ByVal CC As Zensys.ZWave.CommandClasses.Types) As Boolean
         If Not Valid(NodeID) Then Return False
-        Return (mvarClasses_Supported(NodeID) IsNot Nothing AndAlso mvarClasses_Supported(NodeID).Contains(CC)) OrElse
-               (mvarClasses_Supported_Secure(NodeID) IsNot Nothing AndAlso mvarClasses_Supported_Secure(NodeID).Contains(CC))
+        Return (mvarClasses_Supported(NodeID) IsNot Nothing AndAlso Classes_Supported(NodeID).Contains(CC)) OrElse
+               (mvarClasses_Supported_Secure(NodeID) IsNot Nothing AndAlso Classes_Supported_Secure(NodeID).Contains(CC))
     End Function
 
     Friend Function NodeSupportsClass(ByVal zd As clsZWaveDevice, ByVal CC As Zensys.ZWave.CommandClasses.Types) As Boolean
