@@ -14,7 +14,7 @@ Partial Public Class PluginFixture
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "zwave-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Exe As String = Path.Combine(Path.GetDirectoryName(GetType(PluginFixture).Assembly.Location), "HSPI_ZWave.exe")
     Private ReadOnly Output As New Text.StringBuilder
-    Private ReadOnly Plugin As Process
+    Private Plugin As Process
     Private Imported As Boolean
 
     Public Sub New()
@@ -24,6 +24,18 @@ Partial Public Class PluginFixture
         Directory.CreateDirectory(Path.Combine(Folder, "Config"))
         File.WriteAllLines(Path.Combine(Folder, "Config", "Z-Wave.ini"), {"[Interfaces]", "IFace_0_Model=3", "IFace_0_Name=StandIn",
             "IFace_0_Unique=" & Unique, "IFace_0_EthernetIP=127.0.0.1", "IFace_0_EthernetPort=" & Controller.Port})
+        StartPlugin()
+    End Sub
+
+    ''' <summary>Quits the plug-in and starts it again on its database and the host's devices; returns what it printed.</summary>
+    Public Function Restart() As String
+        Plugin.StandardInput.WriteLine("quit")
+        If Not Plugin.WaitForExit(15000) Then Plugin.Kill()
+        Return StartPlugin()
+    End Function
+
+    Private Function StartPlugin() As String
+        Dim from As Integer = Log.Length
         Dim start As New ProcessStartInfo("mono", "--debug """ & Exe & """") With {.WorkingDirectory = Folder, .UseShellExecute = False,
             .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -32,8 +44,8 @@ Partial Public Class PluginFixture
         AddHandler Plugin.ErrorDataReceived, Sub(s, e) Append(e.Data)
         Plugin.BeginOutputReadLine()
         Plugin.BeginErrorReadLine()
-        WaitFor(0, "STARTUP COMPLETE", 90)
-    End Sub
+        Return WaitFor(from, "STARTUP COMPLETE", 90)
+    End Function
 
     Private Sub Append(ByVal line As String)
         If line Is Nothing Then Return
@@ -114,6 +126,13 @@ Partial Public Class PluginTests
         End While
         Assert.Equal(255, CInt(f.Controller.Node(2).Level))
         Assert.Equal(40, CInt(f.Controller.Node(3).Level))
+    End Sub
+
+    <Fact>
+    Public Sub RestartLoadsTheNodesFromTheDatabase()
+        f.Import()
+        Assert.DoesNotContain("no device exists in this plug-in", f.Restart())
+        f.Run("set 3 60", "device 3 Sigma Designs Light = 60")
     End Sub
 
     <Fact>
