@@ -1,4 +1,6 @@
+Imports System.Text.RegularExpressions
 Imports System.Threading
+Imports ZWaveController
 Imports Xunit
 
 ''' <summary>The plug-in's pages (job 4) and its event action and trigger (job 5), typed on the stand-in host.</summary>
@@ -82,5 +84,29 @@ Public Class PagesAndEventsTests
         Dim from As Integer = f.Log.Length
         f.Controller.Command("scene 4 5")
         f.WaitFor(from, "Host: trigger fired: Z-Wave trigger 1", 20)
+    End Sub
+
+    <Fact>
+    Public Sub SimpleAVActionReachesAnAVNodeAddedOnTheControllersPage()
+        f.Import()
+        ' Add node starts once the page's timer post has closed the import.
+        Dim from As Integer = f.Log.Length, joined As String = ""
+        Until("add node", Function()
+                              If Not f.Log.Substring(from).Contains("ABORT_") Then
+                                  f.Run("post ZWaveControllers action=updatetime", "[")
+                                  f.Run(String.Format("post ZWaveControllers OpSelect_{0}=3&id=GO_{0}-3", PluginFixture.Unique), "[")
+                              End If
+                              If Not joined.EndsWith("joined the network") Then joined = f.Controller.Command("include av")
+                              Return joined.EndsWith("joined the network")
+                          End Function)
+        Dim av As StandInNode = f.Controller.Node(Byte.Parse(joined.Split(" "c)(1)))
+        f.WaitFor(from, "Child devices of node " & av.Id & " were created", 60)
+        ' The node's Simple AV device is the last device made.
+        from = f.Log.Length
+        f.Run("devices", "A/V Controller")
+        f.Run("actions", "Z-Wave Actions")
+        Dim dvRef As Integer = Regex.Matches(f.Log.Substring(from), "(?m)^(\d+)\t").Cast(Of Match).Max(Function(m) CInt(m.Groups(1).Value))
+        f.Run("action 1 Network=C0DE0001&ZWAType=15&SimpleAVDevice=" & dvRef & "&SimpleAVCommand=39&SimpleAVKey=0", "HandleAction: True")
+        Until("AV SET", Function() av.LastAvCommand = 39)
     End Sub
 End Class

@@ -359,7 +359,7 @@ namespace ZWaveController
 
         static NodeKind KindOf(byte generic) =>
             generic == 0x10 ? NodeKind.Switch : generic == 0x11 ? NodeKind.Dimmer : generic == 0x21 ? NodeKind.Sensor :
-            generic == 0x40 ? NodeKind.Lock : NodeKind.Controller;
+            generic == 0x40 ? NodeKind.Lock : generic == 0x03 ? NodeKind.Av : NodeKind.Controller;
 
         void SendData(NetworkStream s, byte func, byte[] targets, byte[] cmd, byte callbackId)
         {
@@ -395,7 +395,7 @@ namespace ZWaveController
         }
 
         /// <summary>
-        /// A typed command (the exe's stdin, or a test): nodes; include switch|dimmer|sensor|lock (a node
+        /// A typed command (the exe's stdin, or a test): nodes; include switch|dimmer|sensor|lock|av (a node
         /// joins while add mode is on); exclude N (node N leaves while remove mode is on); level N V (a
         /// local change at node N, which reports it); sensor N TENTHS (a new reading, reported); scene N S
         /// (node N sends a scene activation); report N (node N sends its state unasked). Returns what
@@ -444,7 +444,7 @@ namespace ZWaveController
             {
                 return "bad command: " + line;
             }
-            return "commands: nodes | include switch|dimmer|sensor|lock | exclude N | level N V | sensor N TENTHS | scene N S | report N";
+            return "commands: nodes | include switch|dimmer|sensor|lock|av | exclude N | level N V | sensor N TENTHS | scene N S | report N";
         }
 
         string Include(NodeKind kind)

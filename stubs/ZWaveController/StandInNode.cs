@@ -1,5 +1,5 @@
 // Stand-in for the Z-Wave nodes behind the controller stand-in: a binary switch, a dimmer, a
-// multilevel sensor and a door lock. Each keeps its state in memory and answers a command class
+// multilevel sensor, a door lock and an AV device (Simple AV Control). Each keeps its state in memory and answers a command class
 // frame the way the public Z-Wave command class definitions describe (SET changes the state, GET
 // is answered with a REPORT of it); a frame the node does not support gets no answer.
 using System;
@@ -8,14 +8,14 @@ using System.Linq;
 
 namespace ZWaveController
 {
-    public enum NodeKind { Controller, Switch, Dimmer, Sensor, Lock }
+    public enum NodeKind { Controller, Switch, Dimmer, Sensor, Lock, Av }
 
     public class StandInNode
     {
         public const byte BASIC = 0x20, SWITCH_BINARY = 0x25, SWITCH_MULTILEVEL = 0x26, SWITCH_ALL = 0x27,
             SCENE_ACTIVATION = 0x2B, SCENE_ACTUATOR_CONF = 0x2C, SENSOR_MULTILEVEL = 0x31, DOOR_LOCK = 0x62,
             USER_CODE = 0x63, CONFIGURATION = 0x70, MANUFACTURER_SPECIFIC = 0x72, PROTECTION = 0x75,
-            ASSOCIATION = 0x85, VERSION = 0x86, INDICATOR = 0x87;
+            ASSOCIATION = 0x85, VERSION = 0x86, INDICATOR = 0x87, SIMPLE_AV_CONTROL = 0x94;
 
         public readonly byte Id;
         public readonly NodeKind Kind;
@@ -27,6 +27,9 @@ namespace ZWaveController
         public readonly Dictionary<byte, List<byte>> Associations = new Dictionary<byte, List<byte>>();
         public readonly Dictionary<byte, byte[]> Scenes = new Dictionary<byte, byte[]>();      // scene -> level, duration
         public readonly Dictionary<byte, byte[]> UserCodes = new Dictionary<byte, byte[]>();   // user id -> status, code
+        public readonly ushort[] AvCommands = { 1, 2, 3, 39 }; // Mute, Volume Down, Volume Up, Power
+        public ushort LastAvCommand;    // the last Simple AV SET: its first command and key attribute
+        public byte LastAvKey;
         public byte[] ControllerInfo;   // for the controller: generic, specific and classes set by the host
 
         public StandInNode(byte id, NodeKind kind) { Id = id; Kind = kind; }
@@ -44,6 +47,7 @@ namespace ZWaveController
                     case NodeKind.Dimmer: return 0x11;
                     case NodeKind.Sensor: return 0x21;
                     case NodeKind.Lock: return 0x40;
+                    case NodeKind.Av: return 0x03;
                     default: return ControllerInfo != null ? ControllerInfo[0] : (byte)0x02;
                 }
             }
@@ -61,6 +65,7 @@ namespace ZWaveController
                     case NodeKind.Dimmer: return new byte[] { BASIC, SWITCH_MULTILEVEL, SWITCH_ALL, SCENE_ACTIVATION, SCENE_ACTUATOR_CONF, CONFIGURATION, MANUFACTURER_SPECIFIC, PROTECTION, ASSOCIATION, VERSION, INDICATOR };
                     case NodeKind.Sensor: return new byte[] { BASIC, SENSOR_MULTILEVEL, CONFIGURATION, MANUFACTURER_SPECIFIC, ASSOCIATION, VERSION };
                     case NodeKind.Lock: return new byte[] { BASIC, DOOR_LOCK, USER_CODE, CONFIGURATION, MANUFACTURER_SPECIFIC, ASSOCIATION, VERSION };
+                    case NodeKind.Av: return new byte[] { BASIC, SIMPLE_AV_CONTROL, MANUFACTURER_SPECIFIC, VERSION };
                     default: return ControllerInfo != null ? ControllerInfo.Skip(2).ToArray() : new byte[0];
                 }
             }
@@ -150,6 +155,17 @@ namespace ZWaveController
                     if (op == 0x01) Indicator = Arg(2);
                     else if (op == 0x02) return new byte[] { cc, 0x03, Indicator };
                     return null;
+                case SIMPLE_AV_CONTROL:
+                    if (op == 0x01) { LastAvKey = (byte)(Arg(3) & 0x07); LastAvCommand = (ushort)(Arg(6) << 8 | Arg(7)); }
+                    else if (op == 0x02) return new byte[] { cc, 0x03, 1 }; // one supported report
+                    else if (op == 0x04)
+                    {
+                        // bit b of mask byte k stands for command k*8+b+1
+                        var mask = new byte[(AvCommands.Max() + 7) / 8];
+                        foreach (var c in AvCommands) mask[(c - 1) / 8] |= (byte)(1 << ((c - 1) % 8));
+                        return new byte[] { cc, 0x05, Arg(2) }.Concat(mask).ToArray();
+                    }
+                    return null;
                 case ASSOCIATION:
                     return HandleAssociation(op, cmd);
                 case VERSION:
@@ -208,6 +224,7 @@ namespace ZWaveController
             {
                 case NodeKind.Sensor: return $"{Id} sensor {SensorValue / 10.0:0.0} C";
                 case NodeKind.Controller: return $"{Id} controller";
+                case NodeKind.Av: return $"{Id} av, last SET command {LastAvCommand} key {LastAvKey}";
                 case NodeKind.Lock: return $"{Id} lock {(Level == 0 ? "unsecured" : "secured")}, {UserCodes.Count} user code(s)";
                 default: return $"{Id} {Kind.ToString().ToLower()} level {Level}";
             }
