@@ -103,7 +103,8 @@ Partial Public Class PluginTests
         Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(f.Exe), "Data", "Z-Wave", "Z-Wave2.db")))
         Assert.Contains("Z-Wave interface node ID: 1, Home ID: C0DE0001", f.Log)
         Assert.Contains("Found 5 Z-Wave nodes", f.Log)
-        f.Run("function ZwaveFunction networks x", """NodeCount"":5")
+        ' The Simple-AV test may have added a sixth node by now.
+        Assert.Matches("""NodeCount"":[56]\b", f.Run("function ZwaveFunction networks x", """NodeCount"":"))
     End Sub
 
     <Fact>
