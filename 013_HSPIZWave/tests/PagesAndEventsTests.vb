@@ -104,6 +104,7 @@ Public Class PagesAndEventsTests
         ' The node's Simple AV device is the last device made.
         from = f.Log.Length
         f.Run("devices", "A/V Controller")
+        ' Its answer comes after the whole device list, so the list has been read to its end.
         f.Run("actions", "Z-Wave Actions")
         Dim dvRef As Integer = Regex.Matches(f.Log.Substring(from), "(?m)^(\d+)\t").Cast(Of Match).Max(Function(m) CInt(m.Groups(1).Value))
         f.Run("action 1 Network=C0DE0001&ZWAType=15&SimpleAVDevice=" & dvRef & "&SimpleAVCommand=39&SimpleAVKey=0", "HandleAction: True")
