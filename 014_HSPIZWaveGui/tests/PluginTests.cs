@@ -110,7 +110,7 @@ namespace HSPI_ZWaveGui.Tests
         string IncludeDimmer()
         {
             Assert.Contains("\"callback\"", Post("add-device.html", "{\"request\":\"start-include\"}"));
-            System.Threading.Thread.Sleep(3000);
+            _run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "Add to Network", 60);
             _controller.StandardInput.WriteLine("include dimmer");
             return Regex.Match(_run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device", 60), @"adding device (\d+)").Groups[1].Value;
         }
@@ -136,7 +136,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("Hall Dimmer", _run.Send("function GetDeviceList"));
 
             Assert.Contains("\"callback\"", Post("remove-device.html", "{\"request\":\"start-exclude\"}"));
-            System.Threading.Thread.Sleep(3000);
+            _run.WaitFor("post remove-device.html {\"request\":\"get-exclude-status\"}", "Remove from Network", 60);
             _controller.StandardInput.WriteLine("exclude 6");
             _run.WaitFor("post remove-device.html {\"request\":\"get-exclude-status\"}", "SUCCEEDED removing", 60);
         }
