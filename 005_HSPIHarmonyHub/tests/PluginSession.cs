@@ -21,6 +21,7 @@ class PluginSession : IDisposable
     private readonly StringBuilder _output = new StringBuilder();
     public string Folder { get; }
     private readonly string _id;
+    private int _launched;
 
     /// <summary>Starts in a new folder whose Config/{id}.ini holds the given lines, or in an old folder; environment entries are NAME=value.</summary>
     public PluginSession(string id, string iniLines = null, string folder = null, params string[] environment)
@@ -54,7 +55,7 @@ class PluginSession : IDisposable
     private void Launch()
     {
         int mark;
-        lock (_output) mark = _output.Length;
+        lock (_output) mark = _launched = _output.Length;
         Process process = _process = Process.Start(_start);
         new Thread(() =>
         {
@@ -118,11 +119,11 @@ class PluginSession : IDisposable
         throw new TimeoutException($"'{command}' never answered '{pattern}'; last answer: {answer}");
     }
 
-    /// <summary>Waits until the plug-in has printed the text, at any time since it started.</summary>
+    /// <summary>Waits until the plug-in has printed the text, at any time since it last started.</summary>
     public void WaitForOutput(string expected)
     {
         for (DateTime end = DateTime.Now.AddSeconds(15); DateTime.Now < end; Thread.Sleep(200))
-            lock (_output) if (_output.ToString().Contains(expected)) return;
+            lock (_output) if (_output.ToString(_launched, _output.Length - _launched).Contains(expected)) return;
         throw new TimeoutException($"the plug-in never printed '{expected}'");
     }
 

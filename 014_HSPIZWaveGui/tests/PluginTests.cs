@@ -95,6 +95,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("next_step", Post("add-interface.html", $"{{\"request\":\"start\",\"unique\":\"{_unique}\"}}"));
             _run.Restart();
             _run.WaitFor("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false", 60);
+            _run.WaitForOutput("FINISHED ....."); // 013 reads the controller's role just after it reports no trouble; an include started before fails
             Assert.Contains("using the Stick", Post("add-device.html", "{\"request\":\"load-page\"}"));
         }
 
