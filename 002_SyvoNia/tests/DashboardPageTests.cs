@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Text.RegularExpressions;
 using System.Threading;
 using HomeSeer3.StandIn;
 using HomeSeerAPI;
@@ -53,6 +55,11 @@ public class DashboardPageTests
         user.SaveWidget(widget);
         return widget;
     }
+
+    /// <summary>What a browser posts from the html's form for this action: hidden fields, and ticked boxes as "on".</summary>
+    static string Form(string html, string action)
+        => "action=" + action + string.Concat(Regex.Matches(Regex.Match(html, $"postForm\\(this, '{action}'\\).*?</form>", RegexOptions.Singleline).Value,
+            "<input type=\"(?:hidden|checkbox)\" name=\"([^\"]*)\" (?:value=\"([^\"]*)\"|checked)").Cast<Match>().Select(m => $"&{m.Groups[1]}={(m.Groups[2].Success ? m.Groups[2].Value : "on")}"));
 
     DashboardManager.UserDashboards Reloaded() => new DashboardManager(folder).GetUserDashboards(Global_Utils.GetUserID(Global_UtilsHS4.functions.user));
 
@@ -126,7 +133,11 @@ public class DashboardPageTests
         var card = Card(new DeviceWidget(Device("Root").ToString()));
         var features = new[] { Device("A"), Device("B"), Device("C") };
         foreach (var f in features)
-            card.AllFeatures[f.ToString()] = new DeviceWidget.FeatureProperties { Ref = f, Order = Array.IndexOf(features, f) };
+            card.AllFeatures[f.ToString()] = new DeviceWidget.FeatureProperties { Ref = f, Order = Array.IndexOf(features, f), ShowFeature = f != features[1] };
+        // Saved from the card's form before "Features" has filled its dialog, each feature stays as it was.
+        user.EditMode = true;
+        Post(Form((string)Post("action=dashboard_main_html&dashboard=Home")["divs"]["dashboard-main-html"], "save_device_card_edits"));
+        Assert.Equal(new[] { true, false, true }, card.AllFeatures.Values.Select(f => f.ShowFeature));
         var dialog = (string)Post("action=edit_device_card&widget_id=" + card.Id)["divs"]["edit_device_dialog_features_" + card.Id];
         Assert.Contains($"show_feature_{card.Id}!{features[2]}", dialog);
         Post($"action=move_feature_down&widget_id={card.Id}&index=0");
@@ -148,9 +159,16 @@ public class DashboardPageTests
         var thermostat = Card(new ThermostatWidget(Device("Heat", (int)Enums.eCapabilities.CA_Thermostat).ToString()));
         var media = Card(new MediaWidget(Device("Radio", (int)Enums.eCapabilities.CA_Music).ToString()));
         var camera = Card(new CameraWidget("cam1"));
+        var setpoint = Device("Setpoint");
+        thermostat.AllFeatures[setpoint.ToString()] = new DeviceWidget.FeatureProperties { Ref = setpoint };
         var t = thermostat.Id;
-        var answer = Post($"action=save_thermostat_card_edits&thermostat_card_widget_id_{t}={t}&show_mode_controls_{t}=on&show_heat_controls_{t}=on");
-        Assert.DoesNotContain("Heat</h4>", (string)answer["divs"]["card_update_" + t]);
+        user.EditMode = true;
+        var card = (string)Post($"action=save_thermostat_card_edits&thermostat_card_widget_id_{t}={t}&show_mode_controls_{t}=on&show_heat_controls_{t}=on")["divs"]["card_update_" + t];
+        Assert.DoesNotContain("Heat</h4>", card);
+        Assert.DoesNotContain("Setpoint:", card);
+        // The redrawn form offers the hidden feature's box: ticked, a Save shows it again and keeps the other flags.
+        card = (string)Post(Form(card.Replace($"!{setpoint}\" ", $"!{setpoint}\" checked"), "save_thermostat_card_edits"))["divs"]["card_update_" + t];
+        Assert.Contains("Setpoint: Off", card);
         Post($"action=save_media_card_edits&media_card_widget_id_{media.Id}={media.Id}&show_volume_{media.Id}=on");
         Assert.Equal("TRUE", (string)Post($"action=save_camera_card_edits&edit_camera_card_widget_id_{camera.Id}={camera.Id}")["commands"]["REFRESH"]);
 
@@ -177,6 +195,10 @@ public class DashboardPageTests
 
         Post($"action=control&ref={child}&value=100");
         Assert.Equal(100, host.GetDeviceByRef(child).Value);
+        // The host keeps the value: restarted, it reads it back from its device store.
+        var restarted = (StandInHost)Activator.CreateInstance(typeof(StandInHost), BindingFlags.NonPublic | BindingFlags.Instance, null, new object[] { null }, null);
+        Assert.Equal(100, restarted.GetDeviceByRef(child).Value);
+        File.Delete(Path.Combine(StandInHost.ConfigFolder, "devices.bin"));
         var answer = Post($"action=update_status&device_count=1&dashboard_id={home.Id}");
         Assert.Equal("#controldevice_" + root, (string)answer["pre"]["hidetooltips"]);
         Assert.Equal(new[] { "card_update_" + card.Id }, ((JObject)answer["divs"]).Properties().Select(p => p.Name));

@@ -77,10 +77,11 @@ namespace Scheduler
 
         public static DeviceClass GetDeviceByRef(int dvRef) => StandInHost.Start(null).GetDeviceByRef(dvRef);
 
-        /// <summary>Sets a device's value in the host and tells every open page.</summary>
+        /// <summary>Sets a device's value in the host, keeps it in the host's device store and tells every open page.</summary>
         public static void SetDeviceValue(int dvRef, double value)
         {
             StandInHost.Start(null).SetDeviceValueByRef(dvRef, value, true);
+            StandInHost.Start(null).SaveEventsDevices();
             Global_UtilsHS4.functions.DeviceChanged(dvRef);
         }
     }
@@ -278,7 +279,6 @@ namespace Scheduler
                         return card.Id + "\n";
                     case "set":
                         Global_Utils.SetDeviceValue(int.Parse(words[1]), double.Parse(words[2]));
-                        host.SaveEventsDevices();
                         return "";
                     case "devices":
                         return host.Execute("devices");
