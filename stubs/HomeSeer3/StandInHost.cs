@@ -1,6 +1,8 @@
 // Stand-in for the HomeSeer HS3 host program: in the plug-in's process it keeps devices and INI files (./Config), prints the log, runs InitIO, then takes typed commands.
 using System;
+using System.Collections;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Runtime.Serialization.Formatters.Binary;
@@ -144,7 +146,6 @@ namespace HomeSeer3.StandIn
                             o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
                             break;
                         }
-                        Interlocked.Increment(ref lastUID);
                         var post = HttpUtility.ParseQueryString(Arg(2));
                         var result = isAction ? Plugin.ActionProcessPostUI(post, info) : Plugin.TriggerProcessPostUI(post, info);
                         if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
@@ -160,6 +161,13 @@ namespace HomeSeer3.StandIn
                             if (!string.IsNullOrEmpty(result.sResult)) { o.AppendLine(result.sResult); break; }
                             info.DataIn = result.DataOut;
                         }
+                        // HomeSeer asks the plug-in whether it is configured and, until it is, shows the form again (the UID stays for it).
+                        if (!(isAction ? Plugin.ActionConfigured(info) : ((IPlugInAPI_TriggerConfigured)Plugin)[info]))
+                        {
+                            o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
+                            break;
+                        }
+                        Interlocked.Increment(ref lastUID);
                         if (isAction)
                             o.AppendLine($"action UID {info.UID}:{Plugin.ActionFormatUI(info)}\nHandleAction: {Plugin.HandleAction(info)}");
                         else
@@ -169,8 +177,15 @@ namespace HomeSeer3.StandIn
                         }
                         break;
                     case "function":
-                        var args = Arg(2) == "" ? new object[0] : Arg(2).Split(' ').Cast<object>().ToArray();
-                        o.AppendLine($"{Plugin.PluginFunction(Arg(1), args)}");
+                        // As a script's values, each typed word takes the type of its parameter in the plug-in's public method of that name.
+                        var args = Arg(2) == "" ? new string[0] : Arg(2).Split(' ');
+                        var parameters = Plugin.GetType().GetMethods().FirstOrDefault(m => m.Name == Arg(1))?.GetParameters() ?? new System.Reflection.ParameterInfo[0];
+                        var returned = Plugin.PluginFunction(Arg(1), args.Select((a, i) => i < parameters.Length && typeof(IConvertible).IsAssignableFrom(parameters[i].ParameterType)
+                            ? Convert.ChangeType(a, parameters[i].ParameterType, CultureInfo.InvariantCulture) : a).ToArray());
+                        // A list prints its items, one a line (a dictionary's key and value).
+                        if (returned is IDictionary dictionary) foreach (DictionaryEntry item in dictionary) o.AppendLine($"{item.Key}\t{item.Value}");
+                        else if (returned is IEnumerable list && !(returned is string)) foreach (var item in list) o.AppendLine($"{item}");
+                        else o.AppendLine($"{returned}");
                         break;
                     case "status":
                         var status = Plugin.InterfaceStatus();
