@@ -35,7 +35,7 @@ End Class
 
 Partial Public Class PluginTests
     ' The action and trigger commands with the form fields that the event page posts.
-    Private Function Action(ByVal house As String, ByVal unit As String, ByVal command As Integer, ByVal value As String) As String
+    Private Function Action(ByVal house As String, ByVal unit As String, ByVal command As String, ByVal value As String) As String
         Return String.Format("action 1 HouseCodes_{0}={1}&DeviceCodes_{0}={2}&Commands_{0}={3}&Value_{0}={4}", f.Host.NextUID, house, unit, command, value)
     End Function
 
@@ -71,6 +71,9 @@ Partial Public Class PluginTests
     <Fact>
     Public Sub SendCommandActionSendsItsLines()
         Assert.Equal(Enumerable.Range(1, 16).Select(Function(i) "pl G" & i & " on"), f.Sent(Action("G", "All", 2, ""), 16))
+        ' With no command chosen the plug-in answers that the action is not configured: the form comes again, for the same UID.
+        Dim uid As Integer = f.Host.NextUID
+        Assert.StartsWith("UID " & uid & ": ", f.Host.Execute(Action("G", "4", "", "")))
         Assert.Equal({"pl G4 dim 6"}, f.Sent(Action("G", "4", 4, "20"), 1))
         Assert.Equal({"pl G5 bright 31", "pl G5 dim 15"}, f.Sent(Action("G", "5", 8, "50"), 2))
     End Sub
@@ -79,6 +82,7 @@ Partial Public Class PluginTests
     Public Sub ReceiveCommandTriggerFiresOnMatchOnly()
         Dim uidUnit As Integer = f.Host.NextUID
         Assert.Contains("On command on Housecode H from Unitcode 3", f.Host.Execute(Trigger("H", "3", 2)))
+        Assert.StartsWith("UID ", f.Host.Execute(Trigger("H", "", 2)))
         Dim uidHouse As Integer = f.Host.NextUID
         f.Host.Execute(Trigger("J", "All", 3))
         Dim fired = Function(uid As Integer) f.Host.FiredTriggers.Any(Function(t) t.UID = uid)

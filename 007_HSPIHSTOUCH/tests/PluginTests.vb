@@ -235,14 +235,14 @@ Partial Public Class PluginTests
     <Fact>
     Public Sub PluginFunctionsByName()
         Using c As TouchClient = f.Panel("Garage:1")
-            ' As a script calls them: hs.PluginFunction with typed arguments.
-            f.Host.PluginFunction("HSTouch Server", "", "ClientAction", {43, "Garage:1", "Web", "http://127.0.0.1/"})
+            ' As a script calls them, its numbers as numbers.
+            f.Host.Execute("function ClientAction 43 Garage:1 Web http://127.0.0.1/")
             Assert.Equal("CLIENTACTION|Control_Set_URL_Norm|Web|http://127.0.0.1/", c.Expect("CLIENTACTION|"))
             f.Host.Execute("function BroadcastMessage Hi 0:5 Garage:1")
             Assert.Equal("BROADCAST|Hi|0:5", c.Expect("BROADCAST|"))
             f.Host.Execute("function RestartClient Garage:1")
             c.Expect("RESTARTCLIENT|")
-            Assert.True(CType(f.Host.Plugin.PluginFunction("ClientList", Nothing), SortedList).ContainsValue("Garage:1"))
+            Assert.Contains(vbTab & "Garage:1" & vbLf, f.Host.Execute("function ClientList"))
         End Using
     End Sub
 

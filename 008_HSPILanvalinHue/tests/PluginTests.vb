@@ -155,8 +155,7 @@ Partial Public Class PluginTests
 
     <Fact>
     Public Sub ScriptCallsListLightsSetThemAndStartScenes()
-        Dim lights = CType(f.Host.Plugin.PluginFunction("GetLights", New Object() {}), String())
-        Assert.Contains("Hue color lamp 1", lights)
+        Assert.Contains("Hue color lamp 1" & vbLf, f.Host.Execute("function GetLights"))
         f.Host.Plugin.PluginFunction("SetLightsOff", New Object() {False, "Hue color lamp 1"})
         PluginFixture.WaitFor(Function() f.Light("1")("state")("on").Value(Of Boolean)() = False)
         f.Host.Plugin.PluginFunction("SetLightsRGB", New Object() {True, "Living room", 50, "#0000ff", -1})
