@@ -58,14 +58,15 @@ End Class
     Public manufacturername As String = Nothing
     Public swversion As String = Nothing
     <Newtonsoft.Json.JsonProperty> Friend state As State = Nothing
-    Public BridgeSerial As String = Nothing
-    Public ref As Integer = 0
-    Public RefBri As Integer = 0
-    Public RefHue As Integer = 0
-    Public RefSat As Integer = 0
-    Public RefCT As Integer = 0
-    Public RecoverUnreachable As Boolean = False
-    Public SuspectAfterDeRegistration As Boolean = False
+    ' The plug-in's own fields: a bridge neither sends nor takes them.
+    <Newtonsoft.Json.JsonIgnore> Public BridgeSerial As String = Nothing
+    <Newtonsoft.Json.JsonIgnore> Public ref As Integer = 0
+    <Newtonsoft.Json.JsonIgnore> Public RefBri As Integer = 0
+    <Newtonsoft.Json.JsonIgnore> Public RefHue As Integer = 0
+    <Newtonsoft.Json.JsonIgnore> Public RefSat As Integer = 0
+    <Newtonsoft.Json.JsonIgnore> Public RefCT As Integer = 0
+    <Newtonsoft.Json.JsonIgnore> Public RecoverUnreachable As Boolean = False
+    <Newtonsoft.Json.JsonIgnore> Public SuspectAfterDeRegistration As Boolean = False
 End Class
 
 <Serializable()> Public Class BaseGroup

@@ -1161,6 +1161,10 @@ Partial Public Class HueDataSet
         Inherits TypedTable(Of LampTypesTableRow)
         Public Sub New()
             MyBase.New("LampTypesTable", {"ModelID"}, {"ModelID", "StandbyPower", "MaxUsage", "MaxPower", "IconType", "GamutType", "HueEnabled", "ctEnabled", "xyEnabled", "BrightEnabled", "OffNoTransition"}, {GetType(String), GetType(Double), GetType(Double), GetType(Double), GetType(String), GetType(String), GetType(Boolean), GetType(Boolean), GetType(Boolean), GetType(Boolean), GetType(Boolean)})
+            ' A new lamp type has every feature until CheckLampTypes or CreateNewLampType switches one off.
+            For Each feature As String In {"HueEnabled", "ctEnabled", "xyEnabled", "BrightEnabled"}
+                Me.Columns(feature).DefaultValue = True
+            Next
         End Sub
         Friend Sub New(ByVal table As DataTable)
             Me.New()

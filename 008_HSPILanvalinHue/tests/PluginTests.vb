@@ -16,23 +16,8 @@ Partial Public Class PluginFixture
     Public Const Serial As String = "001788FFFE000001"
 
     Public Sub New()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Bridge = New HueBridge(port)
-        Bridge.Start()
-        Directory.CreateDirectory(Path.Combine(Folder, "Config"))
-        Directory.CreateDirectory(Path.Combine(Folder, "Logs"))
+        Bridge = StartBridge(Folder, False)
         Environment.CurrentDirectory = Folder
-        File.WriteAllText(Path.Combine(Folder, "Config", "LanvalinHue.ini"), String.Join(vbLf,
-            "[Bridge]", "ipaddress=127.0.0.1:" & port, "[Discovery]", "ssdp=127.0.0.1",
-            "meethue=http://127.0.0.1:" & port & "/api/nupnp", "deconz=http://127.0.0.1:" & port & "/discover"))
-        File.WriteAllText(Path.Combine(Folder, "Config", "LanvalinHueImports.xml"),
-            "<Types><LampType><ModelID>LCT007</ModelID><IconType>Bulb</IconType><HueEnabled>True</HueEnabled><ctEnabled>True</ctEnabled><xyEnabled>True</xyEnabled><BrightEnabled>True</BrightEnabled><GamutType>B</GamutType><MaxUsage>15000</MaxUsage><StandbyPower>0.4</StandbyPower><MaxPower>9</MaxPower></LampType>" &
-            "<SensorType><Type>ZLLTemperature</Type><commonname>Temperature</commonname><TemperatureEnabled>True</TemperatureEnabled></SensorType>" &
-            "<SensorType><Type>ZLLLightLevel</Type><commonname>Light level</commonname><LightlevelEnabled>True</LightlevelEnabled></SensorType>" &
-            "<SensorType><Type>ZLLPresence</Type><commonname>Motion</commonname><PresenceEnabled>True</PresenceEnabled></SensorType></Types>")
         ' Mono looks for SQLite's native library beside the program, which here is the test runner:
         ' a map points it at the copy in the test's folder.
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
@@ -43,6 +28,27 @@ Partial Public Class PluginFixture
         Host.Execute("post LanvalinHue_Configuration id=oBridgeReg_btnBridge_" & Serial)
         WaitFor(Function() Host.Devices.Values.Any(Function(d) d.Name(Nothing) = "Living room"), 30)
     End Sub
+
+    ''' <summary>A bridge (or, with deconz, a deCONZ gateway) stand-in, and a plug-in folder whose INI points at it.</summary>
+    Public Shared Function StartBridge(ByVal folder As String, ByVal deconz As Boolean) As HueBridge
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim bridge As New HueBridge(port, deconz)
+        bridge.Start()
+        Directory.CreateDirectory(Path.Combine(folder, "Config"))
+        Directory.CreateDirectory(Path.Combine(folder, "Logs"))
+        File.WriteAllText(Path.Combine(folder, "Config", "LanvalinHue.ini"), String.Join(vbLf,
+            "[Bridge]", "ipaddress=127.0.0.1:" & port, "[Discovery]", "ssdp=127.0.0.1",
+            "meethue=http://127.0.0.1:" & port & "/api/nupnp", "deconz=http://127.0.0.1:" & port & "/discover"))
+        File.WriteAllText(Path.Combine(folder, "Config", "LanvalinHueImports.xml"),
+            "<Types><LampType><ModelID>LCT007</ModelID><IconType>Bulb</IconType><HueEnabled>True</HueEnabled><ctEnabled>True</ctEnabled><xyEnabled>True</xyEnabled><BrightEnabled>True</BrightEnabled><GamutType>B</GamutType><MaxUsage>15000</MaxUsage><StandbyPower>0.4</StandbyPower><MaxPower>9</MaxPower></LampType>" &
+            "<SensorType><Type>ZLLTemperature</Type><commonname>Temperature</commonname><TemperatureEnabled>True</TemperatureEnabled></SensorType>" &
+            "<SensorType><Type>ZLLLightLevel</Type><commonname>Light level</commonname><LightlevelEnabled>True</LightlevelEnabled></SensorType>" &
+            "<SensorType><Type>ZLLPresence</Type><commonname>Motion</commonname><PresenceEnabled>True</PresenceEnabled></SensorType></Types>")
+        Return bridge
+    End Function
 
     Public Function Ref(ByVal name As String) As Integer
         Return Host.Devices.Values.First(Function(d) d.Name(Nothing) = name).Ref(Nothing)
@@ -75,15 +81,19 @@ Partial Public Class PluginTests
     <Fact>
     Public Sub BridgeLightsAndSensorsBecomeDevicesThatFollowThePoll()
         Dim lamp As Integer = f.Ref("Hue color lamp 1")
+        Dim white As Integer = f.Ref(f.Light("3")("name").ToString()) ' a model that the lamp types don't know
         PluginFixture.WaitFor(Function() f.Host.DeviceValue(f.Ref("Hue color lamp 1 (Hue)")) = 8418)
         Dim temperature As Integer = PluginFixture.WaitFor(Function() f.Host.Devices.Values.FirstOrDefault(Function(d) d.Name(Nothing) = "Hall temperature")).Ref(Nothing)
         SyncLock f.Bridge.State
             f.Bridge.State("lights")("1")("state")("on") = True
             f.Bridge.State("lights")("1")("state")("bri") = 77
+            f.Bridge.State("lights")("3")("state")("on") = True
+            f.Bridge.State("lights")("3")("state")("bri") = 50
             f.Bridge.State("sensors")("3")("state")("temperature") = 2300
             f.Bridge.State("sensors")("3")("state")("lastupdated") = "2026-01-01T09:00:00"
         End SyncLock
         PluginFixture.WaitFor(Function() f.Host.DeviceValue(lamp) = 77)
+        PluginFixture.WaitFor(Function() f.Host.DeviceValue(white) = 50)
         PluginFixture.WaitFor(Function() f.Host.DeviceValueEx(temperature) = 73.4)
     End Sub
 
@@ -132,8 +142,15 @@ Partial Public Class PluginTests
 
     <Fact>
     Public Sub DeviceConfigRenamesTheLightAndCorrectsTheSensor()
-        f.Host.Execute("configpost " & f.Ref("Hue white lamp") & " tbLight=Reading lamp")
+        Dim console As TextWriter = System.Console.Out, log As New StringWriter()
+        System.Console.SetOut(TextWriter.Synchronized(log))
+        Try
+            f.Host.Execute("configpost " & f.Ref("Hue white lamp") & " tbLight=Reading lamp")
+        Finally
+            System.Console.SetOut(console)
+        End Try
         PluginFixture.WaitFor(Function() f.Light("3")("name").ToString() = "Reading lamp")
+        Assert.DoesNotContain("unexpected reply", log.ToString())
         Dim temperature As Integer = PluginFixture.WaitFor(Function() f.Host.Devices.Values.FirstOrDefault(Function(d) d.Name(Nothing) = "Hall temperature")).Ref(Nothing)
         f.Host.Execute("configpost " & temperature & " tbSensorCorrection=1.5")
         Assert.Equal(1.5, CDbl(f.Query("select correction from SensorCorrection where uniqueid='00:17:88:01:02:00:00:04-02-0402'")))
@@ -159,8 +176,9 @@ Partial Public Class PluginTests
         Assert.Contains("Hue color lamp 1", lights)
         f.Host.Plugin.PluginFunction("SetLightsOff", New Object() {False, "Hue color lamp 1"})
         PluginFixture.WaitFor(Function() f.Light("1")("state")("on").Value(Of Boolean)() = False)
-        f.Host.Plugin.PluginFunction("SetLightsRGB", New Object() {True, "Living room", 50, "#0000ff", -1})
+        f.Host.Plugin.PluginFunction("SetLightsRGB", New Object() {True, "Living room", 50, "0,0,255", -1})
         PluginFixture.WaitFor(Function() f.Host.DeviceValue(f.Ref("Hue color lamp 1")) = 50)
+        Assert.Equal({0.1355, 0.0399}, f.Light("1")("state")("xy").Values(Of Double)()) ' blue
         f.Host.Execute("post LanvalinHue_Configuration id=oDemoLight_" & PluginFixture.Serial & "_1&DemoLight_" & PluginFixture.Serial & "_1=checked")
         f.Host.Execute("post LanvalinHue_Configuration id=DemoBtn")
         f.Host.Plugin.PluginFunction("StartScene", New Object() {"Demo Roll Scene 1"})
@@ -173,5 +191,41 @@ Partial Public Class PluginTests
         Assert.Equal("Bulb", f.Query("select IconType from LampTypes where ModelID='LCT007'"))
         Assert.False(File.Exists(Path.Combine(f.Folder, "Config", "LanvalinHueImports.xml")))
         Assert.NotEmpty(Directory.GetFiles(Path.Combine(f.Folder, "Data", "LanvalinHue", "Backup")))
+    End Sub
+End Class
+
+Partial Public Class PluginTests
+    ''' <summary>A second plug-in, started in its own folder as a user does, on a deCONZ gateway stand-in.</summary>
+    <Fact>
+    Public Sub DeconzGatewayMakesDevicesThatFollowItsWebsocket()
+        Dim folder As String = Path.Combine(f.Folder, "deCONZ")
+        Dim gateway As HueBridge = PluginFixture.StartBridge(folder, True)
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_LanvalinHue.exe") & """") With {
+            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim lines As New Concurrent.ConcurrentQueue(Of String)
+        Dim saw = Function(text As String) PluginFixture.WaitFor(Function() lines.Any(Function(l) l.Contains(text)), 30)
+        Using plugin As Process = Process.Start(start)
+            AddHandler plugin.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
+            plugin.BeginOutputReadLine()
+            Try
+                saw("Please register this bridge")
+                gateway.PressLinkButton()
+                plugin.StandardInput.WriteLine("post LanvalinHue_Configuration id=oBridgeReg_btnBridge_00212EFFFF000001")
+                saw("after establishing direct connection")
+                plugin.StandardInput.WriteLine("devices")
+                saw(vbTab & "Living room" & vbTab)
+                saw(vbTab & "Hall temperature" & vbTab)
+                Dim user As String = CType(gateway.State("config")("whitelist"), JObject).Properties().First().Name, type As String = "application/json"
+                SyncLock gateway.State
+                    gateway.Answer("PUT", "/api/" & user & "/lights/1/state", "{""on"":true,""bri"":99}", type)
+                End SyncLock
+                PluginFixture.WaitFor(Function() lines.Any(Function(l) l.Contains("Hue color lamp 1 = 99")), 10) ' the next poll is 30 s away
+            Finally
+                plugin.StandardInput.WriteLine("quit")
+                If Not plugin.WaitForExit(10000) Then plugin.Kill()
+                gateway.Stop()
+            End Try
+        End Using
     End Sub
 End Class

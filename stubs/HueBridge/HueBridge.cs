@@ -143,7 +143,7 @@ namespace HueBridgeStandIn
         string Get(List<string> parts, string address)
         {
             Refresh();
-            if (parts.Count == 0) return State.ToString();
+            if (parts.Count == 0) return (DeConz ? DeConzScenes(State.DeepClone(), 0) : State).ToString();
             if (parts[0] == "capabilities")
             {
                 JObject Free(int total, string resource) => new JObject { ["available"] = total - State[resource].Count() };
@@ -159,7 +159,21 @@ namespace HueBridgeStandIn
             }
             if (parts.Count == 2 && parts[1] == "new") return new JObject { ["lastscan"] = Now() }.ToString();
             JToken item = Find(parts);
-            return item == null ? Error(3, address, "resource, " + address + ", not available") : item.ToString();
+            if (item == null) return Error(3, address, "resource, " + address + ", not available");
+            if (DeConz && parts.Count < 3 && parts[0] == "scenes") item = DeConzScenes(item.DeepClone(), parts.Count);
+            return item.ToString();
+        }
+
+        /// <summary>A deCONZ gateway lists a scene's lights as their states, each with its id.</summary>
+        static JToken DeConzScenes(JToken item, int depth)
+        {
+            var scenes = depth == 0 ? (JObject)item["scenes"] : depth == 1 ? (JObject)item : new JObject { ["scene"] = item };
+            foreach (var scene in scenes.Properties().Select(p => (JObject)p.Value))
+            {
+                scene["lights"] = new JArray(scene["lights"].Select(id => { var light = new JObject { ["id"] = id }; light.Merge(scene["lightstates"]?[(string)id]); return light; }));
+                scene.Remove("lightstates");
+            }
+            return item;
         }
 
         JToken Find(List<string> parts)
