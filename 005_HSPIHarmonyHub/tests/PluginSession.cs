@@ -174,10 +174,13 @@ class PluginSession : IDisposable
 
     public virtual void Dispose() => Quit();
 
-    private void Quit()
+    /// <summary>Types quit; false when the process had to be killed, not having ended within 15 s.</summary>
+    public bool Quit()
     {
-        if (_process.HasExited) return;
+        if (_process.HasExited) return true;
         _process.StandardInput.WriteLine("quit");
-        if (!_process.WaitForExit(15000)) _process.Kill();
+        if (_process.WaitForExit(15000)) return true;
+        _process.Kill();
+        return false;
     }
 }

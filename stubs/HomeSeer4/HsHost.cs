@@ -54,6 +54,7 @@ namespace HomeSeer.PluginSdk
                 if (!string.IsNullOrEmpty(answer)) output.WriteLine(answer);
             }
             Plugin.ShutdownIO();
+            ShutdownLegacyPlugins();
             output.WriteLine("plug-in shut down");
             output.Flush();
         }

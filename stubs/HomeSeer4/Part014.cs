@@ -30,6 +30,7 @@ namespace HomeSeer.PluginSdk
             public Func<string, object[], object> Function;
             public Func<int, Dictionary<string, object>> Device;
             public Action<int, string, string> UpdateDevice;
+            public Action Shutdown;
         }
 
         private readonly Dictionary<string, LegacyPlugin> _legacyPlugins = new Dictionary<string, LegacyPlugin>();
@@ -37,7 +38,7 @@ namespace HomeSeer.PluginSdk
         /// <summary>
         /// Starts each legacy (HS3) plug-in named by an argument legacy=PATH (the path of its exe) on the HS3
         /// stand-in host beside it in this process, as HomeSeer runs its legacy plug-ins, and keeps its name,
-        /// version, PluginFunction and devices. One that does not start is logged and stays absent.
+        /// version, PluginFunction, devices and its host's quit. One that does not start is logged and stays absent.
         /// </summary>
         public void StartLegacyPlugins(string[] args)
         {
@@ -47,10 +48,16 @@ namespace HomeSeer.PluginSdk
                 try
                 {
                     Assembly hs3 = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(exePath), "HomeSeer3.dll"));
+                    Type hostType = hs3.GetType("HomeSeer3.StandIn.StandInHost");
                     var started = (Tuple<string, Func<string, object[], object>, Func<int, Dictionary<string, object>>, Action<int, string, string>>)
-                        hs3.GetType("HomeSeer3.StandIn.StandInHost").GetMethod("StartBeside").Invoke(null, new object[] { exePath, (Action<string, string, string>)RegisterFeaturePage });
+                        hostType.GetMethod("StartBeside").Invoke(null, new object[] { exePath, (Action<string, string, string>)RegisterFeaturePage });
+                    object host = hostType.GetProperty("Current").GetValue(null);
                     string version = AssemblyName.GetAssemblyName(exePath).Version.ToString();
-                    _legacyPlugins[started.Item1] = new LegacyPlugin { Version = version, Function = started.Item2, Device = started.Item3, UpdateDevice = started.Item4 };
+                    _legacyPlugins[started.Item1] = new LegacyPlugin
+                    {
+                        Version = version, Function = started.Item2, Device = started.Item3, UpdateDevice = started.Item4,
+                        Shutdown = () => hostType.GetMethod("Execute").Invoke(host, new object[] { "quit" }),
+                    };
                     WriteLog(Logging.ELogType.Info, $"legacy plug-in {started.Item1} {version} started", "HomeSeer");
                 }
                 catch (Exception ex)
@@ -58,6 +65,12 @@ namespace HomeSeer.PluginSdk
                     WriteLog(Logging.ELogType.Error, $"legacy plug-in {exePath} did not start: {(ex.InnerException ?? ex).Message}", "HomeSeer");
                 }
             }
+        }
+
+        /// <summary>Shuts each legacy plug-in down (ShutdownIO) through its host's quit, as HomeSeer shuts down every plug-in it runs.</summary>
+        private void ShutdownLegacyPlugins()
+        {
+            foreach (LegacyPlugin plugin in _legacyPlugins.Values) plugin.Shutdown();
         }
 
         /// <summary>The legacy plug-in's own PluginFunction; null when no such plug-in runs.</summary>
