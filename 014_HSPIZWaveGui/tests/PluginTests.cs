@@ -89,6 +89,8 @@ namespace HSPI_ZWaveGui.Tests
             int port = PluginSession.FreePort();
             _controller = Process.Start(new ProcessStartInfo("mono", $"\"{Built("stubs/ZWaveController", "ZWaveController.exe")}\" {port}") { UseShellExecute = false, RedirectStandardInput = true });
             _run = PluginTests.Run("", "legacy=" + Built("013_HSPIZWave/src", "HSPI_ZWave.exe"));
+            // as the README's start: 013 keeps its data beside 014's exe, 014 reads it in the folder it runs in
+            Process.Start("ln", $"-s \"{Path.Combine(PluginSession.Bin, "Data")}\" \"{Path.Combine(_run.Folder, "Data")}\"").WaitForExit();
             Post("add-interface.html", "{\"request\":\"load-page\"}");
             _unique = Regex.Match(Post("add-interface.html", $"{{\"request\":\"add\",\"model-type\":\"3\",\"name\":\"Stick\",\"config1\":\"127.0.0.1\",\"config2\":\"{port}\"}}"),
                 "\"goto_start_step\",\"Selector\":\"\",\"Value\":\"([^\"]+)\"").Groups[1].Value;
@@ -126,6 +128,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("zwg-target-interface-index (Target Z-Wave Interface) = Stick", _run.Send("settings"));
             Assert.Contains("saved", _run.Send("setting zwg-target-interface-index 0"));
             Assert.Contains("zwg-target-interface-unique=" + _unique, _run.Ini);
+            Assert.True(_run.Quit()); // 013 is shut down too, so the process ends
         }
 
         [Fact]
@@ -186,7 +189,10 @@ namespace HSPI_ZWaveGui.Tests
         {
             string devRef = IncludeDimmer();
             Assert.Contains("parm_GENERIC", _run.Send("config " + devRef));
-            Assert.Contains("saved", _run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC=10&size_GENERIC=1"));
+            int value = new Random().Next(1, 128);
+            Assert.Contains("saved", _run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC={value}&size_GENERIC=1"));
+            Assert.DoesNotContain("parameter_values.json does not exist", _run.Send("config " + devRef));
+            Assert.Contains($"\"5\":{value}", File.ReadAllText(Path.Combine(_run.Folder, "Data", "Z-Wave", "parameter_values.json")));
         }
     }
 }
