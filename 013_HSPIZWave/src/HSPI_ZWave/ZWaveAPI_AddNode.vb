@@ -16,7 +16,6 @@ Partial Friend Class ZWaveAPI
                 Root.BasicType = Resp.StatusBytes(0)
                 Root.GenericType = Resp.StatusBytes(1)
                 Root.SpecificType = Resp.StatusBytes(2)
-                Root.Node_Type = CType(Resp.StatusBytes(1), Zensys.ZWave.GenericDevices.Types)
             End If
             NewRoot = Root
             mvarAPI.LocalRoot(Node) = Root

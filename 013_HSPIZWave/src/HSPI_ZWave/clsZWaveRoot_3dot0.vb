@@ -14,7 +14,12 @@ Namespace HSPI_ZWave
     Friend Capability As Byte
     Friend Security As Byte
     Friend Reserved As Byte
-    Friend Node_Type As Zensys.ZWave.GenericDevices.Types
+    ''' <summary>The node's generic device type, however the node came in (add node, import, database).</summary>
+    Friend ReadOnly Property Node_Type As Zensys.ZWave.GenericDevices.Types
+        Get
+            Return CType(GenericType, Zensys.ZWave.GenericDevices.Types)
+        End Get
+    End Property
     Friend IgnorantNonListener As Boolean
     Friend SecuritySchemeDone As Boolean
     Friend Set_Remote_Interface As Boolean
