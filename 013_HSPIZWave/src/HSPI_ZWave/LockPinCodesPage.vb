@@ -49,9 +49,9 @@ Public Class LockPinCodesPage
                     zdp = GetZDP(homeid, nodeid)
                     Dim max_users As Integer = zdp.ZWData.User_Codes_Count
                     If max_users = 0 Then max_users = 32
-                    locationIDX = Client.plugin.SettingsPage.LockGetFreePinLocation(homeid, nodeid, zdp.ZWData.User_Codes_Count)
+                    locationIDX = Client.plugin.SettingsPage.LockGetFreePinLocation(homeid, nodeid, max_users)
                     If locationIDX < 0 Then
-                        pageCommands.Add("popmessage", "No more user codes, max is " + zdp.ZWData.User_Codes_Count.ToString)
+                        pageCommands.Add("popmessage", "No more user codes, max is " + max_users.ToString)
                     Else
                         If Not zdp.API.App.USER_CODE_USER_CODE_SET(nodeid, CByte(locationIDX), ZW_ConstantsEnums.USER_CODE_SET_USER_ID_STATUS.Occupied, ByteArray, -1, user_id, homeid) Then
                             pageCommands.Add("popmessage", "Error saving lock pin code")
