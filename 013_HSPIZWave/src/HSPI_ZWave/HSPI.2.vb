@@ -279,11 +279,11 @@ Namespace HSPI_ZWave
                         gCTlr = gCTlr.Copy()
 
                         ' InitFull gives enabled with no trouble, InitCOM alone gives enabled with
-                        ' trouble, and neither gives disabled.
-                        If gCTlr.API.InitFull Then
+                        ' trouble, and neither (nor an interface added but not started: no API yet) gives disabled.
+                        If gCTlr.API IsNot Nothing AndAlso gCTlr.API.InitFull Then
                             gCTlr.Disabled = False
                             gCTlr.Trouble = False
-                        ElseIf gCTlr.API.InitCOM Then
+                        ElseIf gCTlr.API IsNot Nothing AndAlso gCTlr.API.InitCOM Then
                             gCTlr.Disabled = False
                             gCTlr.Trouble = True
                         Else
