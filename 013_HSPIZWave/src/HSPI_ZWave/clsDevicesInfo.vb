@@ -64,7 +64,9 @@ Namespace HSPI_ZWave
     ''' <summary>
     ''' The child whose key matches (-1 matches anything), else a new one of the node that its
     ''' caller fills and sets; setting Nothing removes every match, setting a value replaces the
-    ''' first exact match or adds it.
+    ''' child the getter gives (the first match) or adds it. A child kept with -1 (its endpoint,
+    ''' type, subtype or scale not known yet) is the one that a full key, read from its existing
+    ''' device, then sets, and it takes that key.
     ''' </summary>
     Private Property Child(ByVal Wanted() As Integer) As clsZWaveDataV3dot0
         Get
@@ -76,8 +78,10 @@ Namespace HSPI_ZWave
                 Children.RemoveAll(Function(c) Matches(c.Key, Wanted))
                 Exit Property
             End If
-            Dim e As ChildEntry = Children.FirstOrDefault(Function(c) c.Key.SequenceEqual(Wanted))
+            Dim Full As Boolean = Not Wanted.Contains(-1)
+            Dim e As ChildEntry = Children.FirstOrDefault(Function(c) If(Full, Matches(Wanted, c.Key), Matches(c.Key, Wanted)))
             If e Is Nothing Then Children.Add(New ChildEntry With {.Key = Wanted, .Data = value}) Else e.Data = value
+            If e IsNot Nothing AndAlso Full Then e.Key = Wanted
         End Set
     End Property
 
