@@ -16,7 +16,8 @@ namespace ZWave_Company
             AEON_Labs = 0x0086,
             Kwikset = 0x0090,
             Fibargroup = 0x010F,
-            Z_Wave_Me = 0x0115
+            Z_Wave_Me = 0x0115,
+            Remotec = 0x5254
         }
 
         /// <summary>The manufacturer's name, or its id in hex when it is not in the list.</summary>

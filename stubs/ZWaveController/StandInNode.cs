@@ -71,6 +71,23 @@ namespace ZWaveController
             }
         }
 
+        /// <summary>Manufacturer id, product type and product id of a real model of the kind (the Manufacturer Specific report).</summary>
+        public ushort[] Model
+        {
+            get
+            {
+                switch (Kind)
+                {
+                    case NodeKind.Switch: return new ushort[] { 0x0063, 0x494D, 0x3032 }; // Jasco 26931 in-wall motion switch
+                    case NodeKind.Dimmer: return new ushort[] { 0x0063, 0x494D, 0x3034 }; // Jasco 26933 in-wall motion dimmer
+                    case NodeKind.Sensor: return new ushort[] { 0x0086, 0x0002, 0x0064 }; // Aeotec MultiSensor 6
+                    case NodeKind.Lock: return new ushort[] { 0x0090, 0x0001, 0x0001 };   // Kwikset 910 deadbolt
+                    case NodeKind.Av: return new ushort[] { 0x5254, 0x0100, 0x8371 };     // Remotec ZXT-310 AV IR extender
+                    default: return new ushort[] { 0, 0, 0 };
+                }
+            }
+        }
+
         /// <summary>Node information frame as the protocol carries it: basic, generic, specific, command classes.</summary>
         public byte[] NodeInfo => new[] { Basic, Generic, Specific }.Concat(Classes).ToArray();
 
@@ -145,7 +162,7 @@ namespace ZWaveController
                     }
                     return null;
                 case MANUFACTURER_SPECIFIC:
-                    if (op == 0x04) return new byte[] { cc, 0x05, 0x00, 0x00, 0x00, (byte)Kind, 0x00, 0x01 };
+                    if (op == 0x04) return new byte[] { cc, 0x05 }.Concat(Model.SelectMany(v => new[] { (byte)(v >> 8), (byte)v })).ToArray();
                     return null;
                 case PROTECTION:
                     if (op == 0x01) Protection = Arg(2);
