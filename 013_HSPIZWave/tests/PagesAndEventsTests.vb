@@ -37,6 +37,9 @@ Public Class PagesAndEventsTests
         f.Run("page ZWaveScenes", "delete_device_3")
         f.Run("post ZWaveLocks ConfirmAddCode=Yes&ConfirmAddCodeHomeID=C0DE0001&ConfirmAddCodeNodeID=5&lockuser=Ann&lockpin=1234", "REFRESH")
         f.Run("page ZWaveLocks", "DeletePinCode_C0DE0001_5_")
+        ' A second code finds a free slot too (the lock hasn't reported its count: up to 32).
+        f.Run("post ZWaveLocks ConfirmAddCode=Yes&ConfirmAddCodeHomeID=C0DE0001&ConfirmAddCodeNodeID=5&lockuser=Bob&lockpin=5678", "REFRESH")
+        Until("second code", Function() f.Controller.Node(5).UserCodes.Values.Any(Function(c) Text.Encoding.ASCII.GetString(c, 1, c.Length - 1) = "5678"))
         ' The node's associations and settings show in the sliders of its device's config page (ZWaveAssoc, ZWaveNodeSettings).
         ConfigPost("node_associations_slider=tab_open")
         ConfigPost("assoc_node=4&assoc_group=1&zwave_destination=1&add_association=Submit")
@@ -52,7 +55,7 @@ Public Class PagesAndEventsTests
     Public Sub PollBringsTheNodesOwnChange()
         f.Import()
         f.Controller.Node(3).SetLevel(25)
-        f.Run("poll 3", "device 3 Sigma Designs Light = 25")
+        f.Run("poll 3", "device 3 GE-Jasco Dimmer Switch-Sensor = 25")
     End Sub
 
     <Fact>
@@ -66,13 +69,18 @@ Public Class PagesAndEventsTests
         ' A scene made and deployed on the Scenes page is picked in the action's scene list (its first entry).
         f.Run("post ZWaveScenes scene_name_add=Morning&Network=C0DE0001&id=scene_name_add", "REFRESH")
         f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&home_scene_number=2&scene_device_add=3", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&home_scene_number=2&scene_device_add=2", "REFRESH")
         f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&scene_level_3=30", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&scene_level_2=255", "REFRESH")
+        ' The switch is off while the scene is deployed: its On comes from the scene's level.
+        f.Controller.Node(2).SetLevel(0)
         f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Morning&home_scene_number=2&savereprogram=Save", "REFRESH")
         f.Run(act & "4&ZWSceneSelect=K0", "HandleAction: True")
-        Until("scene on", Function() f.Controller.Node(3).Level = 30)
+        Until("scene on", Function() f.Controller.Node(3).Level = 30 AndAlso f.Controller.Node(2).Level = 255)
         f.Run(act & "3&ZWSceneSelect=K0", "HandleAction: True")
-        Until("scene off", Function() f.Controller.Node(3).Level = 0)
-        f.Run(act & "6&PollNodeRoot=2", "device 2 Sigma Designs Switch = 255")
+        Until("scene off", Function() f.Controller.Node(3).Level = 0 AndAlso f.Controller.Node(2).Level = 0)
+        f.Controller.Node(2).SetLevel(255)
+        f.Run(act & "6&PollNodeRoot=2", "device 2 GE-Jasco Switch-Sensor = 255")
         f.Run(act & "14&ConfigParamDevice=4&ConfigSetParm=9&ConfigSetSize=1&ConfigSetVal=42", "HandleAction: True")
         Until("parameter", Function() f.Controller.Node(4).Parameters.ContainsKey(9) AndAlso f.Controller.Node(4).Parameters(9)(0) = 42)
         ' The lock's settings page reads how many user codes it holds; a code can then be set in one of them.
@@ -87,18 +95,9 @@ Public Class PagesAndEventsTests
     End Sub
 
     <Fact>
-    Public Sub SimpleAVActionReachesAnAVNodeAddedOnTheControllersPage()
+    Public Sub SimpleAVActionReachesAnAVNodeAddedOnTheControllersPageAndItsRemovalLeavesTheOthers()
         f.Import()
-        ' Add node starts once the page's timer post has closed the import.
-        Dim from As Integer = f.Log.Length, joined As String = ""
-        Until("add node", Function()
-                              If Not f.Log.Substring(from).Contains("ABORT_") Then
-                                  f.Run("post ZWaveControllers action=updatetime", "[")
-                                  f.Run(String.Format("post ZWaveControllers OpSelect_{0}=3&id=GO_{0}-3", PluginFixture.Unique), "[")
-                              End If
-                              If Not joined.EndsWith("joined the network") Then joined = f.Controller.Command("include av")
-                              Return joined.EndsWith("joined the network")
-                          End Function)
+        Dim from As Integer = f.Log.Length, joined As String = NodeOperation(3, "include av", "joined the network")
         Dim av As StandInNode = f.Controller.Node(Byte.Parse(joined.Split(" "c)(1)))
         f.WaitFor(from, "Child devices of node " & av.Id & " were created", 60)
         ' The node's Simple AV device is the last device made.
@@ -109,5 +108,30 @@ Public Class PagesAndEventsTests
         Dim dvRef As Integer = Regex.Matches(f.Log.Substring(from), "(?m)^(\d+)\t").Cast(Of Match).Max(Function(m) CInt(m.Groups(1).Value))
         f.Run("action 1 Network=C0DE0001&ZWAType=15&SimpleAVDevice=" & dvRef & "&SimpleAVCommand=39&SimpleAVKey=0", "HandleAction: True")
         Until("AV SET", Function() av.LastAvCommand = 39)
+        ' Remove node: the re-import that follows leaves the other nodes' devices as they were.
+        from = f.Log.Length
+        NodeOperation(5, "exclude " & av.Id, "left the network")
+        f.WaitFor(from, "Child devices of node 4 were created", 60)
+        f.Controller.Node(3).SetLevel(60)
+        f.Run("poll 3", "device 3 GE-Jasco Dimmer Switch-Sensor = 60")
+        f.Controller.Node(2).SetLevel(0)
+        f.Run("action 1 Network=C0DE0001&ZWAType=6&PollNodeRoot=2", "device 2 GE-Jasco Switch-Sensor = 0")
     End Sub
+
+    ''' <summary>
+    ''' Starts a Controllers page function (OpSelect N; it starts once the page's timer post has
+    ''' closed the one before it) until the node typed on the stand-in answers.
+    ''' </summary>
+    Private Function NodeOperation(ByVal op As Integer, ByVal typed As String, ByVal answer As String) As String
+        Dim from As Integer = f.Log.Length, said As String = ""
+        Until(typed, Function()
+                         If Not f.Log.Substring(from).Contains("ABORT_") Then
+                             f.Run("post ZWaveControllers action=updatetime", "[")
+                             f.Run(String.Format("post ZWaveControllers OpSelect_{0}={1}&id=GO_{0}-{1}", PluginFixture.Unique, op), "[")
+                         End If
+                         If Not said.EndsWith(answer) Then said = f.Controller.Command(typed)
+                         Return said.EndsWith(answer)
+                     End Function)
+        Return said
+    End Function
 End Class

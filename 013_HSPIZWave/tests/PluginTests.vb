@@ -112,15 +112,15 @@ Partial Public Class PluginTests
         f.Run("page ZWaveControllers", "OpSelect_" & PluginFixture.Unique)
         f.Import()
         Dim names As String = f.Run("devices", "Temperature")
-        Assert.Contains("Sigma Designs Switch", names)
-        Assert.Contains("Sigma Designs Light", names)
+        Assert.Contains("GE-Jasco Switch-Sensor", names)
+        Assert.Contains("GE-Jasco Dimmer Switch-Sensor", names)
     End Sub
 
     <Fact>
     Public Sub SetReachesTheSwitchAndTheDimmer()
         f.Import()
-        f.Run("set 2 255", "device 2 Sigma Designs Switch = 255")
-        f.Run("set 3 40", "device 3 Sigma Designs Light = 40")
+        f.Run("set 2 255", "device 2 GE-Jasco Switch-Sensor = 255")
+        f.Run("set 3 40", "device 3 GE-Jasco Dimmer Switch-Sensor = 40")
         Dim until As Date = Now.AddSeconds(10)
         While (f.Controller.Node(2).Level <> 255 OrElse f.Controller.Node(3).Level <> 40) AndAlso Now < until
             Thread.Sleep(100)
@@ -133,7 +133,7 @@ Partial Public Class PluginTests
     Public Sub RestartLoadsTheNodesFromTheDatabase()
         f.Import()
         Assert.DoesNotContain("no device exists in this plug-in", f.Restart())
-        f.Run("set 3 60", "device 3 Sigma Designs Light = 60")
+        f.Run("set 3 60", "device 3 GE-Jasco Dimmer Switch-Sensor = 60")
     End Sub
 
     <Fact>
@@ -142,6 +142,9 @@ Partial Public Class PluginTests
         Assert.Contains("""IPAddress"":""127.0.0.1""", interfaces)
         Assert.Contains("""Port"":" & f.Controller.Port, interfaces)
         Assert.Contains("""Unique"":""" & PluginFixture.Unique & """", interfaces)
+        ' An interface added, not yet started, is listed as disabled.
+        f.Run("function AddInterface 3 Second 127.0.0.1 1", """Result"":true")
+        Assert.Contains("""Disabled"":true,""Port"":1,", f.Run("function ZwaveFunction interfaces x", "}]}"))
     End Sub
 
     <Fact>
