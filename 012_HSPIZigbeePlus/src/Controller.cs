@@ -15,6 +15,7 @@ namespace HSPI_ZigbeePlus
         private static Controller s_objSingletonInstance = null;
         private static readonly Object s_objLock = new Object();
         public const string PLUGIN_NAME_SHORT = "ZigbeePlus";
+        public const string PLUGIN_ID = PLUGIN_NAME_SHORT;
 
         private const string INI_SECTION_Z2M = "ZIGBEE2MQTT";
         private const string INI_SECTION_MQTT = "MQTT";
@@ -71,6 +72,7 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         public void Init()
         {
+            Logger.Init();
             Zigbee2MqttExternal = Convert.ToBoolean(HS.GetINISetting(INI_SECTION_Z2M, "external", "false", IniFile));
             Zigbee2MqttIpAddress = HS.GetINISetting(INI_SECTION_Z2M, "ip_address", "", IniFile);
             Zigbee2MqttAuthToken = HS.GetINISetting(INI_SECTION_Z2M, "auth_token", "", IniFile);
@@ -100,6 +102,7 @@ namespace HSPI_ZigbeePlus
             Zigbee2MqttServer?.Stop();
             Zigbee2MqttClient?.DisconnectAsync().Wait();
             _mqttBroker?.Stop();
+            Logger.Shut();
         }
     }
 }

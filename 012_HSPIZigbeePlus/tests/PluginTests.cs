@@ -23,6 +23,8 @@ public sealed class PluginFixture : IDisposable
     public readonly int BrokerPort;
     private readonly Process _plugin;
     private readonly BlockingCollection<string> _lines = new BlockingCollection<string>();
+    /// <summary>Every line the plug-in printed, the host's log included.</summary>
+    public readonly ConcurrentQueue<string> Output = new ConcurrentQueue<string>();
 
     public PluginFixture()
     {
@@ -45,7 +47,7 @@ public sealed class PluginFixture : IDisposable
             RedirectStandardInput = true,
             RedirectStandardOutput = true,
         });
-        _plugin.OutputDataReceived += (s, e) => { if (e.Data != null) _lines.Add(e.Data); };
+        _plugin.OutputDataReceived += (s, e) => { if (e.Data != null) { _lines.Add(e.Data); Output.Enqueue(e.Data); } };
         _plugin.BeginOutputReadLine();
 
         // The installation runs in the background; the page shows the adapter once the
@@ -129,6 +131,7 @@ public class PluginTests : IClassFixture<PluginFixture>
         int pid = NodePid(started.First(a => a.Selector == "#status-div").Value);
         Assert.Equal("node", Process.GetProcessById(pid).ProcessName);
         Assert.Contains(("add_prop", "#start-btn", "disabled"), started);
+        Assert.Contains(_plugin.Output, l => l.Contains($"[Info] ZigbeePlus: Zigbee2MQTT started successfully, monitoring Node process pid={pid}."));
 
         var stopped = _plugin.Post("z2m-backend.html", "{\"action\":\"stop\"}");
         Assert.Contains("NOT running", stopped.First(a => a.Selector == "#status-div").Value);
