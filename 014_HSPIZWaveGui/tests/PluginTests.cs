@@ -188,11 +188,16 @@ namespace HSPI_ZWaveGui.Tests
         public void ConfigPageOfAZWaveDeviceSendsAChangedParameterToTheZWavePlugin()
         {
             string devRef = IncludeDimmer();
-            Assert.Contains("parm_GENERIC", _run.Send("config " + devRef));
-            int value = new Random().Next(1, 128);
+            string page = _run.Send("config " + devRef);
+            Assert.Contains("parm_GENERIC", page);
+            Assert.Contains("1-99-12340-18765-1-1 (Sensor Timeout)", page); // the Jasco 26933's own view
+            int value = new Random().Next(1, 100);
             Assert.Contains("saved", _run.Send($"configpost {devRef} parm_GENERIC=5&value_GENERIC={value}&size_GENERIC=1"));
-            Assert.DoesNotContain("parameter_values.json does not exist", _run.Send("config " + devRef));
             Assert.Contains($"\"5\":{value}", File.ReadAllText(Path.Combine(_run.Folder, "Data", "Z-Wave", "parameter_values.json")));
+            Assert.Contains("saved", _run.Send($"configpost {devRef} 11-99-12340-18765-1-11={value}"));
+            _run.Restart();
+            _run.WaitFor("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false", 60);
+            Assert.Contains($"11-99-12340-18765-1-11 (Dimming steps/levels with ALL ON/OFF (1-99)) = {value}", _run.Send("config " + devRef));
         }
     }
 }
