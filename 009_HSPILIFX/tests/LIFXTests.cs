@@ -28,6 +28,8 @@ namespace LIFX.Tests
             using (var bulbs = new BulbServer(0))
             using (var s = Start(bulbs.Port))
             {
+                // The client is made on a background task; the status asks for discovery once it is there.
+                s.WaitFor("status", "Manage Devices");
                 Assert.Contains("Discovery completed", s.Send("post manage-devices.html action=discover_devices"));
                 string devices = s.Send("devices");
                 Assert.Equal(12, devices.Trim().Split('\n').Length);
