@@ -141,9 +141,10 @@ namespace HomeSeer3.StandIn
                         var isAction = words[0].ToLowerInvariant() == "action";
                         // The form shows the UID that the next posted action or trigger gets.
                         var info = new IPlugInAPI.strTrigActInfo { UID = NextUID, TANumber = Number(1) };
+                        void ShowForm() => o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
                         if (Arg(2) == "")
                         {
-                            o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
+                            ShowForm();
                             break;
                         }
                         var post = HttpUtility.ParseQueryString(Arg(2));
@@ -164,7 +165,7 @@ namespace HomeSeer3.StandIn
                         // HomeSeer asks the plug-in whether it is configured and, until it is, shows the form again (the UID stays for it).
                         if (!(isAction ? Plugin.ActionConfigured(info) : ((IPlugInAPI_TriggerConfigured)Plugin)[info]))
                         {
-                            o.AppendLine($"UID {info.UID}: " + (isAction ? Plugin.ActionBuildUI("", info) : Plugin.TriggerBuildUI("", info)));
+                            ShowForm();
                             break;
                         }
                         Interlocked.Increment(ref lastUID);
