@@ -151,7 +151,8 @@ namespace HSPI_HarmonyHub
                     foreach (HubController hubController in hubs)
                     {
                         hubController.Init();
-                        Hubs[hubController.Id] = hubController;
+                        lock (Hubs)
+                            Hubs[hubController.Id] = hubController;
                     }
                 });
                 Logger.LogDebug("Initialized");
@@ -173,9 +174,12 @@ namespace HSPI_HarmonyHub
                 Logger.LogInfo("Shutting Down plug-in");
                 // Polling stops before hubs shut down so no poll runs against a closed hub.
                 StopPolling();
-                foreach (HubController hubController in Hubs.Values)
-                    hubController.Shut();
-                Hubs.Clear();
+                lock (Hubs)
+                {
+                    foreach (HubController hubController in Hubs.Values)
+                        hubController.Shut();
+                    Hubs.Clear();
+                }
                 _featurePages.Clear();
                 Logger.Shut();
                 _hs = null;
@@ -306,8 +310,11 @@ namespace HSPI_HarmonyHub
 
                 string hubId = Utils.GetExtraData(f, "hub_id");
                 // Events for features whose hub is unknown or still loading are dropped silently.
-                if (Hubs.ContainsKey(hubId))
-                    Hubs[hubId].ControlFeature(cc);
+                lock (Hubs)
+                {
+                    if (Hubs.ContainsKey(hubId))
+                        Hubs[hubId].ControlFeature(cc);
+                }
             }
             catch (Exception ex)
             {
