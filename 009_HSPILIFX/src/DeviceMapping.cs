@@ -878,7 +878,8 @@ namespace HSPI_LIFX
             }
             finally
             {
-                RestartPolling();
+                if (ReferenceEquals(source, _pollTimer))
+                    RestartPolling();
             }
         }
 
