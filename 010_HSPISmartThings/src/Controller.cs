@@ -505,7 +505,7 @@ namespace HSPI_SmartThings
                     if (deviceVersion == null || deviceVersion < Assembly.GetEntryAssembly().GetName().Version)
                     {
                         _hs.ClearStatusGraphicsByRef(feat.Ref);
-                        _hs.ClearStatusGraphicsByRef(feat.Ref);
+                        _hs.ClearStatusControlsByRef(feat.Ref);
                         StatusControl statCtrl = new StatusControl(EControlType.Button);
                         statCtrl.TargetValue = 1;
                         statCtrl.Label = "Execute";
