@@ -78,18 +78,19 @@ namespace HSPI_Tuya
                 if (latestStatus.ContainsKey("bright_value_v2") || latestStatus.ContainsKey("bright_value"))
                 {
                     ValueUpdate update = new ValueUpdate();
-                    // bright_value wins when both brightness codes are present, matching the
-                    // 0..255 V of the older code.
+                    // bright_value wins when both brightness codes are present; V is scaled
+                    // by the range of the colour code.
                     if (latestStatus.ContainsKey("bright_value"))
                     {
                         update.Code = "bright_value";
-                        update.Value = Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 2.55, 255, 1, 100);
                     }
                     else
                     {
                         update.Code = "bright_value_v2";
-                        update.Value = Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 10, 1000, 1, 100);
                     }
+                    update.Value = Code == "colour_data_v2"
+                        ? Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 10, 1000, 1, 100)
+                        : Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 2.55, 255, 1, 100);
                     updates.Add(update);
 
                 }
