@@ -130,10 +130,14 @@ namespace HSPI_Tuya
                 // the duplicate page name.
                 if (!value && _needsInitialSetup) // going online
                 {
-                    RegisterFeaturePage(new ManageDevicesPage());
+                    var manageDevicesPage = new ManageDevicesPage();
+                    if (!_featurePages.ContainsKey(manageDevicesPage.Name))
+                        RegisterFeaturePage(manageDevicesPage);
                     // Registered without a menu link, so its PostBackProc is reachable by page
                     // name but it does not appear in the HomeSeer menu.
-                    RegisterFeaturePage(new CloudStatusUpdatePage(), true);
+                    var cloudStatusUpdatePage = new CloudStatusUpdatePage();
+                    if (!_featurePages.ContainsKey(cloudStatusUpdatePage.Name))
+                        RegisterFeaturePage(cloudStatusUpdatePage, true);
                 }
                 _needsInitialSetup = value;
             }
