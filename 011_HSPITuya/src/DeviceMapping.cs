@@ -571,11 +571,10 @@ namespace HSPI_Tuya
 
                 _functions.TryGetValue(status.Code.ToLower(), out var found);
 
-                // Lookup here uses the code as received while mappings are keyed by function code,
-                // so a case difference means no feature update.
-                if (_functionMappingsByCode.ContainsKey(status.Code))
+                // Lookup uses the lower-cased code, matching how mappings are keyed by function code.
+                if (_functionMappingsByCode.ContainsKey(status.Code.ToLower()))
                 {
-                    foreach (var valueUpdate in _functionMappingsByCode[status.Code].GetValueUpdates(
+                    foreach (var valueUpdate in _functionMappingsByCode[status.Code.ToLower()].GetValueUpdates(
                         status, _latestStatus))
                     {
                         // A mapping may emit updates for codes with no feature; those are skipped.
@@ -673,8 +672,8 @@ namespace HSPI_Tuya
                         // try local control first
                         if (_localControl.Enabled)
                         {
-                            // Every command is sent locally and result reflects only the last one,
-                            // so an earlier local failure can be masked by a later success.
+                            // Commands are sent locally in order; the first failure stops the loop
+                            // and leaves result false so the whole batch goes to the cloud.
                             foreach (var c in commands.Commands)
                             {
                                 try
@@ -683,8 +682,13 @@ namespace HSPI_Tuya
                                 }
                                 catch(TuyaLocalControlException ex)
                                 {
+                                    result = false;
                                     Logger.LogError(ex.Message);
                                     Logger.LogDebug("Local control failed, trying cloud control now");
+                                }
+                                if (!result)
+                                {
+                                    break;
                                 }
                             }
                         }
