@@ -75,6 +75,8 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private bool _stopCalled = false;
 
+        private bool _z2mInstallSucceeded = false;
+
         #region Properties
 
         /// <summary>
@@ -397,8 +399,8 @@ namespace HSPI_ZigbeePlus
                     }
                 }
 
-                // The version is saved even when the install script fails, because
-                // DownloadAndInstallZ2M only logs the exit code.
+                // The version is saved only when no install was needed or the install script
+                // exited with code 0.
                 if (updateZ2MInstall)
                 {
                     DownloadAndInstallZ2M();
@@ -408,7 +410,10 @@ namespace HSPI_ZigbeePlus
                 }
 
                 // Update the version of the Z2M installation in the HS config
-                _controller.HS.SaveINISetting("ZIGBEE2MQTT", "version", Z2M_VERSION, _controller.IniFile);
+                if (!updateZ2MInstall || _z2mInstallSucceeded)
+                {
+                    _controller.HS.SaveINISetting("ZIGBEE2MQTT", "version", Z2M_VERSION, _controller.IniFile);
+                }
 
                 // Update zigbee configuration.yaml set Zigbee2MQTT for bridging purpose
                 if (createZ2MConfig)
@@ -1048,6 +1053,7 @@ namespace HSPI_ZigbeePlus
             try
             {
                 InstallationStep = EInstallationStep.Z2MInstall;
+                _z2mInstallSucceeded = false;
 
                 Logger.LogInfo("Installing Zigbee2MQTT " + Z2M_VERSION);
 
@@ -1103,8 +1109,9 @@ namespace HSPI_ZigbeePlus
                 p.BeginErrorReadLine();
                 p.WaitForExit();
 
-                // A non-zero exit is only logged, and CheckInstallation still records the version.
+                // A non-zero exit is logged, and CheckInstallation then does not record the version.
                 Logger.LogInfo($"Z2M installation script returned with exit code: {p.ExitCode}");
+                _z2mInstallSucceeded = p.ExitCode == 0;
             }
             catch (Exception e)
             {
