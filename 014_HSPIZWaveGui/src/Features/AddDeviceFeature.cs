@@ -98,7 +98,7 @@ namespace HSPI_ZWaveGui.Features
                         "Include process did not start for an unknown reason. Please try again. - " + startResult.Response));
                     // Jumps the stepper straight to the summary step so the failure text set just
                     // above is shown.
-                    pageActions.Add(new FeaturePageAction("set_step", "#process-stepper", "3"));
+                    pageActions.Add(new FeaturePageAction("set_step", "#process-stepper", "5"));
                 }
                 else
                 {
