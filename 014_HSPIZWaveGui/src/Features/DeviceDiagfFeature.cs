@@ -121,10 +121,10 @@ namespace HSPI_ZWaveGui.Features
                 {
                     var txt = new StringBuilder();
                     // Splits only on CRLF; a log that uses bare LF stays in one row. Lines are
-                    // inserted as raw HTML without encoding.
+                    // HTML-encoded before being inserted.
                     foreach (var line in apiResponse.Log.Split(new[] { "\r\n"}, StringSplitOptions.None))
                     {
-                        txt.AppendLine($"<tr><td>{line}</td></tr>");
+                        txt.AppendLine($"<tr><td>{System.Net.WebUtility.HtmlEncode(line)}</td></tr>");
                     }
 
                     pagaActions.Add(new FeaturePageAction("set_html", "tbody.function-log", txt.ToString()));
