@@ -31,6 +31,8 @@ namespace HSPI_ZWaveGui
         /// </summary>
         private Dictionary<string, AbstractFeaturePage> FeaturePages { get; set; } = new Dictionary<string, AbstractFeaturePage>();
 
+        private bool featurePagesRegistered;
+
         private DeviceConfigPage DeviceConfigPage;
 
         private ZWaveDataService ZWaveService => ZWaveDataService.GetInstance();
@@ -203,8 +205,10 @@ namespace HSPI_ZWaveGui
 
         private void RegisterFeaturePages()
         {
-            // Replaces the whole map on each call. Add throws ArgumentException if two features
-            // share a FileName.
+            // Replaces the whole map unless the pages are already registered. Add throws
+            // ArgumentException if two features share a FileName.
+            if (featurePagesRegistered) return;
+
             FeaturePages = new Dictionary<string, AbstractFeaturePage>();
 
             var addDeviceFeature = new AddDeviceFeature
@@ -225,11 +229,13 @@ namespace HSPI_ZWaveGui
             FeaturePages.Add(deviceDiagfFeature.FileName, deviceDiagfFeature);
             FeaturePages.Add(updateDeviceFirm.FileName, updateDeviceFirm);
             FeaturePages.Add(advancedControllerFunctionsFeature.FileName, advancedControllerFunctionsFeature);
+            featurePagesRegistered = true;
         }
 
         private void UnRegisterFeaturePages()
         {
             // Only the names are unregistered; the map itself is kept.
+            featurePagesRegistered = false;
             if (FeaturePages.Count == 0) return;
 
             foreach (var feature in FeaturePages)
