@@ -1362,7 +1362,7 @@ namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig {
             item.options.Add(new KeyValuePair<int, string>(1, "Enabled"));
             device.ZwaveSettingItems.Add(item);
 
-            item = new ZwaveSettingItem("Dimming steps/levels remote (1-99)", control_type_value.textbox, "Steps", 0x0a, 1);
+            item = new ZwaveSettingItem("Dimming steps/levels remote (1-99)", control_type_value.textbox, "Steps", 0x07, 1);
             item.range_start = 1;
             item.range_end = 99;
             device.ZwaveSettingItems.Add(item);
