@@ -59,12 +59,14 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
 
         private void CopyFrom(MediaWidget widget)
         {
+            ShowFeatureBar = widget.ShowFeatureBar;
             ShowLocation1 = widget.ShowLocation1;
             ShowLocation2 = widget.ShowLocation2;
             ShowVolume = widget.ShowVolume;
             ShowPlayerControls = widget.ShowPlayerControls;
             ShowPlayerStatus = widget.ShowPlayerStatus;
             ShowArtwork = widget.ShowArtwork;
+            ShowDuration = widget.ShowDuration;
         }
     }
 }
