@@ -75,7 +75,7 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
         }
 
         /// <summary>
-        /// The base copies the device settings, and CopyFrom adds the two mode-control flags.
+        /// The base copies the device settings, and CopyFrom adds the thermostat display and control flags.
         /// </summary>
         public ThermostatWidget(ThermostatWidget widget, string dashboardId) : base(widget, dashboardId)
         {
@@ -86,6 +86,9 @@ namespace HomeSeerMobile.Model.Dashboards.Widgets
         {
             ShowModeControls = widget.ShowModeControls;
             ShowFanModeControls = widget.ShowFanModeControls;
+            ShowTemperature = widget.ShowTemperature;
+            ShowHeatControls = widget.ShowHeatControls;
+            ShowCoolControls = widget.ShowCoolControls;
         }
     }
 }
