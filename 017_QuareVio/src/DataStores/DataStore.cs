@@ -149,6 +149,7 @@ namespace QuareVio.DataStores
                         // This waits on the caller's task; it does not start it. A task that was
                         // never started blocks this slot until the token is cancelled.
                         request.Wait(token);
+                        listener.OnRequestComplete(this);
                     }
                     catch (OperationCanceledException)
                     {
@@ -156,8 +157,8 @@ namespace QuareVio.DataStores
                     }
                     catch (Exception exception)
                     {
-                        // OnRequestComplete is never called here, so the listener hears only about
-                        // failures and cancellations.
+                        // OnRequestComplete is not called here, so the listener hears only about
+                        // the failure.
                         listener.OnUnknownError(exception);
                     }
                 }
