@@ -250,7 +250,8 @@ namespace TuyaApi
         public async Task<List<DeviceStatus>> GetDeviceInfoAsync(string deviceId, CancellationToken cancellationToken = default)
         {
             var url = string.Format("/v1.0/devices/{0}", deviceId);
-            return await this.GetRequestAsync<List<DeviceStatus>>(url, cancellationToken);
+            var device = await this.GetRequestAsync<Device>(url, cancellationToken);
+            return device?.Status;
         }
 
         public DeviceCategoryFunctions GetDeviceFunctions(string deviceId)
