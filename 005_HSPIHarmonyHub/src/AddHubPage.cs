@@ -49,7 +49,9 @@ namespace HSPI_HarmonyHub
 
                     // Duplicate check compares the typed address exactly, so the same hub entered
                     // with different spacing or form is not caught.
-                    IEnumerable<HubController> found = controller.Hubs.Values.Where(h => h.IpAddress == ipAddress);
+                    IEnumerable<HubController> found;
+                    lock (controller.Hubs)
+                        found = controller.Hubs.Values.Where(h => h.IpAddress == ipAddress).ToList();
                     if (found.Count() > 0)
                     {
                         return String.Format("error: a hub with this IP Address ({0}) already exists in the system", ipAddress);
@@ -88,7 +90,8 @@ namespace HSPI_HarmonyHub
 
                     // The hub joins the map only after every step succeeded; setting
                     // NeedsInitialSetup to false then registers the manage page once.
-                    controller.Hubs[hubController.Id] = hubController;
+                    lock (controller.Hubs)
+                        controller.Hubs[hubController.Id] = hubController;
                     controller.NeedsInitialSetup = false;
 
                     result = "HomeSeer has successfully connected to your Harmony Hub and created devices accordingly. Click Finish to go to the devices page.";

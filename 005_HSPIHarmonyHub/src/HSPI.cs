@@ -76,7 +76,8 @@ namespace HSPI_HarmonyHub
 
         public List<HubControllerSerializable> GetHubs()
         {
-            return Controller.Hubs.Select(d => HubControllerSerializable.FromHubController(d.Value)).ToList();
+            lock (Controller.Hubs)
+                return Controller.Hubs.Select(d => HubControllerSerializable.FromHubController(d.Value)).ToList();
         }
 
         public override string PostBackProc(string page, string data, string user, int userRights)

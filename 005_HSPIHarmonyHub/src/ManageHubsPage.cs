@@ -30,6 +30,7 @@ namespace HSPI_HarmonyHub
                 case "hublist":
                     StringBuilder sb = new StringBuilder();
                     sb.AppendLine("<tbody>");
+                    lock (_controller.Hubs)
                     foreach (var hub in _controller.Hubs.Values)
                     {
                         sb.AppendLine("<tr>");
@@ -63,17 +64,19 @@ namespace HSPI_HarmonyHub
             if (parts["hub-id"] == null)
                 return "['PAGE_POPMESSAGE', 'Hub ID is Missing']";
 
-            if (!_controller.Hubs.ContainsKey(parts["hub-id"]))
-                return $"['PAGE_POPMESSAGE', 'Can\'t find Hub {parts["hub-id"]  }']";
+            HubController hub;
+            lock (_controller.Hubs)
+                if (!_controller.Hubs.TryGetValue(parts["hub-id"], out hub))
+                    return $"['PAGE_POPMESSAGE', 'Can\'t find Hub {parts["hub-id"]  }']";
                         
-            var hub = _controller.Hubs[parts["hub-id"]];
             if (parts["action"] == "delete_hub")
             {
                 // delete the hub
                 hub.Delete();
                 // The hub is deleted before it is removed from the dictionary, so if Delete
                 // throws, the entry stays in the dictionary.
-                _controller.Hubs.Remove(parts["hub-id"]);
+                lock (_controller.Hubs)
+                    _controller.Hubs.Remove(parts["hub-id"]);
             }
             else if (parts["action"] == "sync_hub")
             {
