@@ -101,6 +101,12 @@ namespace HSPI_Tuya.Tests
                 var saved = Token.FromJson(Regex.Match(run.Ini, "accesstoken=(.*)").Groups[1].Value);
                 Assert.NotEqual(0, saved.Timestamp);
                 Assert.False(saved.IsExpired());
+
+                // the region choice sets the schema, which drops the stored token; signing in again brings it back online
+                run.Send("post authorize.html region-select=0");
+                Assert.Contains("authorize.html", run.Send("status"));
+                Assert.Equal("ok", run.Send("post authorize.html code=login-code").Trim());
+                Assert.StartsWith("Ok", run.Send("status"));
             }
         }
 

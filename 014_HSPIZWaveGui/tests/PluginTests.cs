@@ -167,6 +167,7 @@ namespace HSPI_ZWaveGui.Tests
             string upload = Path.Combine(_run.Folder, "upload.tmp");
             File.WriteAllText(upload, ":00000001FF\n");
             Post("update-device-firmware.html", "qqfile=device.hex&FirmwareFileUpload_Temp_File=" + Uri.EscapeDataString(upload));
+            _run.Send("status"); // HomeSeer asks for the status between the upload and the check
             Assert.Contains("next_step", Post("update-device-firmware.html", $"{{\"request\":\"check-firmware-file\",\"ref\":\"{devRef}\",\"firmware-file-name\":\"device.hex\"}}"));
             Post("update-device-firmware.html", $"{{\"request\":\"start-firmware-update\",\"ref\":\"{devRef}\"}}");
             Assert.Contains("\"response\":\"ok\"", Post("update-device-firmware.html", $"{{\"request\":\"abort-firmware-update\",\"ref\":\"{devRef}\"}}"));

@@ -16,7 +16,7 @@ public class WidgetFileTests
         var device = new DeviceWidget("12") { DashboardId = home.Id, Name = "Lamp" };
         device.HideFeature("13");
         var thermostat = new ThermostatWidget("20") { DashboardId = home.Id, ShowModeControls = false, ShowTemperature = false };
-        var orphan = new MediaWidget("30") { DashboardId = "deleted", ShowVolume = false };
+        var orphan = new MediaWidget("30") { DashboardId = "deleted", ShowVolume = false, ShowDuration = false };
         var camera = new CameraWidget("cam1") { DashboardId = home.Id, ShowTimestamp = true };
 
         var file = RoundTrip(new WidgetFile(new List<Widget> { device, thermostat, orphan, camera }, new List<Dashboard> { home }));
@@ -36,6 +36,7 @@ public class WidgetFileTests
         Assert.Equal(dashboards[1].Id, recovered.DashboardId);
         Assert.Equal(orphan.Id, recovered.Id);
         Assert.False(recovered.ShowVolume);
+        Assert.False(recovered.ShowDuration);
     }
 
     [Fact]

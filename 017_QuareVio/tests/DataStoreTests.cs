@@ -71,7 +71,7 @@ namespace QuareVio.Tests
         }
 
         [Fact]
-        public void QueuedRequestFaultReachesListener()
+        public void QueuedRequestFaultAndCompletionReachTheListener()
         {
             var store = new Store(1, 200);
             var listener = new Listener();
@@ -80,6 +80,11 @@ namespace QuareVio.Tests
             Assert.True(listener.Heard.Wait(5000));
             Assert.Equal("error", listener.Event);
             Assert.Contains("boom", listener.Error.ToString());
+
+            var done = new Listener();
+            store.Queue(done, Task.FromResult(1));
+            Assert.True(done.Heard.Wait(5000));
+            Assert.Equal("complete", done.Event);
         }
     }
 }
