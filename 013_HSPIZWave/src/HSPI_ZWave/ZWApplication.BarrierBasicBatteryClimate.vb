@@ -916,4 +916,4 @@ Partial Friend Class ZWApplication
 #End Region ' Command Class Support Code 
 
 End Class 'ZWApplication
-End Namespace 'RensaTra
+End Namespace 'HSPI_ZWave
