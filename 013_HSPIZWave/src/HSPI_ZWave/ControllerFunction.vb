@@ -1,9 +1,7 @@
 Imports Newtonsoft.Json
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Library
 Imports Zensys.ZWave.CommandClasses
-Imports Utils
 
 Namespace HSPI_ZWave
 

@@ -6,16 +6,9 @@ Imports Newtonsoft
 Imports Scheduler
 Imports Scheduler.PageBuilderAndMenu
 Imports Scheduler.clsJQuery
-Imports HSPI_ZWave.ZWNetworkClass
-Imports HSPI_ZWave.ZWaveDeviceClass
-Imports ZWaveLib
 Imports HSPI_ZWave.Util
 Imports HSPI_ZWave.Web_UI_Util
-Imports HSPI_ZWave.cResults
-Imports HSPI_ZWave.PagesUtil
-Imports HSZWLib
 Imports System.Text
-Imports ZWaveLib.EnumCollection
 
 Namespace HSPI_ZWave
 Partial Public Class ControllersWebPage

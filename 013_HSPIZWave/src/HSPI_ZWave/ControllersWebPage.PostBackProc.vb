@@ -15,11 +15,7 @@ Imports Microsoft.VisualBasic
 Imports Microsoft
 Imports System.Media
 Imports Microsoft.VisualBasic.DateAndTime
-Imports HSPI_ZWave.Utils
-Imports HSPI_ZWave.ZWCommon
-Imports HSPI_ZWave.Enums
 Imports Zensys.ZWave
-Imports HSZWLib
 
 Namespace HSPI_ZWave
 Partial Public Class ControllersWebPage

@@ -13,10 +13,8 @@ Imports System.IO.File
 Imports Scheduler.clsJQuery.jqTabs
 Imports Scheduler.clsJQuery
 Imports HSPI_ZWave.ZWaveAPI
-Imports HSPI_ZWave.Utils
 Imports HSPI_ZWave.Util
 Imports HSPI_ZWave.HSPI
-Imports HSPI_ZWave.clsDeviceAndGroup_ExtensionMethods
 
 Namespace HSPI_ZWave
 Partial Public Class ControllersWebPage

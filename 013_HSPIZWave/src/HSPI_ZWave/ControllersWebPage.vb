@@ -4,7 +4,6 @@ Imports Scheduler
 Imports Scheduler.PageBuilderAndMenu
 Imports System.Text
 Imports Scheduler.clsJQuery
-Imports HSZWLib
 
 Namespace HSPI_ZWave
 Partial Public Class ControllersWebPage

@@ -2,7 +2,6 @@ Imports System.Collections.Concurrent
 Imports System.Globalization
 Imports System.Threading
 Imports Scheduler
-Imports ZWaveBasicApplication.Enumerations
 Imports Zensys.ZWave
 
 Namespace HSPI_ZWave

@@ -1,5 +1,4 @@
 Imports Newtonsoft.Json
-Imports ZWaveBasicApplication
 Imports System.Threading.Tasks
 
 Namespace HSPI_ZWave

@@ -1,6 +1,5 @@
 Imports System.Text
 Imports Scheduler
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 ''' <summary>

@@ -6,7 +6,6 @@ Imports System.Text
 Imports Newtonsoft.Json
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Xml.Application
 

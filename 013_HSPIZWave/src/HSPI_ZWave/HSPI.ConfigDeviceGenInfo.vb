@@ -7,18 +7,12 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports HomeSeerAPI
 Imports HSPI_ZWave.Class_NoObfuscation
-Imports HSZWLib.ZWNet
 Imports Newtonsoft.Json
 Imports Scheduler
 Imports Scheduler.clsJQuery
 Imports Scheduler.Classes
-Imports Utils
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
-Imports ZWaveBasicApplication
 Imports ZWave_Company
-Imports ZW_Utils.Specialization
-Imports ZW_ConstantsEnums
 Imports System.Data.SQLite
 Imports System.Web.UI.WebControls
 

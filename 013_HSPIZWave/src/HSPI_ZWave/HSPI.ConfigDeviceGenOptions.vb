@@ -5,9 +5,6 @@ Imports Scheduler
 Imports HomeSeerAPI
 Imports System.Web
 #Region "ZWave Imports"
-Imports HSZWLib
-Imports HSDataClasses
-Imports HSPI_HSZWaveSupport.ZWIF.Lib
 #End Region
 
 Namespace HSPI_ZWave

@@ -9,9 +9,6 @@ Imports System.Data.SQLite
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports Scheduler
-Imports Utils
-Imports ZWaveBasicApplication
-Imports HSZWLib
 Imports System.Web.Script.Serialization
 Imports HSCF.Communication.ScsServices.Service
 

@@ -7,13 +7,8 @@ Imports System.Data.SQLite
 
 Imports HSCF.Communication.Scs.Communication
 Imports HSCF.Communication.ScsServices.Service
-Imports ZWaveLib
-Imports ZWaveLib.ZWDriverCollection.ZWaveController
-Imports HSPI_ZWave.ZWS
 Imports Newtonsoft.Json
 Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
-Imports ZWaveLib.CommandClasses.SwitchRGBW.HSWX200
-Imports ZWaveLib.CommandClasses
 
 Namespace HSPI_ZWave
 Partial Public Class HSPI

@@ -3,7 +3,6 @@ Imports Scheduler
 Imports System.Text
 Imports HomeSeerAPI
 Imports System.Collections.Generic
-Imports HSZWLib
 Imports Zensys.ZWave
 Imports HSCF.Communication.ScsServices.Service
 

@@ -7,7 +7,6 @@ Imports HSCF.Communication.ScsServices.Service
 Imports HomeSeerAPI
 Imports Scheduler
 Imports System.Web
-Imports ZWaveBasicApplication
 Imports System.IO.Ports
 Imports System.Web.Script.Serialization
 Imports System.Threading.Thread

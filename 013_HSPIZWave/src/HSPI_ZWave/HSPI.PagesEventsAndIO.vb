@@ -6,9 +6,7 @@ Imports HomeSeerAPI
 Imports System.Linq
 Imports HSCF
 Imports HSCF.Communication.ScsServices.Service
-Imports HSZWLib
 
-Imports ZWave
 
 
 Namespace HSPI_ZWave

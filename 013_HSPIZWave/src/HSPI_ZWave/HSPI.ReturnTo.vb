@@ -2,10 +2,7 @@ Imports System.IO.Ports
 Imports Scheduler
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
-Imports ZWaveLib
-Imports Scheduler.clsScheduler
 Imports HSCF
-Imports HSCF.Serial
 Imports HSCF.Communication
 
 

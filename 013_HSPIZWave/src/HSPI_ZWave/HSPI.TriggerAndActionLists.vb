@@ -7,7 +7,6 @@ Imports HomeSeerAPI
 Imports HSCF.Communication.ScsServices.Service
 Imports Scheduler
 Imports Zensys.ZWave
-Imports HSPI_ZWave.DB_Types_V6
 Namespace HSPI_ZWave
 Partial Public Class HSPI
     Inherits ScsService

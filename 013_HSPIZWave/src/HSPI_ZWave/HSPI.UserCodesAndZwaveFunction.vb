@@ -2,7 +2,6 @@ Imports System.Timers
 Imports HomeSeerAPI
 Imports HSPI_ZWave
 Imports System.Web
-Imports ZWave
 Imports Newtonsoft.Json
 
 Namespace HSPI_ZWave

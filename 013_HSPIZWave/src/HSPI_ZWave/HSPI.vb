@@ -11,7 +11,6 @@ Imports System.Threading
 Imports HSZ = HSPI_ZWave
 Imports ZW = HSPI_ZWave
 Imports ZWN = HSPI_ZWave.clsZWNetwork_V3dot0
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Public Class HSPI

@@ -12,11 +12,7 @@ Imports HSCF.Communication.ScsServices.Service
 Imports HSCF.Communication.ScsServices.Client
 Imports Newtonsoft
 
-Imports HSPI_ZWave.ZWDefineEnums
 Imports HSPI_ZWave.ZW_ConstantsEnums
-Imports HSZWLib
-Imports ZWave
-Imports ZWave.BasicApplication
 
 
 Namespace HSPI_ZWave

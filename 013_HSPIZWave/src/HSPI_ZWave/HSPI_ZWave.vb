@@ -10,16 +10,10 @@ Imports System.Text
 
 
 Imports VB = Microsoft.VisualBasic
-Imports ZWaveBasicApplication
 Imports HomeSeerAPI
-Imports ZWaveLib
 Imports System.Web
-Imports ZWaveLib.ZWApplication
-Imports ZWaveLib.cSS_Class
-Imports ZWaveLib.ZW_Constants
 Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
-Imports HSPI_ZWave.ZW_HS_Constants
 Imports System.Text.Encoding
 Imports Convert = System.Convert
 

@@ -1,7 +1,6 @@
 Imports System.Web
 Imports Scheduler
 Imports Newtonsoft
-Imports HSPI_ZWave.clsSchedulerActions
 Imports Newtonsoft.Json
 Imports HomeSeerAPI
 

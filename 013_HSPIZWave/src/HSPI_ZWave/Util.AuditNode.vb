@@ -15,8 +15,6 @@ Imports Scheduler
 Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Xml
-Imports Zensys.ZWave.Devices
-Imports ZWaveWeb
 Imports System.Web.UI.WebControls
 Imports Zensys.ZWave.CommandClasses
 Imports cctypes = Zensys.ZWave.CommandClasses.Types

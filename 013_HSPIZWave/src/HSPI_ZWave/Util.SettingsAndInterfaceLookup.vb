@@ -7,7 +7,6 @@ Imports Newtonsoft.Json.Linq
 Imports System.Security.Permissions
 Imports System.Collections.Concurrent
 Imports System.Threading
-Imports Scheduler.clsDeviceEnumeration
 Imports Microsoft.Win32
 Imports System.Runtime.CompilerServices
 Imports Zensys.ZWave.Enums

@@ -1,6 +1,5 @@
 Imports System.Reflection
 Imports HSPI_ZWave.Util
-Imports HSZWLib
 Imports Scheduler
 
 

@@ -1,5 +1,4 @@
 Option Explicit On
-Imports ZWaveLib
 Imports HomeSeerAPI
 
 Namespace HSPI_ZWave

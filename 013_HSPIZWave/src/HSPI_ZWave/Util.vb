@@ -2,10 +2,7 @@ Imports System.Net.Sockets
 Imports HomeSeerAPI
 Imports Scheduler
 Imports Zensys.ZWave
-Imports Zensys.ZWave.PortControl
-Imports Zensys.ZWave.Library
 Imports System.Reflection
-Imports Zensys.ZWave.CommandClassEndPoints
 Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json
 Imports System.Data.SQLite

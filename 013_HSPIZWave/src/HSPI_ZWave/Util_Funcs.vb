@@ -3,7 +3,6 @@ Imports System.Globalization
 Imports System.Threading
 Imports HomeSeerAPI
 Imports Scheduler
-Imports ZWaveLib
 
 Namespace HSPI_ZWave
 Partial Module Util

@@ -1,9 +1,7 @@
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports Scheduler
-Imports HSPI_ZWave.clsCompanyRecord
 Imports Newtonsoft.Json
 Imports System.Xml.XPath
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings

@@ -3,7 +3,6 @@ Imports Scheduler
 Imports System.Text
 Imports Newtonsoft.Json
 Imports System.Web
-Imports HSPI_ZWave.clsDeviceNumber
 Imports System.Web.Script.Serialization
 Imports System.Linq
 Imports Scheduler.clsJQuery

@@ -3,8 +3,6 @@ Imports HomeSeerAPI
 Imports Scheduler
 Imports System.Web
 Imports HSPI_ZWave
-Imports HSZWLib
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings

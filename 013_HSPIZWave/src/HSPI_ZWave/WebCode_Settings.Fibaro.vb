@@ -1,10 +1,8 @@
 Imports HomeSeerAPI
-Imports HSPI_ZWave.Enums
 Imports System.Text 'needed for StringBuilder
 Imports Scheduler
 Imports Scheduler.clsJQuery
 Imports Scheduler.PageBuilderAndMenu
-Imports HSPI_ZWave.Constants.Commands
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings

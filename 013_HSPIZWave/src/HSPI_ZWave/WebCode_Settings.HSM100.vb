@@ -1,10 +1,7 @@
 Imports System.Text
 Imports HomeSeerAPI
 Imports System.Web
-Imports NullVP
 Imports Scheduler
-Imports ZWaveCsLib
-Imports Utils
 Imports Scheduler.clsJQuery
 
 

@@ -3,8 +3,6 @@ Imports HomeSeerAPI
 Imports Scheduler
 Imports Scheduler.PageBuilderAndMenu
 Imports Scheduler.clsJQuery
-Imports HSPI_ZWaveService.clsDeviceEx
-Imports HSPI_ZWaveService
 Imports System.Web
 Imports Microsoft.VisualBasic
 Namespace HSPI_ZWave

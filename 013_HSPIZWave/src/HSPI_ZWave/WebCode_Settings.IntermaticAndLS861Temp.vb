@@ -2,10 +2,8 @@ Imports System.Web
 Imports System.Web.UI
 Imports HomeSeerAPI
 Imports Scheduler
-Imports HSPI_ZWave.Enums
 Imports Microsoft.VisualBasic
 Imports System.Runtime.Remoting
-Imports ZWaveLib
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings

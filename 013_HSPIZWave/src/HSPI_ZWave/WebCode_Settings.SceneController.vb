@@ -1,10 +1,7 @@
 Imports HomeSeerAPI
 Imports Scheduler
 Imports HSPI_ZWave.clsZWNetwork_V3dot0
-Imports HSPI_ZWave.ZW_Config
-Imports HSPI_ZWave.clsJobCollection
 Imports System.Text
-Imports HSPI_ZWave.ZWBasic
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings

@@ -2,7 +2,6 @@ Imports System.Text
 Imports HomeSeerAPI
 Imports HSPI_ZWave.Web_UI_Util
 Imports Scheduler
-Imports static_vb
 
 Namespace HSPI_ZWave
 Partial Public Class WebCode_Settings : Inherits PageBuilderAndMenu.clsPageBuilder

@@ -13,7 +13,6 @@ Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports HSPI_ZWave.Class_NoObfuscation
 
-Imports HS = Scheduler.Scheduler.Classes
 Imports System.Collections.Concurrent
 Imports System.Data.SQLite
 Imports System.Security

@@ -11,11 +11,8 @@ Imports System.Threading.Thread
 
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Classes
-Imports Zensys.ZWave.Devices
 Imports Command_Classes = Zensys.ZWave.CommandClasses.Types
 
-Imports HSPI_ZWave.Enums
 Imports HSPI_ZWave.Class_NoObfuscation '- Friend access class
 Imports HSPI_ZWave.ZW_ConstantsEnums '- Z-Wave Protocol values Constants & Enums
 Imports System.Web

@@ -2,15 +2,10 @@ Option Explicit On
 
 Imports HomeSeerAPI
 Imports Scheduler
-Imports HSPI_ZWave.Enums
-Imports ZWaveUpdate
 Imports System.Collections.Generic
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Xml.Application
 Imports Zensys.ZWave.Xml
-Imports ReceiveFlags = Zensys.ZWave.Enums.ReceiveFlags
-Imports ZWOutputs = Zensys.ZWave.Enums.ZWOutputs
-Imports ZWClimate = Zensys.ZWave.Enums.ZWClimate
 Imports CmdClass = Zensys.ZWave.CommandClasses.Types
 Imports System.Collections.ObjectModel 'For UNIQUE routine
 Imports System.Linq
@@ -18,11 +13,8 @@ Imports Newtonsoft.Json
 Imports System.Security.Cryptography
 Imports System.Web.Script.Serialization
 Imports System.Data.SQLite
-Imports HSZWLib
 Imports System.Text
-Imports ZWaveHelper
 Imports System.Reflection
-Imports HouseTrolley
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWApplication

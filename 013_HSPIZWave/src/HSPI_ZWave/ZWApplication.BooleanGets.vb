@@ -7,9 +7,6 @@ Imports System.Data.SQLite
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Enums
-Imports Zensys.Common.Logging
-Imports Zensys.ZWave.Devices
-Imports HS = Scheduler.Classes.DeviceClass.clsDeviceValueList
 Imports ZW = HSPI_ZWave.ZW_ConstantsEnums
 Imports System.Linq
 

@@ -8,10 +8,7 @@ Imports HomeSeerAPI
 Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Basic
-Imports Zensys.Util
 
-Imports ZWaveBasicApplication
 Imports System.Web
 
 Namespace HSPI_ZWave

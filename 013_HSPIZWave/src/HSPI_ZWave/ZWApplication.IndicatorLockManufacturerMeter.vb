@@ -3,12 +3,10 @@ Imports System.Collections.Concurrent
 Imports System.Collections.Generic
 Imports System.Threading
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports HomeSeerAPI
 Imports Zensys.ZWave.CommandClasses
 Imports System.Text
 Imports System.Linq
-Imports Utils
 Imports System.Globalization
 Imports System.Runtime.CompilerServices
 

@@ -2,13 +2,11 @@ Option Explicit On
 Imports System.IO.Ports
 Imports System.Text
 Imports HomeSeerAPI
-Imports HSPI_ZWave.Enums
 Imports Scheduler
 Imports System.Text.RegularExpressions
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports System.Linq
-Imports Scheduler.clsDeviceEvents
 Imports Newtonsoft.Json
 Imports System.Web.Script.Serialization
 Imports System.Collections.Generic

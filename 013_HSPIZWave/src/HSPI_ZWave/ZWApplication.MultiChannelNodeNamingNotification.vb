@@ -1,9 +1,5 @@
 Imports System.Threading
-Imports HSPI_ZWave.Utils
-Imports ZWaveBasicApplication
-Imports ZWaveBasicApplication.ZWaveAPI
 Imports Zensys.ZWave
-Imports Zensys.ZWave.API
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.GenericDevices
 

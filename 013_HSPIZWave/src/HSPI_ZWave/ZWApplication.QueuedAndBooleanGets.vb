@@ -1,11 +1,5 @@
 Imports System.Threading
 Imports HomeSeerAPI
-Imports ZWaveDotNetV2
-Imports ZWaveDotNetV2.CommandClasses
-Imports ZWaveDotNetV2.Devices
-Imports Zensys.ZWave.Definitions
-Imports Q.Z_Wave_Common_CC
-Imports HSZWLib.ZSharedUtils
 Imports System.Text
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses

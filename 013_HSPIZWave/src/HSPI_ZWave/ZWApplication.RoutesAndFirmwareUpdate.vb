@@ -4,7 +4,6 @@ Imports Scheduler
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports HomeSeerAPI.Enums
-Imports RensaTraController
 Imports System.Web
 
 Imports Zensys.ZWave.CommandClasses

@@ -3,7 +3,6 @@ Imports HomeSeerAPI
 Imports Scheduler
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave.Xml.Application
 

@@ -5,7 +5,6 @@ Imports HomeSeerAPI
 Imports Scheduler
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports HSPI_ZWave.Enums
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWApplication

@@ -1,6 +1,4 @@
 Imports HomeSeerAPI
-Imports Enums_And_Structures
-Imports Utils.Logging
 Imports System.Management
 Imports System.Text
 Imports System.Globalization
@@ -12,14 +10,8 @@ Imports Newtonsoft.Json
 Imports System.Data.SQLite
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Proprietary
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.CommandClasses
-Imports ZW_ControllerConst
-Imports ZW_Controller_Structures_Enums
-Imports ZW_ConstantsEnums
-Imports ZWaveBasicApplication
-Imports ZWaveBasicApplication.ZWavePublic
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWApplication

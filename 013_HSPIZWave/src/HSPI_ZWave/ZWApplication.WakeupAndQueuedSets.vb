@@ -4,10 +4,7 @@ Imports System.Timers
 Imports System.Threading
 Imports Scheduler
 Imports HomeSeerAPI
-Imports Network_Tools
 Imports System.Data.SQLite
-Imports IP_Tools
-Imports Utils
 
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses

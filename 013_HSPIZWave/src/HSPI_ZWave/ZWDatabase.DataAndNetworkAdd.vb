@@ -1,7 +1,6 @@
 Imports System.Data.SQLite
 Imports System.Text
 Imports HomeSeerAPI
-Imports HSZWLib
 
 Namespace HSPI_ZWave
 

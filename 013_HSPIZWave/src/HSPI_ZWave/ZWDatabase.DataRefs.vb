@@ -2,9 +2,7 @@ Imports System.Data.SQLite
 
 Imports HomeSeerAPI
 Imports Scheduler
-Imports HSPI_ZWave.ZWInterface
 Imports HSPI_ZWave.clsZWaveData
-Imports ZWaveLib
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWDatabase

@@ -1,12 +1,9 @@
 Imports System.Collections.Concurrent
 Imports HomeSeerAPI
-Imports HSZWLib
 Imports Scheduler
 Imports System.Web
-Imports Utility
 Imports HSPI_ZWave.ZW_Product_Constants
 
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 ''' <summary>

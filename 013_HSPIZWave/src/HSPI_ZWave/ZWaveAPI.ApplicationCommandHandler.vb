@@ -1,16 +1,11 @@
 Imports HomeSeerAPI
-Imports HSPI_HSZWaveServices
 Imports Newtonsoft.Json
 Imports System.Threading
-Imports HSZWLib
 Imports System.IO.Ports
 Imports System.Web.UI
 Imports System.Web.UI.HtmlTextWriter
 Imports Zensys
-Imports ZWaveBasicApplication
 Imports Zensys.ZWave
-Imports Zensys.ZWave.EventBuilder
-Imports Zensys.ZWave.Proprietary
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

@@ -7,9 +7,7 @@ Imports Scheduler
 Imports System.Threading
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports HSPI_ZWave.clsJsonChildDevice
 Imports System.Data.SQLite
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

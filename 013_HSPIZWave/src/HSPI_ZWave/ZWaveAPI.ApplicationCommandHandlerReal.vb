@@ -5,10 +5,6 @@ Imports System.Web
 Imports System.Web.Script.Serialization
 Imports Newtonsoft.Json
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.CommandClassTypes
-Imports Zensys.ZWave.Custom
-Imports ZWaveAPI
-Imports ZWave_Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

@@ -2,11 +2,9 @@ Option Strict Off
 Option Explicit On
 
 Imports HomeSeerAPI
-Imports ZWaveBasicAPI
 
 
 Imports HSPI_ZWave.BackupRestoreNodes
-Imports HSPI_ZWave.Parameters
 
 
 Namespace HSPI_ZWave

@@ -9,10 +9,7 @@ Imports HSPI_ZWave.ZW_ControllerConst
 
 Imports HSPI_ZWave.ZWave_Utils
 Imports HSPI_ZWave.ZW_ConstantsEnums
-Imports HSPI_ZWave.DataEnumerations
 Imports System.Reflection
-Imports HSPI_ZWave.PluginData
-Imports ZW_Device_Parameter_Class = Zensys.ZWave.Xml.Application.Parameter
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 #Region "Received Data Processing"

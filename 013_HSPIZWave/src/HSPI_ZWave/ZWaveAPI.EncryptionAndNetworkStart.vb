@@ -3,7 +3,6 @@ Option Explicit On
 
 
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.ZWaveLib
 Imports HSPI_ZWave.ZWaveAPI
 Imports Scheduler
 Imports System.Convert

@@ -3,18 +3,12 @@ Imports System.Web.HttpUtility
 Imports System.Threading
 Imports System.Threading.Thread
 Imports HomeSeerAPI
-Imports HSZWLib
 Imports Newtonsoft.Json
 Imports System.IO.Ports
-Imports Zensys.Security
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.ManufacturerSpecific
-Imports Utils
 
-Imports HSPI_ZWave.clsZWaveHS
 
 Namespace HSPI_ZWave
 Partial Class ZWaveAPI

@@ -5,7 +5,6 @@ Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports Newtonsoft.Json
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports Utils
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 

@@ -1,7 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
 Imports HomeSeerAPI
-Imports ZWaveLib
 Imports ZW = Zensys.ZWave
 Imports System.IO.Compression
 

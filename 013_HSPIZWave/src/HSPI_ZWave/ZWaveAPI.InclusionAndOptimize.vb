@@ -5,17 +5,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports HomeSeerAPI
 Imports Newtonsoft.Json.Linq
 Imports System.Threading
-Imports Nini.Ini
-Imports Scheduler.ScheduleAPI
 Imports Zensys.ZWave
-Imports Zensys.ZWave.AssociationGroupInfo
 Imports Zensys.ZWave.BasicApplication
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Converters
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Metering
-Imports Zensys.ZWave.Security
 
 Namespace HSPI_ZWave
 Partial Class ZWaveAPI

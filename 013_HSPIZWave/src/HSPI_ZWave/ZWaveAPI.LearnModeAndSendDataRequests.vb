@@ -1,9 +1,6 @@
 Imports System.Threading
 Imports System.Xml.Serialization
-Imports HSZW.ZW
-Imports HSZW.ZWA
 Imports Scheduler
-Imports Utils
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Xml.Application

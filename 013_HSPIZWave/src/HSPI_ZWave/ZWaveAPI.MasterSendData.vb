@@ -6,8 +6,6 @@ Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json.JsonConvert
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.Application
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

@@ -10,20 +10,6 @@ Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.ApplicationCommandHandlers
-Imports ZWaveBasic.ApplicationCommandHandlers.MultiChannel
-Imports ZWaveBasic.CommandClasses.Association
-Imports ZWaveBasic.CommandClasses.Battery
-Imports ZWaveBasic.CommandClasses.Configuration
-Imports ZWaveBasic.CommandClasses.ManufacturerSpecific
-Imports ZWaveBasic.CommandClasses.NodeProvisioning
-Imports ZWaveBasic.CommandClasses.SoundSwitch
-Imports ZWaveBasic.CommandClasses.UserCode
-Imports ZWaveBasic.CommandClasses.WakeUp
-Imports ZWaveBasic.CommandClasses
-Imports ZWaveBasic.CommandClasses.DoorLock
-Imports ZWaveBasic.CommandClasses.Indicator
-Imports ZWaveBasic.CommandClasses.BarrierOperator
 
 
 Namespace HSPI_ZWave

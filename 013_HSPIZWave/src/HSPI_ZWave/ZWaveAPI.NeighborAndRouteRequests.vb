@@ -1,8 +1,6 @@
 Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Devices
-Imports ZWaveBasicApplication
 
 
 Namespace HSPI_ZWave

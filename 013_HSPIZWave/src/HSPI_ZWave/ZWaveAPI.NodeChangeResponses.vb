@@ -3,17 +3,10 @@ Option Strict On
 
 Imports System.Diagnostics.CodeAnalysis
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Application
-Imports Zensys.ZWave.Transport
-Imports HSPI_HSZWLib
-Imports Zensys.Utils.HexDump
-Imports Zensys.ZWave.Security
-Imports Zensys.ZWave.Descriptors
 Imports System.Text.RegularExpressions
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
-Imports Zensys.ZWave.Commands
 
 Namespace HSPI_ZWave
 Partial Class ZWaveAPI

@@ -5,12 +5,8 @@ Imports System
 Imports System.IO.Ports
 Imports Scheduler
 Imports HomeSeerAPI
-Imports HSZWLib
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Application
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.Events
 Imports Zensys.ZWave.CommandClasses
 Imports VB = Microsoft.VisualBasic
 Imports Newtonsoft.Json.Linq

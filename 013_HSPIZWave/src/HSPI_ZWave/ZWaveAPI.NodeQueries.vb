@@ -1,10 +1,7 @@
 Imports System.IO
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
-Imports Utils
 Imports HSPI_ZWave.BackupRestoreNodes
-Imports ZWaveBasicApplication.ZWaveDevice
 Imports System.Runtime.CompilerServices
 Imports System.Threading
 Imports System.Text

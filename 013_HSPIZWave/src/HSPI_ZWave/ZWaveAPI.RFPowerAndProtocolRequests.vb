@@ -2,7 +2,6 @@ Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.DeviceClasses
 Imports Zensys.ZWave.Enums
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

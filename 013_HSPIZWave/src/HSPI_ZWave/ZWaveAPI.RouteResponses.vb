@@ -1,6 +1,4 @@
-Imports HSPI_ZWave.ZWCL
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Xml.Application
 

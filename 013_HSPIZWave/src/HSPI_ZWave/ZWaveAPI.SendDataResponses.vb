@@ -1,7 +1,5 @@
 Option Strict Off
 Imports Zensys.ZWave.Enums
-Imports HSPI_ZWave.SharedClass
-Imports Utils.Util
 Imports System.Threading
 Imports System.Reflection
 

@@ -2,16 +2,10 @@ Imports System.IO.Ports
 Imports Scheduler
 Imports HomeSeerAPI
 Imports System.Threading
-Imports ZWaveLib
 Imports System.Threading.Thread
-Imports ZWaveOtherCommandClasses
 Imports Newtonsoft.Json
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.SceneSetupModule
-Imports Zensys.ZWave.SmartStart
 Imports System.Dynamic
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

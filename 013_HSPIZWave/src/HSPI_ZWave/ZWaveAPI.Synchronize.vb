@@ -4,8 +4,6 @@ Imports System.Web.Script.Serialization
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports Zensys.ZWave.Enums
-Imports ZWaveBasicApplication
-Imports Utils
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
 

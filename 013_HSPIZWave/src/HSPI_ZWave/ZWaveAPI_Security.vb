@@ -3,8 +3,6 @@ Option Explicit On
 
 Imports System.Threading.Thread
 Imports Zensys.ZWave
-Imports HSPI_ZWave.Zensys.Util.CheckSummer
-Imports HSPI_ZWave.Zensys.ZWave.CommandClasses
 Imports System.IO.Ports
 Imports Scheduler
 Imports System.Timers
@@ -12,7 +10,6 @@ Imports System.Web
 Imports System.Data.SQLite
 Imports Newtonsoft.Json
 Imports HSPI_ZWave.ZWave_Utils
-Imports HSPI_ZWave.Utinity
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI

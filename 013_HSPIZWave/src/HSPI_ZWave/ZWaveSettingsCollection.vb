@@ -1,7 +1,6 @@
 Imports Scheduler
 Imports Newtonsoft.Json
 Imports System.Windows.Forms
-Imports ZWaveLib
 
 Namespace HSPI_ZWave
 Public Class ZwaveSettings

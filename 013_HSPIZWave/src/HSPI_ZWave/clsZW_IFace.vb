@@ -1,4 +1,3 @@
-Imports HSZWLib
 
 Namespace HSPI_ZWave
 ''' <summary>

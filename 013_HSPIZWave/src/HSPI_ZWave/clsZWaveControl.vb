@@ -14,7 +14,6 @@ Imports System.Security.Cryptography
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave
-Imports HomeSeerAPI.clsJsonTable
 Imports Microsoft.VisualBasic
 
 Namespace HSPI_ZWave

@@ -2,8 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports HomeSeerAPI
-Imports HSPI_ZWave.Constants
-Imports HSPI_ZWave.ZWCC_IDs
 Imports Newtonsoft.Json
 
 Namespace HSPI_ZWave

@@ -1,7 +1,6 @@
 Option Explicit On
 
 
-Imports HSZWLib
 Namespace HSPI_ZWave
 <Serializable()> _
 Friend Class clsZWaveDevice

@@ -6,8 +6,6 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Scheduler
 Imports HomeSeerAPI
-Imports HSZW
-Imports hspi_zwave.Trace
 Imports Win = System.Windows.Forms
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses

@@ -1,25 +1,13 @@
 #Region "Imports"
 Imports System.Threading
 Imports Newtonsoft.Json
-Imports Scheduler.clsDeviceEnumeration
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.GenericDevices
-Imports Zensys.ZWave.SpecificDevices
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.CommandClasses.Battery
-Imports Zensys.ZWave.CommandClasses.Hail
-Imports Zensys.ZWave.CommandClasses.Indicator
-Imports Zensys.ZWave.CommandClasses.Meter
 Imports Zensys.ZWave.Xml.Application
-Imports ZWaveBasicApplication.Base
-Imports ZWaveBasicApplication.ZWApplication
-Imports ZWaveBasicApplication.ZWApplication.JSON_Notifications
-Imports ZWaveBasicApplication.ZWApplication.API_Wrapper
 Imports HSPI_ZWave.ZW_ConstantsEnums
 Imports System.Data.SQLite
-Imports HSPI_ZWave.clsZwave.clsZWNetwork_V3dot0
-Imports ZWaveBasicApplication.ZWApplication.Enterprise_Network_Topology
 
 #End Region
 

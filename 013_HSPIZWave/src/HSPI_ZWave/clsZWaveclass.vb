@@ -8,26 +8,13 @@ Imports System.Data.SQLite
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports HomeSeerAPI
-Imports Hspi_Utils
-Imports ZWaveBasicApplication
 Imports System.Linq
 Imports System.Web.Script.Serialization
 Imports HSPI_ZWave.Globals
-Imports ZW_ConstantsEnums
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Enums.Command
-Imports Zensys.ZWave.Enums.DeviceClasses
-Imports Zensys.ZWave.Enums.Config
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.DeviceClasses
-Imports Zensys.ZWave.Commands
-Imports Zensys.ZWave.Serial
-Imports Zensys.Common
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Configuration
 Imports ZWave_Company
 
-Imports Zensys.ZWave.Enums.CommandClasses
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -1,6 +1,4 @@
-Imports Hspi.DeviceData
 
-Imports Hspi.Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -2,7 +2,6 @@ Imports HomeSeerAPI
 Imports Scheduler
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports ZW_ConstantsEnums
 
 Namespace HSPI_ZWave
 Partial Class clsZwave

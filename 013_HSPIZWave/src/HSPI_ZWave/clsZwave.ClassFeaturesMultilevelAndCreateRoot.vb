@@ -10,13 +10,9 @@ Imports Newtonsoft.Json
 
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Xml
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Definitions
 Imports System
-Imports HSPI_ZWave.Enums
-Imports HSPI_ZWave.Extensions
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -11,19 +11,7 @@ Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports Newtonsoft.Json.Linq
 
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Library.CommandClasses
-Imports Zensys.ZWave.Library
-Imports Zensys.ZWave.Library.CommandClasses.Basic
-Imports Zensys.ZWave.Library.CommandClasses.SensorBinary
-Imports Zensys.ZWave.Library.CommandClasses.Switch
-Imports Zensys.ZWave.Library.CommandClasses.Association
-Imports Zensys.ZWave.Library.CommandClasses.ZWavePlusInfo
-Imports Zensys.ZWave.Library.CommandClasses.ManufacturerSpecific
-Imports Zensys.ZWave.Library.CommandClasses.Battery
-Imports Zensys.ZWave.Library.CommandClasses.CentralSceneCC
-Imports Zensys.ZWave.Proprietary.Responses
 Imports Zensys.ZWave
-Imports ZWaveBasicApplication
 
 Imports System
 Imports System.Collections

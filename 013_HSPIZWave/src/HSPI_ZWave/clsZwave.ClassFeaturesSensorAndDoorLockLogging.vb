@@ -1,7 +1,6 @@
 Imports System.Text
 Imports System.Threading
 Imports Scheduler
-Imports ZWaveAsyncData
 Imports HomeSeerAPI
 Imports Newtonsoft.Json
 

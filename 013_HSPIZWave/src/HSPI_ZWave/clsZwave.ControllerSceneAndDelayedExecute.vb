@@ -11,17 +11,14 @@ Imports System.Threading.Thread
 
 Imports HomeSeerAPI
 Imports Scheduler
-Imports Constants = HomeSeerAPI.Constants
 Imports Enums = HomeSeerAPI.Enums
 
 
 Imports System.Web.Script.Serialization
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Xml
 Imports Zensys
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

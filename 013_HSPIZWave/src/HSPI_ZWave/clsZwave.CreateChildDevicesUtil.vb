@@ -1,8 +1,6 @@
 Imports System.Threading
 Imports HomeSeerAPI
 Imports Scheduler
-Imports ZWaveLib
-Imports HSPI_ZWave.Utils
 Imports Zensys.ZWave.CommandClasses
 
 

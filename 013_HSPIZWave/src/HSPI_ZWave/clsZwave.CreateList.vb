@@ -5,8 +5,6 @@ Imports System.Runtime.InteropServices
 Imports Scheduler
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
-Imports Zensys.Util
 
 
 Namespace HSPI_ZWave

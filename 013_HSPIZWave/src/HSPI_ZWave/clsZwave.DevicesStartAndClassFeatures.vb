@@ -4,11 +4,6 @@ Imports System.Threading
 Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Defines
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.Library
-Imports Zensys.ZWave.SUC
-Imports Zensys.ZWave.Provisioning.SmartStart
 
 Namespace HSPI_ZWave
 

@@ -7,12 +7,9 @@ Imports System.Diagnostics
 Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Collections.Generic
-Imports ZWaveBasicApplication
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Basic
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.Xml
-Imports HSPI_ZWave.Class_Alexa.DeviceInformation
 
 Namespace HSPI_ZWave
 Partial Class clsZwave

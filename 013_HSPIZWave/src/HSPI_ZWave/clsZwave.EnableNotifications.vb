@@ -1,18 +1,10 @@
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 Imports Newtonsoft.Json
-Imports ZW
 Imports System.Data.SQLite
 
 Imports HomeSeerAPI
-Imports HSPI_ZWave.Enums
-Imports HSPI_ZWave.Networking
-Imports HSPI_ZWave.Utils
 Imports HSPI_ZWave.Globals
-Imports ZW.Association
-Imports ZW.ZDataRecordEvents
-Imports ZWaveLib.Loggers
-Imports Utils
 Imports Scheduler
 Imports System.Text.RegularExpressions
 

@@ -7,7 +7,6 @@ Imports System.Text.RegularExpressions
 Imports System.Linq
 Imports System.Data.SQLite 'Nuget System.Data.SQLite 
 Imports Newtonsoft.Json
-Imports Utils
 
 Imports System.Xml.Serialization
 Imports Newtonsoft.Json.Linq
@@ -18,11 +17,7 @@ Imports Microsoft.Win32
 
 Imports Zensys
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.Devices.Behaviors
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Proprietary
-Imports Zensys.Common
 
 Namespace HSPI_ZWave
 Partial Class clsZwave

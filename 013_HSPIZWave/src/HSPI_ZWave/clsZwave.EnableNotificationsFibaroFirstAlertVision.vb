@@ -1,8 +1,6 @@
 Imports System.Runtime.InteropServices
 Imports HomeSeerAPI
 Imports Newtonsoft.Json.Linq
-Imports HSPI_ZWave.Enums
-Imports HSZWLib
 Imports System.Text.RegularExpressions
 
 Namespace HSPI_ZWave

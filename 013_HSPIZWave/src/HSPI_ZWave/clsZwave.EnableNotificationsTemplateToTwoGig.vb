@@ -1,4 +1,3 @@
-Imports Utils
 Imports System.IO
 Imports System.Web
 Imports Scheduler
@@ -7,7 +6,6 @@ Imports Newtonsoft.Json
 
 Imports Zensys.ZWave
 Imports Zensys.ZWave.Xml.Application
-Imports Zensys.ZWave.Security
 Imports Zensys.ZWave.Enums
 Imports Zensys.ZWave.CommandClasses
 Imports HomeSeerAPI

@@ -3,12 +3,6 @@ Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports System.Collections
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Events
-Imports Zensys.ZWave.Database
-Imports Zensys.ZWave.Properties
-Imports Zensys.ZWave.Devices
-Imports Zensys.ZWave.Base
-Imports Zensys.ZWave.Controller
 Imports Zensys.ZWave.CommandClasses
 Imports System.Runtime
 Imports Newtonsoft.Json

@@ -1,8 +1,6 @@
 Imports System.Text
-Imports HSPI_ZWave.ZW_ConstantsEnums.DEVICE_CLASS
 Imports System.Data.SQLite
 Imports Scheduler
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

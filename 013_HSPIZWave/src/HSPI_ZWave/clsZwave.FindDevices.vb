@@ -3,7 +3,6 @@ Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
 
-Imports ZWaveLib
 Imports HSPI_ZWave.ZW_ConstantsEnums
 
 Namespace HSPI_ZWave

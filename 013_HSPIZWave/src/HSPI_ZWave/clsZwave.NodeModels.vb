@@ -4,18 +4,6 @@ Imports Newtonsoft.Json
 Imports HomeSeerAPI
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Library
-Imports Zensys.ZWave.Utility
-Imports Zensys.ZWave.Library.Devices.Panels
-Imports Zensys.ZWave.Library.Devices.Sensors
-Imports Zensys.ZWave.Library.Messages
-Imports Zensys.Utility
-Imports Zensys.ZWave.ApplicationFramework.Library.Security
-Imports Zensys.ZWave.ApplicationFramework
-Imports Zensys.ZWave.ApplicationFramework.Devices
-Imports Zensys.ZWave.ApplicationFramework.Library
-Imports Zensys.ZWave.ApplicationFramework.Library.JsonDataFiles
-Imports Zensys.ZWave.ApplicationFramework.Library.ZWaveHelperLibrary
 Imports Zensys.ZWave.CommandClasses
 
 Imports HSPI_ZWave

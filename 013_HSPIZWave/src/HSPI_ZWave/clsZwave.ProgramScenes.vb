@@ -8,7 +8,6 @@ Imports System.Threading
 Imports System.Data.SQLite
 Imports System.Web
 Imports System.Web.UI
-Imports TorsaRio
 
 Namespace HSPI_ZWave
 Partial Class clsZwave

@@ -3,8 +3,6 @@ Imports Newtonsoft.Json
 Imports System.Reflection
 Imports HomeSeerAPI
 Imports System.Web
-Imports Zensys.ZWaveLibrary
-Imports ZWaveBasicApplication
 Imports Zensys.ZWave.CommandClasses
 Imports Zensys.ZWave
 

@@ -4,7 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 Imports HomeSeerAPI
 Imports Newtonsoft.Json.Linq
-Imports Scheduler.clsDeviceEnumeration
 
 Imports Zensys.ZWave
 

@@ -5,7 +5,6 @@ Imports Newtonsoft.Json
 Imports Scheduler
 Imports Zensys.ZWave
 
-Imports Zensys.ZWave.Z_Wave_Protocol
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -5,9 +5,6 @@ Imports Zensys.ZWave.CommandClasses
 Imports HomeSeerAPI
 Imports Scheduler
 Imports System.Math
-Imports HSPI_ZWave.Utils
-Imports HSZWLib
-Imports HSZWLib.Utils
 Imports HSPI_ZWave.ZWaveAPI
 Imports HSPI_ZWave.ZWApplication
 Imports HSPI_ZWave.ZWave_Utils

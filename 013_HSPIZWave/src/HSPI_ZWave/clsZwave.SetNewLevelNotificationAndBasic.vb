@@ -3,24 +3,15 @@
 
 Imports System.Threading
 Imports HomeSeerAPI
-Imports Enums
 
 Imports Newtonsoft.Json
 
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Physical
-Imports Zensys.ZWave.Library
-Imports Zensys.ZWave.Library.CommandClasses
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Devices
 
-Imports ZWaveBasicApplication
 Imports System.Numerics
 Imports System.Reflection
 Imports System.Threading.Timer
-Imports ABSTRACT_SerialAPI
-Imports SERIAL_CONTROLLER
-Imports ZWave_Company_Library
 
 
 

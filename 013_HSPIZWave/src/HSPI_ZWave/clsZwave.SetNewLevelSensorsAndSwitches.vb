@@ -4,7 +4,6 @@ Imports HomeSeerAPI
 Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
 Imports HSCF.Communication.ScsServices.Client
 Imports HSCF.Communication.ScsServices.Service
-Imports HSZWLib
 Imports Scheduler
 Imports System.Data.SQLite
 Imports System.Net.Sockets

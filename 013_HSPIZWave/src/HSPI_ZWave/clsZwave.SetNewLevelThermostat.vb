@@ -10,8 +10,6 @@ Imports System.Math
 Imports System.Threading
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.ZWaveExceptions
-Imports Zensys.ZWave.ZWaveHomeSeer
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave
 

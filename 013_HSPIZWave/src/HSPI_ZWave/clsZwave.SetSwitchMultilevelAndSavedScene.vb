@@ -1,26 +1,16 @@
 Imports Scheduler
-Imports HSPI_ZWave.Enums
 Imports System.Net.Mail
 Imports System.Web.UI
 Imports Newtonsoft.Json
 Imports HomeSeerAPI
 Imports Newtonsoft.Json.Linq
 Imports System.Threading.Thread
-Imports HSPI_ZWave.compositeClass
-Imports HSPI_ZWave.commandClassBase
 Imports HSPI_ZWave.clsZWSceneData
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Berg
-Imports Zensys.ZWave.Berg.Modem
-Imports Zensys.ZWave.Berg.Modem.IQRF
-Imports Zensys.ZWave.Berg.Modem.HomeSeer
-Imports Z_Favorite1
 Imports HSPI_ZWave.ZWave_Utils
-Imports SharedZWave
 Imports System.Security.Cryptography
 Imports System.Web.Script.Serialization
 Imports System.Runtime.Serialization.Formatters.Binary
-Imports ZW_Utill2
 Imports Microsoft.VisualBasic.CompilerServices
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

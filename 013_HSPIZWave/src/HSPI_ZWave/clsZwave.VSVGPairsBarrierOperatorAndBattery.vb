@@ -3,8 +3,6 @@ Option Explicit On
 
 Imports Scheduler
 Imports HomeSeerAPI
-Imports ZWaveLib
-Imports HSZW
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 Imports HomeSeerAPI
-Imports ZWaveLib
 
 Imports Scheduler
 Imports System.Threading

@@ -1,8 +1,6 @@
 Imports Newtonsoft.Json.Linq
 Imports Scheduler
 Imports HomeSeerAPI
-Imports Zensys.ZWave.Library
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

@@ -3,7 +3,6 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Reflection
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Net.Security
-Imports HSZWLib
 Imports System.Threading
 Imports System.Xml.Serialization
 Imports System.Web

@@ -2,12 +2,8 @@ Imports HomeSeerAPI
 Imports Newtonsoft.Json
 Imports System.Web.HttpUtility
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports Zensys.ZWave.Enums
-Imports Zensys.ZWave.Schema
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Manager
-Imports ZenSys.ZWave.ZWCallback
 Imports ZenSys.ZWave.Xml
 Imports ZW_COMMAND_CLASS = Zensys.ZWave.CommandClasses.Types
 

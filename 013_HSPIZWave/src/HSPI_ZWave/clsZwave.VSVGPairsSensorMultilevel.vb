@@ -1,10 +1,7 @@
 Imports HomeSeerAPI
 Imports HomeSeerAPI.VSVGPairs
 Imports Scheduler
-Imports HSZigWaveLib
-Imports ZWaveLib
 Imports System.Collections.Concurrent
-Imports HSPI_ZWave.Devices
 Imports System.Data.SQLite
 
 Namespace HSPI_ZWave

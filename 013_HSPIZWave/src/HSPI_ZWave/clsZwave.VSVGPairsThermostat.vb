@@ -4,7 +4,6 @@ Imports Zensys.ZWave.Xml.Application
 Imports Zensys.ZWave
 Imports System.Runtime.Serialization.Formatters.Binary
 Imports Newtonsoft.Json
-Imports HSPI_ZWave.GenClass
 
 Namespace HSPI_ZWave
 Partial Class clsZwave

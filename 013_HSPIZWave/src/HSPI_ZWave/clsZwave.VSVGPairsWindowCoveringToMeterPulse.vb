@@ -3,10 +3,6 @@ Imports System.Web
 Imports HomeSeerAPI
 Imports HomeSeerAPI.Enums
 Imports HomeSeerAPI.VSVGPairs
-Imports HSPI_HSZWLib
-Imports HS_ZWav_COMMON
-Imports ZWaveInterface.ZW_ConstantsEnums
-Imports ZWaveInterface
 
 Namespace HSPI_ZWave
 Partial Friend Class clsZwave

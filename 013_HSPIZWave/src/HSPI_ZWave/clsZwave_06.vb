@@ -5,7 +5,6 @@ Imports Scheduler
 
 Imports Newtonsoft.Json
 Imports Zensys.ZWave
-Imports Zensys.ZWave.Devices
 Imports HSPI_ZWave.ZWave_Utils
 Imports Zensys.ZWave.CommandClasses
 

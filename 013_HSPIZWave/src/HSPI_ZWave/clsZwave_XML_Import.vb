@@ -1,12 +1,9 @@
 Imports Scheduler
 Imports HSPI_ZWave.Class_NoObfuscation
 Imports HSPI_ZWave.ZW_ConstantsEnums
-Imports HSPI_ZWaveDotNet
 
 Imports HomeSeerAPI
 Imports Zensys.ZWave.CommandClasses
-Imports Applications = Zensys.ZWave.Applications
-Imports Devices = Zensys.ZWave.Devices
 Imports System.Web
 Imports System.Xml
 Imports Zensys.ZWave

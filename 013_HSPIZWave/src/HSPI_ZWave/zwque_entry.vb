@@ -1,7 +1,6 @@
 Imports HomeSeerAPI
 Imports Zensys.ZWave
 Imports Zensys.ZWave.CommandClasses
-Imports Zensys.ZWave.Basic
 Imports HomeSeerAPI.CAPI
 Namespace HSPI_ZWave
 ''' <summary>
