@@ -208,7 +208,7 @@ Namespace HSPI_ZWave
             ''' <summary>
             ''' This routine will return after PeriodMS milliseconds
             ''' </summary>
-            Sub Sandwiches()
+            Sub WaitPeriod()
                 Dim WaitEvent As New Threading.ManualResetEvent(False)
                 ' Zero or negative periods return at once. CInt overflows for periods above
                 ' Int32.MaxValue milliseconds.

@@ -72,7 +72,7 @@ Partial Module Util
             Thread.Sleep(CInt(WaitPeriodMS))
         Else
             Dim t As New WaitTaskClass
-            Dim t1 As New Thread(AddressOf t.Sandwiches)
+            Dim t1 As New Thread(AddressOf t.WaitPeriod)
             t.PeriodMS = WaitPeriodMS
             t1.Start()
             t1.Join()
