@@ -186,7 +186,7 @@ Friend Class EvACT_ZWAVE
                                         Try
                                             ' Parameter keys are strings too, so parameter 13 is
                                             ' looked up as "13".
-                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values(CInt(13).ToString))
+                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values("13"))
                                         Catch ex As Exception
                                             current_indicator_value = 99
                                         End Try
@@ -290,7 +290,7 @@ Friend Class EvACT_ZWAVE
                                 If (ZA_HSWX200_Color > 0) Then
                                     Dim current_indicator_value As Byte
                                     Try
-                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values(CInt(13).ToString))
+                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values("13"))
                                     Catch ex As Exception
                                         current_indicator_value = 99
                                     End Try
@@ -396,7 +396,7 @@ Friend Class EvACT_ZWAVE
                                             ' value exists, the Catch leaves both current and
                                             ' original at 0. A clear request then produces 0 again
                                             ' and no write is sent.
-                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values(CInt(31).ToString))
+                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values("31"))
                                             original_indicator_value = current_indicator_value
                                         Catch ex As Exception
                                             current_indicator_value = 0
@@ -499,7 +499,7 @@ Friend Class EvACT_ZWAVE
                                     Dim current_indicator_value As Byte
                                     Dim original_indicator_value As Byte
                                     Try
-                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values(CInt(31).ToString))
+                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values("31"))
                                         original_indicator_value = current_indicator_value
                                     Catch ex As Exception
                                         current_indicator_value = 0

@@ -486,7 +486,7 @@ Partial Module Util
                 If (ifc.Disabled = True) Then Continue For
                 If (ifc.API Is Nothing) Then
                     Try
-                        ifc.API = New ZWaveAPI(CInt(0), Nothing)
+                        ifc.API = New ZWaveAPI(0, Nothing)
                     Catch ex As Exception
                         LogError("New ZWaveAPI=" & ex.Message)
                         ifc.API = Nothing

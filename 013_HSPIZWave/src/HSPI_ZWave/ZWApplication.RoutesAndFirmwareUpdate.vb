@@ -706,7 +706,7 @@ Partial Friend Class ZWApplication
                 ' construct the packet
                 Mess(0) = &H7A   ' command class (122)
                 Mess(1) = &H6 ' command (06 is report - has reportnum1, reportnum2, reportdata bytes
-                Mess(2) = Convert.ToByte((ReportNum And CInt(65280)) >> 8)
+                Mess(2) = Convert.ToByte((ReportNum And 65280) >> 8)
                 Mess(3) = Convert.ToByte(ReportNum And &HFF)
 
                 ' copy from the appropriate segment of the firmware file to the message payload
