@@ -190,8 +190,7 @@ Module Client
 
         Try
             Dim aProc As Process = Process.GetProcessById(nProcID)
-            Dim aThrList As ProcessThreadCollection = aProc.Threads
-            Return aThrList
+            Return aProc.Threads
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)

@@ -92,8 +92,7 @@ Namespace HSPI_ZWave
                     Return "{ ""Response"":""Error, send failed"" }"
                 End If
             Catch ex As Exception
-                Dim s As String = "{ ""Response"":""Error, system error"" }"
-                Return s
+                Return "{ ""Response"":""Error, system error"" }"
             End Try
         End Function
 
@@ -436,8 +435,7 @@ Namespace HSPI_ZWave
 
             Dim j As New jresponse
             j.Response = responseString
-            Dim s2 As String = New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(j)
-            Return s2
+            Return New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(j)
         End Function
 
         ''' <summary>

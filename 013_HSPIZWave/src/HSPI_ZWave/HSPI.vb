@@ -742,8 +742,7 @@ Partial Public Class HSPI
     ''' </summary>
     Public Function GetAllUserCodes(ByVal selected_interface_unique As String) As String
         Try
-            Dim pinstring As String = Client.plugin.SettingsPage.LockGetAllLockCodes()
-            Return pinstring
+            Return Client.plugin.SettingsPage.LockGetAllLockCodes()
         Catch ex As Exception
 
         End Try

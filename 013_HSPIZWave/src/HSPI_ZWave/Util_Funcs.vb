@@ -48,8 +48,7 @@ Partial Module Util
             ' An ID that was never registered gives "-". The value "missing" is returned only if
             ' the lookup itself throws.
             If ManagedThreadMapper.ContainsKey(id) Then
-                Dim name As String = ManagedThreadMapper(id)
-                Return name
+                Return ManagedThreadMapper(id)
             Else
                 Return "-"
             End If

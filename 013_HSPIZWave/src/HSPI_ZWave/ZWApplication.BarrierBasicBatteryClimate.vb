@@ -638,8 +638,7 @@ Partial Friend Class ZWApplication
         If bteReturn.Length = 5 AndAlso System.Text.Encoding.Default.GetString(bteReturn) = "ERROR" Then Return 0
         ' Byte 2 follows the CC and command bytes and is returned unchanged, so a reported 0xFF
         ' comes back as 255.
-        Dim BatLevel As Integer = bteReturn(2)
-        Return BatLevel
+        Return bteReturn(2)
     End Function
 
 #End Region 'BATTERY_GET

@@ -38,15 +38,13 @@ Partial Class ZWApplication
                             Mfg = mvarAPI.gZWave.Schlage_Decode(zd, Schlage_Decode_Enum.Product)
                             If Not String.IsNullOrEmpty(Mfg) Then
                                 If Mfg.Trim = "cKPD" Or Mfg.Trim = "cKPL" Then
-                                    Dim retval As Byte() = NOTIFICATION_NOTIFICATION_GET_V1_Frame(144)
-                                    Return retval
+                                    Return NOTIFICATION_NOTIFICATION_GET_V1_Frame(144)
                                 End If
                             End If
                         Else
                             ' A ccs_Type of 0 is treated as unset and drops to the fallback.
                             If zd.ZWData.ccs_Type > 0 Then
-                                Dim retval As Byte() = NOTIFICATION_NOTIFICATION_GET_V1_Frame(zd.ZWData.ccs_Type)
-                                Return retval
+                                Return NOTIFICATION_NOTIFICATION_GET_V1_Frame(zd.ZWData.ccs_Type)
                             End If
                         End If
                     Else

@@ -719,8 +719,7 @@ Partial Friend Class ZWApplication
         ' is -1.
         If Not MyFrame Is Nothing Then
             If MyFrame.Length > 0 Then
-                Dim tmpReq As Integer = mvarAPI.gZWave.Send_To_Collection(NodeList, MyFrame, noqueue, False)
-                Return tmpReq
+                Return mvarAPI.gZWave.Send_To_Collection(NodeList, MyFrame, noqueue, False)
             End If
         End If
         Return -1

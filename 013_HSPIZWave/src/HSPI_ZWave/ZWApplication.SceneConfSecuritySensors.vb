@@ -311,8 +311,7 @@ Partial Friend Class ZWApplication
         ' A node list that is empty or cannot be parsed sends nothing and reports 0.
         If NewList Is Nothing Then Return 0
         If NewList.Count = 0 Then Return 0
-        Dim Res As Integer = mvarAPI.gZWave.Send_To_NodeList_Real(NewList.ToArray, Frame, False)
-        Return Res
+        Return mvarAPI.gZWave.Send_To_NodeList_Real(NewList.ToArray, Frame, False)
 
     End Function
 

@@ -612,8 +612,7 @@ Namespace HSPI_ZWave
                 If Not mvarDataSet Then Return CType(255, ZW_ConstantsEnums.LWR_Route_Speed)
                 If mvarData Is Nothing Then Return CType(255, ZW_ConstantsEnums.LWR_Route_Speed)
                 If mvarData.Length < 7 Then Return CType(255, ZW_ConstantsEnums.LWR_Route_Speed)
-                Dim ret As ZW_ConstantsEnums.LWR_Route_Speed = CType(mvarData(6) And &H7, ZW_ConstantsEnums.LWR_Route_Speed)
-                Return ret
+                Return CType(mvarData(6) And &H7, ZW_ConstantsEnums.LWR_Route_Speed)
             End Get
         End Property
         ''' <summary>

@@ -1073,8 +1073,7 @@ Module ZWave_Utils
         Dim S1 As String = sIn.ToLower.Replace("lib:", "")
         S1 = S1.ToLower.Replace("app:", "/").Trim
         Dim sArr() As String = S1.Split(New [Char]() {"/"c})
-        Dim iRev1 As Single = Convert.ToSingle(sArr(0).Trim)
-        Return iRev1
+        Return Convert.ToSingle(sArr(0).Trim)
     End Function
 
     Friend Function ZWave_App_Version(ByVal sIn As String) As Single
@@ -1085,8 +1084,7 @@ Module ZWave_Utils
         S1 = S1.ToLower.Replace("app:", "/").Trim
         Dim sArr() As String = S1.Split(New [Char]() {"/"c})
         ' The part after "app:" is returned.
-        Dim iRev1 As Single = Convert.ToSingle(sArr(1).Trim)
-        Return iRev1
+        Return Convert.ToSingle(sArr(1).Trim)
     End Function
 
     Friend Function Translate_ZW_Lib_Num(ByVal LibIn As String) As ZW_ConstantsEnums.ZWVersionInfo
