@@ -1193,7 +1193,7 @@ Friend Class EvACT_ZWAVE
                                                 For Each dv2 As clsZWaveDevice In ds
                                                     ' Only child devices whose command class is 45 have
                                                     ' their values updated or invalidated.
-                                                    If (dv2.ZWData.CommandClass = CType(45, Zensys.ZWave.CommandClasses.Types)) Then
+                                                    If (dv2.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF) Then
                                                         If (suc) Then
                                                             If (ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On) Then
                                                                 UpdateValueMarkChange(dv2, 255, "Indicator On")
@@ -1335,7 +1335,7 @@ Friend Class EvACT_ZWAVE
                                         If Not (ds Is Nothing) Then
                                             If (ds.Length > 0) Then
                                                 For Each dv2 As clsZWaveDevice In ds
-                                                    If (dv2.ZWData.CommandClass = CType(45, Zensys.ZWave.CommandClasses.Types)) Then
+                                                    If (dv2.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF) Then
                                                         If (suc) Then
                                                             ' After a successful SET, only the child whose
                                                             ' Scene_Button equals the requested button gets a

@@ -184,7 +184,7 @@ Partial Module Util
                                 Else
                                     IFStuff.IFace_Add(ISet.API, False)
                                 End If
-                            ElseIf ISet.API.CTRL_ChipType = CType(5, Zensys.ZWave.Enums.ChipTypes) Then
+                            ElseIf ISet.API.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
                                 If ISet.API.CTRL_IsSUCorSISorPrimary Then
                                     IFStuff.IFace_Add(ISet.API, True)
                                 Else

@@ -342,7 +342,7 @@ Partial Public Class WebCode_Settings
                             ' report class 239 are skipped. And is used, so every term is
                             ' evaluated and ZWRoot must not be Nothing.
                             If (zwd.ZWRoot.Manufacturer_ID < 1) And (zwd.ZWRoot.Manufacturer_Prod_ID = 0) And (zwd.ZWRoot.Manufacturer_Prod_Type = 0) And _
-                                (zwd.ZWRoot.CheckClass(CType(239, Zensys.ZWave.CommandClasses.Types))) Then
+                                (zwd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK)) Then
                                 Continue For
                             End If
                             ' Nodes with this manufacturer ID and product type pair are never
@@ -350,14 +350,14 @@ Partial Public Class WebCode_Settings
                             If (zwd.ZWRoot.Manufacturer_ID = 26) And (zwd.ZWRoot.Manufacturer_Prod_Type = 21314) Then
                                 Continue For
                             End If
-                            If (zwd.ZWRoot.Node_Type = CType(1, Zensys.ZWave.GenericDevices.Types)) OrElse (zwd.ZWRoot.Node_Type = CType(2, Zensys.ZWave.GenericDevices.Types)) Then
+                            If (zwd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.GENERIC_TYPE_GENERIC_CONTROLLER) OrElse (zwd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.GENERIC_TYPE_STATIC_CONTROLLER) Then
                                 Continue For
                             End If
                             ' IsCooperSceneController is tested on the edited controller zd, not
                             ' on the candidate. So when it is true, or when non-scene devices are
                             ' always allowed, every remaining node passes this test.
-                            If (zwd.ZWRoot.CheckClass(CType(32, Zensys.ZWave.CommandClasses.Types)) Or
-                                zwd.ZWRoot.CheckClass(CType(43, Zensys.ZWave.CommandClasses.Types)) Or
+                            If (zwd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_BASIC) Or
+                                zwd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_ACTIVATION) Or
                                 clsZWave.IsCooperSceneController(zd) Or
                                 zNet.AlwaysAllowNonSceneDevices()) Then
                                 Dim skip_it As Boolean = False

@@ -580,7 +580,7 @@ Namespace HSPI_ZWave
         ''' <remarks></remarks>
         Friend Function XDS_Get_All_Associations(ByRef CD As clsDevicesInfo, Optional ByVal Priority As Boolean = False) As Boolean
             ' The device supports multi-channel associations when it lists class &H8E.
-            Dim C2 As Boolean = CD.CheckClass(CType(&H8E, Zensys.ZWave.CommandClasses.Types))
+            Dim C2 As Boolean = CD.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)
 
             ' Loads the basics of this device, and if it is a sub device the information of the main device
             Dim UseMutliChannel As Boolean = If(CD.Manufacturer_ID = &H10F, True, False)
@@ -605,7 +605,7 @@ Namespace HSPI_ZWave
             If Parent.ZWData Is Nothing Then Return False
             Dim UseMutliChannel As Boolean = If(Parent.ZWRoot.Manufacturer_ID = &H10F, True, False)
 
-            Return XDS_Get_All_Associations_Real(Parent.ZWRoot.Associations, Parent.ZWRoot.Got_Assoc_Group_Limits, Parent.Node_ID, Parent.ZWRoot.CheckClass(CType(&H8E, Zensys.ZWave.CommandClasses.Types)), Priority, Parent, UseMutliChannel)
+            Return XDS_Get_All_Associations_Real(Parent.ZWRoot.Associations, Parent.ZWRoot.Got_Assoc_Group_Limits, Parent.Node_ID, Parent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION), Priority, Parent, UseMutliChannel)
         End Function
 
 

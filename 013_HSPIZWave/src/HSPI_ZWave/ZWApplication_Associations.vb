@@ -525,7 +525,7 @@ Partial Friend Class ZWApplication
 		If DataIn(1) <> &H2US Then Return False ' METER_REPORT
 
 		Value = 0
-		MeterType = CType(0, ZW_ConstantsEnums.METER_REPORT_METER_TYPE)
+		MeterType = ZW_ConstantsEnums.METER_REPORT_METER_TYPE.Unknown
 		ScaleText = ""
 		' 15 is the scale used for anything not matched below, so it stays the result for an
 		' unrecognised type.

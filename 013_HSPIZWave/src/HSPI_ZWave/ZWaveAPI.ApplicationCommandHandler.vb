@@ -118,7 +118,7 @@ Partial Friend Class ZWaveAPI
                                     Util.LogInfo(gFriendlyName & ": Node " & NodeID.ToString() & " supports class: " & CC.ToString(), Nothing, "")
                                 End If
                             End If
-                            If CC = CType(239, Zensys.ZWave.CommandClasses.Types) Then bMark = True
+                            If CC = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK Then bMark = True
                         Next
                     Catch ex As Exception
                     End Try
@@ -152,7 +152,7 @@ Partial Friend Class ZWaveAPI
                             End If
                             ' Class 239 is the mark. It and every class after it go to
                             ' ControlledCCs, and the classes before it go to SupportedCCs.
-                            If CC = CType(239, Zensys.ZWave.CommandClasses.Types) Then
+                            If CC = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK Then
                                 Util.LogDebug("Node " & NodeID.ToString() & " MARK command class encountered - NO MORE COMMAND CLASSES WILL BE LOADED", Nothing, "")
                                 bMark = True
                             End If
@@ -208,7 +208,7 @@ Partial Friend Class ZWaveAPI
                                         QEntry.command_type = ZW_ConstantsEnums.command_type_values.GET_NODE_LEVEL
                                         ' A node that reports class 38 has its level request held
                                         ' until 3 seconds from now.
-                                        If dm.ZWRoot.CheckClass(CType(38, Zensys.ZWave.CommandClasses.Types)) Then QEntry.ExecuteAfter = DateTime.Now.AddSeconds(3)
+                                        If dm.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_MULTILEVEL) Then QEntry.ExecuteAfter = DateTime.Now.AddSeconds(3)
                                         Try
                                             If dm.API(Nothing).MyNetwork().gLogZWPollErrors Then
                                                 If Util.OKToLog(dm) Then
@@ -462,7 +462,7 @@ Partial Friend Class ZWaveAPI
                         Return Nothing
                     End Try
 
-                Case CType(96, Zensys.ZWave.CommandClasses.Types)
+                Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL
                     Dim Payload(frameIN.Length - 7) As Byte
                     Try
                         Array.Copy(frameIN, 6, Payload, 0, frameIN.Length - 6)
@@ -574,7 +574,7 @@ Partial Friend Class ZWaveAPI
                     ReceiveFlags.SetTransport()
                     Return frameIN
 
-                Case CType(152, Zensys.ZWave.CommandClasses.Types)
+                Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY
                     ReceiveFlags.SetSecurity()
                     Return frameIN
 

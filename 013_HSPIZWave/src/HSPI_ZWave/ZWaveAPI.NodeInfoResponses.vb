@@ -18,7 +18,7 @@ Partial Friend Class ZWaveAPI
         Try
             ' With no pending request object the frame is dropped, so replies that arrive
             ' unrequested change nothing.
-            If Response(ResponseKey(CType(40, FUNC), 0)) Is Nothing Then
+            If Response(ResponseKey(FUNC.NVR_GET_VALUE, 0)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": NVR_GET_VALUE " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
@@ -31,7 +31,7 @@ Partial Friend Class ZWaveAPI
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: NVR_GET_VALUE, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim RespObj As Response_Frame_Object = Response(ResponseKey(CType(40, FUNC), 0))
+                Dim RespObj As Response_Frame_Object = Response(ResponseKey(FUNC.NVR_GET_VALUE, 0))
                 If RespObj IsNot Nothing Then
                     RespObj.Frame = Frame
                     Try
@@ -57,7 +57,7 @@ Partial Friend Class ZWaveAPI
                     ' leave just Error_Abort.
                     RespObj.Received = True
                     RespObj.Complete = True
-                    Response(ResponseKey(CType(40, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.NVR_GET_VALUE, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -69,7 +69,7 @@ Partial Friend Class ZWaveAPI
 
     Private Sub RR_SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
-            If Response(ResponseKey(CType(37, FUNC), 0)) Is Nothing Then
+            If Response(ResponseKey(FUNC.SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET, 0)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
@@ -81,7 +81,7 @@ Partial Friend Class ZWaveAPI
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim RespObj As Response_Frame_Object = Response(ResponseKey(CType(37, FUNC), 0))
+                Dim RespObj As Response_Frame_Object = Response(ResponseKey(FUNC.SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET, 0))
                 If RespObj IsNot Nothing Then
                     RespObj.Frame = Frame
                     Try
@@ -104,7 +104,7 @@ Partial Friend Class ZWaveAPI
                     End Try
                     RespObj.Received = True
                     RespObj.Complete = True
-                    Response(ResponseKey(CType(37, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.SERIAL_API_GET_APPL_HOST_MEMORY_OFFSET, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -114,7 +114,7 @@ Partial Friend Class ZWaveAPI
 
     Private Sub RR_SERIAL_API_APPL_NODE_INFORMATION(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
-            If Response(ResponseKey(CType(3, FUNC), 0)) Is Nothing Then
+            If Response(ResponseKey(FUNC.SERIAL_API_APPL_NODE_INFORMATION, 0)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": SERIAL_API_APPL_NODE_INFORMATION " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
@@ -122,23 +122,23 @@ Partial Friend Class ZWaveAPI
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": REQUEST: SERIAL_API_APPL_NODE_INFORMATION, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim ReqObj As Response_Frame_Object = Response(ResponseKey(CType(3, FUNC), 0))
+                Dim ReqObj As Response_Frame_Object = Response(ResponseKey(FUNC.SERIAL_API_APPL_NODE_INFORMATION, 0))
                 ' Either a request or a response frame completes the pending object. No data is
                 ' read from the frame.
-                If ReqObj IsNot Nothing AndAlso ReqObj.FuncID = CType(3, FUNC) Then
+                If ReqObj IsNot Nothing AndAlso ReqObj.FuncID = FUNC.SERIAL_API_APPL_NODE_INFORMATION Then
                     ReqObj.Received = True
                     ReqObj.Complete = True
-                    Response(ResponseKey(CType(3, FUNC), 0)) = ReqObj
+                    Response(ResponseKey(FUNC.SERIAL_API_APPL_NODE_INFORMATION, 0)) = ReqObj
                 End If
             ElseIf RR = ZW_ControllerConst.RR.Response Then
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: SERIAL_API_APPL_NODE_INFORMATION, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim RespObj As Response_Frame_Object = Response(ResponseKey(CType(3, FUNC), 0))
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(3, FUNC) Then
+                Dim RespObj As Response_Frame_Object = Response(ResponseKey(FUNC.SERIAL_API_APPL_NODE_INFORMATION, 0))
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.SERIAL_API_APPL_NODE_INFORMATION Then
                     RespObj.Received = True
                     RespObj.Complete = True
-                    Response(ResponseKey(CType(3, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.SERIAL_API_APPL_NODE_INFORMATION, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -151,16 +151,16 @@ Partial Friend Class ZWaveAPI
         Try
             ' The lookup uses ZW_RequestNetworkUpdate_FuncID as the sub-key, so it must match the
             ' value the request was registered under.
-            If Response(ResponseKey(CType(83, FUNC), ZW_RequestNetworkUpdate_FuncID)) Is Nothing Then
+            If Response(ResponseKey(FUNC.ZW_REQUEST_NETWORK_UPDATE, ZW_RequestNetworkUpdate_FuncID)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": ZW_REQUEST_NETWORK_UPDATE " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
-            RespObj = Response(ResponseKey(CType(83, FUNC), ZW_RequestNetworkUpdate_FuncID))
+            RespObj = Response(ResponseKey(FUNC.ZW_REQUEST_NETWORK_UPDATE, ZW_RequestNetworkUpdate_FuncID))
             If RR = ZW_ControllerConst.RR.Request Then
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": REQUEST: ZW_REQUEST_NETWORK_UPDATE, Frame=" & Debug_Frame(Frame))
                 End If
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(83, FUNC) Then
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.ZW_REQUEST_NETWORK_UPDATE Then
                     ' Status comes from the callback frame. Only ZW_SUC_UPDATE_DONE completes the
                     ' request. Every other status, an unknown one included, ends it with
                     ' Error_Abort.
@@ -185,13 +185,13 @@ Partial Friend Class ZWaveAPI
                             RespObj.Received = True
                             RespObj.Error_Abort = True
                     End Select
-                    Response(ResponseKey(CType(83, FUNC), ZW_RequestNetworkUpdate_FuncID)) = RespObj
+                    Response(ResponseKey(FUNC.ZW_REQUEST_NETWORK_UPDATE, ZW_RequestNetworkUpdate_FuncID)) = RespObj
                 End If
             ElseIf RR = ZW_ControllerConst.RR.Response Then
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: ZW_REQUEST_NETWORK_UPDATE, Frame=" & Debug_Frame(Frame))
                 End If
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(83, FUNC) Then
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.ZW_REQUEST_NETWORK_UPDATE Then
                     ' A true return only acknowledges the request. Complete is left for the
                     ' callback frame handled above. A false return aborts without setting
                     ' Received.
@@ -201,7 +201,7 @@ Partial Friend Class ZWaveAPI
                     Else
                         RespObj.Error_Abort = True
                     End If
-                    Response(ResponseKey(CType(83, FUNC), ZW_RequestNetworkUpdate_FuncID)) = RespObj
+                    Response(ResponseKey(FUNC.ZW_REQUEST_NETWORK_UPDATE, ZW_RequestNetworkUpdate_FuncID)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -211,7 +211,7 @@ Partial Friend Class ZWaveAPI
 
     Private Sub RR_ZW_REQUEST_NODE_INFO(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
-            If Response(ResponseKey(CType(96, FUNC), 0)) Is Nothing Then
+            If Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": ZW_REQUEST_NODE_INFO " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
@@ -223,8 +223,8 @@ Partial Friend Class ZWaveAPI
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: ZW_REQUEST_NODE_INFO, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim RespObj As Response_Frame_Object = Response(ResponseKey(CType(96, FUNC), 0))
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(96, FUNC) Then
+                Dim RespObj As Response_Frame_Object = Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0))
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.ZW_REQUEST_NODE_INFO Then
                     ' Only the immediate response is used here. Request frames for this function
                     ' are logged and otherwise ignored.
                     RespObj.StatusReturn.Retrn = Frame(3)
@@ -234,7 +234,7 @@ Partial Friend Class ZWaveAPI
                     Else
                         RespObj.Error_Abort = True
                     End If
-                    Response(ResponseKey(CType(96, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.ZW_REQUEST_NODE_INFO, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -251,7 +251,7 @@ Partial Friend Class ZWaveAPI
         Dim Key As ZW_ConstantsEnums.ZW_Response_Frame_Keys
         Try
             If GetNodeProtocolInfo = 0 Then Exit Sub
-            Key = ResponseKey(CType(65, FUNC), GetNodeProtocolInfo)
+            Key = ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, GetNodeProtocolInfo)
             ' Waits one second and looks again, so a reply that arrives just before its request
             ' object is registered is still handled.
             If Response(Key) Is Nothing Then Util.DoWait(1000)
@@ -268,7 +268,7 @@ Partial Friend Class ZWaveAPI
                     Util.LogDebug(gFriendlyName & ": RESPONSE: ZW_GET_NODE_PROTOCOL_INFO, Frame=" & Debug_Frame(Frame))
                 End If
                 Dim RespObj As Response_Frame_Object = Response(Key)
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(65, FUNC) Then
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.ZW_GET_NODE_PROTOCOL_INFO Then
                     Dim AffectedNode As Byte
                     Dim Net As clsZWNetwork_V3dot0
                     Dim Node As Byte
@@ -300,7 +300,7 @@ Partial Friend Class ZWaveAPI
                     If ZWave_Utils.InvalidNode(AffectedNode) Then
                         Util.LogDebug("ProcessNodeInfo->Node: " & AffectedNode.ToString() & " is invalid and is not going to be processed.")
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(65, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, 0)) = RespObj
                         Exit Sub
                     End If
                     Net = Nothing
@@ -320,7 +320,7 @@ Partial Friend Class ZWaveAPI
                             If LocalRoot(Node) Is Nothing Then
                                 Util.LogError(gFriendlyName & ": Error, ProcessNodeInfo exception - ZWRoot(Local) for " & Node.ToString() & " is Nothing.")
                                 RespObj.Error_Abort = True
-                                Response(ResponseKey(CType(65, FUNC), 0)) = RespObj
+                                Response(ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, 0)) = RespObj
                                 Exit Sub
                             End If
                             LocalRoot(Node).Exists = True
@@ -353,13 +353,13 @@ Partial Friend Class ZWaveAPI
                     Catch ex As Exception
                         Util.LogError(gFriendlyName & ": Error, ProcessNodeInfo exception - " & ex.Message)
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(65, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, 0)) = RespObj
                         Exit Sub
                     End Try
                     ' Error_Abort may already be set on the object before this handler runs, so
                     ' Complete is not forced over it.
                     If Not RespObj.Error_Abort Then RespObj.Complete = True
-                    Response(ResponseKey(CType(65, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception
@@ -369,7 +369,7 @@ Partial Friend Class ZWaveAPI
 
     Private Sub RR_ZW_GET_RANDOM(ByVal RR As ZW_ControllerConst.RR, ByVal Frame() As Byte)
         Try
-            If Response(ResponseKey(CType(28, FUNC), 0)) Is Nothing Then
+            If Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) Is Nothing Then
                 Util.LogDebug(gFriendlyName & ": ZW_GET_RANDOM " & RR.ToString() & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
@@ -381,8 +381,8 @@ Partial Friend Class ZWaveAPI
                 If Globals.gDebugLog Then
                     Util.LogDebug(gFriendlyName & ": RESPONSE: ZW_GET_RANDOM, Frame=" & Debug_Frame(Frame))
                 End If
-                Dim RespObj As Response_Frame_Object = Response(ResponseKey(CType(28, FUNC), 0))
-                If RespObj IsNot Nothing AndAlso RespObj.FuncID = CType(28, FUNC) Then
+                Dim RespObj As Response_Frame_Object = Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0))
+                If RespObj IsNot Nothing AndAlso RespObj.FuncID = FUNC.ZW_GET_RANDOM Then
                     RespObj.Frame = Frame
                     ' Received is set before validation, so a rejected frame still counts as
                     ' received, with Error_Abort set.
@@ -393,7 +393,7 @@ Partial Friend Class ZWaveAPI
                         ' call are never left behind.
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End If
                     ' Frame(3) and Frame(4) are read below, so at least 5 bytes are required.
@@ -401,7 +401,7 @@ Partial Friend Class ZWaveAPI
                         Util.LogDebug("ZW_RANDOM Failed - buffer length was too short.")
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End If
                     RespObj.StatusReturn.Retrn = Frame(3)
@@ -409,7 +409,7 @@ Partial Friend Class ZWaveAPI
                         Util.LogDebug("ZW_RANDOM Failed - False indicated from controller: " & vblib.Hex(Frame(3)))
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End If
                     RespObj.StatusReturn.Status = Frame(4)
@@ -417,7 +417,7 @@ Partial Friend Class ZWaveAPI
                         Util.LogDebug("ZW_RANDOM Failed - Number of bytes generated invalid: " & vblib.Hex(Frame(4)))
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End If
                     ' The frame must hold the count byte, the bytes themselves and one trailing
@@ -427,7 +427,7 @@ Partial Friend Class ZWaveAPI
                         Util.LogDebug("ZW_RANDOM Failed - Number of bytes generated was not in the frame: " & vblib.Hex(Frame(4)) & " called for, frame length = " & (Frame.Length - 4).ToString())
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End If
                     RandomBuffer = New Byte(RespObj.StatusReturn.GET_RANDOM_Status - 1) {}
@@ -440,11 +440,11 @@ Partial Friend Class ZWaveAPI
                         Util.LogDebug("ZW_RANDOM Failed - Copying buffer exception: " & ex.Message)
                         RandomBuffer = Nothing
                         RespObj.Error_Abort = True
-                        Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                        Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                         Exit Sub
                     End Try
                     RespObj.Complete = True
-                    Response(ResponseKey(CType(28, FUNC), 0)) = RespObj
+                    Response(ResponseKey(FUNC.ZW_GET_RANDOM, 0)) = RespObj
                 End If
             End If
         Catch ex As Exception

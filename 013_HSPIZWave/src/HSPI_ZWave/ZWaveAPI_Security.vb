@@ -148,10 +148,10 @@ Partial Friend Class ZWaveAPI
                 Try
                     cmnd = CType(ReceivedDecryptedFrame(3), Zensys.ZWave.CommandClasses.Types)
                 Catch ex As Exception
-                    cmnd = CType(239, Zensys.ZWave.CommandClasses.Types)
+                    cmnd = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
                 End Try
 
-                If cmnd = CType(&H98, Zensys.ZWave.CommandClasses.Types) Then
+                If cmnd = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY Then
                     Dim SecCmnd As ZW_ConstantsEnums.ZW_SECURITY = CType(ReceivedDecryptedFrame(4), ZW_ConstantsEnums.ZW_SECURITY)
                     If gDebugLog Then Util.LogDebugSecure("(N" & source.ToString & ")   DECRYPTED SECURITY PAYLOAD Class=" & cmnd.ToString & ", Command=" & SecCmnd.ToString _
                                                           & ", Passing it back to the ApplicationCommandHandler.")

@@ -1007,23 +1007,23 @@ Module ZWave_Utils
                         ' is mapped to its type here. Bits not listed are dropped.
                         Select Case zBit
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Heating_1
-                                actuallist.Add(CType(1, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Heating_1)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Cooling_1
-                                actuallist.Add(CType(2, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Cooling_1)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Furnace
-                                actuallist.Add(CType(7, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Furnace)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Dry_Air
-                                actuallist.Add(CType(8, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Dry_Air)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Moist_Air
-                                actuallist.Add(CType(9, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Moist_Air)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Auto_Changeover
-                                actuallist.Add(CType(10, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Auto_Changeover)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Energy_Save_Heating
-                                actuallist.Add(CType(11, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Energy_Save_Heating)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Energy_Save_Cooling
-                                actuallist.Add(CType(12, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Energy_Save_Cooling)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Away_Heating
-                                actuallist.Add(CType(13, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Away_Heating)
                         End Select
                     End If
                 End If

@@ -150,7 +150,7 @@ Partial Friend Class clsZwave
             End If
 
             If zd.CHILD Then
-                If zd.ZWRoot.CheckClass(CType(142, CommandClasses.Types)) Then
+                If zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION) Then
                     ' This applies only to children with a nonzero instance whose root reports
                     ' class 142. The WallMote is excluded and keeps False.
                     If zd.ZWData.CommandClass_Instance > 0 Then
@@ -305,7 +305,7 @@ CheckBasic_Done:
         Try
             If zd.ZWRoot.Node_Type = 8 Then IsThermo = True
 
-            If zd.ZWRoot.CheckClass(CType(133, CommandClasses.Types)) Or zd.ZWRoot.CheckClass(CType(142, CommandClasses.Types)) Then
+            If zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) Or zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION) Then
                 ' Association group 1 is tried first and 255 only as a fallback. A match in either
                 ' one blocks the automatic polling interval below.
                 If zd.API(Nothing).App.ASSOCIATION_ASSOCIATION_GET_Get_HomeSeer_Association(zd, 1, True, True) Then
@@ -402,7 +402,7 @@ CheckBasic_Done:
 
             Dim isChildOfThermo As Boolean = False
             Try
-                isChildOfThermo = zd.GetParent.ZWRoot.CheckClass(CType(132, CommandClasses.Types))
+                isChildOfThermo = zd.GetParent.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_WAKE_UP)
             Catch ex As Exception
 
             End Try
