@@ -1,6 +1,5 @@
 Imports System.Text
 Imports Scheduler
-Imports ZWaveBasicApplication
 
 Namespace HSPI_ZWave
 ''' <summary>
@@ -187,7 +186,7 @@ Friend Class EvACT_ZWAVE
                                         Try
                                             ' Parameter keys are strings too, so parameter 13 is
                                             ' looked up as "13".
-                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values(CInt(13).ToString))
+                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values("13"))
                                         Catch ex As Exception
                                             current_indicator_value = 99
                                         End Try
@@ -291,7 +290,7 @@ Friend Class EvACT_ZWAVE
                                 If (ZA_HSWX200_Color > 0) Then
                                     Dim current_indicator_value As Byte
                                     Try
-                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values(CInt(13).ToString))
+                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values("13"))
                                     Catch ex As Exception
                                         current_indicator_value = 99
                                     End Try
@@ -397,7 +396,7 @@ Friend Class EvACT_ZWAVE
                                             ' value exists, the Catch leaves both current and
                                             ' original at 0. A clear request then produces 0 again
                                             ' and no write is sent.
-                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values(CInt(31).ToString))
+                                            current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(d.Node_ID.ToString).parm_values("31"))
                                             original_indicator_value = current_indicator_value
                                         Catch ex As Exception
                                             current_indicator_value = 0
@@ -500,7 +499,7 @@ Friend Class EvACT_ZWAVE
                                     Dim current_indicator_value As Byte
                                     Dim original_indicator_value As Byte
                                     Try
-                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values(CInt(31).ToString))
+                                        current_indicator_value = CByte(Client.plugin.SettingsPage.ParmWritesAll.parm_nodes(dv.Node_ID.ToString).parm_values("31"))
                                         original_indicator_value = current_indicator_value
                                     Catch ex As Exception
                                         current_indicator_value = 0
@@ -1194,7 +1193,7 @@ Friend Class EvACT_ZWAVE
                                                 For Each dv2 As clsZWaveDevice In ds
                                                     ' Only child devices whose command class is 45 have
                                                     ' their values updated or invalidated.
-                                                    If (dv2.ZWData.CommandClass = CType(45, Zensys.ZWave.CommandClasses.Types)) Then
+                                                    If (dv2.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF) Then
                                                         If (suc) Then
                                                             If (ZA_subtype = ZW_ConstantsEnums.ZWave_EventAction_Type.ZW_LED_On) Then
                                                                 UpdateValueMarkChange(dv2, 255, "Indicator On")
@@ -1336,7 +1335,7 @@ Friend Class EvACT_ZWAVE
                                         If Not (ds Is Nothing) Then
                                             If (ds.Length > 0) Then
                                                 For Each dv2 As clsZWaveDevice In ds
-                                                    If (dv2.ZWData.CommandClass = CType(45, Zensys.ZWave.CommandClasses.Types)) Then
+                                                    If (dv2.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF) Then
                                                         If (suc) Then
                                                             ' After a successful SET, only the child whose
                                                             ' Scene_Button equals the requested button gets a

@@ -11,7 +11,6 @@ Imports System.Threading
 Imports HSZ = HSPI_ZWave
 Imports ZW = HSPI_ZWave
 Imports ZWN = HSPI_ZWave.clsZWNetwork_V3dot0
-Imports Utils
 
 Namespace HSPI_ZWave
 Partial Public Class HSPI
@@ -743,8 +742,7 @@ Partial Public Class HSPI
     ''' </summary>
     Public Function GetAllUserCodes(ByVal selected_interface_unique As String) As String
         Try
-            Dim pinstring As String = Client.plugin.SettingsPage.LockGetAllLockCodes()
-            Return pinstring
+            Return Client.plugin.SettingsPage.LockGetAllLockCodes()
         Catch ex As Exception
 
         End Try

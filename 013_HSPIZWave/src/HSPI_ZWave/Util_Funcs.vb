@@ -3,7 +3,6 @@ Imports System.Globalization
 Imports System.Threading
 Imports HomeSeerAPI
 Imports Scheduler
-Imports ZWaveLib
 
 Namespace HSPI_ZWave
 Partial Module Util
@@ -49,8 +48,7 @@ Partial Module Util
             ' An ID that was never registered gives "-". The value "missing" is returned only if
             ' the lookup itself throws.
             If ManagedThreadMapper.ContainsKey(id) Then
-                Dim name As String = ManagedThreadMapper(id)
-                Return name
+                Return ManagedThreadMapper(id)
             Else
                 Return "-"
             End If
@@ -73,7 +71,7 @@ Partial Module Util
             Thread.Sleep(CInt(WaitPeriodMS))
         Else
             Dim t As New WaitTaskClass
-            Dim t1 As New Thread(AddressOf t.Sandwiches)
+            Dim t1 As New Thread(AddressOf t.WaitPeriod)
             t.PeriodMS = WaitPeriodMS
             t1.Start()
             t1.Join()

@@ -3,8 +3,6 @@ Option Explicit On
 
 Imports System.Threading.Thread
 Imports Zensys.ZWave
-Imports HSPI_ZWave.Zensys.Util.CheckSummer
-Imports HSPI_ZWave.Zensys.ZWave.CommandClasses
 Imports System.IO.Ports
 Imports Scheduler
 Imports System.Timers
@@ -12,7 +10,6 @@ Imports System.Web
 Imports System.Data.SQLite
 Imports Newtonsoft.Json
 Imports HSPI_ZWave.ZWave_Utils
-Imports HSPI_ZWave.Utinity
 
 Namespace HSPI_ZWave
 Partial Friend Class ZWaveAPI
@@ -151,10 +148,10 @@ Partial Friend Class ZWaveAPI
                 Try
                     cmnd = CType(ReceivedDecryptedFrame(3), Zensys.ZWave.CommandClasses.Types)
                 Catch ex As Exception
-                    cmnd = CType(239, Zensys.ZWave.CommandClasses.Types)
+                    cmnd = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
                 End Try
 
-                If cmnd = CType(&H98, Zensys.ZWave.CommandClasses.Types) Then
+                If cmnd = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY Then
                     Dim SecCmnd As ZW_ConstantsEnums.ZW_SECURITY = CType(ReceivedDecryptedFrame(4), ZW_ConstantsEnums.ZW_SECURITY)
                     If gDebugLog Then Util.LogDebugSecure("(N" & source.ToString & ")   DECRYPTED SECURITY PAYLOAD Class=" & cmnd.ToString & ", Command=" & SecCmnd.ToString _
                                                           & ", Passing it back to the ApplicationCommandHandler.")

@@ -1007,23 +1007,23 @@ Module ZWave_Utils
                         ' is mapped to its type here. Bits not listed are dropped.
                         Select Case zBit
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Heating_1
-                                actuallist.Add(CType(1, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Heating_1)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Cooling_1
-                                actuallist.Add(CType(2, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Cooling_1)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Furnace
-                                actuallist.Add(CType(7, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Furnace)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Dry_Air
-                                actuallist.Add(CType(8, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Dry_Air)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Moist_Air
-                                actuallist.Add(CType(9, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Moist_Air)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v1_Auto_Changeover
-                                actuallist.Add(CType(10, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v1_Auto_Changeover)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Energy_Save_Heating
-                                actuallist.Add(CType(11, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Energy_Save_Heating)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Energy_Save_Cooling
-                                actuallist.Add(CType(12, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Energy_Save_Cooling)
                             Case ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Supported_Bitmask.v2_Away_Heating
-                                actuallist.Add(CType(13, ZW_Thermostat_Setpoint_Set_Type))
+                                actuallist.Add(ZW_Thermostat_Setpoint_Set_Type.v2_Away_Heating)
                         End Select
                     End If
                 End If
@@ -1073,8 +1073,7 @@ Module ZWave_Utils
         Dim S1 As String = sIn.ToLower.Replace("lib:", "")
         S1 = S1.ToLower.Replace("app:", "/").Trim
         Dim sArr() As String = S1.Split(New [Char]() {"/"c})
-        Dim iRev1 As Single = Convert.ToSingle(sArr(0).Trim)
-        Return iRev1
+        Return Convert.ToSingle(sArr(0).Trim)
     End Function
 
     Friend Function ZWave_App_Version(ByVal sIn As String) As Single
@@ -1085,8 +1084,7 @@ Module ZWave_Utils
         S1 = S1.ToLower.Replace("app:", "/").Trim
         Dim sArr() As String = S1.Split(New [Char]() {"/"c})
         ' The part after "app:" is returned.
-        Dim iRev1 As Single = Convert.ToSingle(sArr(1).Trim)
-        Return iRev1
+        Return Convert.ToSingle(sArr(1).Trim)
     End Function
 
     Friend Function Translate_ZW_Lib_Num(ByVal LibIn As String) As ZW_ConstantsEnums.ZWVersionInfo
