@@ -166,10 +166,10 @@ Public Class HSPI
                     ReqVal = CC.ControlValue
                     If CurVal < ReqVal Then
                         Console.WriteLine("bright " & (ReqVal - CurVal))
-                        oComm.SendCommand(Host, dev, 5, CType(ReqVal - CurVal, Integer), 0, 0)
+                        oComm.SendCommand(Host, dev, Classes.X10Commands.Bright, CType(ReqVal - CurVal, Integer), 0, 0)
                     Else
                         Console.WriteLine("dim " & CurVal - ReqVal)
-                        oComm.SendCommand(Host, dev, 4, CType(CurVal - ReqVal, Integer), 0, 0)
+                        oComm.SendCommand(Host, dev, Classes.X10Commands.Dim, CType(CurVal - ReqVal, Integer), 0, 0)
                     End If
                     X15.Value = CC.ControlValue
                     hs.SetDeviceValueByRef(CC.Ref, CC.ControlValue, False)
@@ -781,7 +781,7 @@ Public Class HSPI
         Dim arrdt As System.Array = System.Enum.GetValues(GetType(utils.eDeviceType))
         For Each DevType As utils.eDeviceType In arrdt
             bCheck = IIf(DevType = dtype, True, False)
-            dl_DeviceType.AddItem(CType(DevType, eDeviceType).ToString(), CType(DevType, Integer), bCheck)
+            dl_DeviceType.AddItem(DevType.ToString(), CType(DevType, Integer), bCheck)
         Next
 
         Try
