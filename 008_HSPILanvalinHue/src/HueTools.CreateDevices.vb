@@ -355,12 +355,12 @@ Partial Module HueTools
     Try
       ' SubType is the Integer value of the ApiSubTypes that CreateDevice passes. Values 1 and 2
       ' go to CreatePairLight, which acts only for Light and Group.
-      If SubType = 1 Or SubType = 2 Then
+      If SubType = ApiSubTypes.Light Or SubType = ApiSubTypes.Group Then
         CreatePairLight(ref, SubType, strDeviceType, luminaire)
       End If
       ' Unlike the other branches, this one adds pairs without clearing earlier ones. Value -1
       ' shows Unreachable and 255 shows Available; 1 is a control-only button.
-      If SubType = 0 Then
+      If SubType = ApiSubTypes.Bridge Then
         ' OFF
         VSPair = New VSVGPairs.VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
         .Value = -1, .Status = "Unreachable"}
@@ -386,15 +386,15 @@ Partial Module HueTools
         hs.DeviceVGP_AddPair(ref, VGPair)
       End If
 
-      If SubType = 4 Then
+      If SubType = ApiSubTypes.LightHue Then
         CreatePairHue(ref)
       End If
 
-      If SubType = 5 Then
+      If SubType = ApiSubTypes.LightSat Then
         CreatePairSat(ref)
       End If
 
-      If SubType = 6 Then
+      If SubType = ApiSubTypes.LightCT Then
         CreatePairCT(ref)
       End If
 

@@ -244,10 +244,10 @@ Partial Module HueTools
             mID.BridgeSerial = strBridgeSerial
             mID.ID = strID
             URL = MyBridgesTable.FindByBridgeSerial(strBridgeSerial).BaseURL
-            If st.Device_SubType = 1 Then
+            If st.Device_SubType = ApiSubTypes.Light Then
                 therow = Mylights.GetLightByRef(Ref, True)
             End If
-            If st.Device_SubType = 2 Then
+            If st.Device_SubType = ApiSubTypes.Group Then
                 thegrouprow = MyGroups.GetGroupRowByRef(Ref)
             End If
 
@@ -255,16 +255,16 @@ Partial Module HueTools
             ' here; subtype becomes 1 or 2 from the light or group they belong to, and Cases 4 to
             ' 6 and the colour picker send to that target. For subtypes 1 and 2 the local subtype
             ' stays 0.
-            If st.Device_SubType <> 1 AndAlso st.Device_SubType <> 2 Then
+            If st.Device_SubType <> ApiSubTypes.Light AndAlso st.Device_SubType <> ApiSubTypes.Group Then
                 If Mylights.CheckRefLight(Ref) > 0 Then
                     'control value set but subtype not. fix it now
-                    subtype = 1
+                    subtype = ApiSubTypes.Light
                     therow = Mylights.GetLightByRef(Mylights.CheckRefLight(Ref), True)
                     If therow Is Nothing Then Exit Sub
 
                 ElseIf MyGroups.CheckRefGroup(Ref) > 0 Then
                     'control value set but subtype not. fix it now
-                    subtype = 2
+                    subtype = ApiSubTypes.Group
                     thegrouprow = MyGroups.GetGroupRowByRef(MyGroups.CheckRefGroup(Ref))
 
                 Else
@@ -279,7 +279,7 @@ Partial Module HueTools
                 Dim gamuttype As String = "C"
 
                 ' Only lights carry a gamut from their lamp type; groups keep gamut "C".
-                If subtype = 1 Then gamuttype = MyLightsTable.FindByBridgeSerialID(mID.BridgeSerial, mID.ID).LampTypesTableRow.GamutType
+                If subtype = ApiSubTypes.Light Then gamuttype = MyLightsTable.FindByBridgeSerialID(mID.BridgeSerial, mID.ID).LampTypesTableRow.GamutType
 
                 coloc.Gamut = gamuttype
                 ' ControlString carries the colour as "#rrggbb", not Action.
@@ -289,7 +289,7 @@ Partial Module HueTools
                 state.effect = "none"
                 ' Groups are always sent on; a light is only sent on when its state is unknown or
                 ' off, so a lamp that is already on is not switched again.
-                If subtype = 2 Then
+                If subtype = ApiSubTypes.Group Then
                     state.on = True
                 ElseIf therow.state Is Nothing OrElse Not therow.state.on Then
                     state.on = True
@@ -304,14 +304,14 @@ Partial Module HueTools
             ' Action codes: 255 on, 0 off, 256 toggle/alert, 257 colour loop or dim, anything else
             ' is a level or value.
             Select Case st.Device_SubType
-                Case 1, 2
+                Case ApiSubTypes.Light, ApiSubTypes.Group
                     'On and off
                     If Action = 255 Then
                         'ON
                         StopAnimations(False)
                         ' deCONZ bridges get no brightness; Hue bridges are sent 254, the top of
                         ' the Hue brightness scale.
-                        If (st.Device_SubType = 1 AndAlso therow.MyBridgesTableRow.deCONZ) OrElse (st.Device_SubType = 2 AndAlso thegrouprow.MyBridgesTableRow.deCONZ) Then
+                        If (st.Device_SubType = ApiSubTypes.Light AndAlso therow.MyBridgesTableRow.deCONZ) OrElse (st.Device_SubType = ApiSubTypes.Group AndAlso thegrouprow.MyBridgesTableRow.deCONZ) Then
                             SetLights(st.Device_SubType, mID, True, TransitionOn_Off)
                         Else
                             'hue
@@ -319,14 +319,14 @@ Partial Module HueTools
                         End If
 
                         hs.SetDeviceValueByRef(Ref, Action, True)
-                        If st.Device_SubType = 1 Then
+                        If st.Device_SubType = ApiSubTypes.Light Then
                             ' Usage is only tracked for single lights, counted as a switch.
                             EnergyProcess(mID.ID, mID.BridgeSerial, True, True)
                         End If
                     ElseIf Action = 0 Then
                         StopAnimations(False)
                         'OFF
-                        If st.Device_SubType = 1 Then
+                        If st.Device_SubType = ApiSubTypes.Light Then
                             If therow.LampTypesTableRow Is Nothing Then
                                 Log("Light " & therow.Name & " seems to have an unknown type " & therow.Type, LogLevel.Normal)
                             End If
@@ -347,7 +347,7 @@ Partial Module HueTools
 
                         hs.SetDeviceValueByRef(Ref, Action, True)
 
-                        If st.Device_SubType = 1 Then
+                        If st.Device_SubType = ApiSubTypes.Light Then
                             EnergyProcess(mID.ID, mID.BridgeSerial, False, True)
                         End If
                     ElseIf Action = 256 Then
@@ -365,10 +365,10 @@ Partial Module HueTools
 
                     End If
 
-                Case 3
+                Case ApiSubTypes.LightBri
                     Log("Warning!!! goto the configuration page to convert the dimdevice, Separate device fro bright is not supported anymore", LogLevel.Normal)
 
-                Case 4
+                Case ApiSubTypes.LightHue
                     'RGB and other
                     'X This works, since 2016-07-05 hue adds support for bri together with XY http://www.developers.meethue.com/documentation/core-concepts
                     If Action = 257 Then
@@ -384,7 +384,7 @@ Partial Module HueTools
                         hs.SetDeviceValueByRef(Ref, Action, True)
                     End If
 
-                Case 5
+                Case ApiSubTypes.LightSat
                     If Action = 257 Then
                         'dim
                         DimLights(subtype, mID, False, False, True, False, False, 0)
@@ -397,7 +397,7 @@ Partial Module HueTools
                         hs.SetDeviceValueByRef(Ref, Action, True)
                     End If
 
-                Case 6
+                Case ApiSubTypes.LightCT
                     'Color Temp
                     If Action = 257 Then
                         'dim
@@ -413,7 +413,7 @@ Partial Module HueTools
                     End If
 
                 ' Subtype 0 only stops animations, passing True.
-                Case 0
+                Case ApiSubTypes.Bridge
                     StopAnimations(True)
             End Select
         Catch ex As Exception
@@ -454,7 +454,7 @@ Partial Module HueTools
                     ' A group that is off or has no known state is switched on, unless an alert
                     ' was requested. StateSet must be given here; a Nothing StateSet throws and is
                     ' logged as an invalid reference.
-                    If st.Device_SubType = 2 Then
+                    If st.Device_SubType = ApiSubTypes.Group Then
                         Dim thegroup As HueDataSet.MyGroupsTableRow = MyGroups.GetGroupRowByRef(ref)
                         'If the state is off(go to function off)
                         If thegroup.state Is Nothing OrElse Not thegroup.state.on Then

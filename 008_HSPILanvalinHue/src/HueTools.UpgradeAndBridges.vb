@@ -118,7 +118,7 @@ Partial Module HueTools
 		Dim RefDev As Integer = dv.Ref(hs)
 
 		' Only bridge devices (subtype 0) get new graphics. Other devices pass through with True.
-		If dtinf.Device_SubType = 0 Then
+		If dtinf.Device_SubType = ApiSubTypes.Bridge Then
 			Dim Bridgeserial As String = PEDGet(PED, "BridgeSerial")
 			If Bridgeserial = "" Then Return False
 

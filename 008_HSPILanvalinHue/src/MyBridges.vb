@@ -57,7 +57,7 @@ Public Class MyBridges
 
                         ' Subtype 0 marks the plugin's bridge device. Other subtypes of this
                         ' interface are skipped here.
-                        If DevType.Device_SubType = 0 Then
+                        If DevType.Device_SubType = ApiSubTypes.Bridge Then
 
 
                             If LanvalinProperties.TrSwitchAll.TraceVerbose Then Log("FindBridgesSelf: Bridge device found, checking " & HSDevice.Name(hs), LogLevel.Verbose)

@@ -51,7 +51,7 @@ Public Class plugin
         Dim dt = dv.DeviceType_Get(hs)
         Dim BridgeSerial As String = PEDGet(Data, "BridgeSerial")
         Try
-            If dt.Device_SubType = 0 Then 'bridge
+            If dt.Device_SubType = ApiSubTypes.Bridge Then 'bridge
                 ' If() evaluates only the branch it picks, so a bridge needs an entry only in the
                 ' cache of its own supplier. A serial missing from that cache throws and ends in
                 ' the outer Catch.
