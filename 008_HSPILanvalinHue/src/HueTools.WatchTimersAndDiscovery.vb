@@ -8,8 +8,6 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Reflection
-Imports WatTmDuration = System.Double
-Imports WatTmTime = System.DateTime
 
 
 #End Region
