@@ -257,7 +257,7 @@ Partial Friend Class HSTServer
                                         End Try
                                 End Select
                             Else
-                                Command_Args.sender.SendData(Command_Args.id & "|Unauthorized" & Chr(2))
+                                Command_Args.sender.SendData(Command_Args.id & "|Unauthorized" & vbStx)
                                 hs.WriteLog("HSTouch Server ERROR", Command_Args.sender.Name & " command refused.  Client is not logged in.")
                             End If
                     End Select

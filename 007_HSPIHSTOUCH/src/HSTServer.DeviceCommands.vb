@@ -94,7 +94,7 @@ Partial Friend Class HSTServer
 
         Next
         Command_Args.sRet = sbAllDevData.ToString
-        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
     End Sub
 
     Protected Sub DeviceCommand_GetDeviceControlAll(ByVal Command_Args As Command_Data)
@@ -204,7 +204,7 @@ Partial Friend Class HSTServer
 
         Next
         Command_Args.sRet = sb.ToString
-        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
     End Sub
 
@@ -245,7 +245,7 @@ Partial Friend Class HSTServer
                 Command_Args.sRet = Command_Args.sRet & Command_Args.dv.Device_Type_String(Nothing) & Chr(3) '10
                 Command_Args.sRet = Command_Args.sRet & Command_Args.dv.Interface(Nothing) '11
             End If
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "Exception in GetDeviceInfo: " & ex.Message)
         End Try
@@ -304,10 +304,10 @@ Partial Friend Class HSTServer
                     Command_Args.sRet = Command_Args.sRet & HST_Server.ManualCameraAccess.GetURLPan(d2.CamName, FoscamFinder.PanCommand.PAN_DOWN_STOP) & Chr(4)
                 Next
             End SyncLock
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         Catch ex As Exception
             WriteDebug("Error getting camera info: " & ex.Message)
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         End Try
     End Sub
 
@@ -326,7 +326,7 @@ Partial Friend Class HSTServer
             Command_Args.sRet = ""
             Dim fVal As Double = hs.DeviceValueEx(iDevRef)
             Command_Args.sRet = fVal.ToString
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "Exception in GetDeviceValue: " & ex.Message)
         End Try
@@ -346,13 +346,13 @@ Partial Friend Class HSTServer
         End Try
         If Command_Args.dataArray Is Nothing Then
             hs.WriteLog("HSTouch Server Error", "SetDeviceValue was not provided with a complete set of parameters.")
-            Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was not provided with a complete set of parameters." & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was not provided with a complete set of parameters." & vbStx)
             Exit Sub
         Else
             ' UBound below 1 means there was no "|", so only one part was given.
             If UBound(Command_Args.dataArray) < 1 Then
                 hs.WriteLog("HSTouch Server Error", "SetDeviceValue was not provided with a complete set of parameters.")
-                Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was not provided with a complete set of parameters." & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was not provided with a complete set of parameters." & vbStx)
                 Exit Sub
             End If
         End If
@@ -366,7 +366,7 @@ Partial Friend Class HSTServer
             iCommand = Convert.ToDouble(Val(Command_Args.dataArray(1).Trim))
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "SetDeviceValue was given an invalid device value parameter.")
-            Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was given an invalid device value parameter." & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was given an invalid device value parameter." & vbStx)
             Exit Sub
         End Try
 
@@ -506,10 +506,10 @@ Partial Friend Class HSTServer
                 End Try
 
             Next
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         Catch ex As Exception
             ' An empty payload is sent so the client still gets an answer for this id.
-            Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & vbStx)
             WriteDebug("Exception in GetAllEvents: " & ex.Message)
             hs.WriteLog("HSTouch Server", "Error getting events, do you have more than one event configured in HomeSeer?")
         End Try

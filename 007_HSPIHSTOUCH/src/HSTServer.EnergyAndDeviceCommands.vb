@@ -34,7 +34,7 @@ Partial Friend Class HSTServer
             dma = Convert.ToInt32(Command_Args.dataArray(3))
             GraphType = Command_Args.dataArray(4)
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+            Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
             WriteDebug("Exception building energy graph: " + ex.Message)
             Exit Sub
         End Try
@@ -53,14 +53,14 @@ Partial Friend Class HSTServer
                 Dim imageBytes As Byte() = imc.ConvertTo(img, GetType(Byte()))
                 ' Base64 text never contains "|" or Chr(2), so it cannot break the reply framing.
                 Dim base64String As String = Convert.ToBase64String(imageBytes)
-                Command_Args.sender.SendData(Command_Args.id & "|" & base64String & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|" & base64String & vbStx)
             Else
-                Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+                Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
             End If
 
         Catch ex As Exception
             'send back a null value to report the error so the iPad program doesn't time out
-            Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+            Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
         End Try
 
 
@@ -85,12 +85,12 @@ Partial Friend Class HSTServer
             End If
 
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+            Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
             WriteDebug("Exception building energy graph references: " + ex.Message)
             Exit Sub
         End Try
 
-        Command_Args.sender.SendData(Command_Args.id + "|" + outp.ToString() + Chr(2))
+        Command_Args.sender.SendData(Command_Args.id + "|" + outp.ToString() + vbStx)
 
     End Sub
     ''' <summary>
@@ -111,12 +111,12 @@ Partial Friend Class HSTServer
             End If
 
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+            Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
             WriteDebug("Exception building available energy devices references: " + ex.Message)
             Exit Sub
         End Try
 
-        Command_Args.sender.SendData(Command_Args.id + "|" + outp.ToString() + Chr(2))
+        Command_Args.sender.SendData(Command_Args.id + "|" + outp.ToString() + vbStx)
 
     End Sub
 
@@ -207,12 +207,12 @@ Partial Friend Class HSTServer
                 End If
             Next
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id + "|" + Chr(2))
+            Command_Args.sender.SendData(Command_Args.id + "|" + vbStx)
             WriteDebug("Exception building energy information: " + ex.Message)
             Exit Sub
         End Try
 
-        Command_Args.sender.SendData(Command_Args.id & "|" & outp.ToString() & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & outp.ToString() & vbStx)
     End Sub
 
     ''' <summary>
@@ -349,11 +349,11 @@ Partial Friend Class HSTServer
                 End If
             Next
 
-            Command_Args.sender.SendData(Command_Args.id & "|" & outp.ToString() & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & outp.ToString() & vbStx)
 
         Catch ex As Exception
             ' Any exception drops the partly built list and sends an empty reply.
-            Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & vbStx)
             WriteDebug("Exception in GetAllDevices: " + ex.Message)
             hs.WriteLog("HSTouch Server", "Error getting devices, do you have more than one device added to HomeSeer?")
         End Try
@@ -381,7 +381,7 @@ Partial Friend Class HSTServer
             Command_Args.sRet = "NOTHING"
         End If
 
-        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
     End Sub
 
@@ -476,7 +476,7 @@ Partial Friend Class HSTServer
 
             Command_Args.sRet = outp.ToString
 
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "Exception in GetAllDevices: " + ex.Message)
@@ -577,7 +577,7 @@ Partial Friend Class HSTServer
             Command_Args.sRet = "NOTHING"
         End If
 
-        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
     End Sub
 

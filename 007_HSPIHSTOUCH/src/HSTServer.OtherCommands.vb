@@ -40,22 +40,22 @@ Partial Friend Class HSTServer
                         Command_Args.dataArray(1) = ""
                         CommandLine = "BROADCAST|" & Command_Args.dataArray(3) & "|" & Command_Args.dataArray(4) & "|"
                         WriteDebug("Sending message to client...")
-                        If ToSocket.SendData(CommandLine & Chr(2)) = False Then
-                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+                        If ToSocket.SendData(CommandLine & vbStx) = False Then
+                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
                         Else
                             WriteDebug("Sending ok to client.")
-                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
                         End If
                         Exit For
                     End If
                 Next
             End SyncLock
             If Not Found = True Then
-                Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
             End If
         Catch ex As Exception
             WriteDebug("ERROR: Exception in OtherCommand_SendMessage  : " & ex.Message)
-            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
         End Try
     End Sub
 
@@ -77,23 +77,23 @@ Partial Friend Class HSTServer
                         Command_Args.dataArray(1) = ""
                         CommandLine = Join(Command_Args.dataArray, "|")
                         WriteDebug("Sending data to client...")
-                        If ToSocket.SendData(CommandLine.Substring(2) & Chr(2)) = False Then
-                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+                        If ToSocket.SendData(CommandLine.Substring(2) & vbStx) = False Then
+                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
                         Else
                             WriteDebug("Sending ok to client.")
-                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
                         End If
                         Exit For
                     End If
                 Next
             End SyncLock
             If Not Found = True Then
-                Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
             End If
             WriteDebug("Done sending data to client")
         Catch ex As Exception
             WriteDebug("ERROR: Exception in OtherCommand_SendFile  : " & ex.Message)
-            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
         End Try
     End Sub
 
@@ -124,7 +124,7 @@ Partial Friend Class HSTServer
                 Next
             End SyncLock
 
-            Command_Args.sender.SendData(Command_Args.id & "|" & strClients & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & strClients & vbStx)
         Catch ex As Exception
             hs.WriteLog("HSTouch Server ERROR", "Exception in Clients line  : " & ex.Message)
         End Try
@@ -134,7 +134,7 @@ Partial Friend Class HSTServer
         WriteDebug("Got data from " & Command_Args.sender.Name & " : (AUTHENTICATION MESSAGE)")
         'Cleartext login, only support for plugin version
         If Command_Args.parms.Contains("::") = False Then
-            Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & vbStx)
         Else
             Dim strLogin() As String = Split(Command_Args.parms, "::")
             Dim bValidUser As Boolean = False
@@ -146,7 +146,7 @@ Partial Friend Class HSTServer
             End Try
 
             If Not bValidUser = True Then
-                Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & vbStx)
             Else
                 Dim CurrentRight As UserRight = UserRight.User_Invalid
                 Try
@@ -155,14 +155,14 @@ Partial Friend Class HSTServer
                     CurrentRight = UserRight.User_Invalid
                 End Try
                 If CurrentRight = UserRight.User_Invalid Or CurrentRight = UserRight.User_Guest Or CurrentRight = UserRight.User_Guest_Local Then
-                    Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & Chr(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & vbStx)
                 Else
                     Command_Args.sender.IsAuthenticated = True
-                    Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
                     If Command_Args.sender.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_iPhone Or Command_Args.sender.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_Android Then
                     Else
                         'UPDATE THE HS TIME ON THIS CLIENT
-                        HST_Server.SendToClients("TIMECHANGE|" & Now.ToString & Chr(2))
+                        HST_Server.SendToClients("TIMECHANGE|" & Now.ToString & vbStx)
                     End If
                 End If
             End If
@@ -173,7 +173,7 @@ Partial Friend Class HSTServer
     Protected Sub OtherCommand_AuthenticateENC(ByVal Command_Args As Command_Data)
         'Encrypted Authentication, used for all iOS/non-windows clients
         If Command_Args.parms.Contains("::") = False Then
-            Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & vbStx)
         Else
             Dim bWasEncrypted As Boolean = False
             Dim strLogin() As String = Split(Command_Args.parms, "::")
@@ -195,7 +195,7 @@ Partial Friend Class HSTServer
 
             If Not bValidUser = True Then
                 hs.WriteLog("Error", "Client login refused, bad username/pass, username requested was: " & strUserName)
-                Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|Bad user/pass" & vbStx)
             Else
                 Dim CurrentRight As UserRight = UserRight.User_Invalid
                 Try
@@ -204,14 +204,14 @@ Partial Friend Class HSTServer
                     CurrentRight = UserRight.User_Invalid
                 End Try
                 If CurrentRight = UserRight.User_Invalid Or CurrentRight = UserRight.User_Guest Or CurrentRight = UserRight.User_Guest_Local Then
-                    Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & Chr(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|INVALID LEVEL" & vbStx)
                 Else
                     Command_Args.sender.IsAuthenticated = True
-                    Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
                     If Command_Args.sender.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_iPhone Or Command_Args.sender.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_Android Then
                     Else
                         'UPDATE THE HS TIME ON THIS CLIENT
-                        HST_Server.SendToClients("TIMECHANGE|" & Now.ToString & Chr(2))
+                        HST_Server.SendToClients("TIMECHANGE|" & Now.ToString & vbStx)
                     End If
                 End If
             End If
@@ -223,7 +223,7 @@ Partial Friend Class HSTServer
             gDebug = CBool(Command_Args.parms)
 
             WriteDebug("Got DebugHost data from " & Command_Args.sender.Name & " : " & Join(Command_Args.dataArray, "|"))
-            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
         Catch ex As Exception
             WriteDebug("ERROR: Exception in DebugHost line  : " & ex.Message)
         End Try
@@ -233,7 +233,7 @@ Partial Friend Class HSTServer
             gDebug = CBool(Command_Args.parms)
 
             WriteDebug("Got DebugComm data from " & Command_Args.sender.Name & " : " & Join(Command_Args.dataArray, "|"))
-            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
         Catch ex As Exception
             WriteDebug("ERROR: Exception in DebugComm line  : " & ex.Message)
         End Try
@@ -245,7 +245,7 @@ Partial Friend Class HSTServer
             Dim myRet As String
 
             myRet = "http://" & Mid(hs.LANIP(), 1, InStr(hs.LANIP, "(") - 1).Trim & ":" & hs.WebServerPort & Chr(6) & "http://" & Mid(hs.WANIP(), 1, InStr(hs.WANIP, "(") - 1).Trim & ":" & hs.WebServerPort
-            Command_Args.sender.SendData(Command_Args.id & "|" & myRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & myRet & vbStx)
 
         Catch ex As Exception
 
@@ -285,15 +285,15 @@ Partial Friend Class HSTServer
             End Try
 
             If sTitle = "" Then
-                Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
             End If
 
             sRet = GetRSSData(sTitle, sURL, sNumItems, txtCurDir, txtCurRSS)
-            Command_Args.sender.SendData(Command_Args.id & "|" & sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & sRet & vbStx)
 
         Catch ex As Exception
             hs.WriteLog("HSTouch Server", "Error in RSSData: " & ex.Message)
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         End Try
     End Sub
 
@@ -317,23 +317,23 @@ Partial Friend Class HSTServer
 
             If Not FileName.StartsWith(BaseDir, StringComparison.OrdinalIgnoreCase) Then
                 Command_Args.sRet = "NOTHING"
-                Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
                 Exit Sub
             End If
 
         Catch ex As Exception
             Command_Args.sRet = "NOTHING"
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
             Exit Sub
         End Try
 
         Try
             Dim bytes() As Byte = File.ReadAllBytes(FileName)
-            Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(bytes) & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(bytes) & vbStx)
         Catch ex As Exception
             hs.WriteLog("Error", "File requested by client was not found: " & FileName)
             Command_Args.sRet = "NOTHING"
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         End Try
 
 

@@ -34,14 +34,14 @@ Partial Friend Class HSTServer
 
         Try
             If Command_args.dataArray Is Nothing Then
-                Command_args.sender.SendData(Command_args.id & "|" & "NOSTAT" + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "NOSTAT" + vbStx)
                 Exit Sub
             End If
 
             ' Fewer than 8 fields is rejected. Fields beyond the eighth are ignored.
             If Command_args.dataArray.Length < 8 Then
                 hs.WriteLog("HSTouch Server Error", "(1-Command_Args.parms) ThermostatCommand was not provided with a complete set of parameters.")
-                Command_args.sender.SendData(Command_args.id & "|" & "(1-Command_Args.parms) ThermostatCommand was not provided with a complete set of parameters." + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "(1-Command_Args.parms) ThermostatCommand was not provided with a complete set of parameters." + vbStx)
                 Exit Sub
             End If
 
@@ -62,14 +62,14 @@ Partial Friend Class HSTServer
             ' A ref of zero or below is rejected before any device lookup is made.
             If ThermostatRef <= 0 Then
                 hs.WriteLog("HSTouch Server Error", "(11-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device.")
-                Command_args.sender.SendData(Command_args.id & "|" & "(11-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device." + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "(11-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device." + vbStx)
                 Exit Sub
             End If
 
             ThermR = GetDeviceByRefLocal(ThermostatRef, uselocal)
             If ThermR Is Nothing Then
                 hs.WriteLog("HSTouch Server Error", "(2-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device.")
-                Command_args.sender.SendData(Command_args.id & "|" & "(2-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device." + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "(2-PlugName) ThermostatCommand was provided with a bad reference number for thermostat root device." + vbStx)
                 Exit Sub
             End If
 
@@ -79,7 +79,7 @@ Partial Friend Class HSTServer
             ' Both ids must be 1 or more. Here they only gate the command and appear in messages.
             If lID < 1 Or lSubID < 1 Then
                 hs.WriteLog("HSTouch Server Error", "(3-tID/sID) ThermostatCommand was not provided with a complete set of parameters.")
-                Command_args.sender.SendData(Command_args.id & "|" & "(3-tID/sID) ThermostatCommand was not provided with a complete set of parameters." + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "(3-tID/sID) ThermostatCommand was not provided with a complete set of parameters." + vbStx)
                 Exit Sub
             End If
 
@@ -87,7 +87,7 @@ Partial Friend Class HSTServer
 
             If bSupportsStat = False Then
                 hs.WriteLog("HSTouch Server Error", "(5) ThermostatCommand failed SupportsStat at the specified IDs: " + lID.ToString + "/" + lSubID.ToString)
-                Command_args.sender.SendData(Command_args.id & "|" & "(5) ThermostatCommand failed SupportsStat at the specified IDs: " + lID.ToString + "/" + lSubID.ToString + Chr(2))
+                Command_args.sender.SendData(Command_args.id & "|" & "(5) ThermostatCommand failed SupportsStat at the specified IDs: " + lID.ToString + "/" + lSubID.ToString + vbStx)
                 Exit Sub
             End If
 
@@ -122,7 +122,7 @@ Partial Friend Class HSTServer
                 ' exits here, a later step only runs while it is still 0.
                 If bHoldVal <> 0 Then
                     hs.WriteLog("HSTouch Server Error", "(7) ThermostatCommand setting the heat setpoint failed.")
-                    Command_args.sender.SendData(Command_args.id & "|" & "(7) ThermostatCommand setting the heat setpoint failed." + Chr(2))
+                    Command_args.sender.SendData(Command_args.id & "|" & "(7) ThermostatCommand setting the heat setpoint failed." + vbStx)
                     Exit Sub
                 End If
 
@@ -154,7 +154,7 @@ Partial Friend Class HSTServer
                 End Try
                 If bHoldVal <> 0 Then
                     hs.WriteLog("HSTouch Server Error", "(8) ThermostatCommand setting the cool setpoint failed.")
-                    Command_args.sender.SendData(Command_args.id & "|" & "(8) ThermostatCommand setting the cool setpoint failed." + Chr(2))
+                    Command_args.sender.SendData(Command_args.id & "|" & "(8) ThermostatCommand setting the cool setpoint failed." + vbStx)
                     Exit Sub
                 End If
 
@@ -185,7 +185,7 @@ Partial Friend Class HSTServer
                 End Try
                 If bHoldVal <> 0 Then
                     hs.WriteLog("HSTouch Server Error", "(9) ThermostatCommand setting the mode failed.")
-                    Command_args.sender.SendData(Command_args.id & "|" & "(9) ThermostatCommand setting the mode failed." + Chr(2))
+                    Command_args.sender.SendData(Command_args.id & "|" & "(9) ThermostatCommand setting the mode failed." + vbStx)
                     Exit Sub
                 End If
 
@@ -217,7 +217,7 @@ Partial Friend Class HSTServer
 
                 If bHoldVal <> 0 Then
                     hs.WriteLog("HSTouch Server Error", "(10) ThermostatCommand setting the fan mode failed.")
-                    Command_args.sender.SendData(Command_args.id & "|" & "(10) ThermostatCommand setting the fan mode failed." + Chr(2))
+                    Command_args.sender.SendData(Command_args.id & "|" & "(10) ThermostatCommand setting the fan mode failed." + vbStx)
                     Exit Sub
                 End If
 
@@ -246,7 +246,7 @@ Partial Friend Class HSTServer
                 End Try
                 If bHoldVal <> 0 Then
                     hs.WriteLog("HSTouch Server Error", "(11) ThermostatCommand setting the hold mode failed.")
-                    Command_args.sender.SendData(Command_args.id & "|" & "(11) ThermostatCommand setting the hold mode failed." + Chr(2))
+                    Command_args.sender.SendData(Command_args.id & "|" & "(11) ThermostatCommand setting the hold mode failed." + vbStx)
                     Exit Sub
                 End If
 
@@ -254,7 +254,7 @@ Partial Friend Class HSTServer
 
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "(12) ThermostatCommand failed - unhandled exception: " + ex.Message)
-            Command_args.sender.SendData(Command_args.id & "|" & "(12) ThermostatCommand failed - see the HomeSeer log for more information." + Chr(2))
+            Command_args.sender.SendData(Command_args.id & "|" & "(12) ThermostatCommand failed - see the HomeSeer log for more information." + vbStx)
             Exit Sub
         End Try
 
@@ -408,13 +408,13 @@ Partial Friend Class HSTServer
                     If e1 = 1 Then
                         'Changed Event
                         nvalue = CInt(Val(parms(3).ToString.Trim))
-                        HST_Server.SendToDesignerClients("EVENTCONFIGCHANGE|" & nvalue.ToString + Chr(2))
+                        HST_Server.SendToDesignerClients("EVENTCONFIGCHANGE|" & nvalue.ToString + vbStx)
                         Exit Sub
                     End If
 
                     'Changed Device
                     nvalue = CInt(Val(parms(3).ToString.Trim))
-                    HST_Server.SendToDesignerClients("DEVICECONFIGCHANGE|" & nvalue.ToString + Chr(2))
+                    HST_Server.SendToDesignerClients("DEVICECONFIGCHANGE|" & nvalue.ToString + vbStx)
 
                     ' Only device configuration changes set UpdateDevices. Event changes exit
                     ' above.
@@ -457,7 +457,7 @@ Partial Friend Class HSTServer
                         End Try
                         ' Message format is DEVICECHANGE|ref|0|value|image|status. The status text
                         ' is HTML-decoded.
-                        StringToSend = "DEVICECHANGE|" & lref.ToString & "|" & e1 & "|" & nvalue & "|" & si.ImageFile & "|" & ttpl & Chr(2)
+                        StringToSend = "DEVICECHANGE|" & lref.ToString & "|" & e1 & "|" & nvalue & "|" & si.ImageFile & "|" & ttpl & vbStx
 
                         If StringToSend <> LastDeviceChangeData Then
                             LastDeviceChangeData = StringToSend
@@ -483,7 +483,7 @@ Partial Friend Class HSTServer
 
                     Dim StringToSend As String
                     StringToSend = Join(s1, "|")
-                    HST_Server.SendToClients("CALLERIDINFO|" & StringToSend + Chr(2))
+                    HST_Server.SendToClients("CALLERIDINFO|" & StringToSend + vbStx)
                 Catch ex As Exception
                     hs.WriteLog("HSTouch Server Warning", "Exception on CID callback: " & ex.Message)
                 End Try
@@ -517,7 +517,7 @@ Partial Friend Class HSTServer
                         End Try
 
 
-                        sretdata = "DEVICECHANGE|" & lref.ToString & "|" & e1 & "|" & NewValue & "|" & cstat.ImageFile & "|" & ttpl + Chr(2)
+                        sretdata = "DEVICECHANGE|" & lref.ToString & "|" & e1 & "|" & NewValue & "|" & cstat.ImageFile & "|" & ttpl + vbStx
 
                         If sretdata <> LastDeviceChangeData Then
                             LastDeviceChangeData = sretdata

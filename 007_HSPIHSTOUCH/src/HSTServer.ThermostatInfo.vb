@@ -22,9 +22,9 @@ Partial Friend Class HSTServer
         Try
 
             If Command_Args.dataArray Is Nothing Then
-                Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & vbStx)
             ElseIf Command_Args.dataArray.Length < 3 Then
-                Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & Chr(2))
+                Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & vbStx)
             Else
                 Dim TInfo As ThermostatInfo
                 Dim tsi As ThermostatSubscriptionItem
@@ -42,7 +42,7 @@ Partial Friend Class HSTServer
                 End Try
 
                 If dvRoot Is Nothing Then
-                    Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & Chr(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & vbStx)
                 Else
 
                     tstatnumber = GetStringNumber(Command_Args.dataArray(1))
@@ -51,7 +51,7 @@ Partial Friend Class HSTServer
                     ' Only the thermostat number is range-checked; any sensor number is accepted
                     ' into the key.
                     If tstatnumber < 1 Then
-                        Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & Chr(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|" & "NOSTAT" & vbStx)
                     Else
 
                         tsi = New ThermostatSubscriptionItem
@@ -92,7 +92,7 @@ Partial Friend Class HSTServer
                         Command_Args.sRet = Command_Args.sRet & TInfo.CurrentFan.ToString & Chr(3)
                         Command_Args.sRet = Command_Args.sRet & TInfo.IsOperating.ToString
 
-                        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & Chr(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
                         ' Only the first request for a key is stored, keeping that client's
                         ' ConnectionID. Later requests for the same thermostat still get a reply
@@ -110,7 +110,7 @@ Partial Friend Class HSTServer
 
             ' A client with a known id always gets a reply: data, NOSTAT or ERROR.
             hs.WriteLog("HSTouch Server Error", "Exception in GetThermostatInfo: " & ex.Message)
-            Command_Args.sender.SendData(Command_Args.id & "|" & "ERROR" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & "ERROR" & vbStx)
 
         End Try
 
@@ -552,7 +552,7 @@ Partial Friend Class HSTServer
                                 ' subscriber's connection. Subscription keys are unique, so at
                                 ' most one entry matches and the message is sent at most once per
                                 ' change.
-                                HST_Server.SendToClients(tstr & Chr(2))
+                                HST_Server.SendToClients(tstr & vbStx)
                             End If
                         End If
                     End If

@@ -216,7 +216,7 @@ Module Module1
 
         If DateAndTime.DatePart(DateInterval.Minute, last_time) <> DateAndTime.DatePart(DateInterval.Minute, Now) Then
             last_time = Now
-            HST_Server.SendToWindowsWindowsCEClients("TIMECHANGE|" & Now.ToString & Chr(2))
+            HST_Server.SendToWindowsWindowsCEClients("TIMECHANGE|" & Now.ToString & vbStx)
 
             If HST_Server.DevicesDirty = True Then 'We've had a device added, changed, or removed. Update the device enumeration object. 
                 SyncLock (HST_Server.gDELock)
@@ -553,7 +553,7 @@ Module Module1
             Dim zonenum As Integer 'Minor index
 
             If plugnum < 0 Then
-                sender.SendData(CStr(ID) & "|-999|ERROR" & Chr(2))
+                sender.SendData(CStr(ID) & "|-999|ERROR" & vbStx)
                 hs.WriteLog("HSTouch Server Warning", "PlayerStatus called with a bad Plug ID: " & plugnum.ToString)
                 Exit Sub
             End If
@@ -572,7 +572,7 @@ Module Module1
                     MMAPI = MusicAPIs.GetByIndex(0)
                     Exit Sub
                 Else
-                    sender.SendData(CStr(ID) & "|-999|ERROR" & Chr(2))
+                    sender.SendData(CStr(ID) & "|-999|ERROR" & vbStx)
                     hs.WriteLog("HSTouch Server Warning", "PlayerStatus called with a Plug ID " & plugnum.ToString & ", which did not match a Plug-In instance.")
                     Exit Sub
                 End If
@@ -581,7 +581,7 @@ Module Module1
             'Find the interface
             zonenum = GetStringNumber(parts(1)) 'Minor index
             If zonenum < 1 Then
-                sender.SendData(CStr(ID) & "|-999|ERROR" & Chr(2))
+                sender.SendData(CStr(ID) & "|-999|ERROR" & vbStx)
                 hs.WriteLog("HSTouch Server Warning", "PlayerStatus called with a bad Player ID: " & zonenum.ToString)
                 Exit Sub
             End If
@@ -593,7 +593,7 @@ Module Module1
                 MMAPI = Nothing
             End Try
             If MMAPI Is Nothing OrElse MMAPI.API Is Nothing Then
-                sender.SendData(CStr(ID) & "|-999|ERROR" & Chr(2))
+                sender.SendData(CStr(ID) & "|-999|ERROR" & vbStx)
                 hs.WriteLog("HSTouch Server Warning", "PlayerStatus called with a Player ID " & plugnum.ToString & ", which did not match a MusicAPI instance.")
                 Exit Sub
             End If
@@ -850,7 +850,7 @@ lb1:
                                         msg = msg & itemname & Chr(3)
                                         msg = msg & zval & Chr(3)
 
-                                        HST_Server.SendToClients(msg & Chr(2))
+                                        HST_Server.SendToClients(msg & vbStx)
                                         item.Value = zval
                                     End If
                                 Next
@@ -1337,25 +1337,25 @@ lb1:
         Public Sub SomethingChanged(ByVal ChangeType As MediaUncommon_player_status_change)
             If ChangeType = MediaUncommon_player_status_change.PlayStatusChanged Then
                 Try
-                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|2" & Chr(2))
+                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|2" & vbStx)
                 Catch ex As Exception
 
                 End Try
             ElseIf ChangeType = MediaUncommon_player_status_change.SongChanged Then
                 Try
-                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|1" & Chr(2))
+                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|1" & vbStx)
                 Catch ex As Exception
 
                 End Try
             ElseIf ChangeType = MediaUncommon_player_status_change.PlayList Then
                 Try
-                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|3" & Chr(2))
+                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|3" & vbStx)
                 Catch ex As Exception
 
                 End Try
             ElseIf ChangeType = MediaUncommon_player_status_change.Volume Then
                 Try
-                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|5" & Chr(2))
+                    HST_Server.SendToClients("MUSICCHANGE|" & PIName & "|" & APINum.ToString & "|5" & vbStx)
                 Catch ex As Exception
 
                 End Try
