@@ -92,8 +92,7 @@ Public Class Sentry
         HostIP = GetINISetting("Settings", "SentryIP", "")
         If HostIP = "" Then HostIP = GetIPv4_6(GDE, AddressFamily.InterNetwork).ToString
 
-        Dim r As Boolean = IsWebServerOK
-        If r = True Then
+        If IsWebServerOK() Then
             Exit Sub
         End If
 
