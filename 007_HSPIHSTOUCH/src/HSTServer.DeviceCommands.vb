@@ -363,7 +363,7 @@ Partial Friend Class HSTServer
         Catch ex As Exception
         End Try
         Try
-            iCommand = Convert.ToDouble(Val(Command_Args.dataArray(1).Trim))
+            iCommand = Val(Command_Args.dataArray(1).Trim)
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "SetDeviceValue was given an invalid device value parameter.")
             Command_Args.sender.SendData(Command_Args.id & "|SetDeviceValue was given an invalid device value parameter." & vbStx)
