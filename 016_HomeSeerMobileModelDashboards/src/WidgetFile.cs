@@ -122,7 +122,7 @@ namespace HomeSeerMobile.Model.Dashboards
         {
             // Created up front so every recovered copy can carry its Id. It is only added to
             // Dashboards if at least one widget needs recovery.
-            var hd = new Dashboard("Recovered");
+            var recoveryDashboard = new Dashboard("Recovered");
 
             // widgets that might have old or no dashboardId
             var recoverWidgets = new List<Widget>();
@@ -136,7 +136,7 @@ namespace HomeSeerMobile.Model.Dashboards
                 // (widget, dashboardId) constructor.
                 if (widget.DashboardId.IsEmpty() || Dashboards.Count(dashboard => dashboard.Id == widget.DashboardId) < 1)
                 {
-                    recoverWidgets.Add(new MediaWidget(widget, hd.Id));
+                    recoverWidgets.Add(new MediaWidget(widget, recoveryDashboard.Id));
                 }
                 else
                     widgets.Add(widget);
@@ -145,7 +145,7 @@ namespace HomeSeerMobile.Model.Dashboards
             {
                 if (widget.DashboardId.IsEmpty() || Dashboards.Count(dashboard => dashboard.Id == widget.DashboardId) < 1)
                 {
-                    recoverWidgets.Add(new ThermostatWidget(widget, hd.Id));
+                    recoverWidgets.Add(new ThermostatWidget(widget, recoveryDashboard.Id));
                 }
                 else
                     widgets.Add(widget);
@@ -162,11 +162,11 @@ namespace HomeSeerMobile.Model.Dashboards
                     if (widget.Type == EWidgetType.Thermostat)
                     {
                         var thermostat = new ThermostatWidget(widget);
-                        recoverWidgets.Add(new ThermostatWidget(thermostat, hd.Id));
+                        recoverWidgets.Add(new ThermostatWidget(thermostat, recoveryDashboard.Id));
                     }
                     else
                     {
-                        recoverWidgets.Add(new DeviceWidget(widget, hd.Id));
+                        recoverWidgets.Add(new DeviceWidget(widget, recoveryDashboard.Id));
                     }
                 }
                 else if (widget.Type == EWidgetType.Thermostat)
@@ -186,7 +186,7 @@ namespace HomeSeerMobile.Model.Dashboards
             {
                 if (widget.DashboardId.IsEmpty() || Dashboards.Count(dashboard => dashboard.Id == widget.DashboardId) < 1)
                 {
-                    recoverWidgets.Add(new EventWidget(widget, hd.Id));
+                    recoverWidgets.Add(new EventWidget(widget, recoveryDashboard.Id));
                 }
                 else
                     widgets.Add(widget);
@@ -196,7 +196,7 @@ namespace HomeSeerMobile.Model.Dashboards
             {
                 if (widget.DashboardId.IsEmpty() || Dashboards.Count(dashboard => dashboard.Id == widget.DashboardId) < 1)
                 {
-                    recoverWidgets.Add(new CameraWidget(widget, hd.Id));
+                    recoverWidgets.Add(new CameraWidget(widget, recoveryDashboard.Id));
                 }
                 else
                     widgets.Add(widget);
@@ -221,7 +221,7 @@ namespace HomeSeerMobile.Model.Dashboards
 
             // This changes Dashboards in place, so GetDashboards only includes the recovery
             // dashboard if GetWidgets ran before it.
-            Dashboards.Add(hd);
+            Dashboards.Add(recoveryDashboard);
 
             return widgets;
         }
