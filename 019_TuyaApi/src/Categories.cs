@@ -24,14 +24,11 @@ namespace TuyaApi
         {
             try
             {
-                // Despite its name this holds the JSON text itself, not a file path.
-                string functionsPath = Resource1.functions;
                 // ToDictionary throws on a duplicate category, which the catch below swallows,
                 // leaving Items null.
-                var items = JsonConvert
-                        .DeserializeObject<List<DeviceCategoryFunctions>>(functionsPath)
+                Items = JsonConvert
+                        .DeserializeObject<List<DeviceCategoryFunctions>>(Resource1.functions)
                         .ToDictionary(x => x.Category, x => x);
-                Items = items;
             }
             catch (Exception ex)
             {

@@ -360,8 +360,7 @@ namespace TuyaApi
                 {
                     // The renewed token is stored through the property, so TokenUpdated fires and
                     // the new token is used for signing below.
-                    var newToken = await this.RefreshAccessTokenAsync();
-                    AccessToken = newToken;
+                    AccessToken = await this.RefreshAccessTokenAsync();
                 }
             }
 
@@ -401,11 +400,11 @@ namespace TuyaApi
                 {
 
                     // Response and content headers are merged so exceptions carry both.
-                    var headers = response.Headers.ToDictionary(h_ => h_.Key, h_ => h_.Value);
+                    var headers = response.Headers.ToDictionary(header => header.Key, header => header.Value);
                     if (response.Content != null && response.Content.Headers != null)
                     {
-                        foreach (var h_ in response.Content.Headers)
-                            headers[h_.Key] = h_.Value;
+                        foreach (var header in response.Content.Headers)
+                            headers[header.Key] = header.Value;
                     }
 
 
@@ -418,9 +417,9 @@ namespace TuyaApi
                             {
                                 result = JsonConvert.DeserializeObject<Response<T>>(responseString);
                             }
-                            catch (Exception exception2)
+                            catch (Exception exception)
                             {
-                                throw new TuyaHttpException("Could not deserialize the response body.", (int)response.StatusCode, responseString, headers, exception2);
+                                throw new TuyaHttpException("Could not deserialize the response body.", (int)response.StatusCode, responseString, headers, exception);
                             }
 
                             // An HTTP 200 can still carry success false; that surfaces as
