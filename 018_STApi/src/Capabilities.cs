@@ -82,10 +82,9 @@ namespace STApi
         {
             try
             {
-                string jsonstr = Resource1.capabilities;
                 // Each entry is keyed by its id, so two entries with the same id, or one with a
                 // null id, throw here, and the catch below then leaves the whole lookup empty.
-                Capabilities = JsonConvert.DeserializeObject<List<STCapability>>(jsonstr).ToDictionary(x => x.id, x => x);
+                Capabilities = JsonConvert.DeserializeObject<List<STCapability>>(Resource1.capabilities).ToDictionary(x => x.id, x => x);
             }
             catch(Exception ex)
             {
