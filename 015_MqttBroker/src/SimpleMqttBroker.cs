@@ -71,10 +71,8 @@ namespace MqttBroker
                 try
                 {
                     // 保存されているPublishを保持する(ローカルファイル保存しているので)
-                    var messages = JsonConvert.DeserializeObject<List<MqttRetainedMessageModel>>(File.ReadAllText(_storePath))
+                    eventArgs.LoadedRetainedMessages = JsonConvert.DeserializeObject<List<MqttRetainedMessageModel>>(File.ReadAllText(_storePath))
                   .Select(m => m.ToApplicationMessage()).ToList();
-
-                    eventArgs.LoadedRetainedMessages = messages;
                 }
                 catch (Exception ex)
                 {
