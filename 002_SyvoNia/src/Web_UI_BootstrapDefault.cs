@@ -61,7 +61,7 @@ namespace SyvoNia
                     if (pollth != null) { try { pollth.Abort(); } catch (Exception ex) { } }
                     // The dashboard name is passed as the thread start argument rather than
                     // captured. This way each thread keeps the name it was started with.
-                    pollth = new System.Threading.Thread(a0 => PollThreadDB((string)a0));
+                    pollth = new System.Threading.Thread(dashboardName => PollThreadDB((string)dashboardName));
                     pollth.Start(dashboard_nameb);
                     pageCommands.Add("newpage", "/poll.html");
                     break;
@@ -675,7 +675,6 @@ namespace SyvoNia
                                                     updated_device = deviceref;
                                                 }
 
-                                                var widlist = dblist.Widgets();
                                                 foreach (var widget in dblist.Widgets())
                                                 {
                                                     // Check if updated device's widgets on dashboard
@@ -687,8 +686,7 @@ namespace SyvoNia
                                                             case HomeSeerMobile.Model.Dashboards.Widgets.EWidgetType.Device:
                                                                 try
                                                                 {
-                                                                    var devicewgt = (HomeSeerMobile.Model.Dashboards.Widgets.DeviceWidget)widget;
-                                                                    test_ref = devicewgt.DeviceRef;
+                                                                    test_ref = ((HomeSeerMobile.Model.Dashboards.Widgets.DeviceWidget)widget).DeviceRef;
                                                                 }
                                                                 catch (Exception ex)
                                                                 { }
@@ -696,8 +694,7 @@ namespace SyvoNia
                                                             case HomeSeerMobile.Model.Dashboards.Widgets.EWidgetType.Media:
                                                                 try
                                                                 {
-                                                                    var mediawgt = (HomeSeerMobile.Model.Dashboards.Widgets.MediaWidget)widget;
-                                                                    test_ref = mediawgt.DeviceRef;
+                                                                    test_ref = ((HomeSeerMobile.Model.Dashboards.Widgets.MediaWidget)widget).DeviceRef;
                                                                 }
                                                                 catch (Exception ex)
                                                                 { }
@@ -705,8 +702,7 @@ namespace SyvoNia
                                                             case HomeSeerMobile.Model.Dashboards.Widgets.EWidgetType.Thermostat:
                                                                 try
                                                                 {
-                                                                    var thermowgt = (HomeSeerMobile.Model.Dashboards.Widgets.ThermostatWidget)widget;
-                                                                    test_ref = thermowgt.DeviceRef;
+                                                                    test_ref = ((HomeSeerMobile.Model.Dashboards.Widgets.ThermostatWidget)widget).DeviceRef;
                                                                 }
                                                                 catch (Exception ex)
                                                                 { }

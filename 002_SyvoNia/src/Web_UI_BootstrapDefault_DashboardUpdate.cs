@@ -40,12 +40,10 @@ namespace SyvoNia
                 switch (w.Type)
                 {
                     case EWidgetType.Device:
-                        DeviceWidget dw = (DeviceWidget)w;
-                        deviceRef=Convert.ToInt32(dw.DeviceRef);
+                        deviceRef = Convert.ToInt32(((DeviceWidget)w).DeviceRef);
                         break;
                     case EWidgetType.Thermostat:
-                        ThermostatWidget dt = (ThermostatWidget)w;
-                        deviceRef = Convert.ToInt32(dt.DeviceRef);
+                        deviceRef = Convert.ToInt32(((ThermostatWidget)w).DeviceRef);
                         break;
                     case EWidgetType.Media:
                         deviceRef = Convert.ToInt32(((MediaWidget)w).DeviceRef);
@@ -57,14 +55,14 @@ namespace SyvoNia
                 var modern =  HomeSeerUtil.PluginLegacyTypeUtil.ToModernType(dv.HSDeviceType);
 
                 string card_type = "";
-                // Modern type 8 selects the thermostat card, 10 the media card, and anything else
-                // the general device card.
+                // A modern thermostat selects the thermostat card, a media player the media card,
+                // and anything else the general device card.
                 switch (modern.Type)
                 {
-                    case 8:
+                    case HomeSeerUtil.PluginLegacyTypeUtil.ModernThermostat:
                         card_type = "card_thermostat.html";
                         break;
-                    case 10:
+                    case HomeSeerUtil.PluginLegacyTypeUtil.ModernMedia:
                         card_type = "card_media.html";
                         break;
                     default:
