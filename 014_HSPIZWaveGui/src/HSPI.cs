@@ -250,14 +250,12 @@ namespace HSPI_ZWaveGui
         private void RefreshShowLegacyMenuSetting()
         {
             // Copies the flag held by ConfigDataStore into the Z-Wave service.
-            var getCoreShowLegacyMenuFlag = ConfigDataStore.GetInstance().GetShowLegacyMenu();
-            ZWaveService.SetShowLegacyMenu(getCoreShowLegacyMenuFlag);
+            ZWaveService.SetShowLegacyMenu(ConfigDataStore.GetInstance().GetShowLegacyMenu());
         }
 
         private void RefreshShowLegacyDeviceConfigPageSetting()
         {
-            var getCoreShowLegacyMenuFlag = ConfigDataStore.GetInstance().GetShowLegacyDeviceConfigPage();
-            ZWaveService.SetShowLegacyDeviceConfigPage(getCoreShowLegacyMenuFlag);
+            ZWaveService.SetShowLegacyDeviceConfigPage(ConfigDataStore.GetInstance().GetShowLegacyDeviceConfigPage());
         }
 
         #region IAddDeviceHost Members

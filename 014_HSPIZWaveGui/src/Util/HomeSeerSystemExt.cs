@@ -24,8 +24,7 @@ namespace HSPI_ZWaveGui.Util
 					throw new KeyNotFoundException(
 						"The setting gWebSvrPort was not found in settings.ini. System is probably using port 80");
 
-				var port = Convert.ToInt32(settingsIni["gWebSvrPort"]);
-				return port;
+				return Convert.ToInt32(settingsIni["gWebSvrPort"]);
 			}
 			catch (Exception ex)
 			{
