@@ -61,17 +61,17 @@ namespace HSPI_ZWaveGui.Features
             try
             {
                 // get the data
-                var pagaActions = new List<FeaturePageAction>();
+                var pageActions = new List<FeaturePageAction>();
 
                 // Each select is first replaced as HTML and then initialised; in the reverse order
                 // the init would run on the old element.
-                pagaActions.Add(new FeaturePageAction("set_html", $"#{InterfaceSerialPortSelectId}-row", this.GetSerialPortConfigHtml()));
-                pagaActions.Add(new FeaturePageAction("init_select", $"#{InterfaceSerialPortSelectId}"));
+                pageActions.Add(new FeaturePageAction("set_html", $"#{InterfaceSerialPortSelectId}-row", this.GetSerialPortConfigHtml()));
+                pageActions.Add(new FeaturePageAction("init_select", $"#{InterfaceSerialPortSelectId}"));
 
-                pagaActions.Add(new FeaturePageAction("set_html", $"#{InterfaceZNetSelectId}-row", this.GetZnetConfigHtml()));
-                pagaActions.Add(new FeaturePageAction("init_select", $"#{InterfaceZNetSelectId}"));
+                pageActions.Add(new FeaturePageAction("set_html", $"#{InterfaceZNetSelectId}-row", this.GetZnetConfigHtml()));
+                pageActions.Add(new FeaturePageAction("init_select", $"#{InterfaceZNetSelectId}"));
 
-                return new PageActionResponse(request) { PageActions = pagaActions };
+                return new PageActionResponse(request) { PageActions = pageActions };
             }
             catch (Exception e)
             {

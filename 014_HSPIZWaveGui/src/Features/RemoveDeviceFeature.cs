@@ -56,34 +56,34 @@ namespace HSPI_ZWaveGui.Features
         {
             try
             {
-                var pagaActions = new List<FeaturePageAction>();
+                var pageActions = new List<FeaturePageAction>();
 
                 // check if there is no z-wave interface
                 if (this.SelectedInterface == null)
                 {
                     // hide and error
-                    pagaActions.Add(new FeaturePageAction("hide", "#stepper-content"));
+                    pageActions.Add(new FeaturePageAction("hide", "#stepper-content"));
 
-                    pagaActions.Add(
+                    pageActions.Add(
                         new FeaturePageAction(
                             "set_text",
                             "#alert-message",
                             "No Z-Wave interfaces detected. Please check the Z-Wave Service and try again."));
-                    pagaActions.Add(new FeaturePageAction("show", "#alert-message"));
+                    pageActions.Add(new FeaturePageAction("show", "#alert-message"));
 
                     // finish loading the page
-                    return new PageActionResponse(request) { PageActions = pagaActions };
+                    return new PageActionResponse(request) { PageActions = pageActions };
                 }
 
                 // make sure the stepper is shown
-                pagaActions.Add(new FeaturePageAction("show", "#stepper-content"));
-                pagaActions.Add(
+                pageActions.Add(new FeaturePageAction("show", "#stepper-content"));
+                pageActions.Add(
                     new FeaturePageAction(
                         "set_text",
                         "#step1-intro-text",
                         $"Tap CONTINUE to start the process to exclude a Z-Wave device using the {this.SelectedInterface} Z-Wave controller interface."));
 
-                return new PageActionResponse(request) { PageActions = pagaActions };
+                return new PageActionResponse(request) { PageActions = pageActions };
             }
             catch (Exception e)
             {
@@ -96,7 +96,7 @@ namespace HSPI_ZWaveGui.Features
         {
             try
             {
-                var pagaActions = new List<FeaturePageAction>();
+                var pageActions = new List<FeaturePageAction>();
                 var response = new PageActionResponse(request);
 
                 // start the Network function
@@ -105,25 +105,25 @@ namespace HSPI_ZWaveGui.Features
                 // check the response for a start error
                 if (!string.IsNullOrWhiteSpace(apiResponse.Response))
                 {
-                    pagaActions.Add(
+                    pageActions.Add(
                         new FeaturePageAction(
                             "set_text",
                             "#step5-summary-txt",
                             $"Exclude process did not start for an unknown reason. Please try again. - {apiResponse.Response}"));
                     // Jumps to step 3, the summary step on this page, even though the element id
                     // carries a step5 prefix.
-                    pagaActions.Add(new FeaturePageAction("set_step", "#process-stepper", "3"));
+                    pageActions.Add(new FeaturePageAction("set_step", "#process-stepper", "3"));
                 }
                 else
                 {
-                    pagaActions.Add(new FeaturePageAction("show", "#step2-log"));
+                    pageActions.Add(new FeaturePageAction("show", "#step2-log"));
                     // A fresh request with only its name set; the status call needs no data
                     // because the service tracks the single running process.
                     var callback = new JsonRequest { Request = GetExcludeStatusKey };
-                    pagaActions.Add(new FeaturePageAction("callback", "2000", callback.ToJson()));
+                    pageActions.Add(new FeaturePageAction("callback", "2000", callback.ToJson()));
                 }
 
-                response.PageActions = pagaActions;
+                response.PageActions = pageActions;
 
                 return response;
 
@@ -144,7 +144,7 @@ namespace HSPI_ZWaveGui.Features
                 // so an unexpected reply ends polling through the outer catch.
                 var isRunning = Convert.ToBoolean(this.ZWaveService.ZWaveProcessIsRunningAsync().Result.Response);
                 var statusResponse = this.ZWaveService.GetZWaveStatusAsync().Result;
-                var pagaActions = new List<FeaturePageAction>();
+                var pageActions = new List<FeaturePageAction>();
 
                 var response = new PageActionResponse(request);
 
@@ -157,8 +157,8 @@ namespace HSPI_ZWaveGui.Features
                         txt.AppendLine($"<tr><td>{line}</td></tr>");
                     }
 
-                    pagaActions.Add(new FeaturePageAction("set_html", "tbody.exclude-log", txt.ToString()));
-                    pagaActions.Add(new FeaturePageAction("scroll_bot", "#step2-log-table-body"));
+                    pageActions.Add(new FeaturePageAction("set_html", "tbody.exclude-log", txt.ToString()));
+                    pageActions.Add(new FeaturePageAction("scroll_bot", "#step2-log-table-body"));
                 }
 
                 // check if the process is still going
@@ -180,24 +180,24 @@ namespace HSPI_ZWaveGui.Features
                     }
 
                     // move to summary step
-                    pagaActions.Add(new FeaturePageAction("next_step", "#process-stepper"));
+                    pageActions.Add(new FeaturePageAction("next_step", "#process-stepper"));
 
                     if (!result)
                     {
-                        pagaActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Exclude process FAILED for an unknown reason. Please try again."));
+                        pageActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Exclude process FAILED for an unknown reason. Please try again."));
                     }
                     else
                     {
-                        pagaActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Exclude process SUCCEEDED removing device."));
+                        pageActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Exclude process SUCCEEDED removing device."));
                     }
                 }
                 else
                 {
                     var callback = new JsonRequest { Request = GetExcludeStatusKey };
-                    pagaActions.Add(new CallbackPageAction(callback.ToJson(), 2000));
+                    pageActions.Add(new CallbackPageAction(callback.ToJson(), 2000));
                 }
 
-                response.PageActions = pagaActions;
+                response.PageActions = pageActions;
 
                 return response;
             }

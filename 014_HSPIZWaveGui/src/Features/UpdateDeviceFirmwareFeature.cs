@@ -78,10 +78,10 @@ namespace HSPI_ZWaveGui.Features {
                 var pageActions = new List<FeaturePageAction>();
                 var response = new PageActionResponse(request);
 
-                var r = new UpdateDeviceFirmwareRequest(request);
+                var jsonRequest = new UpdateDeviceFirmwareRequest(request);
 
-                if (!string.IsNullOrWhiteSpace(r.FirmwareFileName) && !string.IsNullOrWhiteSpace(_firmwareFile)) {
-                    if (_firmwareFile.EndsWith(r.FirmwareFileName) && File.Exists(_firmwareFile)) {
+                if (!string.IsNullOrWhiteSpace(jsonRequest.FirmwareFileName) && !string.IsNullOrWhiteSpace(_firmwareFile)) {
+                    if (_firmwareFile.EndsWith(jsonRequest.FirmwareFileName) && File.Exists(_firmwareFile)) {
                         // File was uploaded
                         pageActions.Add(new FeaturePageAction("next_step", "#process-stepper", null));
                     }
@@ -108,8 +108,8 @@ namespace HSPI_ZWaveGui.Features {
                 var pageActions = new List<FeaturePageAction>();
                 var response = new PageActionResponse(request);
 
-                var r = new UpdateDeviceFirmwareRequest(request);
-                var apiResponse = ZWaveService.ZWaveStartDeviceFirmwareUpdateAsync(r.DeviceRef, _firmwareFile).Result;
+                var jsonRequest = new UpdateDeviceFirmwareRequest(request);
+                var apiResponse = ZWaveService.ZWaveStartDeviceFirmwareUpdateAsync(jsonRequest.DeviceRef, _firmwareFile).Result;
 
                 if (!string.IsNullOrWhiteSpace(apiResponse.Response)) {
                     // failed to start
@@ -119,8 +119,8 @@ namespace HSPI_ZWaveGui.Features {
                 else {
                     // succeeded to start
                     pageActions.Add(new FeaturePageAction("show", "#step4-log", null));
-                    r.Request = GetFirmwareUpdateStatusKey;
-                    pageActions.Add(new FeaturePageAction("callback", "2000", r.ToJson()));
+                    jsonRequest.Request = GetFirmwareUpdateStatusKey;
+                    pageActions.Add(new FeaturePageAction("callback", "2000", jsonRequest.ToJson()));
                 }
 
                 response.PageActions = pageActions;

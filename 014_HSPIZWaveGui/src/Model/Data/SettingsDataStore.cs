@@ -134,13 +134,13 @@ namespace HSPI_ZWaveGui.Model.Data
 
             // Dictionary enumeration is not guaranteed to follow insertion order, so the names and
             // uniques are paired only by this position.
-            var valuestList = optionMap.Values.ToList();
+            var valuesList = optionMap.Values.ToList();
             var keysList = optionMap.Keys.ToList();
 
             return new SelectListView(
                 TargetInterfaceViewId,
                 TargetInterfaceViewName,
-                valuestList,
+                valuesList,
                 keysList,
                 ESelectListType.RadioList,
                 selectedIndex

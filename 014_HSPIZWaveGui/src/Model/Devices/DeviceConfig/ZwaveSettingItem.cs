@@ -38,8 +38,6 @@ namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig
 
         public bool TryGetJuiView(ParmValuesList parmValues, ZwaveSettingsDevice zws, out AbstractView outView)
         {
-            bool result = true;
-
             // Defaults to 0 when no values are given or this parameter has no stored value.
             int currentVal = 0;
             if (parmValues != null && parmValues.parm_values.ContainsKey(parameter_number.ToString()))
@@ -52,7 +50,7 @@ namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig
             var baseId = $"{parameter_number}-{zws.manufacturer_id}-{zws.product_id[0]}-{zws.product_type[0]}-{number_of_bytes}";
 
             outView = ToJuiView(baseId, currentVal);
-            return result;
+            return true;
         }
 
         public AbstractView ToJuiView(string baseId, int currentVal)
@@ -105,9 +103,9 @@ namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig
                 // Checkboxes and textboxes are both rendered as a numeric input holding the
                 // current value.
                 case control_type_value.textbox:
-                    var test = new InputView($"{baseId}-{parameter_number}", description, EInputType.Number);
-                    test.Value = currentVal.ToString();
-                    return test;
+                    var inputView = new InputView($"{baseId}-{parameter_number}", description, EInputType.Number);
+                    inputView.Value = currentVal.ToString();
+                    return inputView;
                 case control_type_value.header:
                     return new LabelView($"{baseId}-{parameter_number}", description);
             }
