@@ -31,8 +31,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 			try
 			{
 				// Runs synchronously, so the returned task has already completed.
-				var result = _homeSeerSystem.GetPluginVersionByName("Z-Wave");
-				return result;
+				return _homeSeerSystem.GetPluginVersionByName("Z-Wave");
 			}
 			catch(Exception ex)
 			{

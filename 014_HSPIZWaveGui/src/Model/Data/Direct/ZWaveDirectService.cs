@@ -36,8 +36,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 				// If the plugin returns anything other than a string, "as string" yields null, and
 				// DeserializeObject then throws ArgumentNullException. The "throw;" below rethrows
 				// while keeping the original stack trace.
-				var response = JsonConvert.DeserializeObject<InterfacesList>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "interfaces", null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<InterfacesList>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "interfaces", null }) as string);
 
 			}
 			catch (Exception e) {
@@ -50,8 +49,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<List<ZwaveInterfaceModel>> GetZWaveInterfaceModelsAsync() {
 			try {
-				var response = JsonConvert.DeserializeObject<List<ZwaveInterfaceModel>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "interfacemodels", null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<List<ZwaveInterfaceModel>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "interfacemodels", null }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -61,8 +59,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<List<string>> GetZNetIPAddressesAsync() {
 			try {
-				var response = JsonConvert.DeserializeObject<List<string>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "znetipaddresses", null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<List<string>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "znetipaddresses", null }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -72,8 +69,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<List<string>> GetSerialPortsAsync() {
 			try {
-				var response = JsonConvert.DeserializeObject<List<string>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "serialports", null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<List<string>>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "serialports", null }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -83,8 +79,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 		
 		public async Task<JsonResponse> GetZWaveStatusAsync() {
 	        try {
-		        var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "status", null }) as string);
-		        return response;
+		        return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "status", null }) as string);
 			}
 			catch (Exception e) {
 		        Console.WriteLine(e);
@@ -97,8 +92,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
             try {
                 // The second array slot carries the interface unique id; "add" and "remove" differ
                 // only in the function word.
-                var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "add", unique }) as string);
-                return response;
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "add", unique }) as string);
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -108,8 +102,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         }
         public async Task<JsonResponse> ZWaveStartRemoveAsync(string unique) {
             try {
-                var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "remove", unique }) as string);
-                return response;
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { "remove", unique }) as string);
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -123,8 +116,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         /// </summary>
         public async Task<JsonResponse> ZWaveStartFunctionAsync(string func, string unique) {
             try {
-                var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { func, unique }) as string);
-                return response;
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction", new object[] { func, unique }) as string);
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -136,8 +128,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
             try {
                 // BackupRestoreUi takes three positional arguments: func, interfaceId and
                 // fileName, in that order.
-                var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "BackupRestoreUi", new object[] { func, interfaceId, fileName }) as string);
-                return response;
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "BackupRestoreUi", new object[] { func, interfaceId, fileName }) as string);
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -296,8 +287,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         public async Task<string> RefreshDeviceParameterValues(string homeId, byte nodeId) {
 			try {
 		        // nodeId is boxed as a byte, so the plugin receives a byte, not an int.
-		        var response = _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "RefreshDeviceParameterValues", new object[] { homeId, nodeId }) as string;
-		        return response;
+		        return _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "RefreshDeviceParameterValues", new object[] { homeId, nodeId }) as string;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -313,8 +303,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         /// </summary>
         public async Task<string> SetDeviceParameterValue(string homeId, byte nodeId, byte param, byte size, int value) {
 			try {
-		        var response = _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "SetDeviceParameterValue", new object[] { homeId, nodeId, param, size, value }) as string;
-		        return response;
+		        return _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "SetDeviceParameterValue", new object[] { homeId, nodeId, param, size, value }) as string;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -347,8 +336,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 			try {
 		        // ZwaveDeviceDiagFunction always takes three arguments: an action word ("start",
 		        // "status" or "abort"), func and dvRef.
-		        var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceDiagFunction", new object[] { "start", func, dvRef }) as string);
-		        return response;
+		        return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceDiagFunction", new object[] { "start", func, dvRef }) as string);
 			}
 			catch (Exception e) {
 		        Console.WriteLine(e);
@@ -361,8 +349,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 		public async Task<JsonResponse> ZWaveAbortDeviceDiagProcessAsync() {
 			try {
 				// Abort fills func and dvRef with null to keep the three-argument shape.
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceDiagFunction", new object[] { "abort", null, null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceDiagFunction", new object[] { "abort", null, null }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -387,8 +374,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 			try {
 		        // ZwaveDeviceFirmwareUpdate takes an action word, dvRef and a file path. filePath
 		        // is forwarded unchanged, so it must be a path the Z-Wave plugin can open.
-		        var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceFirmwareUpdate", new object[] { "start", dvRef, filePath }) as string);
-		        return response;
+		        return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceFirmwareUpdate", new object[] { "start", dvRef, filePath }) as string);
 			}
 			catch (Exception e) {
 		        Console.WriteLine(e);
@@ -401,8 +387,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 		public async Task<JsonResponse> ZWaveAbortDeviceFirmwareUpdateAsync(string dvRef) {
 			try {
 				// Abort and status pass null as the file path, keeping three arguments.
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceFirmwareUpdate", new object[] { "abort", dvRef, null }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceFirmwareUpdate", new object[] { "abort", dvRef, null }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -446,8 +431,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<JsonResponse> StartInterfaceAsync(string unique) {
 			try {
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "StartInterface", new object[] { unique }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "StartInterface", new object[] { unique }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -459,8 +443,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<JsonResponse> StopInterfaceAsync(string unique) {
 			try {
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "StopInterface", new object[] { unique }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "StopInterface", new object[] { unique }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -472,8 +455,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<JsonResponse> DeleteInterfaceAsync (string unique) {
 			try {
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "DeleteInterface", new object[] { unique }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "DeleteInterface", new object[] { unique }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -497,8 +479,7 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 			string comport
 		) {
 			try {
-				var response = JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "UpdateInterface", new object[] { unique, name, znet, ipaddress, port, comport }) as string);
-				return response;
+				return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "UpdateInterface", new object[] { unique, name, znet, ipaddress, port, comport }) as string);
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
