@@ -112,7 +112,7 @@ namespace HSPI_ZWaveGui.Features
                 var apiResponse = this.ZWaveService.GetZWaveDeviceDiagStatusAsync(
                     deviceDiagnosticRequest.DeviceDiagnostic,
                     deviceDiagnosticRequest.DeviceRef).Result;
-                var pagaActions = new List<FeaturePageAction>();
+                var pageActions = new List<FeaturePageAction>();
 
                 var response = new PageActionResponse(request);
 
@@ -127,10 +127,10 @@ namespace HSPI_ZWaveGui.Features
                         txt.AppendLine($"<tr><td>{System.Net.WebUtility.HtmlEncode(line)}</td></tr>");
                     }
 
-                    pagaActions.Add(new FeaturePageAction("set_html", "tbody.function-log", txt.ToString()));
+                    pageActions.Add(new FeaturePageAction("set_html", "tbody.function-log", txt.ToString()));
                     // Scrolls the log to the bottom after each refresh so the newest line stays
                     // visible.
-                    pagaActions.Add(new FeaturePageAction("scroll_bot", "#step4-log-table-body"));
+                    pageActions.Add(new FeaturePageAction("scroll_bot", "#step4-log-table-body"));
                 }
 
                 // check if the process is still going
@@ -139,24 +139,24 @@ namespace HSPI_ZWaveGui.Features
                     // check the result
                     if (!apiResponse.Success)
                     {
-                        pagaActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", $"Device diagnostic function FAILED. Please try again. Message - {apiResponse.Response}"));
+                        pageActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", $"Device diagnostic function FAILED. Please try again. Message - {apiResponse.Response}"));
                     }
                     else
                     {
-                        pagaActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Device diagnostic function SUCCEEDED."));
+                        pageActions.Add(new FeaturePageAction("set_text", "#step5-summary-txt", "Device diagnostic function SUCCEEDED."));
                     }
 
                     // move to summary step
-                    pagaActions.Add(new FeaturePageAction("next_step", "#process-stepper"));
+                    pageActions.Add(new FeaturePageAction("next_step", "#process-stepper"));
                 }
                 else
                 {
                     // While the function is still running, schedules the next poll 2000 ms later.
                     // Polling stops only once IsRunning becomes false or an exception is thrown.
-                    pagaActions.Add(new CallbackPageAction(deviceDiagnosticRequest.ToJson(), 2000));
+                    pageActions.Add(new CallbackPageAction(deviceDiagnosticRequest.ToJson(), 2000));
                 }
 
-                response.PageActions = pagaActions;
+                response.PageActions = pageActions;
 
                 return response;
             }
