@@ -687,7 +687,7 @@ namespace HSPI_GoogleNest
             string page = "";
             try
             {
-                var deviceISY = HS.GetDeviceByRef(deviceRef);
+                HS.GetDeviceByRef(deviceRef);
             }
             catch (Exception ex)
             {

@@ -109,9 +109,9 @@ namespace HSPI_GoogleNest.DeviceMappings
             }
             // A null version means the feature was never stamped, for example one just created
             // above, and it is treated as outdated.
-            var versionRef = Utils.GetDeviceVersion(ref_connection_status);
+            var deviceVersion = Utils.GetDeviceVersion(ref_connection_status);
             //if version is older than current or an update is forced, clear out all graphics, controls, etc
-            if ((versionRef == null || versionRef < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate)
+            if ((deviceVersion == null || deviceVersion < Assembly.GetEntryAssembly().GetName().Version) || forceUpdate)
             {
                 //Clear out features
                 _hs.ClearStatusControlsByRef(ref_connection_status);

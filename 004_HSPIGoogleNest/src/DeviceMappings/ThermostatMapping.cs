@@ -780,11 +780,11 @@ namespace HSPI_GoogleNest.DeviceMappings
                     var thermostatEcoTrait = (JObject)nestDevice.Traits[THERMOSTAT_ECO_TRAIT];
                     if (thermostatEcoTrait.ContainsKey("mode"))
                     {
-                        var ecoMode_ = (string)thermostatEcoTrait["mode"];
+                        var ecoModeString = (string)thermostatEcoTrait["mode"];
                         // -1 marks an unrecognised eco mode. ecoMode stays false, so setpoints are
                         // read from the regular setpoint trait.
                         double fVal = -1;
-                        switch (ecoMode_)
+                        switch (ecoModeString)
                         {
                             case "OFF":
                                 fVal = 0;
@@ -794,7 +794,7 @@ namespace HSPI_GoogleNest.DeviceMappings
                                 ecoMode = true;
                                 break;
                             default:
-                                Logger.LogError(FullName + ": Unkown Eco Mode " + ecoMode_);
+                                Logger.LogError(FullName + ": Unkown Eco Mode " + ecoModeString);
                                 break;
                         }
 
