@@ -224,7 +224,7 @@ namespace HSPI_SmartThings
                                     for (int i = 0; i < 100; i += 10)
                                     {
                                         var r1 = (double)i;
-                                        var r2 = (i == 90) ? 100 : (double)i + 9.999;
+                                        var r2 = (i == 90) ? 100 : i + 9.999;
 
                                         var graphic = new StatusGraphic($"{ImagesStatusDir}dim-{i.ToString("D2")}.gif", r1, r2) { TargetRange = { DecimalPlaces = range.DecimalPlaces, Suffix = range.Suffix} };
                                         graphic.HasAdditionalData = addInfo;
@@ -752,7 +752,7 @@ namespace HSPI_SmartThings
                                                                 // value i built from the same list.
                                                                 if (v.enum_[i] == (string) s.Value)
                                                                 {
-                                                                    dv = (double) i;
+                                                                    dv = i;
                                                                     break;
                                                                 }
                                                             }

@@ -464,7 +464,7 @@ namespace HSPI_ZigbeePlus
                     // of all being read as strings.
                     var deserializerB = new DeserializerBuilder();
                     deserializerB.WithAttemptingUnquotedStringTypeDeserialization();
-                    var iDeserializer = (IDeserializer)deserializerB.Build();
+                    var iDeserializer = deserializerB.Build();
                     // If the file is missing or unreadable, the error is logged and _config keeps
                     // its previous value. On a first load that value is null, so the accessors
                     // then throw.
@@ -490,7 +490,7 @@ namespace HSPI_ZigbeePlus
                 // Every string is written single-quoted. This keeps values such as "" or
                 // "GENERATE" as strings when the YAML is read back.
                 serializerB.WithEventEmitter(nextEmitter => new SingleQuoteStringEventEmitter(nextEmitter));
-                var serializer = (ISerializer)serializerB.Build();
+                var serializer = serializerB.Build();
                 // The whole dictionary is rewritten, so any comments or formatting in the original
                 // YAML file are lost.
                 string configYaml = serializer.Serialize(_config);
