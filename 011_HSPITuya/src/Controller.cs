@@ -125,19 +125,14 @@ namespace HSPI_Tuya
             get { return _needsInitialSetup; }
             set
             {
-                // Registers the device pages only on the true-to-false transition.
-                // RegisterFeaturePage adds to a dictionary, so registering twice would throw on
-                // the duplicate page name.
+                // Registers the device pages on the true-to-false transition; RegisterFeaturePage
+                // keeps pages already registered by an earlier sign-in.
                 if (!value && _needsInitialSetup) // going online
                 {
-                    var manageDevicesPage = new ManageDevicesPage();
-                    if (!_featurePages.ContainsKey(manageDevicesPage.Name))
-                        RegisterFeaturePage(manageDevicesPage);
+                    RegisterFeaturePage(new ManageDevicesPage());
                     // Registered without a menu link, so its PostBackProc is reachable by page
                     // name but it does not appear in the HomeSeer menu.
-                    var cloudStatusUpdatePage = new CloudStatusUpdatePage();
-                    if (!_featurePages.ContainsKey(cloudStatusUpdatePage.Name))
-                        RegisterFeaturePage(cloudStatusUpdatePage, true);
+                    RegisterFeaturePage(new CloudStatusUpdatePage(), true);
                 }
                 _needsInitialSetup = value;
             }
@@ -275,8 +270,10 @@ namespace HSPI_Tuya
 
         private void RegisterFeaturePage(IFeaturePage page, bool noMenuLink = false)
         {
-            // Throws ArgumentException on a duplicate page name. Each page name can be registered
-            // only once per process.
+            // A page name already registered is kept as it is, so signing in again after the token
+            // was dropped registers nothing twice.
+            if (_featurePages.ContainsKey(page.Name))
+                return;
             _featurePages.Add(page.Name, page);
             if (!noMenuLink)
             {
