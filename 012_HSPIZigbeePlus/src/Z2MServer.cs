@@ -75,8 +75,6 @@ namespace HSPI_ZigbeePlus
         /// </summary>
         private bool _stopCalled = false;
 
-        private bool _z2mInstallSucceeded = false;
-
         #region Properties
 
         /// <summary>
@@ -401,16 +399,17 @@ namespace HSPI_ZigbeePlus
 
                 // The version is saved only when no install was needed or the install script
                 // exited with code 0.
+                bool installed = !updateZ2MInstall;
                 if (updateZ2MInstall)
                 {
-                    DownloadAndInstallZ2M();
+                    installed = DownloadAndInstallZ2M();
 
                     // Windows Firewall rule for the Zigbee2MQTT frontend
                     CreateFirewallRule();
                 }
 
                 // Update the version of the Z2M installation in the HS config
-                if (!updateZ2MInstall || _z2mInstallSucceeded)
+                if (installed)
                 {
                     _controller.HS.SaveINISetting("ZIGBEE2MQTT", "version", Z2M_VERSION, _controller.IniFile);
                 }
@@ -1048,12 +1047,11 @@ namespace HSPI_ZigbeePlus
             }
         }
 
-        private void DownloadAndInstallZ2M()
+        private bool DownloadAndInstallZ2M()
         {
             try
             {
                 InstallationStep = EInstallationStep.Z2MInstall;
-                _z2mInstallSucceeded = false;
 
                 Logger.LogInfo("Installing Zigbee2MQTT " + Z2M_VERSION);
 
@@ -1111,12 +1109,13 @@ namespace HSPI_ZigbeePlus
 
                 // A non-zero exit is logged, and CheckInstallation then does not record the version.
                 Logger.LogInfo($"Z2M installation script returned with exit code: {p.ExitCode}");
-                _z2mInstallSucceeded = p.ExitCode == 0;
+                return p.ExitCode == 0;
             }
             catch (Exception e)
             {
                 Logger.LogError(e.Message);
                 Logger.LogTrace(e.ToString());
+                return false;
             }
         }
 
