@@ -27,6 +27,10 @@ Public Class CiniFile
     Private iniFilePath As String
     Private strInI As String = ""
     ''' <summary>
+    ''' Set when the file exists but could not be read, so the empty maps are not written over it.
+    ''' </summary>
+    Private blnReadFailed As Boolean
+    ''' <summary>
     ''' All instances and all paths serialize on this shared lock. Monitor locks are reentrant, so
     ''' methods holding it can still call SaveSettings.
     ''' </summary>
@@ -70,35 +74,38 @@ Public Class CiniFile
 
         ' organize into OrderedDictionarys
         iniFilePath = strInI
+        blnReadFailed = False
 
         ' in cache and read... if file not changed, exit (already read)
-        If INIFileDates.ContainsKey(INIFile) Then
-            ' file is cached.  has file changed?
-            If Not File.Exists(INIFile) Then
-                INIFileDates.Remove(INIFile)
-                INIFiles.Remove(INIFile)
-            Else
-                INItime = File.GetLastWriteTime(INIFile)
-
-                ' A different last-write time means the file changed since it was cached, so fall
-                ' through to a fresh read.
-                If INItime <> INIFileDates(INIFile) Then
-                    ' changed, read it again
+        SyncLock SettingsLock
+            If INIFileDates.ContainsKey(INIFile) Then
+                ' file is cached.  has file changed?
+                If Not File.Exists(INIFile) Then
+                    INIFileDates.Remove(INIFile)
+                    INIFiles.Remove(INIFile)
                 Else
-                    If INIFiles.ContainsKey(INIFile) Then
-                        ' get it from cache
-                        AllSectionsKeyPairs = CType(INIFiles(INIFile), OrderedDictionary)
-                        AllSections = CType(INISections(INIFile), OrderedDictionary)
-                        ' got all we need from it... 
-                        Exit Sub
+                    INItime = File.GetLastWriteTime(INIFile)
+
+                    ' A different last-write time means the file changed since it was cached, so fall
+                    ' through to a fresh read.
+                    If INItime <> INIFileDates(INIFile) Then
+                        ' changed, read it again
                     Else
-                        ' not in cache still read
+                        If INIFiles.ContainsKey(INIFile) Then
+                            ' get it from cache
+                            AllSectionsKeyPairs = CType(INIFiles(INIFile), OrderedDictionary)
+                            AllSections = CType(INISections(INIFile), OrderedDictionary)
+                            ' got all we need from it... 
+                            Exit Sub
+                        Else
+                            ' not in cache still read
+                        End If
                     End If
                 End If
+            Else
+                ' not in cache at all
             End If
-        Else
-            ' not in cache at all
-        End If
+        End SyncLock
 
         ' init 
         AllSectionsKeyPairs = New OrderedDictionary
@@ -128,6 +135,7 @@ Public Class CiniFile
                             System.Threading.Thread.Sleep(50)
                             niniReadTry += 1
                             If niniReadTry >= 100 Then
+                                blnReadFailed = True
                                 Exit Sub
                             End If
                         End Try
@@ -143,7 +151,9 @@ Public Class CiniFile
                             If strLine.StartsWith("[") And strLine.EndsWith("]") Then
                                 ' new section
                                 strCurSection = strLine.Substring(1, strLine.IndexOf("]") - 1).Trim()
-                                AllSections.Add(strCurSection.ToLower, strCurSection)
+                                If Not AllSections.Contains(strCurSection.ToLower) Then
+                                    AllSections.Add(strCurSection.ToLower, strCurSection)
+                                End If
                             ElseIf strLine.StartsWith(";") Or strLine.StartsWith("'") Or strLine.StartsWith("#") Then
                                 ' comment, do nothing.  this will kill comments, %tokens%, other special non setting not in [] lines
 
@@ -332,17 +342,16 @@ Public Class CiniFile
         Dim myOrderedDictionary As OrderedDictionary
         Dim foundsetting As String
 
-        If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
-            myOrderedDictionary = CType(AllSectionsKeyPairs(sectionName.ToLower), OrderedDictionary)
-        Else
-            ' first one add new dictionary
-            myOrderedDictionary = New OrderedDictionary
-        End If
         Try
             SyncLock SettingsLock
-                ' The lookup uses the lowercased name, while the writes below use the lowercased,
-                ' trimmed name.
-                foundsetting = CType(myOrderedDictionary(settingName.ToLower), String)
+                If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
+                    myOrderedDictionary = CType(AllSectionsKeyPairs(sectionName.ToLower), OrderedDictionary)
+                Else
+                    ' first one add new dictionary
+                    myOrderedDictionary = New OrderedDictionary
+                End If
+                ' The lookup and the writes below use the lowercased, trimmed name.
+                foundsetting = CType(myOrderedDictionary(settingName.ToLower.Trim), String)
                 If Not foundsetting Is Nothing Then
                     If settingValue = "" Then
                         myOrderedDictionary.Remove(settingName.ToLower.Trim)
@@ -380,12 +389,31 @@ Public Class CiniFile
     End Sub
 
     ''' <summary>
-    ''' Nothing compares equal to "", so this takes WriteFile's empty-value path: an existing
-    ''' setting is removed, none is added, and the file is rewritten.
+    ''' Adds the setting with an empty value when it is missing; an existing setting is left as it
+    ''' is, and the file is rewritten.
     ''' </summary>
     Public Sub AddSetting(ByVal sectionName As String, ByVal settingName As String)
         ' to make a setting without a value
-        WriteFile(sectionName, settingName, Nothing)
+        Dim myOrderedDictionary As OrderedDictionary
+        Try
+            SyncLock SettingsLock
+                If AllSectionsKeyPairs.Contains(sectionName.ToLower.Trim) Then
+                    myOrderedDictionary = CType(AllSectionsKeyPairs(sectionName.ToLower.Trim), OrderedDictionary)
+                Else
+                    myOrderedDictionary = New OrderedDictionary
+                    AllSectionsKeyPairs.Add(sectionName.ToLower.Trim, myOrderedDictionary)
+                End If
+                If Not AllSections.Contains(sectionName.ToLower.Trim) Then
+                    AllSections.Add(sectionName.ToLower.Trim, sectionName.Trim)
+                End If
+                If Not myOrderedDictionary.Contains(settingName.ToLower.Trim) Then
+                    myOrderedDictionary.Add(settingName.ToLower.Trim, settingName & vbMt)
+                End If
+            End SyncLock
+        Catch ex As Exception
+            'not in here
+        End Try
+        SaveSettings()
     End Sub
 
     Public Sub DeleteSetting(ByVal sectionName As String, ByVal settingName As String)
@@ -436,6 +464,7 @@ Public Class CiniFile
 
         Dim myparts() As String
         Dim intRetryWrite As Integer
+        If blnReadFailed Then Return
         Try
 
             SyncLock SettingsLock
