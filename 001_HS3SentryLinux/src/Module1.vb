@@ -23,9 +23,11 @@ Module Module1
         ' Disabled during the check so runs never overlap.
         CheckTimer.Enabled = False
         ' check, then enable timer
-        sn.CheckFromTimer()
-
-        CheckTimer.Enabled = True
+        Try
+            sn.CheckFromTimer()
+        Finally
+            CheckTimer.Enabled = True
+        End Try
 
     End Sub
     Public Function FixPath(ByVal path As String) As String
