@@ -10,12 +10,14 @@ Public Class CommThread
 #Region "declarations and init"
     Dim RThread As Thread
     Dim TransmitQ As Queue = Queue.Synchronized(New Queue)
+    Dim StopRequested As Boolean
 
     Public Sub New()
         Init()
     End Sub
 
     Public Sub Init()
+        StopRequested = False
         RThread = New Threading.Thread(AddressOf Comm)
         RThread.Start()
     End Sub
@@ -57,12 +59,14 @@ Public Class CommThread
                     CM15A.exec(TQItem.HouseCode, TQItem.DeviceCode, TQItem.Command, TQItem.Value, TQItem.data1, TQItem.data2)
                 End If
             Catch ex As Exception
-                Log(String.Format(ErrMessage, System.Reflection.MethodBase.GetCurrentMethod()), LogLevel.Err)
+                Log(String.Format(ErrMessage, System.Reflection.MethodBase.GetCurrentMethod()) & " " & ex.ToString(), LogLevel.Err)
             End Try
-        Loop
+        Loop Until StopRequested
     End Sub
 
     Public Sub Halt()
+        StopRequested = True
+        If RThread IsNot Nothing Then RThread.Join()
         RThread = Nothing
     End Sub
 End Class
