@@ -95,6 +95,7 @@ Friend Class ClientConnection
     Friend Event LineDisconnected(ByRef sender As ClientConnection)
     Friend Speaker As SpeakerClient
     Friend Sub Disconnect()
+        If Interlocked.Exchange(_DisconnectCalled, 1) <> 0 Then Exit Sub
         Try
             hs.WriteLog("HSTouch Server", "Client " & Name.Trim & " (" & RemoteIPAddress.ToString & "/" & RemotePort.ToString & ") has raised LineDisconnected.")
         Catch ex As Exception
@@ -143,6 +144,8 @@ Friend Class ClientConnection
         End Try
     End Sub
     Private _Stream As System.Net.Sockets.NetworkStream
+    Private _DisconnectCalled As Integer = 0
+    Private _Decoder As Decoder = Encoding.Default.GetDecoder()
     Public Sub ReadData()
 
         If MyTCPClient IsNot Nothing Then
@@ -241,7 +244,9 @@ Friend Class ClientConnection
 
             If bytesRead > 0 Then
 
-                strReceived = Encoding.Default.GetString(readBuffer, 0, bytesRead)
+                Dim chars(_Decoder.GetCharCount(readBuffer, 0, bytesRead)) As Char
+                Dim charCount As Integer = _Decoder.GetChars(readBuffer, 0, bytesRead, chars, 0)
+                strReceived = New String(chars, 0, charCount)
                 ProcessReceivedMessage(strReceived, readBuffer)
             End If
             LastTimeStamp = Now
@@ -298,12 +303,13 @@ Friend Class ClientConnection
                     Continue For
                 End Try
 
+                CommandData.parms = ""
                 Try
                     If UBound(CommandData.dataArray) > 3 Then
                         CommandData.parms = ""
 
                         For j As Integer = 3 To UBound(CommandData.dataArray)
-                            If CommandData.parms.Trim <> "" Then CommandData.parms &= "|"
+                            If j > 3 Then CommandData.parms &= "|"
                             CommandData.parms &= CommandData.dataArray(j)
                         Next
                     Else
@@ -324,7 +330,10 @@ Friend Class ClientConnection
     ' IDisposable
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
-
+            If disposing Then
+                Dim c As TcpClient = MyTCPClient
+                If c IsNot Nothing Then c.Close()
+            End If
         End If
         Me.disposedValue = True
     End Sub
