@@ -69,6 +69,11 @@ Public Class ConfigWebPage
                 Dim camName As String = parm.Substring(4)
                 Dim camNameN As String = Util.DecodeHex(camName)
                 Dim camNameNew As String = value
+                If Not String.Equals(camNameNew, camNameN, StringComparison.OrdinalIgnoreCase) AndAlso Util.hs.GetINISetting("Manual Cameras", "url_" & camNameNew, "", "hspi_HSTouch.ini") <> "" Then
+                    pageCommands.Add("popmessage", "Cannot rename camera, a camera named """ & camNameNew & """ already exists.")
+                    pageCommands.Add("REFRESH", "TRUE")
+                    Continue For
+                End If
                 ' All nine values must be read under the old name before anything is erased.
                 ' Otherwise they would be lost.
                 Dim cam_url1 = Util.hs.GetINISetting("Manual Cameras", "url_" & camNameN, "", "hspi_HSTouch.ini")
@@ -189,8 +194,8 @@ Public Class ConfigWebPage
 
             ' Deleting clears all nine keys for the camera by writing empty strings. The
             ' camera list is then reloaded so the deleted row disappears on refresh.
-            If parm.StartsWith("del_") Then
-                Dim camName As String = parm.Substring(4)
+            If parm.StartsWith("del_") OrElse (parm = "id" AndAlso value.StartsWith("del_")) Then
+                Dim camName As String = If(parm = "id", value, parm).Substring(4)
                 Dim camNameN As String = Util.DecodeHex(camName)
                 Util.hs.SaveINISetting("Manual Cameras", "url_" & camNameN, "", "hspi_HSTouch.ini")
                 Util.hs.SaveINISetting("Manual Cameras", "urlpanrightstart_" & camNameN, "", "hspi_HSTouch.ini")
