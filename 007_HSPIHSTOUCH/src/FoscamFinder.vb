@@ -61,6 +61,7 @@ Class FoscamFinder
 
     Sub init()
         Dim cam_thread As New Thread(New ThreadStart(AddressOf CamThreadProc))
+        cam_thread.IsBackground = True
         cam_thread.Start()
     End Sub
 
@@ -87,9 +88,9 @@ Class FoscamFinder
 
                 If cd.CamName.ToLower = cam_name.ToLower Then
                     If cd.CamFoscamModel = eFoscamModel.h264 Then
-                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/cgi-bin/CGIProxy.fcgi?cmd=snapPicture2&usr=" & user & "&pwd=" & pass
+                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/cgi-bin/CGIProxy.fcgi?cmd=snapPicture2&usr=" & Uri.EscapeDataString(user) & "&pwd=" & Uri.EscapeDataString(pass)
                     Else
-                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/snapshot.cgi?user=" & user & "&pwd=" & pass
+                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/snapshot.cgi?user=" & Uri.EscapeDataString(user) & "&pwd=" & Uri.EscapeDataString(pass)
                     End If
 
                     GoTo common_exit
@@ -108,6 +109,7 @@ common_exit:
         Dim ret As String
 
         user = hs.GetINISetting("Cameras", "user_" & cam_name, "", "hspi_HSTouch.ini")
+        If user = "" Then user = "admin"
         pass = hs.GetINISetting("Cameras", "pass_" & cam_name, "", "hspi_HSTouch.ini")
 
 
