@@ -150,9 +150,10 @@ Partial Class HSTServer
 
                                     Dim m As String
 
-                                    ' These clients always get the .wav, read again for each
+                                    ' These clients get only the .wav, read again for each
                                     ' client, even when pData came from the .mp3.
                                     If (c.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_CE5 Or c.Client_Platform = ClientConnection.Client_Platforms.Client_Platform_PPC) Then
+                                        If Not IO.File.Exists(file.Replace(".mp3", ".wav")) Then Continue For
                                         '.NET compact framework sound player can not play .mp3 files, so we must
                                         'intercept the request here if the client is .net compact framework
                                         m = "PLAYWAV|" & System.Convert.ToBase64String(My.Computer.FileSystem.ReadAllBytes(file.Replace(".mp3", ".wav"))) & vbStx
@@ -421,7 +422,7 @@ Partial Class HSTServer
                         If ccobject.ControlValue = val Then
                             If (ccobject.ControlUse = ePairControlUse._On) Or (ccobject.ControlUse = ePairControlUse._Dim) Then
                                 For Each oneccobject In ccobjects
-                                    If oneccobject.ControlUse = ePairControlUse._Off Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.ControlUse = ePairControlUse._Off Then
                                         Dim res As HomeSeerAPI.CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         controlDone = True
@@ -432,7 +433,7 @@ Partial Class HSTServer
                             ElseIf ccobject.ControlUse = ePairControlUse._Off Then
 
                                 For Each oneccobject In ccobjects
-                                    If oneccobject.ControlUse = ePairControlUse._On Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.ControlUse = ePairControlUse._On Then
                                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         controlDone = True
@@ -444,7 +445,7 @@ Partial Class HSTServer
                             If controlDone = True Then Exit For
                             If ccobject.Label.ToLower = "on" Then
                                 For Each oneccobject In ccobjects
-                                    If oneccobject.Label.ToLower = "off" Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label.ToLower = "off" Then
                                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         Exit For
@@ -452,7 +453,7 @@ Partial Class HSTServer
                                 Next
                             ElseIf ccobject.Label.ToLower = "off" Then
                                 For Each oneccobject In ccobjects
-                                    If oneccobject.Label.ToLower = "on" Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label.ToLower = "on" Then
                                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         Exit For
@@ -477,6 +478,7 @@ Partial Class HSTServer
                         ccobject = GetTheOneIWant(dvRef, iValue)
                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(ccobject)
                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
+                        controlDone = True
                     Else
                         ' Example: with min 1 and max 99, a request of 0 or 1 becomes the Off
                         ' control, 99 or more becomes the On control, and 50 is sent as the Dim
@@ -509,12 +511,13 @@ Partial Class HSTServer
                                 End If
                             End If
                         Next
-                        If ccobject Is Nothing Then
+                        If controlDone = False Then
                             Dim sMax As Integer = GetMaxDimValue(dvRef)
                             ' Falls back to the control matching the highest value from
                             ' GetMaxDimValue.
                             ccobject = GetTheOneIWant(dvRef, sMax)
                             If Not ccobject Is Nothing Then
+                                controlDone = True
                                 Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(ccobject)
                                 If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
                                     hs.WriteLog("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
@@ -540,11 +543,12 @@ Partial Class HSTServer
                             End If
                         Next
                     End If
-                    If ccobject Is Nothing Then
+                    If controlDone = False Then
                         Dim sMax As Integer = GetMinDimValue(dvRef)
                         ' Falls back to the control matching the lowest value from GetMinDimValue.
                         ccobject = GetTheOneIWant(dvRef, sMax)
                         If Not ccobject Is Nothing Then
+                            controlDone = True
                             Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(ccobject)
                             If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then
                                 hs.WriteLog("HSTouch Server", "Error, could not control device with ref number " & dvRef.ToString)
