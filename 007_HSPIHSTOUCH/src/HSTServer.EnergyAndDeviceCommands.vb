@@ -51,6 +51,7 @@ Partial Friend Class HSTServer
                 'in a div tag and sent to the iPad for display.
                 Dim imc As New ImageConverter
                 Dim imageBytes As Byte() = imc.ConvertTo(img, GetType(Byte()))
+                img.Dispose()
                 ' Base64 text never contains "|" or Chr(2), so it cannot break the reply framing.
                 Dim base64String As String = Convert.ToBase64String(imageBytes)
                 Command_Args.sender.SendData(Command_Args.id & "|" & base64String & vbStx)
@@ -388,7 +389,7 @@ Partial Friend Class HSTServer
     ''' <summary>
     ''' Each record is ref, Chr(3), status, Chr(3), image, followed by Chr(4), the last record
     ''' included. Hidden devices are skipped, as are devices whose status lookup throws. On an
-    ''' exception nothing is sent to the client.
+    ''' exception an empty reply is sent to the client.
     ''' </summary>
     Protected Sub DeviceCommand_GetDeviceCAPIStatusAll(ByVal Command_Args As Command_Data)
 
@@ -433,6 +434,7 @@ Partial Friend Class HSTServer
                         CAPIStatus = Nothing
                         Continue For
                     End Try
+                    If CAPIStatus Is Nothing Then Continue For
 
                     Dim imgStr As String = CAPIStatus.ImageFile
                     If imgStr IsNot Nothing Then
@@ -479,6 +481,7 @@ Partial Friend Class HSTServer
             Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
         Catch ex As Exception
+            Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
             hs.WriteLog("HSTouch Server Error", "Exception in GetAllDevices: " + ex.Message)
         End Try
 
@@ -517,8 +520,8 @@ Partial Friend Class HSTServer
                 For Each CCobj In CCarr
 
                     If CCobj IsNot Nothing Then
-                        If Command_Args.sRet.Trim <> "" Then
-                            Command_Args.sRet &= Chr(6)
+                        If outp <> "" Then
+                            outp &= Chr(6)
                         End If
 
 
