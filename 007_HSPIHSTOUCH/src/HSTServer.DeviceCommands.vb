@@ -27,7 +27,6 @@ Partial Friend Class HSTServer
 
         Command_Args.sRet = ""
         Dim dv As DeviceClass
-        Dim FirstDev As Boolean = True
         Dim dvRef As Integer
 
         Dim ctrls() As CAPI.CAPIControl
@@ -36,6 +35,8 @@ Partial Friend Class HSTServer
             dv = dvItem
             If dv IsNot Nothing Then
                 dvRef = dv.Ref(Nothing)
+            Else
+                Continue For
             End If
             Try
                 ctrls = hs.CAPIGetControl(dvRef)
@@ -49,10 +50,7 @@ Partial Friend Class HSTServer
                     sb.Append(dvRef.ToString)
                     For Each ctrl In ctrls
                         If ctrl IsNot Nothing Then
-                            If FirstDev = False Then
-                                sb.Append(Chr(6))
-                                FirstDev = False
-                            End If
+                            sb.Append(Chr(6))
                             If ctrl.Label IsNot Nothing Then
                                 sb.Append(ctrl.Label & Chr(3))
                                 If ctrl.Label.ToLower = "off" Or ctrl.Label.ToLower = "on" Or ctrl.ControlUse = ePairControlUse._On Or ctrl.ControlUse = ePairControlUse._Off Then
@@ -376,7 +374,7 @@ Partial Friend Class HSTServer
             Dim cControlled As Boolean = False
             For Each ctrl As CAPI.CAPIControl In ctrls
                 If ctrl Is Nothing = False Then
-                    If ctrl.Range Is Nothing = False Then
+                    If ctrl.Range Is Nothing = False AndAlso Not (iCommand = 9000 AndAlso HasToggleControls(ctrls)) Then
                         ' The first non-null control with a range gets the requested value
                         ' directly and ends the search, so on such a device discrete controls are
                         ' never matched by value.
@@ -394,8 +392,8 @@ Partial Friend Class HSTServer
             If cControlled = False Then
 
                 ' 9000 is the value of the "Toggle On/Off" entry that the control lists add. A
-                ' device with any ranged control never reaches this branch, because the ranged
-                ' path above already took 9000 as a literal value.
+                ' device with a ranged control reaches this branch only when it also has the
+                ' On/Off controls that make the lists advertise that entry.
                 If iCommand = 9000 Then
                     Dim iDevVal As Double = hs.DeviceValue(iDevice)
                     For Each ctrl As CAPI.CAPIControl In ctrls
@@ -408,7 +406,7 @@ Partial Friend Class HSTServer
                                 ' off.
                                 If ctrl.ControlUse = ePairControlUse._On Or ctrl.ControlUse = ePairControlUse._Dim Then
                                     For Each temp_ctrl As CAPI.CAPIControl In ctrls
-                                        If temp_ctrl.ControlUse = ePairControlUse._Off Then
+                                        If temp_ctrl IsNot Nothing AndAlso temp_ctrl.ControlUse = ePairControlUse._Off Then
                                             If hs.CAPIControlHandler(temp_ctrl) <> CAPI.CAPIControlResponse.All_Success Then
                                                 hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & iDevice.ToString)
                                             End If
@@ -418,7 +416,7 @@ Partial Friend Class HSTServer
                                     Next
                                 ElseIf ctrl.ControlUse = ePairControlUse._Off Then
                                     For Each temp_ctrl As CAPI.CAPIControl In ctrls
-                                        If temp_ctrl.ControlUse = ePairControlUse._On Then
+                                        If temp_ctrl IsNot Nothing AndAlso temp_ctrl.ControlUse = ePairControlUse._On Then
                                             If hs.CAPIControlHandler(temp_ctrl) <> CAPI.CAPIControlResponse.All_Success Then
                                                 hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & iDevice.ToString)
                                             End If
@@ -429,11 +427,11 @@ Partial Friend Class HSTServer
                                 End If
                                 ' The label match below runs only when neither ControlUse branch
                                 ' found a counterpart to fire.
-                                If cControlled = True Then Exit For
+                                If cControlled = True OrElse ctrl.Label Is Nothing Then Exit For
 
                                 If ctrl.Label.ToLower = "on" Then
                                     For Each temp_ctrl As CAPI.CAPIControl In ctrls
-                                        If temp_ctrl.Label.ToLower = "off" Then
+                                        If temp_ctrl IsNot Nothing AndAlso temp_ctrl.Label IsNot Nothing AndAlso temp_ctrl.Label.ToLower = "off" Then
                                             If hs.CAPIControlHandler(temp_ctrl) <> CAPI.CAPIControlResponse.All_Success Then
                                                 hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & iDevice.ToString)
                                             End If
@@ -442,7 +440,7 @@ Partial Friend Class HSTServer
                                     Next
                                 ElseIf ctrl.Label.ToLower = "off" Then
                                     For Each temp_ctrl As CAPI.CAPIControl In ctrls
-                                        If temp_ctrl.Label.ToLower = "on" Then
+                                        If temp_ctrl IsNot Nothing AndAlso temp_ctrl.Label IsNot Nothing AndAlso temp_ctrl.Label.ToLower = "on" Then
                                             If hs.CAPIControlHandler(temp_ctrl) <> CAPI.CAPIControlResponse.All_Success Then
                                                 hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & iDevice.ToString)
                                             End If
@@ -475,6 +473,18 @@ Partial Friend Class HSTServer
         ' Those failures only reach the log.
         ReplySuccess(Command_Args)
     End Sub
+
+    Private Function HasToggleControls(ByVal ctrls() As CAPI.CAPIControl) As Boolean
+        Dim iToggleCount As Integer = 0
+        For Each c As CAPI.CAPIControl In ctrls
+            If c IsNot Nothing AndAlso c.Label IsNot Nothing Then
+                If c.Label.ToLower = "off" Or c.Label.ToLower = "on" Or c.ControlUse = ePairControlUse._On Or c.ControlUse = ePairControlUse._Off Then
+                    iToggleCount = iToggleCount + 1
+                End If
+            End If
+        Next
+        Return iToggleCount >= 2
+    End Function
 
     Protected Sub EventCommand_GetAllEvents(ByVal Command_Args As Command_Data)
         WriteDebug("Got data from " & Command_Args.sender.Name & " : " & Command_Args.data)
