@@ -376,6 +376,13 @@ Partial Friend Class HSTServer
         End If
         Command_Args.sRet = Command_Args.sRet & z & "|"
 
+        z = ""
+        Try
+            z = x.CTLyrics.ToString
+        Catch ex As Exception
+            z = ""
+        End Try
+        If z Is Nothing Then z = ""
         If z.Trim <> "" Then
             z = Replace(z, "|", "/", , , CompareMethod.Binary)
         End If
