@@ -56,7 +56,7 @@ Partial Class HSTServer
                 End Try
 
                 Dim fileName As String = ""
-                If file.ToLower.StartsWith("http:") Then
+                If file.ToLower.StartsWith("http:") OrElse file.ToLower.StartsWith("https:") Then
                     Dim bytes As Object = Nothing
                     Dim base64Data As String = ""
 
@@ -170,7 +170,6 @@ have_data:
                         Dim imageWidth As Integer = img.Width
                         Dim imageHeight As Integer = img.Height
 
-                        ms.Close()
 
 
                         If width <> 0 And height <> 0 And (imageWidth > width Or imageHeight > height) Then
@@ -209,6 +208,9 @@ have_data:
                             xms.Dispose()
 
                         End If
+
+                        img.Dispose()
+                        ms.Close()
 
                         base64Data = Convert.ToBase64String(bytes)
 
@@ -269,49 +271,53 @@ create:
                     If IsInsideFolder(htmlRoot, fileName) AndAlso IO.File.Exists(fileName) Then
 
                         'get current dimensions
-                        Dim fs As New FileStream(fileName, FileMode.Open, FileAccess.Read)
-                        Dim img = Drawing.Image.FromStream(fs)
-                        Dim imageWidth As Integer = img.Width
-                        Dim imageHeight As Integer = img.Height
-                        fs.Close()
+                        Dim imageWidth As Integer
+                        Dim imageHeight As Integer
+                        Using fs As New FileStream(fileName, FileMode.Open, FileAccess.Read)
+                            Using img = Drawing.Image.FromStream(fs)
+                                imageWidth = img.Width
+                                imageHeight = img.Height
+                            End Using
+                        End Using
 
                         If width <> 0 And height <> 0 And (imageWidth > width Or imageHeight > height) Then
-                            Dim bmp As Bitmap = New Bitmap(fileName)
-                            Dim newimg As New Bitmap(width, height)
+                            Using bmp As Bitmap = New Bitmap(fileName), newimg As New Bitmap(width, height)
 
                             ' Setup the new image.
-                            Dim gr As Graphics = Graphics.FromImage(newimg)
+                            Using gr As Graphics = Graphics.FromImage(newimg)
                             gr.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                             ' Draw the bitmap on the new image, scaling as appropriate.
                             gr.DrawImage(bmp, 0, 0, width, height)
+                            End Using
+
+                            Dim tempFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(fileName), IO.Path.GetFileNameWithoutExtension(fileName) & ".temp." & Guid.NewGuid.ToString("N") & IO.Path.GetExtension(fileName))
 
                             'need to save as appropriate
                             Dim ext As String = System.IO.Path.GetExtension(file).ToLower
                             If ext = ".jpg then" Then
-                                newimg.Save(fileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Jpeg)
+                                newimg.Save(tempFile, System.Drawing.Imaging.ImageFormat.Jpeg)
                             ElseIf System.IO.Path.GetExtension(file).ToLower = ".png" Then
-                                newimg.Save(fileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Png)
+                                newimg.Save(tempFile, System.Drawing.Imaging.ImageFormat.Png)
                             ElseIf System.IO.Path.GetExtension(file).ToLower = ".gif" Then
-                                newimg.Save(fileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Gif)
+                                newimg.Save(tempFile, System.Drawing.Imaging.ImageFormat.Gif)
                             ElseIf System.IO.Path.GetExtension(file).ToLower = ".bmp" Then
-                                newimg.Save(fileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Bmp)
+                                newimg.Save(tempFile, System.Drawing.Imaging.ImageFormat.Bmp)
                             Else
 
-                                newimg.Save(fileName.Replace(".", ".temp."), System.Drawing.Imaging.ImageFormat.Jpeg)
+                                newimg.Save(tempFile, System.Drawing.Imaging.ImageFormat.Jpeg)
                             End If
 
 
                             'send the temp file
-                            mybytes = My.Computer.FileSystem.ReadAllBytes(fileName.Replace(".", ".temp."))
+                            mybytes = My.Computer.FileSystem.ReadAllBytes(tempFile)
 
                             Try
-                                IO.File.Delete(fileName.Replace(".", ".temp."))
+                                IO.File.Delete(tempFile)
                             Catch ex As Exception
 
                             End Try
 
-                            bmp.Dispose()
-                            newimg.Dispose()
+                            End Using
                         Else 'just send the file
                             mybytes = My.Computer.FileSystem.ReadAllBytes(fileName)
                         End If
