@@ -84,6 +84,7 @@ Partial Friend Class HSTServer
     Sub CheckClientsAuthorized()
         Try
             Dim client As ClientConnection
+            Dim stale As New ArrayList
             ' The table is synchronized, but enumerating it still needs SyncRoot held to keep
             ' other threads from changing it.
             SyncLock (ClientTable.SyncRoot)
@@ -94,11 +95,17 @@ Partial Friend Class HSTServer
                             ' DateDiff counts whole seconds and the test is strictly greater,
                             ' so a panel gets at least 61 seconds.
                             If DateDiff(DateInterval.Second, client.ConnectTime, Now) > 60 Then
-                                client.Disconnect()
-                                ClientTable.Remove(client.ConnectionKey)
+                                stale.Add(client)
                             End If
                         End If
                     End If
+                Next
+                For Each client In stale
+                    Try
+                        client.Disconnect()
+                    Catch ex As Exception
+                    End Try
+                    ClientTable.Remove(client.ConnectionKey)
                 Next
             End SyncLock
         Catch ex As Exception
@@ -123,7 +130,11 @@ Partial Friend Class HSTServer
                 ' Only this thread dequeues, so a nonzero count cannot drop to zero before
                 ' Dequeue.
                 If EventQueue.Count > 0 Then
-                    HSEventReal(EventQueue.Dequeue)
+                    Try
+                        HSEventReal(EventQueue.Dequeue)
+                    Catch ex As Exception
+                        WriteDebug("Error processing Event: " & ex.Message)
+                    End Try
                 Else
                     ' The one-second timeout means gShutDown is checked at least once a second
                     ' even with no events.
@@ -133,8 +144,7 @@ Partial Friend Class HSTServer
 
             Loop
         Catch ex As Exception
-            ' Any exception from HSEventReal ends this thread, and later events stay queued
-            ' unprocessed.
+            ' An exception from HSEventReal is logged and the loop goes on with later events.
             WriteDebug("Error processing Event, thread exiting: " & ex.Message)
         End Try
     End Sub
@@ -234,6 +244,10 @@ Partial Friend Class HSTServer
                             If ct.ReadyToRemove Then
                                 Try
                                     WriteDebug("Removing dead connection: " & ct.ConnectionKey.ToString)
+                                    Try
+                                        ct.Disconnect()
+                                    Catch ex2 As Exception
+                                    End Try
                                     ClientTable.Remove(ct.ConnectionKey)
                                     'The table has changed, so scan it again from the start.
                                     Rescan = True
