@@ -68,7 +68,15 @@ Module Main
 
         Else
             ' assume HS name or IP address passed 
-            Dim he As IPHostEntry = Dns.GetHostEntry(sIp)
+            Dim he As IPHostEntry = Nothing
+            Try
+                he = Dns.GetHostEntry(sIp)
+            Catch ex As Exception
+                Console.WriteLine("Cannot resolve server " & sIp & ": " & ex.Message)
+                wait(2)
+
+                Exit Sub
+            End Try
             ' convert to IP address
             Dim addressList() As IPAddress = he.AddressList
 
