@@ -50,7 +50,7 @@ Class ManualCamera
             Dim FoundOne As Boolean = False
             For Each ln As String In iniarray
                 If ln.Contains("=") Then
-                    ' An exception on a line skips only that line, without logging. A key with no
+                    ' An exception on a line skips only that line, and is logged. A key with no
                     ' "_" ends up here, because Substring(0, -1) throws.
                     Try
                         Dim cd As New CamDescManual
@@ -109,7 +109,7 @@ Class ManualCamera
                             End If
                         End If
                     Catch ex As Exception
-
+                        hs.WriteLog("HSTouch Server", "Cannot read camera from INI file line: " & ln & " (" & ex.Message & ")")
                     End Try
                 End If
             Next
