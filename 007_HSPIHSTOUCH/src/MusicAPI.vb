@@ -35,6 +35,7 @@ Public Class MusicAPI
             MusicClient.Play()
         Catch ex As Exception
             Dim s As String = ex.Message
+            Throw
         End Try
     End Sub
 
