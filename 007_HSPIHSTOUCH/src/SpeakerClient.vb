@@ -51,12 +51,14 @@ Public Class SpeakerClient
                 version = gSpeakHost.version()
             Catch ex As Exception
                 System.Console.WriteLine("Error attempting to connect to server, please check your connection options:" + ex.Message)
+                DisconnectNow()
                 Return False
             End Try
 
             ' Registration only goes ahead when the host reports interface version 10.
             If version <> SPEAKER_INTERFACE_VERSION Then
                 System.Console.WriteLine("This plugin is the incorrect version and needs to be upgraded before it will communicate with the server. (API version mismatch)")
+                DisconnectNow()
                 Return False
             End If
 
@@ -86,6 +88,8 @@ Public Class SpeakerClient
 
         Catch ex As Exception
             System.Console.WriteLine("HSTouch error connecting speaker client: " + ex.Message)
+            DisconnectNow()
+            Return False
         End Try
 
         Return True
