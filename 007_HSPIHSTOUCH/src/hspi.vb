@@ -313,9 +313,11 @@ Public Class HSPI
             Case ActionSubType.screen, ActionSubType.screen_top, ActionSubType.close_screen
                 If client = "" Or screen = "" Then configured = False
             Case ActionSubType.set_url
-                If client = "" Or url = "" Then configured = False
+                If client = "" Or element = "" Or url = "" Then configured = False
             Case ActionSubType.sim_press, ActionSubType.sim_release
                 If client = "" Or element = "" Then configured = False
+            Case ActionSubType.not_set
+                configured = False
         End Select
 
         Return configured
