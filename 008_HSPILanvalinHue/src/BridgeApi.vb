@@ -89,8 +89,8 @@ Friend Class BridgeApi
                         End If
                     End If
                     If xn.InnerXml.Contains("MaxUsage") Then
-                        If linerow.MaxUsage <> CDbl(xn("MaxUsage").InnerText) Then
-                            linerow.MaxUsage = CDbl(xn("MaxUsage").InnerText)
+                        If linerow.MaxUsage <> CDbl(xn("MaxUsage").InnerText.Replace(".", separator)) Then
+                            linerow.MaxUsage = CDbl(xn("MaxUsage").InnerText.Replace(".", separator))
                         End If
                     End If
                     If xn.InnerXml.Contains("OffNoTransition") Then
@@ -442,10 +442,10 @@ Friend Class BridgeApi
                     If Type = ApiSubTypes.Light Then
                         ' A missing row makes the Not(...) part True, so OrElse stops before the
                         ' state.on access and on=True is set.
-                        If Not (MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID) Is Nothing AndAlso MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state IsNot Nothing) OrElse MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state.on = False Then CommandStateSet.on = True
+                        If Not (MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID) IsNot Nothing AndAlso MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state IsNot Nothing) OrElse MyLightsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state.on = False Then CommandStateSet.on = True
                     End If
                     If Type = ApiSubTypes.Group Then
-                        If Not (MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID) Is Nothing AndAlso MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state IsNot Nothing) OrElse MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state.on = False Then CommandStateSet.on = True
+                        If Not (MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID) IsNot Nothing AndAlso MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state IsNot Nothing) OrElse MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).state.on = False Then CommandStateSet.on = True
                     End If
                 End If
             ElseIf Lon IsNot Nothing Then
@@ -682,10 +682,12 @@ Friend Class BridgeApi
         request.ContentLength = jsonDataBytes.Length
         If method <> "GET" Then
             Dim requestStream As IO.Stream = request.GetRequestStream()
-
-            requestStream.Write(jsonDataBytes, 0, jsonDataBytes.Length)
-            requestStream.Flush()
-            requestStream.Close()
+            Try
+                requestStream.Write(jsonDataBytes, 0, jsonDataBytes.Length)
+                requestStream.Flush()
+            Finally
+                requestStream.Close()
+            End Try
 
             If TrSwitchAll.TraceInfo Then
                 StopwatchB.Stop()
@@ -700,14 +702,18 @@ Friend Class BridgeApi
         ' A non-success HTTP status makes GetResponse throw a WebException. Callers read its
         ' Status and the 403 code from it.
         Dim webResponse As Net.WebResponse = request.GetResponse()
-        Dim webStream As IO.Stream = webResponse.GetResponseStream()
+        Dim response As String
+        Try
+            Dim webStream As IO.Stream = webResponse.GetResponseStream()
 
-        Dim responseReader As New IO.StreamReader(webStream)
-        Dim response As String = responseReader.ReadToEnd()
+            Dim responseReader As New IO.StreamReader(webStream)
+            response = responseReader.ReadToEnd()
 
 
-        responseReader.Close()
-        webResponse.Close()
+            responseReader.Close()
+        Finally
+            webResponse.Close()
+        End Try
         StopwatchB.Reset()
 
         Return response
@@ -780,6 +786,7 @@ Friend Class BridgeApi
                 Case JSONErrorCode.UnAuthorizedUser
                     Dim ipaddress As String = URL.Replace("http://", "")
                     ipaddress = Left(ipaddress, InStr(ipaddress, "/") - 1)
+                    If ipaddress.Contains(":") Then ipaddress = ipaddress.Split(":"c)(0)
                     Dim bridge As HueDataSet.MyBridgesTableRow
                     Try
                         bridge = MyBridgesTable.Select("ipaddress='" & ipaddress & "'").First
@@ -854,12 +861,12 @@ Friend Class BridgeApi
                 End If
                 Return 0
             End If
-            ' After a timeout or a 403, execution leaves the Try and returns errorcode as it
-            ' stood, which is 0 when the request itself failed.
+            ' After a timeout or a 403, -1 is returned, as for other failed requests.
             If ex.Status = Net.WebExceptionStatus.Timeout Then
                 Log("There was an timeout sending the request to the bridge, command ignored", LogLevel.Warning)
             End If
             If TrSwitchAll.TraceVerbose Then Log(GetExceptionInfo(ex), LogLevel.Verbose)
+            Return -1
 
         Catch ex As Exception
             Log("Command for SendJsonCommand failed " & ex.Message, LogLevel._Error)
