@@ -21,6 +21,7 @@ Class BridgeCommander
 	Public Sub EnQueue(Command As CommandQueuePUT)
 		CommandQueue.Enqueue(Command)
 		If (TrSwitchAll.TraceVerbose) Then Log("Queuing new command: type " & Command.type.ToString & " current queue size is " & CommandQueue.Count & " on " & BridgeSerial, LogLevel.Verbose)
+		If disposed Then Return
 		_resetevent.Set()
 	End Sub
 
@@ -38,6 +39,7 @@ Class BridgeCommander
 				If Not CommandQueue.IsEmpty Then
 					Do While Not CommandQueue.IsEmpty
 						CommandQueue.TryDequeue(Command)
+						Dim Sending As CommandQueuePUT = Command
 						If (TrSwitchAll.TraceVerbose) Then Log("Dequeue command: type " & Command.type.ToString & " new queue size is " & CommandQueue.Count & " on " & BridgeSerial, LogLevel.Verbose)
 						Stpw.Restart()
 						CheckState = 0
@@ -47,10 +49,10 @@ Class BridgeCommander
 							Case LanvalinEnums.ApiSubTypes.Group
 								' Each send runs on its own thread, so the queue never waits for
 								' the bridge's reply; only the sleep below paces commands.
-								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Command.url, Command.StateSet, "PUT", Nothing))
+								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Sending.url, Sending.StateSet, "PUT", Nothing))
 								ChgInt = 400
 							Case LanvalinEnums.ApiSubTypes.Light
-								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Command.url, Command.StateSet, "PUT", Nothing))
+								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Sending.url, Sending.StateSet, "PUT", Nothing))
 								If Command.StateSet.on IsNot Nothing Then
 									CheckState += 1
 								End If
@@ -60,7 +62,7 @@ Class BridgeCommander
 								If Command.StateSet.hue IsNot Nothing OrElse Command.StateSet.sat IsNot Nothing OrElse Command.StateSet.ct IsNot Nothing OrElse Command.StateSet.xy IsNot Nothing Then
 									CheckState += 1
 								End If
-								If Command.StateSet.hue_inc IsNot Nothing OrElse Command.StateSet.sat_inc IsNot Nothing OrElse Command.StateSet.ct_inc IsNot Nothing OrElse Command.StateSet.xy_inc OrElse Command.StateSet.bri_inc IsNot Nothing Then
+								If Command.StateSet.hue_inc IsNot Nothing OrElse Command.StateSet.sat_inc IsNot Nothing OrElse Command.StateSet.ct_inc IsNot Nothing OrElse Command.StateSet.xy_inc IsNot Nothing OrElse Command.StateSet.bri_inc IsNot Nothing Then
 									CheckState += 1
 								End If
 								' Each set group of light settings adds one point, and none keeps
@@ -70,13 +72,13 @@ Class BridgeCommander
 								If CheckState = 3 Then ChgInt = 125
 								If CheckState = 4 Then ChgInt = 200
 							Case LanvalinEnums.ApiSubTypes.Scene
-								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Command.url, Command.StateSet, "PUT", Nothing))
+								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Sending.url, Sending.StateSet, "PUT", Nothing))
 								ChgInt = 150
 							Case LanvalinEnums.ApiSubTypes.Rule
-								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Command.url, Command.Rule, "PUT", Nothing))
+								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Sending.url, Sending.Rule, "PUT", Nothing))
 								ChgInt = 75
 							Case Else
-								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Command.url, Command.Other, "PUT", Nothing))
+								PerformQueue = New Thread(Sub() BridgeApi.SendJsonCommand(Sending.url, Sending.Other, "PUT", Nothing))
 								ChgInt = 75
 						End Select
 						PerformQueue.Start()
@@ -117,6 +119,8 @@ Class BridgeCommander
 			End If
 
 			' Free your own state (unmanaged objects).
+			Me.disposed = True
+			_resetevent.Set()
 			_resetevent.Dispose()
 		End If
 		' The worker reads this only after draining the queue, before waiting again.
