@@ -180,7 +180,7 @@ Friend Class ConvertColor
                 End If
                 Return mCT
             Else
-                Return 0
+                Return mCT
             End If
         End Get
 
@@ -383,11 +383,11 @@ Friend Class ConvertColor
 
         'scale so that highest value is 255
         R = R * 255
-        If R < 0 Then R = 255
+        If R < 0 Then R = 0
         G = G * 255
-        If G < 0 Then G = 255
+        If G < 0 Then G = 0
         B = B * 255
-        If B < 0 Then B = 255
+        If B < 0 Then B = 0
 
     End Sub
 
