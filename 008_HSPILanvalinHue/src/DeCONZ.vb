@@ -45,7 +45,7 @@ Imports Newtonsoft.Json
         Public wifitype As String = Nothing
         Public rfconnected As Boolean? = Nothing
         Public permitjoin As Integer? = Nothing
-        Public updatechannel As Boolean? = Nothing
+        Public updatechannel As String = Nothing
         Public groupdelay As Integer? = Nothing
         Public otauactive As Boolean? = Nothing
         Public discovery As Boolean? = Nothing
