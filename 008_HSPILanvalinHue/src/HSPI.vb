@@ -64,6 +64,7 @@ Public Class HSPI
             Dim pi = thistype.GetProperty(proc)
             If pi Is Nothing Then
                 utils.Log("Property " + proc + " does not exist in this plugin.", utils.LogLevel._Error)
+                Exit Sub
             End If
             pi.SetValue(Me, Value, Nothing)
         Catch ex As Exception
@@ -768,7 +769,7 @@ Public Class HSPI
         Try
             Dim filter As String = Nothing
             If LimitLuminairs Then filter = "LuminaireUniqueID is NULL"
-            For Each name In MyLightsTable.Rows
+            For Each name In MyLightsTable.Select(filter)
                 msg = ""
                 ' Days since purchase. Lights without a usage row count 0 days.
                 days = If(Not name.UsageTableRow Is Nothing, DateDiff(DateInterval.Day, CDate(name.UsageTableRow.PurchaseDate), Now), 0)
