@@ -71,7 +71,7 @@ Imports System.Threading
                     Else
                         Log("Bridge on IP address " & config.ipaddress & " reports a different serial than expected. Device: " & BridgeRow.BridgeSerial & " Bridge response: " & config.bridgeid, LogLevel._Error)
                         Log("Will be solved with next restart", LogLevel.Normal)
-                        SQLiteFunctions.AddOrUpdatebridgeuser(Bridgeserial, Nothing, False, BridgeRow.BridgeSerial)
+                        SQLiteFunctions.AddOrUpdatebridgeuser(Bridgeserial, Nothing, False, config.bridgeid)
                     End If
                 End If
             End If
@@ -83,7 +83,7 @@ Imports System.Threading
                 ' stored hourly messages and the shared update device are then reset.
                 If (BridgeRow.modelid <> "BSB001" OrElse Not BridgeRow.apiversion.Contains("1.16")) AndAlso config.swupdate.notify.GetValueOrDefault() Then
                     Log("Bridge " & config.name & " has been upgraded. Current version: " & config.swversion & " api:" & config.apiversion, LogLevel.Normal)
-                    Dim url As New System.Uri(BridgeRow.BaseURL & ":" & CStr(BridgeRow.Port) & "/config/")
+                    Dim url As New System.Uri(BridgeRow.BaseURL & "/config/")
                     Dim r As String = BridgeApi.SendRequest(url, System.Text.Encoding.UTF8.GetBytes("{""swupdate"":  {""notify"":false}}"), "application/json", "PUT")
                     UpdateBridgeAvailable = False
                     ' Errors while removing messages are ignored so the update device is still
@@ -323,6 +323,7 @@ Imports System.Threading
                         End If
                         Log("New firmware update: " & BridgeRow.swupdate2.bridge.ToString, LogLevel.Verbose)
                     End If
+                    UpdateBridgeAvailable = True
                 End If
             ElseIf VersionOK("1.4", BridgeRow.apiversion) Then
                 If BridgeRow.swupdate.updatestate > 0 Then
@@ -355,6 +356,7 @@ Imports System.Threading
                         LanvalinProperties.HourlyMessages.Remove("CheckBridgeUpdate " & Bridgeserial)
                         LanvalinProperties.HourlyMessages.Remove("CheckBridgeUpdate " & Bridgeserial & "-1")
                         LanvalinProperties.HourlyMessages.Remove("CheckBridgeUpdate " & Bridgeserial & "-2")
+                        LanvalinProperties.HourlyMessages.Remove("CheckBridgeUpdate " & Bridgeserial & "-3")
                     End If
                 End If
             Else
