@@ -198,7 +198,7 @@ Friend Class Animation
         Else
             ShowHTMLAnimation = "<img src='images/Homeseer/ui/caution-blue.png'  alt='not commplete' width='20' height= '20'>&nbsp"
         End If
-        If mSequence.Count = 1 And mSequence.Item(1).SceneName = "" Then
+        If mSequence.Count = 1 AndAlso mSequence.Item(1).SceneName = "" Then
             ShowHTMLAnimation &= clsPageBuilder.SpanStart("sequencestart", "style='color:red'") & " Please select a first sequence scene" & clsPageBuilder.SpanEnd()
             Return ShowHTMLAnimation
         End If
@@ -415,9 +415,9 @@ Friend Class Animation
             StopRun = False
             Log("Animation " & Name & " Finished", LogLevel.Normal)
         Catch ex As Exception
-            If TrSwitchAll.TraceVerbose Then
-                Log("Animation:" & ex.Message, LogLevel.Verbose)
-            End If
+            Log("Animation:" & ex.Message, LogLevel._Error)
+            Running = False
+            StopRun = False
         End Try
     End Sub
     ''' <summary>
