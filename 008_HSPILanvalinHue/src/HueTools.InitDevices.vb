@@ -199,7 +199,7 @@ Partial Module HueTools
                                     PEDAdd(PED, "uniqueid", light.uniqueid)
                                     dv.PlugExtraData_Set(hs) = PED
                                     tstrow.Uniqueid = light.uniqueid
-                                ElseIf tstrow.Uniqueid.ToLower <> light.uniqueid.ToLower Then
+                                ElseIf LCase(tstrow.Uniqueid) <> LCase(light.uniqueid) Then
                                     'something wrong..
                                     Log("Mismatching uniqueid for light " & light.name & " Correcting", LogLevel.Normal)
                                     tstrow.Uniqueid = light.uniqueid
@@ -360,7 +360,7 @@ Partial Module HueTools
                                     PEDAdd(PED, "uniqueid", light.uniqueid)
                                     dv.PlugExtraData_Set(hs) = PED
                                     tstrow.Uniqueid = light.uniqueid
-                                ElseIf tstrow.Uniqueid.ToLower <> light.uniqueid.ToLower Then
+                                ElseIf LCase(tstrow.Uniqueid) <> LCase(light.uniqueid) Then
                                     Log("Mismatching uniqueid for light " & light.name & " Correcting", LogLevel.Normal)
                                     tstrow.Uniqueid = light.uniqueid
                                     PEDAdd(PED, "uniqueid", light.uniqueid)
@@ -496,6 +496,7 @@ Partial Module HueTools
                                         'bridgeserial is not present, take it from the sensordevice and put it in the battery device
                                         PEDAdd(PED, "BridgeSerial", PEDGet(PEDtemp, "Bridgeserial"))
                                         PEDAdd(PED, "ID", PEDGet(PEDtemp, "ID"))
+                                        dv.PlugExtraData_Set(hs) = PED
                                         hs.SaveEventsDevices()
                                         btmp = PEDGet(PEDtemp, "Bridgeserial")
                                         idtmp = PEDGet(PEDtemp, "ID")
@@ -559,7 +560,7 @@ Partial Module HueTools
                         indicated = True
                     End If
                     'could not convert strVersion into a number, so other device version
-                    UpgradeDevice(dv, CInt(strVersion))
+                    UpgradeDevice(dv, CInt(Val(strVersion)))
                 End Try
             Catch ex As Exception
                 ' Details are logged for the failing device only, and the loop continues with the
