@@ -41,7 +41,7 @@ Partial Module HueTools
 		' step.
 		If FromVersion = 7 Then
 			' upgrade to version 8
-			UpgradeToVer8(dv, ped)
+			If Not UpgradeToVer8(dv, ped) Then Exit Sub
 			PEDAdd(ped, "Version", 8)
 			dv.PlugExtraData_Set(hs) = ped
 			hs.SaveEventsDevices()
@@ -307,11 +307,13 @@ Partial Module HueTools
 		request.Proxy = WebRequest.DefaultWebProxy
 		request.ContentLength = data.Length
 
-		Dim response As WebResponse = request.GetResponse()
-		Dim dataStream As Stream = response.GetResponseStream()
-		Dim reader As New StreamReader(dataStream)
-		Dim responseFromServer As String = reader.ReadToEnd()
-		response.Close()
+		Dim responseFromServer As String
+		Using response As WebResponse = request.GetResponse()
+			Dim dataStream As Stream = response.GetResponseStream()
+			Using reader As New StreamReader(dataStream)
+				responseFromServer = reader.ReadToEnd()
+			End Using
+		End Using
 
 		val = JsonConvert.DeserializeObject(responseFromServer)
 
