@@ -76,7 +76,7 @@ Partial Module HueTools
         Dim refgroup As Integer
         If GroupRow.Uniqueid <> "" Then
           refgroup = CreateDevice(ID, 0, "LanvalinHueGroup", GroupRow.Name, ApiSubTypes.Group, BridgeSerial, _
-                                  ApiSubTypes.Bridge, True)
+                                  ApiSubTypes.Bridge, luminaire:=True)
         Else
           refgroup = CreateDevice(ID, 0, "LanvalinHueGroup", GroupRow.Name, ApiSubTypes.Group, BridgeSerial, ApiSubTypes.Bridge)
         End If
