@@ -485,9 +485,9 @@ Partial Module HueTools
             newpair = New VSVGPairs.VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = -1, .Status = "Unreachable"}
             hs.DeviceVSP_AddPair(HSRef, newpair)
 
-            Dim newgraph As New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 0, .Graphic = "images/HomeSeer/status/" & Sensorrow.modelid.Replace(" ", "_") & "_unreachable.png"}
+            Dim newgraph As New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 0, .Graphic = "images/HomeSeer/status/nomotion.png"}
             hs.DeviceVGP_AddPair(HSRef, newgraph)
-            newgraph = New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 0, .Graphic = "images/HomeSeer/status/nomotion.png"}
+            newgraph = New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 0, .Graphic = "images/HomeSeer/status/" & Sensorrow.modelid.Replace(" ", "_") & "_unreachable.png"}
             hs.DeviceVGP_AddPair(HSRef, newgraph)
             newgraph = New VSVGPairs.VGPair With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = 100, .Graphic = "images/HomeSeer/status/motion.gif"}
             hs.DeviceVGP_AddPair(HSRef, newgraph)
