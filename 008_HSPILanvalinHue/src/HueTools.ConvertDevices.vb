@@ -200,6 +200,7 @@ Partial Friend Module HueTools
                     If ref <> group.RefSat And group.RefSat <> 0 Then hs.DeleteDevice(group.RefSat)
                     If ref <> group.RefCT And group.RefCT <> 0 Then hs.DeleteDevice(group.RefCT)
                     Log("One of the devices for group " + group.Name + " was removed, removing all associated devices", LogLevel.Warning)
+                    group.Delete()
                     group.AcceptChanges()
 
                 Case LanvalinProperties.MyBridgesTable.Select("ref=" & ref).Count > 0
@@ -217,7 +218,7 @@ Partial Friend Module HueTools
                         LanvalinProperties.HueBridgeCaches.Remove(bridge.BridgeSerial)
                         bridge.Delete()
                     Else
-                        LanvalinProperties.HueBridgeCaches(bridge.BridgeSerial).StopTimers()
+                        LanvalinProperties.DeConzBridgeCaches(bridge.BridgeSerial).StopTimers()
                         LanvalinProperties.DeConzBridgeCaches(bridge.BridgeSerial).Dispose()
                         LanvalinProperties.DeConzBridgeCaches(bridge.BridgeSerial) = Nothing
                         LanvalinProperties.DeConzBridgeCaches.Remove(bridge.BridgeSerial)
@@ -261,6 +262,7 @@ Partial Friend Module HueTools
             LanvalinProperties.IgnoreDeletes = False
             Log("End conversion dim devices", LogLevel.Normal)
         Catch ex As Exception
+            LanvalinProperties.IgnoreDeletes = False
             Log("An error occured while combining dim devices with their on/off devices: " & ex.Message, LogLevel.Normal)
         End Try
     End Sub
