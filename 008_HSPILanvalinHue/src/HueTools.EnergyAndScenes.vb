@@ -3,6 +3,8 @@ Imports System.Threading
 
 Partial Module HueTools
 
+    Private ReadOnly EnergyStartLock As New Object
+
     Private Function CheckTriggers() As Boolean
         Dim ActInfAr() As IPlugInAPI.strTrigActInfo = Nothing
         Dim UniqueID As String
@@ -17,8 +19,11 @@ Partial Module HueTools
         ' A failed or empty match query fires nothing.
         If ActInfAr Is Nothing Then Return False
 
+        Dim AnyFired As Boolean = False
         Try
             For Each TrigAct As IPlugInAPI.strTrigActInfo In ActInfAr
+                CheckTriggers = False
+                Try
                 UniqueID = TrigAct.UID.ToString
                 DeSerializeObject(TrigAct.DataIn, TrigEntry)
 
@@ -38,7 +43,7 @@ Partial Module HueTools
                         ' later; other bridges never set the result here.
                         If thisgroup.MyBridgesTableRow.Philips AndAlso VersionOK("1.13", LanvalinProperties.HueBridgeCaches(thisgroup.BridgeSerial).config.apiversion) Then
                             'only For Hue bridges
-                            If thisgroup.state Is Nothing Then Return False
+                            If thisgroup.state Is Nothing Then Continue For
                             If comparetype Then
                                 'any on
                                 If thisgroup.state.any_on OrElse thisgroup.state.all_on Then CheckTriggers = True
@@ -51,13 +56,20 @@ Partial Module HueTools
                     ' Stop checking this trigger's keys once one group matched.
                     If CheckTriggers Then Exit For
                 Next
-                ' CheckTriggers is not reset between triggers, so once it is True every later
-                ' trigger in the list is fired as well.
-                If CheckTriggers Then callback.TriggerFire(IFACE_NAME, TrigAct)
+                ' CheckTriggers is reset for each trigger, so only triggers whose own group
+                ' condition is met are fired.
+                If CheckTriggers Then
+                    callback.TriggerFire(IFACE_NAME, TrigAct)
+                    AnyFired = True
+                End If
+                Catch ex As Exception
+                    Log("CheckTriggers: " & ex.Message, LogLevel._Error)
+                End Try
             Next
         Catch ex As Exception
 
         End Try
+        CheckTriggers = AnyFired
 
     End Function
 
@@ -71,11 +83,13 @@ Partial Module HueTools
         EnergyQueue.Enqueue(EnergyData)
         ' The first call starts the single consumer thread; later calls only enqueue. The Static
         ' flag keeps its value across calls.
-        If bStarted = False Then
-            Dim demon As New System.Threading.Thread(AddressOf EnergyProcessThread)
-            demon.Start()
-            bStarted = True
-        End If
+        SyncLock EnergyStartLock
+            If bStarted = False Then
+                Dim demon As New System.Threading.Thread(AddressOf EnergyProcessThread)
+                demon.Start()
+                bStarted = True
+            End If
+        End SyncLock
     End Sub
 
     Sub EnergyProcessThread()
@@ -198,13 +212,15 @@ Partial Module HueTools
         Else
             comparearray = compareversion.Split(".")
         End If
-        ' Only the parts both versions have are compared, each as an integer. Example: minimum
+        ' Only the parts both versions have are compared in order, each as an integer; the first
+        ' differing part decides. Example: minimum
         ' "1.13" against "1.16.0" checks 1>=1 and 16>=13, giving True. A non-numeric part makes
         ' CInt throw.
         Dim count As Integer = IIf(minarr.Count > comparearray.Count, comparearray.Count, minarr.Count)
 
         VersionOK = True
         For i As Integer = 0 To count - 1
+            If CInt(comparearray(i)) > CInt(minarr(i)) Then Exit For
             If CInt(comparearray(i)) < CInt(minarr(i)) Then
                 VersionOK = False
                 Exit For
@@ -340,7 +356,7 @@ Partial Module HueTools
                             ' here and are not read again in this branch.
                             For Each strID In thegrouprow.Lights
                                 therow = MyLightsTable.FindByBridgeSerialID(mID.BridgeSerial, strID)
-                                If therow.LampTypesTableRow.OffNoTransition Then needstrans = 0
+                                If therow.LampTypesTableRow Is Nothing OrElse therow.LampTypesTableRow.OffNoTransition Then needstrans = 0
                             Next
                         End If
                         SetLights(st.Device_SubType, mID, False, needstrans)
@@ -467,8 +483,8 @@ Partial Module HueTools
                             'so a light
                             'If an alert is given we skip the on
                             If StateSet.alert Is Nothing Then
-                                ' A light is only sent on when its on state is unknown.
-                                If therow.state Is Nothing OrElse therow.state.on Is Nothing Then
+                                ' A light is only sent on when its on state is unknown or off.
+                                If therow.state Is Nothing OrElse therow.state.on Is Nothing OrElse Not therow.state.on Then
                                     StateSet.on = True
                                 End If
                             End If
