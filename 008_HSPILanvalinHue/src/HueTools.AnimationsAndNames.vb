@@ -351,6 +351,8 @@ Partial Module HueTools
                     Else
                         SingleAction.Add(tAction.Item(item), item)
                     End If
+                Else
+                    SingleAction.Add(tAction.Item(item), item)
                 End If
             Next
 
