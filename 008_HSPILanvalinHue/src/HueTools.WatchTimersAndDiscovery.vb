@@ -49,32 +49,33 @@ Partial Module HueTools
                         ' can be garbage collected and stop firing. A due time of 0 makes the
                         ' first status update run at once, then every RefreshRate ms.
                         UpdateTimer = New Threading.Timer(AddressOf UpdateStatusTimer, Nothing, 0, RefreshRate)
-                    Else
-                        ' This branch runs only when InitPlugin fails. It starts the timers of
-                        ' registered bridges whose cache is not running yet.
-                        If MyBridgesTable.Rows.Count > 0 Then
-                            For Each bridge In MyBridges.GetRegisteredBridges()
-                                If TrSwitchAll.TraceVerbose Then Log("check processes bridge " & bridge.Name, LogLevel.Verbose)
-                                If Not bridge.Reachable Then
-                                    Log("Bridge " & bridge.Name & " not reachable.", LogLevel.Warning)
+                    End If
+                Else
+                    ' This branch runs once the plugin is initialised. It starts the timers of
+                    ' registered bridges whose cache is not running yet and is not flagged RemoveMe,
+                    ' which StartBridge and RefreshWatchTimer drop instead of restarting.
+                    If MyBridgesTable.Rows.Count > 0 Then
+                        For Each bridge In MyBridges.GetRegisteredBridges()
+                            If TrSwitchAll.TraceVerbose Then Log("check processes bridge " & bridge.Name, LogLevel.Verbose)
+                            If Not bridge.Reachable Then
+                                Log("Bridge " & bridge.Name & " not reachable.", LogLevel.Warning)
+                            End If
+                            If bridge.Philips Then
+                                If HueBridgeCaches.ContainsKey(bridge.BridgeSerial) AndAlso Not HueBridgeCaches(bridge.BridgeSerial).Started AndAlso Not HueBridgeCaches(bridge.BridgeSerial).RemoveMe Then
+                                    HueBridgeCaches(bridge.BridgeSerial).StartTimer()
+                                    Log("Timers for bridge " & bridge.Name & " are being started ", LogLevel.Normal)
                                 End If
-                                If bridge.Philips Then
-                                    If Not HueBridgeCaches(bridge.BridgeSerial).Started Then
-                                        HueBridgeCaches(bridge.BridgeSerial).StartTimer()
-                                        Log("Timers for bridge " & bridge.Name & " are being started ", LogLevel.Normal)
-                                    End If
+                            End If
+                            If bridge.deCONZ Then
+                                If DeConzBridgeCaches.ContainsKey(bridge.BridgeSerial) AndAlso Not DeConzBridgeCaches(bridge.BridgeSerial).Started AndAlso Not DeConzBridgeCaches(bridge.BridgeSerial).RemoveMe Then
+                                    DeConzBridgeCaches(bridge.BridgeSerial).StartTimer()
+                                    Log("Timers for bridge " & bridge.Name & " are being started ", LogLevel.Normal)
                                 End If
-                                If bridge.deCONZ Then
-                                    If Not DeConzBridgeCaches(bridge.BridgeSerial).Started Then
-                                        DeConzBridgeCaches(bridge.BridgeSerial).StartTimer()
-                                        Log("Timers for bridge " & bridge.Name & " are being started ", LogLevel.Normal)
-                                    End If
-                                End If
+                            End If
 
-                            Next
-                        Else
-                            Log("MainWatchThread: No bridge found, plugin will scan until found", LogLevel.Warning)
-                        End If
+                        Next
+                    Else
+                        Log("MainWatchThread: No bridge found, plugin will scan until found", LogLevel.Warning)
                     End If
                 End If
                 blockDevicesRefresh = True
@@ -380,7 +381,7 @@ Public Class UPNP
         Dim Client As UdpClient = Nothing
         Try
             Client = New UdpClient(Port)
-            Dim Request() As Byte = Encoding.ASCII.GetBytes("M-SEARCH * HTTP/1.1" & vbCrLf & "HOST: 239.255.255.250:1900" & vbCrLf & "MAN: ""ssdp:discover""" & vbCrLf & "MX: " & MXTime & vbCrLf & "ST: ssdp:all")
+            Dim Request() As Byte = Encoding.ASCII.GetBytes("M-SEARCH * HTTP/1.1" & vbCrLf & "HOST: 239.255.255.250:1900" & vbCrLf & "MAN: ""ssdp:discover""" & vbCrLf & "MX: " & MXTime & vbCrLf & "ST: ssdp:all" & vbCrLf & vbCrLf)
             ' Connect sets the default remote endpoint, so Send can be called without an address.
             Client.Connect(hs.GetINISetting("Discovery", "ssdp", "239.255.255.250", "LanvalinHue.ini"), 1900)
             Client.Send(Request, Request.Length)
