@@ -75,6 +75,7 @@ Partial Module HueTools
                     ' depends on whether any of them already has a HomeSeer device (ref > 0).
                     For Each sensor As HueDataset.SensorTypesTableRow In LanvalinProperties.SensorTypesTable.Rows
                         If (LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "'")).Count > 0 Then
+                            reportSensor += 1
                             If (LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "' AND ref > 0")).Count = 0 Then
                                 hs.WriteLogEx("LanvalinHue", CStr((LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "'")).Count) & " " & sensor.commonname & " found on bridge '" & MyBridgeRow.Name & "'", "#996600")
                             Else
@@ -92,6 +93,7 @@ Partial Module HueTools
                         reportSensor = 0
                         For Each sensor As HueDataset.SensorTypesTableRow In LanvalinProperties.SensorTypesTable.Rows
                             If (LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "'")).Count > 0 Then
+                                reportSensor += 1
                                 If (LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "' AND ref > 0")).Count = 0 Then
                                     utils.Log(CStr((LanvalinProperties.MySensorsTable.Select("BridgeSerial='" & MyBridgeRow.BridgeSerial & " ' AND Type ='" & sensor.Type & "'")).Count) & " " & sensor.commonname & " found on bridge '" & MyBridgeRow.Name & "'", utils.LogLevel.Verbose)
                                 Else
@@ -211,7 +213,7 @@ Partial Module HueTools
                 ' Member ids are looked up on the group's own bridge. Ids with no matching light
                 ' are ignored.
                 lamp = LanvalinProperties.MyLightsTable.FindByBridgeSerialID(grouprow.BridgeSerial, b)
-                If Not (lamp Is Nothing) Then
+                If Not (lamp Is Nothing) AndAlso lamp.LampTypesTableRow IsNot Nothing Then
                     ' Once a capability is found, it stays true for the rest of the members.
                     If Not bHue Then bHue = lamp.LampTypesTableRow.HueEnabled
                     If Not bCT Then bCT = lamp.LampTypesTableRow.ctEnabled
