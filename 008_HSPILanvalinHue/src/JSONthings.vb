@@ -116,7 +116,7 @@ Class LightsUsage
     Friend ReadOnly Property UsageDays As String
         Get
             Dim val As TimeSpan = TotalTimeOn.Add(TimeSpan.FromHours(HoursOnBefore))
-            Return val.Days & " Days, " & val.Hours & " Hours, " & val.Minutes & " and " & val.Seconds & " seconds"
+            Return val.Days & " Days, " & val.Hours & " Hours, " & val.Minutes & " Minutes and " & val.Seconds & " seconds"
         End Get
     End Property
 End Class
