@@ -367,8 +367,8 @@ Public Class MyBridges
             ' Only applies to a row created in this call whose serial had no stored user. A known
             ' bridge without a user gets no registration prompt from here.
             If Not BridgeRow.Registered And UnregisteredNewBridge Then
-                ' The prompt is logged only when no registered row with the same serial answers
-                ' the probe with its stored user.
+                ' The prompt is logged only when no registered row with the same serial, or with
+                ' the serial this bridge replaces, answers the probe with its stored user.
                 If BridgeProbeForMove(BridgeIP, BridgeRow) = False Then
                     hs.WriteLogEx(DeviceType, "============================================================================================", "#009966")
                     hs.WriteLogEx(DeviceType, "Please register this bridge in the configuration page", "#996600")
@@ -418,8 +418,8 @@ Public Class MyBridges
     End Sub
 
     ''' <summary>
-    ''' Looks for a registered row with the new bridge's serial whose stored user the bridge at this
-    ''' address accepts. If one is found, it copies the registration and the current config, and
+    ''' Looks for a registered row with the new bridge's serial or the serial it replaces, whose
+    ''' stored user the bridge at this address accepts. If one is found, it copies the registration and the current config, and
     ''' moves a replaced bridge's content.
     ''' </summary>
     Friend Shared Function BridgeProbeForMove(ByVal IPAddress As String, ByVal NewBridge As HueDataSet.MyBridgesTableRow) As Boolean
@@ -438,10 +438,10 @@ Public Class MyBridges
                 ' further down: does bridge exists with this bridgeserialnumber
                 'and can bridge be probed successfully with registered username
 
-                If OldBridge.User <> "" And OldBridge.Registered And NewBridge.BridgeSerial = OldBridge.BridgeSerial Then
+                If OldBridge.User <> "" And OldBridge.Registered And (NewBridge.BridgeSerial = OldBridge.BridgeSerial OrElse NewBridge.replacesbridgeid = OldBridge.BridgeSerial) Then
 
-                    ' The probe URL has no port, so the bridge is reached on port 80.
-                    testURL = "HTTP://" & IPAddress & "/api/" & OldBridge.User & "/lights"
+                    ' The probe URL uses the port the new bridge was found on.
+                    testURL = "HTTP://" & IPAddress & ":" & NewBridge.Port & "/api/" & OldBridge.User & "/lights"
 
                     If BridgeApi.GetJsonCommand(testURL, New Hue.Light, True, "Light") IsNot Nothing Then
                         ' found a registered bridge with current serial no in registered info, the bridge data, as far as present, is valid bridge info. Copy static info
@@ -449,14 +449,14 @@ Public Class MyBridges
                         Dim NewBridgeInfo As New Hue.BridgeConfig
 
                         NewBridge.User = OldBridge.User
-                        NewBridge.BaseURL = "http://" & IPAddress & "/api/" & OldBridge.User
+                        NewBridge.BaseURL = "http://" & IPAddress & ":" & NewBridge.Port & "/api/" & OldBridge.User
                         NewBridge.Registered = True
 
                         'store regigstered bridge info
                         NewBridge.AcceptChanges()
 
                         'Get latest status from bridge
-                        NewBridgeInfo = BridgeApi.GetJsonCommand(NewBridge.BaseURL & ":" & NewBridge.Port & "/config", NewBridgeInfo, False, "")
+                        NewBridgeInfo = BridgeApi.GetJsonCommand(NewBridge.BaseURL & "/config", NewBridgeInfo, False, "")
 
                         If NewBridgeInfo Is Nothing Then Return False
 
@@ -588,10 +588,12 @@ Public Class MyBridges
                 Log("Createuser response:" & registrationresult, LogLevel.Debug)
 
                 ' A reply that contains error type 101 (the link button has not been pressed yet)
-                ' is retried. Any other reply counts as success and is parsed as a username
-                ' further down.
-                If InStr(registrationresult, "type"":101") = 0 Then
+                ' is retried. A reply that contains a username counts as success and is parsed
+                ' further down. Any other reply ends the loop without success.
+                If InStr(registrationresult, """username""") > 0 Then
                     success = True
+                    Exit While
+                ElseIf InStr(registrationresult, "type"":101") = 0 Then
                     Exit While
                 End If
             Catch exr As WebException
@@ -642,14 +644,15 @@ Public Class MyBridges
             Dim wait As Integer = 0
             If BridgeRow.Philips Then
                 ' Waits at least 15 rounds of 100 ms, so 1.5 seconds, even when the cache config
-                ' is already loaded. After that it keeps waiting for as long as the config is
-                ' still Nothing. The IpAddress read below depends on the config being there.
-                Do While LanvalinProperties.HueBridgeCaches(BridgeRow.BridgeSerial).config Is Nothing OrElse wait < 15
+                ' is already loaded. After that it keeps waiting, up to 30 seconds in all, for as
+                ' long as the config is still Nothing. The IpAddress read below depends on the
+                ' config being there.
+                Do While (Not BridgeCacheReady(BridgeRow) AndAlso wait < 300) OrElse wait < 15
                     Thread.Sleep(100)
                     wait = wait + 1
                 Loop
             Else
-                Do While LanvalinProperties.DeConzBridgeCaches(BridgeRow.BridgeSerial).config Is Nothing OrElse wait < 15
+                Do While (Not BridgeCacheReady(BridgeRow) AndAlso wait < 300) OrElse wait < 15
                     Thread.Sleep(100)
                     wait = wait + 1
                 Loop
@@ -657,7 +660,7 @@ Public Class MyBridges
 
             ' A Ref of 0 means the device does not exist yet. RefreshDevices below runs either
             ' way.
-            If BridgeRow.Ref <> 0 Then
+            If BridgeRow.Ref <> 0 AndAlso BridgeCacheReady(BridgeRow) Then
                 'update IP address in bridge device
                 Log("Bridge registered, device already present - updating device", LogLevel.Warning)
                 Dim HSdevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(BridgeRow.Ref)
@@ -672,6 +675,13 @@ Public Class MyBridges
         Threading.Thread.CurrentThread.Abort()
 
     End Sub
+
+    Private Shared Function BridgeCacheReady(ByVal BridgeRow As HueDataSet.MyBridgesTableRow) As Boolean
+        If BridgeRow.Philips Then
+            Return LanvalinProperties.HueBridgeCaches.ContainsKey(BridgeRow.BridgeSerial) AndAlso LanvalinProperties.HueBridgeCaches(BridgeRow.BridgeSerial).config IsNot Nothing
+        End If
+        Return LanvalinProperties.DeConzBridgeCaches.ContainsKey(BridgeRow.BridgeSerial) AndAlso LanvalinProperties.DeConzBridgeCaches(BridgeRow.BridgeSerial).config IsNot Nothing
+    End Function
 
     ''' <summary>
     ''' Deletes the HS device, disposes the command queue before stopping and disposing the cache,
@@ -1117,10 +1127,15 @@ Public Class MyBridges
         NewBridge.Ref = OldBridge.Ref               'move ref before removing oldbridge (so old bridge can not use it anymore)
         NewBridge.AcceptChanges()
 
-        ' Only the Hue cache of the old bridge is stopped and dropped here. Its command queue
-        ' entry and any deCONZ cache stay keyed by the old serial.
+        ' The command queue and the Hue cache of the old bridge are disposed and dropped here.
+        ' Any deCONZ cache stays keyed by the old serial.
+        If LanvalinProperties.BridgeCommandQueue.Keys.Contains(OldBridge.BridgeSerial) Then
+            LanvalinProperties.BridgeCommandQueue(OldBridge.BridgeSerial).Dispose()
+            LanvalinProperties.BridgeCommandQueue.Remove(OldBridge.BridgeSerial)
+        End If
         If LanvalinProperties.HueBridgeCaches.ContainsKey(OldBridge.BridgeSerial) Then
             LanvalinProperties.HueBridgeCaches(OldBridge.BridgeSerial).StopTimers()
+            LanvalinProperties.HueBridgeCaches(OldBridge.BridgeSerial).Dispose()
             LanvalinProperties.HueBridgeCaches.Remove(OldBridge.BridgeSerial)
         End If
         ' Delete followed by AcceptChanges removes the row from the table for good, not just marks
