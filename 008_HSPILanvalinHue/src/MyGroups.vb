@@ -677,7 +677,7 @@ Public Class MyGroups
 
     ''' <summary>
     ''' Removes the associated devices before the group device itself. Any exception ends the
-    ''' method without a message.
+    ''' method and is logged.
     ''' </summary>
     Friend Shared Sub DeleteGroup(BridgeSerial As String, ID As String, Optional AlsoBridge As Boolean = True)
         ' delete in hue bridge
@@ -690,11 +690,13 @@ Public Class MyGroups
             If mygroup IsNot Nothing AndAlso mygroup.ID <> "new" Then
 
                 Dim groupdevice As Scheduler.Classes.DeviceClass = CType(hs.GetDeviceByRef(mygroup.Ref), Scheduler.Classes.DeviceClass)
-                Dim associatedlights() As Integer = groupdevice.AssociatedDevices(hs)
-                For Each associatedlight In associatedlights
-                    hs.DeleteDevice(associatedlight)
-                Next
-                hs.DeleteDevice(mygroup.Ref)
+                If groupdevice IsNot Nothing Then
+                    Dim associatedlights() As Integer = groupdevice.AssociatedDevices(hs)
+                    For Each associatedlight In associatedlights
+                        hs.DeleteDevice(associatedlight)
+                    Next
+                    hs.DeleteDevice(mygroup.Ref)
+                End If
 
             End If
             If AlsoBridge Then BridgeApi.GroupDelete(BridgeSerial, ID)
@@ -709,7 +711,8 @@ Public Class MyGroups
 
             mygroup.AcceptChanges()
         Catch ex As Exception
-
+            Log("DeleteGroup: Error " & ex.Message, LogLevel._Error)
+            If LanvalinProperties.TrSwitchAll.TraceVerbose Then Log(GetExceptionInfo(ex), LogLevel.Verbose)
         End Try
     End Sub
 
