@@ -60,14 +60,19 @@ Friend NotInheritable Class MyPresets
 
             snapshotRow.bri = light.state.bri
 
-            snapshotRow.hue = light.state.hue
-            snapshotRow.sat = light.state.sat
+            snapshotRow.hue = If(light.state.hue, 0)
+            snapshotRow.sat = If(light.state.sat, 0)
 
-            snapshotRow.ct = light.state.ct
+            snapshotRow.ct = If(light.state.ct, 0)
 
-            ' Assumes the light state carries two xy values.
-            snapshotRow.x = light.state.xy(0)
-            snapshotRow.y = light.state.xy(1)
+            ' The light state carries hue, sat, ct and xy values only on colour lights; otherwise they are zeroed.
+            If light.state.xy IsNot Nothing Then
+                snapshotRow.x = light.state.xy(0)
+                snapshotRow.y = light.state.xy(1)
+            Else
+                snapshotRow.x = 0
+                snapshotRow.y = 0
+            End If
             snapshotRow.colormode = light.state.colormode
             LanvalinProperties.MyPresetsTable.AddMyPresetsTableRow(snapshotRow)
             SQLiteFunctions.UpdatePresets()
