@@ -56,6 +56,7 @@ Public NotInheritable Class MyRules
         'updating lights for bridge
 
         Try
+            SyncLock LanvalinProperties.MyRulesTable
             Dim rules As Dictionary(Of String, Rule)
             Dim newRule As New Rule
             ' Any bridge not flagged Philips reads the deCONZ cache, whatever the deCONZ flag
@@ -117,6 +118,7 @@ Public NotInheritable Class MyRules
                 ' After Delete, AcceptChanges takes the deleted rows out of the table.
                 LanvalinProperties.MyRulesTable.AcceptChanges()
             End If
+            End SyncLock
 
 
         Catch ex As Exception
@@ -145,7 +147,7 @@ Public NotInheritable Class MyRules
         Else
             For Each rulerow As HueDataSet.MyRulesTableRow In LanvalinProperties.MyRulesTable.Select("bridgeserial = '" & Replace(Bridgeserial, "'", "''") & "' AND name NOT LIKE 'Lanvalin%'")
                 For Each cond As RuleCondition In rulerow.conditions
-                    If cond.address.Contains(Sensorid) Then
+                    If cond.address = Sensorid OrElse cond.address.StartsWith(Sensorid & "/") Then
                         Result.Add(rulerow)
                         found = True
                         Exit For
@@ -154,7 +156,7 @@ Public NotInheritable Class MyRules
                 'checking actions if no condition matched and conditionsonly is not set TRUE
                 If Not ConditionsOnly And Not found Then
                     For Each act As RuleAction In rulerow.actions
-                        If act.address.Contains(Sensorid) Then
+                        If act.address = Sensorid OrElse act.address.StartsWith(Sensorid & "/") Then
                             Result.Add(rulerow)
                             found = True
                             Exit For
@@ -192,6 +194,7 @@ Public NotInheritable Class MyRules
     End Sub
 
     Private Shared Sub AddNewRuleThread(rulerow As HueDataSet.MyRulesTableRow)
+        Try
         utils.Log("AddNewRule: Creating new rule " & rulerow.name & "  on bridge " & rulerow.BridgeSerial, utils.LogLevel.Debug)
 
         Dim Result As New LanvalinStructures.ReturnResultJson
@@ -201,11 +204,17 @@ Public NotInheritable Class MyRules
             For Each Action In Result.JsonResult
                 If Not Action.success Is Nothing Then
                     ' Replaces the local ID with the one the bridge returned in its success entry.
-                    rulerow.ID = Action.success.id
-                    rulerow.AcceptChanges()
+                    SyncLock LanvalinProperties.MyRulesTable
+                        rulerow.ID = Action.success.id
+                        rulerow.AcceptChanges()
+                    End SyncLock
 
                 End If
             Next
         End If
+        Catch ex As Exception
+            utils.Log(ex.Message, utils.LogLevel._Error)
+            If LanvalinProperties.TrSwitchAll.TraceVerbose Then utils.Log(utils.GetExceptionInfo(ex), utils.LogLevel.Verbose)
+        End Try
     End Sub
 End Class
