@@ -132,6 +132,7 @@ Public Class MySensors
                         Dim ped = l_HSDevice.PlugExtraData_Get(hs)
                         If PEDGet(ped, "uniqueid") = "" Then
                             PEDAdd(ped, "uniqueid", MySensorsrow.uniqueid)
+                            l_HSDevice.PlugExtraData_Set(hs) = ped
                         End If
                         'correct some incidental wrong renaming
                         If l_HSDevice.Name(hs) <> SensorCurrent.name Then
@@ -202,7 +203,7 @@ Public Class MySensors
                     If MySensorsrow Is Nothing Then
                         ' A known uniqueid under an unknown ID means the bridge renumbered the
                         ' sensor. The row keeps its name and devices, and only its ID changes.
-                        If MySensorsTable.Select("uniqueid='" & SensorCurrent.uniqueid & "'").Count > 0 Then
+                        If MySensorsTable.Select("bridgeserial= '" & l_Mybridgesrow.BridgeSerial & "' AND uniqueid ='" & SensorCurrent.uniqueid & "'").Count > 0 Then
                             'we've got an internal change of sensorid. It could happen when the bridge is powercycled when it is not initiated from the bridge
                             'we now need to change the ID in the mysensors and make sure evrythng still works
                             MySensorsrow = MySensorsTable.Select("bridgeserial= '" & l_Mybridgesrow.BridgeSerial & "' AND uniqueid ='" & SensorCurrent.uniqueid & "'").First
@@ -230,6 +231,7 @@ Public Class MySensors
 
                         If PEDGet(ped, "uniqueid") = "" Then
                             PEDAdd(ped, "uniqueid", MySensorsrow.uniqueid)
+                            l_HSDevice.PlugExtraData_Set(hs) = ped
                         End If
 
                         'correct some incidental wrong renaming
@@ -329,6 +331,7 @@ Public Class MySensors
 
                 For Each onesensor In Sensors
                     newadded = False
+                    BridgeSensor = Nothing
                     Try
                         ' Item throws for an ID the cache no longer holds, and the catch then
                         ' handles the vanished sensor.
@@ -393,6 +396,7 @@ Public Class MySensors
 
             For Each onesensor In Sensors
                 newadded = False
+                BridgeSensor = Nothing
                 Try
                     BridgeSensor = l_deCONZSensors.Item(onesensor.ID)
                 Catch ex As Exception
