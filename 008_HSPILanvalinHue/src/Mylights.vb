@@ -504,7 +504,7 @@ Public Class Mylights
 			'added reachability check
 			'lanvalin: if the light is unreachable, it is switched off.
 			If Not lightrow.state.reachable Then
-				If luminaire Then
+				If luminaire AndAlso Grouprow IsNot Nothing Then
 					' The switch-off goes to EnergyProcess only if the group device was at 255 and
 					' the plugin is initialised.
 					If PluginInited And hs.DeviceValue(Grouprow.Ref) = 255 Then HueTools.EnergyProcess(lightrow.ID, lightrow.BridgeSerial, False, True)
@@ -555,6 +555,7 @@ Public Class Mylights
                     If hs.DeviceValue(ref) <> If(lightrow.state.on = False, LanvalinEnums.LightsValues.Off, If(DimPercentage, HueTools.ToPercentage(lightrow.state.bri), lightrow.state.bri)) Then
 
                         Dim brightness As Integer = If(DimPercentage, HueTools.ToPercentage(lightrow.state.bri), lightrow.state.bri)
+                        Dim prevvalue = hs.DeviceValue(ref)
 
                         ' EnergyProcess is called only for an on/off transition: when the device
                         ' was 0, or when the light is now off.
@@ -567,7 +568,7 @@ Public Class Mylights
                             ' Siblings are the lights whose LuminaireUniqueID starts with the
                             ' group's uniqueid (LIKE prefix match).
                             For Each sibblingrow As HueDataSet.MyLightsTableRow In MyLightsTable.Select("luminaireuniqueid like '" & MyGroups.GetGroupRowByRef(ref).Uniqueid & "%'")
-                                If PluginInited AndAlso (hs.DeviceValue(ref) = 0 Or lightrow.state.on = False) Then HueTools.EnergyProcess(sibblingrow.ID, sibblingrow.BridgeSerial, lightrow.state.on, True)
+                                If PluginInited AndAlso (prevvalue = 0 Or lightrow.state.on = False) Then HueTools.EnergyProcess(sibblingrow.ID, sibblingrow.BridgeSerial, lightrow.state.on, True)
                             Next
                         Else
                         End If
@@ -840,6 +841,7 @@ Public Class Mylights
 				lightrow.Delete()
 				MyLightsTable.AddMyLightsTableRow(NewLightrow)
 				MyLightsTable.AcceptChanges()
+				lightrow = NewLightrow
 			End Try
 		End Try
 
@@ -1200,8 +1202,9 @@ Public Class Mylights
                         End If
                         Newrow = MyLightsTable.FindByBridgeSerialID(lightrow.BridgeSerial, ID)
                         If Not Newrow Is Nothing Then
-                            Newrow.ID = lightrow.ID ' temp workaround 
+                            Dim oldid As String = lightrow.ID
                             lightrow.ID = "old"
+                            Newrow.ID = oldid ' temp workaround 
                             lightrow.AcceptChanges()
                             Newrow.AcceptChanges()
                         End If
@@ -1211,14 +1214,16 @@ Public Class Mylights
                         lightrow.SuspectAfterDeRegistration = False
                         lightrow.AcceptChanges()
                         RenameLight(lightrow)
-                        devc = hs.GetDeviceByRef(lightrow.Ref)
-                        objEds = devc.PlugExtraData_Get(hs)
-                        ' The device's extra data gets the new ID and the cleared flag, so it
-                        ' agrees with the row.
-                        PEDAdd(objEds, "ID", ID)
-                        PEDAdd(objEds, "SuspectAfterDeRegistration", False)
-                        devc.PlugExtraData_Set(hs) = objEds
-                        hs.SaveEventsDevices()
+                        If Not lightrow.Ref = 0 Then
+                            devc = hs.GetDeviceByRef(lightrow.Ref)
+                            objEds = devc.PlugExtraData_Get(hs)
+                            ' The device's extra data gets the new ID and the cleared flag, so it
+                            ' agrees with the row.
+                            PEDAdd(objEds, "ID", ID)
+                            PEDAdd(objEds, "SuspectAfterDeRegistration", False)
+                            devc.PlugExtraData_Set(hs) = objEds
+                            hs.SaveEventsDevices()
+                        End If
                         Exit For
                     End If
                 Next
@@ -1289,8 +1294,9 @@ Public Class Mylights
 						End If
 						Newrow = MyLightsTable.FindByBridgeSerialID(lightrow.BridgeSerial, ID)
 						If Not Newrow Is Nothing Then
-							Newrow.ID = lightrow.ID ' temp workaround 
+							Dim oldid As String = lightrow.ID
 							lightrow.ID = "old"
+							Newrow.ID = oldid ' temp workaround 
 							lightrow.AcceptChanges()
 							Newrow.AcceptChanges()
 						End If
@@ -1355,7 +1361,7 @@ Public Class Mylights
     Friend Shared Function GetLightByName(name As String) As HueDataSet.MyLightsTableRow
 
         ' With no matching row, indexing (0) throws.
-        Return MyLightsTable.Select("Name=" & name)(0)
+        Return MyLightsTable.Select("Name='" & name.Replace("'", "''") & "'")(0)
     End Function
 
     ''' <summary>
