@@ -278,12 +278,14 @@ Module SQLiteFunctions
             sql = "DROP TABLE RecoverLight"
             command.CommandText = sql
             command.ExecuteNonQuery()
+            RecoverLightTable.Clear()
             sql = "CREATE TABLE RecoverLight (bridgeserial VARCHAR(20), id VARCHAR(3), _on INTEGER,  bri INTEGER NOT NULL, hue INTEGER, sat INTEGER, ct INTEGER, timestamp VARCHAR(50), PRIMARY KEY(bridgeserial ASC, id ASC))"
             command.CommandText = sql
             command.ExecuteNonQuery()
             sql = "DROP TABLE Usage"
             command.CommandText = sql
             command.ExecuteNonQuery()
+            UsageTable.Clear()
             Log("****** Correcting table Usage", Normal)
             sql = "CREATE TABLE Usage (uniqueid VARCHAR(30),  laston VARCHAR(20), lastoff VARCHAR(20), totaltimeon VARCHAR(20), totalswitches INTEGER, purchasedate VARCHAR(20) , currentstate VARCHAR(2), PRIMARY KEY(uniqueid ASC))"
             command.CommandText = sql
@@ -369,6 +371,7 @@ Module SQLiteFunctions
         ' Makes sure the presets named by the demo scenes exist. Presets already stored under
         ' those names keep their values.
         InitTablePresets(Connection)
+        Connection.Close()
 
 
         'create idsets for four scenes
@@ -945,6 +948,7 @@ Module SQLiteFunctions
             Return True
         Catch ex As Exception
             Log(ex.Message, _Error)
+            Connection.Close()
             Return False
         End Try
     End Function
@@ -1102,6 +1106,13 @@ Module SQLiteFunctions
             End If
             ' Overwriting is allowed because the rotation reuses the oldest file name once 11
             ' backups exist.
+            ' Commits still held in the write-ahead log are moved into the main file before it is
+            ' copied.
+            Using cn As SQLiteConnection = ConnectDB()
+                Using cmd As New SQLiteCommand("PRAGMA wal_checkpoint(FULL)", cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
             IO.File.Copy(HueDatabase.Split(";")(0).Replace("Data Source=", ""), BackupDir & "/" & NewestFile, True)
         Catch ex As Exception
             Log(ex.Message, _Error)
@@ -1124,7 +1135,7 @@ Module SQLiteFunctions
                 End Using
             End Using
             Connection.Close()
-            MyPresetsTable.AcceptChanges()
+            UsageTable.AcceptChanges()
 
         Catch ex As Exception
             Log(ex.Message, _Error)
@@ -1230,10 +1241,12 @@ Module SQLiteFunctions
                 ByteObject = reader("AnimationObject")
                 Try
                     retval = DeSerializeObject(ByteObject, NewAnimation)
+                    If Not retval Then Continue While
                 Catch ex As InvalidCastException
-
+                    Continue While
                 Catch ex As Exception
                     Log("Error reading Animations from database", _Error)
+                    Continue While
                 End Try
                 ' Nothing runs right after loading, so a Running flag kept in the stored object is
                 ' cleared.
@@ -1355,11 +1368,12 @@ Module SQLiteFunctions
 
                 ByteObject = reader("actionobject")
                 Try
-                    DeSerializeObject(ByteObject, NewScene)
+                    If Not DeSerializeObject(ByteObject, NewScene) Then Continue While
                 Catch ex As InvalidCastException
-
+                    Continue While
                 Catch ex As Exception
                     If TrSwitchAll.TraceVerbose Then Log("wait", Verbose)
+                    Continue While
                 End Try
                 MyscenesRow = MyScenesTable.NewMyScenesTableRow
                 MyscenesRow.Name = NewScene.Name
@@ -1532,6 +1546,8 @@ Module SQLiteFunctions
             End If
         Catch ex As Exception
             Log(ex.Message, _Error)
+        Finally
+            Connection.Close()
         End Try
 
 
@@ -1577,13 +1593,15 @@ Module SQLiteFunctions
                     RecoverLightTable.RejectChanges()
 
                 Catch ex As Exception
+                    ' The new row stays pending, so the next save of the table writes it.
                     Log(ex.Message, _Error)
                     Connection.Close()
                 End Try
-                RecoverLightTable.AcceptChanges()
             End If
         Catch ex As Exception
             Log(ex.Message, _Error)
+        Finally
+            Connection.Close()
         End Try
 
 
