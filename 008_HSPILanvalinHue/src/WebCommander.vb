@@ -28,14 +28,14 @@ Friend Class WebCommander
     Sub EnQueue(ByVal Command As Object)
         CommandQueue.Enqueue(CStr(Command))
         ' This wakes the worker thread if it is blocked in WaitOne.
-        _resetevent.Set()
+        If Not disposed Then _resetevent.Set()
     End Sub
 
     Friend Sub HandleWebQueue()
         Try
             While True
-                ' The stop flag is checked only here, so it takes effect after the thread is woken
-                ' or finishes draining the queue.
+                ' The stop flag is checked here and in the cache wait below, so otherwise it takes
+                ' effect after the thread is woken or finishes draining the queue.
                 If LanvalinProperties.EndAllThreads Then Exit While
                 ' With nothing queued, the thread goes straight to waiting on the reset event.
                 If CommandQueue.IsEmpty Then GoTo WaitforNext
@@ -45,8 +45,11 @@ Friend Class WebCommander
                 While Not CommandQueue.IsEmpty
                     Try
                         ' Messages that arrive before the cache has fully loaded stay queued, and
-                        ' this thread polls every 100 ms until it has.
-                        While Not Mycache.CacheStarted : Thread.Sleep(100) : End While 'wait for cache full load'
+                        ' this thread polls every 100 ms until it has or the stop flag is set.
+                        While Not Mycache.CacheStarted 'wait for cache full load'
+                            If LanvalinProperties.EndAllThreads Then Exit Sub
+                            Thread.Sleep(100)
+                        End While
                         CommandQueue.TryDequeue(command)
                         ' If the cache stopped after the wait above, the dequeued message is
                         ' dropped.
@@ -130,6 +133,7 @@ Friend Class WebCommander
 
                                         End If
 
+                                        If lightRow Is Nothing Then Continue While
                                         If lightRow.state Is Nothing Then lightRow.state = New State
                                         If Websocket.state.bri IsNot Nothing Then lightRow.state.bri = Websocket.state.bri
                                         If Websocket.state.colormode IsNot Nothing Then lightRow.state.colormode = Websocket.state.colormode
@@ -171,10 +175,10 @@ Friend Class WebCommander
                                         ' keeps hue and sat in step with xy.
                                         If lightRow.LampTypesTableRow.HueEnabled = False AndAlso lightRow.LampTypesTableRow.xyEnabled = True Then  'xy only we sync to hue and sat value
                                             Dim deCONZLight As DeCONZ.Light = Mycache.lights(lightRow.ID)
-                                            If lightRow.state.xy IsNot Nothing Then 'it might be nothing at this point in json on or off commands
+                                            If lightRow.state.xy IsNot Nothing AndAlso lightRow.state.bri IsNot Nothing Then 'it might be nothing at this point in json on or off commands
                                                 ' The conversion reads xy and brightness from the
-                                                ' cached deCONZ light, not from the row.
-                                                Dim MyHSV As New ConvertColor(deCONZLight.state.xy(0), deCONZLight.state.xy(1), deCONZLight.state.bri.Value)
+                                                ' row, which holds the values just received.
+                                                Dim MyHSV As New ConvertColor(lightRow.state.xy(0), lightRow.state.xy(1), lightRow.state.bri.Value)
                                                 lightRow.state.hue = MyHSV.Hue
                                                 lightRow.state.sat = MyHSV.Sat
                                                 ' From here on, the cached light and the row share
@@ -235,7 +239,7 @@ Friend Class WebCommander
                 End While
 WaitforNext:
                 ' This is checked only before waiting. A thread already blocked in WaitOne keeps
-                ' waiting until EnQueue sets the event.
+                ' waiting until the event is set.
                 If disposed Then Exit While
                 _resetevent.WaitOne()
             End While
@@ -288,6 +292,8 @@ WaitforNext:
         If disposing Then
             ' Free other state (managed objects).
         End If
+        disposed = True
+        _resetevent.Set()
         ' Free your own state (unmanaged objects).
         _resetevent.Dispose()
 
