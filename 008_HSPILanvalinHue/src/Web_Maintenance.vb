@@ -46,6 +46,7 @@ Public Class Web_Maintenance
                         Utils.Log("Removing user " & HueID & " from Bridge " & oRow.Name & " on " & oRow.IPAddress, LogLevel.Normal)
                         Dim uRe As LanvalinStructures.ReturnResultJson
                         Dim uResult As String = uDeviceData.UploadString(uURL, "DELETE", "")
+                        uDeviceData.Dispose()
                         If InStr(uResult, "success") <= 0 Then
                             Utils.Log("Removing user was NOT succesful", LogLevel.Normal)
                             Me.PostMessage("Removing user was NOT succesful")
@@ -79,6 +80,7 @@ Public Class Web_Maintenance
                         Utils.Log("Removing scene " & HueID & " from Bridge " & oRow.Name & " on " & oRow.IPAddress, LogLevel.Normal)
                         Dim uRe As LanvalinStructures.ReturnResultJson
                         Dim uResult As String = uDeviceData.UploadString(uURL, "DELETE", "")
+                        uDeviceData.Dispose()
                         If InStr(uResult, "success") <= 0 Then
                             Utils.Log("Removing user was NOT succesful", LogLevel.Normal)
                             Me.PostMessage("Removing user was NOT succesful")
@@ -106,6 +108,7 @@ Public Class Web_Maintenance
                         Utils.Log("Removing light " & HueID & " from Bridge " & Brow.Name & " on " & Brow.IPAddress, LogLevel.Normal)
                         Dim uRe As LanvalinStructures.ReturnResultJson
                         Dim uResult As String = uDeviceData.UploadString(uURL, "DELETE", "")
+                        uDeviceData.Dispose()
                         Dim LightName As String = Lrow.Name
                         If InStr(uResult, "success") <= 0 Then
                             Utils.Log("Removing light was NOT succesful", LogLevel.Normal)
@@ -177,7 +180,7 @@ Public Class Web_Maintenance
                             addon = addon & "." & i
                             Do While Not MyGroups.GetGroupByName(group & addon) Is Nothing
                                 i += 1
-                                addon = addon & "." & i
+                                addon = "." & i
                             Loop
                         End If
                         ' Create a new group
@@ -823,7 +826,7 @@ Public Class Web_Maintenance
                     Next
                 End If
                 If Not SkipNew Then
-                    If (i + 1) Mod 7 = 0 Then
+                    If i > 0 AndAlso i Mod 7 = 0 Then
                         SliderTab.tab.AddContent("</tr><tr>")
                     End If
                     SliderTab.tab.AddContent("<td>" & Me.LightSelector(Grouprow) & "</td>")
