@@ -53,6 +53,7 @@ Partial Public Class Web_creativity
                             Case 2
                                 presetrow.colormode = "xy"
                         End Select
+                        SQLiteFunctions.UpdatePresets()
                         BuildPresetAction(presetname, True)
                     Case parts("id").StartsWith("oDetailxPR")
                         PresetAction = HueTools.CtrlRename(parts("id").Replace("oDetailxPR", ""))
@@ -419,7 +420,7 @@ Partial Public Class Web_creativity
                         value = parts(parts("id").Remove(0, 1))
                         UpdateScene("x", idparts, value, parts("id").Remove(0, 1))
                     Case parts("id").StartsWith("oDetaily")
-                        PresetAction = parts("id").Replace("oDetaily", "")
+                        PresetAction = HueTools.CtrlRename(parts("id").Replace("oDetaily", ""))
                         idparts = PresetAction.Split(actiondelim)
                         value = parts(parts("id").Remove(0, 1))
                         UpdateScene("y", idparts, value, parts("id").Remove(0, 1))
@@ -707,7 +708,7 @@ Partial Public Class Web_creativity
 
                         scenename = HueTools.CtrlRename(parts("id").Replace("oScenename", ""))
                         CurScene = MyScenes.RowtoScene(scenename)
-                        NewScene = parts(parts("id").Remove(0, 1))
+                        NewScene = parts(parts("id").Remove(0, 1)).Replace("'", "")
                         scenegroup = CurScene.Group
                         ' A rename onto an existing scene name is refused.
                         If MyScenes.GetScene(NewScene) IsNot Nothing Then
@@ -796,7 +797,7 @@ Partial Public Class Web_creativity
 
                         scenename = HueTools.CtrlRename(parts("id").Replace("oNwGroup", ""))
                         CurScene = MyScenes.RowtoScene(scenename)
-                        newgroup = parts(parts("id").Remove(0, 1))
+                        newgroup = parts(parts("id").Remove(0, 1)).Replace("'", "")
                         CurScene.Group = newgroup
                         SQLiteFunctions.UpdateSceneDB(CurScene, "", False)
                         BuildTabScenes(True)
@@ -1238,7 +1239,7 @@ Partial Public Class Web_creativity
                         lampid = newvalue.Split("|"c)(1)
                         Dim li As New HueTools.IDKey
                         li.BridgeSerial = lampid.Split("_"c)(0)
-                        li.ID = newvalue.Split("_"c)(1)
+                        li.ID = lampid.Split("_"c)(1)
                         Ds.IDSet.Add(li)
                     Next
 
