@@ -242,7 +242,7 @@ Partial Public Class Web_creativity
                 'update scene and all devices
                 Dim dx As HueDataSet.MyScenesTableRow = MyScenesTable.FindByName(sc.Name)
                 Dim myrows() As HueDataSet.MyBridgeSceneTableRow _
-                      = CType(MyBridgeSceneTable.Select("name='" & sc.Name & "'"), HueDataSet.MyBridgeSceneTableRow())
+                      = CType(MyBridgeSceneTable.Select("name='" & Replace(sc.Name, "'", "''") & "'"), HueDataSet.MyBridgeSceneTableRow())
 
                 If (myrows.Count > 0) Then
                     For Each devrow In myrows
