@@ -120,6 +120,17 @@ Partial Public Class Web_creativity
                 Dim x As Integer = LanvalinProperties.Animations(name).IsEndofLoop(key, prev) 'index number of the endofloop
                 Dim max As Integer = possLoops.Count
 
+                ' The Add button is written on the first row, so the Infinite state of the last
+                ' loop ending at this step is looked up before any row is drawn.
+                Dim lastLoop As Integer = x
+                For i As Integer = 2 To max
+                    If lastLoop = 0 OrElse LanvalinProperties.Animations(name).IsEndofLoop(key, lastLoop) = 0 Then Exit For
+                    lastLoop = LanvalinProperties.Animations(name).IsEndofLoop(key, lastLoop)
+                Next
+                If key = LanvalinProperties.Animations(name).Sequence.Count And lastLoop > 0 AndAlso LanvalinProperties.Animations(name).IsEndofLoop(key, lastLoop) = 0 Then
+                    StopAdding = LanvalinProperties.Animations(name).AnimationLoop(lastLoop).Infinite
+                End If
+
                 ' Walks the loops that end at this step, one table row each. x is the index of the
                 ' loop ending here after loop prev (0 means none), so a step closing two loops
                 ' gets two "Loop from" rows.
@@ -309,7 +320,7 @@ Partial Public Class Web_creativity
         End If
         If Name.Contains("Reset") Then
             jq.imagePathNormal = "images/HomeSeer/ui/reset.png"
-            jq.imagePathPressed = "images/HomeSeer/reset.png"
+            jq.imagePathPressed = "images/HomeSeer/ui/reset.png"
             jq.AddStyle(" display:inline-block; position: absolute; left: 88%; top: 0%;  ")
             jq.toolTip = "Remove devices and choose for lights or groups"
         End If
