@@ -34,6 +34,14 @@ Imports System.Threading
 
 		Sub Connect()
 			' Every call creates a new socket and attaches its handlers to that instance.
+			If websocket IsNot Nothing Then
+				RemoveHandler websocket.Opened, AddressOf socketOpened
+				RemoveHandler websocket.Error, AddressOf socketError
+				RemoveHandler websocket.Closed, AddressOf socketClosed
+				RemoveHandler websocket.MessageReceived, AddressOf socketMessage
+				RemoveHandler websocket.DataReceived, AddressOf socketDataReceived
+				websocket.Dispose()
+			End If
 			websocket = New WebSocket("ws://" & IPAddress & ":" & Port & "/")
 			AddHandler websocket.Opened, AddressOf socketOpened
 			AddHandler websocket.Error, AddressOf socketError
