@@ -1370,7 +1370,7 @@ Public Class plugin
                 chkAlert.toolTip = "Select to flash the light only"
                 stb.Append(txtTransition.Build() & chkAlert.Build() & "<br><br>")
                 'start colorloop
-                If Preset = "none" Then
+                If Preset = "none" OrElse Preset = "" Then
                     ' The colour loop field needs at least one deCONZ bridge, a selected device on
                     ' a deCONZ bridge, and a hue device (ActCT).
                     If bCD And ActDimL And ActCT Then
@@ -1825,7 +1825,7 @@ Public Class plugin
                             light = "<FONT COLOR='red'><b>UNKNOWN DEVICE</b></FONT>"
                         End Try
                     End If
-                    If Preset <> "none" Then
+                    If Preset <> "none" AndAlso Preset <> "" Then
                         stb.Append("LanvalinHue start preset " & Preset & " on " & light)
                     Else
                         stb.Append("LanvalinHue set " & light)
@@ -1850,12 +1850,12 @@ Public Class plugin
                         t = CInt(sTransition) / 10
                         t = FormatNumber(t, 1)
                         stb.Append(" in " & t & " seconds")
-                        If stmr.TotalSeconds <> 0 Then
-                            stb.Append(" after a delay of ")
-                            If stmr.Hours > 0 Then stb.Append(stmr.Hours & " hours ")
-                            If stmr.Minutes > 0 Then stb.Append(stmr.Minutes & " minutes ")
-                            If stmr.Seconds > 0 Then stb.Append(stmr.Seconds & " seconds ")
-                        End If
+                    End If
+                    If stmr.TotalSeconds <> 0 Then
+                        stb.Append(" after a delay of ")
+                        If stmr.Hours > 0 Then stb.Append(stmr.Hours & " hours ")
+                        If stmr.Minutes > 0 Then stb.Append(stmr.Minutes & " minutes ")
+                        If stmr.Seconds > 0 Then stb.Append(stmr.Seconds & " seconds ")
                     End If
                 Case 2 ' set scene
                     ' The bridge scene's name is shown only when exactly one row has this ID.
