@@ -338,7 +338,7 @@ Public Class web_config
                     BuildTextBox("RefreshRate", True, RefreshRate <> 0, "", "#eeeeee")
                 Case parts("id").StartsWith("oStandardDim")
                     Dim chgStandardDim As String = parts("StandardDim")
-                    If IsNumeric(chgStandardDim) AndAlso (CDbl(chgStandardDim) < 254 And CDbl(chgStandardDim) > 0) Then
+                    If IsNumeric(chgStandardDim) AndAlso (CDbl(chgStandardDim) <= 254 And CDbl(chgStandardDim) > 0) Then
                         StandardDim = CInt(chgStandardDim)
                         SQLiteFunctions.UpdateSettings("StandardDim", StandardDim)
                         If TrSwitchAll.TraceVerbose Then Log("StandardDim changed to " & StandardDim, LogLevel.Verbose)
@@ -346,7 +346,7 @@ Public Class web_config
                     BuildTextBox("StandardDim", True, StandardDim <> 0, "", "#eeeeee")
                 Case parts("id").StartsWith("oStandardHue")
                     Dim chgStandardHue As String = parts("StandardHue")
-                    If IsNumeric(chgStandardHue) AndAlso (CDbl(chgStandardHue) > 0 And CDbl(chgStandardHue) < 65535) Then
+                    If IsNumeric(chgStandardHue) AndAlso (CDbl(chgStandardHue) > 0 And CDbl(chgStandardHue) <= 65535) Then
                         StandardHue = CInt(chgStandardHue)
                         SQLiteFunctions.UpdateSettings("StandardHue", StandardHue)
                         If TrSwitchAll.TraceVerbose Then Log("StandardHue changed to " & StandardHue, LogLevel.Verbose)
@@ -354,7 +354,7 @@ Public Class web_config
                     BuildTextBox("StandardHue", True, StandardHue <> 0, "", "#eeeeee")
                 Case parts("id").StartsWith("oStandardSat")
                     Dim chgStandardSat As String = parts("StandardSat")
-                    If IsNumeric(chgStandardSat) AndAlso (CDbl(chgStandardSat) > 0 And CDbl(chgStandardSat) < 254) Then
+                    If IsNumeric(chgStandardSat) AndAlso (CDbl(chgStandardSat) > 0 And CDbl(chgStandardSat) <= 254) Then
                         StandardSat = CInt(chgStandardSat)
                         SQLiteFunctions.UpdateSettings("StandardSat", StandardSat)
                         If TrSwitchAll.TraceVerbose Then Log("StandardSat changed to " & StandardSat, LogLevel.Verbose)
@@ -362,7 +362,7 @@ Public Class web_config
                     BuildTextBox("StandardSat", True, StandardSat <> 0, "", "#eeeeee")
                 Case parts("id").StartsWith("oStandardColorLoopSpeed")
                     Dim chgStandardColorLoopSpeed As String = parts("StandardColorLoopSpeed")
-                    If IsNumeric(chgStandardColorLoopSpeed) AndAlso (CDbl(chgStandardColorLoopSpeed) > 0 And CDbl(chgStandardColorLoopSpeed) < 254) Then
+                    If IsNumeric(chgStandardColorLoopSpeed) AndAlso (CDbl(chgStandardColorLoopSpeed) > 0 And CDbl(chgStandardColorLoopSpeed) <= 255) Then
                         StandardColorLoopSpeed = CInt(chgStandardColorLoopSpeed)
                         SQLiteFunctions.UpdateSettings("StandardColorLoopSpeed", StandardColorLoopSpeed)
                         If TrSwitchAll.TraceVerbose Then Log("StandardColorLoopSpeed changed to " & StandardColorLoopSpeed, LogLevel.Verbose)
@@ -408,12 +408,12 @@ Public Class web_config
                             If TimerCurrent > TimerMax Then
                                 BridgeRegistering = False
                                 TimerCurrent = 0
-                                RegisteringBridge = ""
                                 pageCommands.Add("stopspinner", "spin")
                                 pageCommands.Add("stoptimer", "")
                                 PostMessage("Bridge Not registered; press the button on this page and ress button on bridge to register bridge")
                                 ' Reset button !!
-                                BuildBridgeButton("btnBridge", True, False)
+                                BuildBridgeButton("btnBridge", RegisteringBridge, True)
+                                RegisteringBridge = ""
                             End If
                         End If
                     End If
@@ -528,7 +528,7 @@ Public Class web_config
             ''''''''''''''''''''''''Second page:miscellaneous '''''''''''''''''''''''''
             tb = New clsJQuery.Tab
             tb.tabTitle = "Miscellaneous"
-            tb.tabDIVID = "oTabConfig"
+            tb.tabDIVID = "oTabMisc"
             tb.tabContent = "<div id='TabPresets_div'>" & _
                             BuildMiscellaneousOptions() & _
                              "</div>"
@@ -975,7 +975,7 @@ Public Class web_config
             Log("DeRegistering bridge failed, Bridge seems to be unknown?", LogLevel.Normal)
         End If
         Thread.Sleep(1000)
-        Return BuildBridgeButton(name, rebuilding, False)       ' remove button to register can add bridge only one bridge can be added at a time
+        Return BuildBridgeButton(name, BridgeSerial, rebuilding)       ' remove button to register can add bridge only one bridge can be added at a time
     End Function
 
     ''' <summary>
