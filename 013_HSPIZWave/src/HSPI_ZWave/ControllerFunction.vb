@@ -695,11 +695,14 @@ Namespace HSPI_ZWave
                         Exit Try
                     End If
                     Status.Add("Starting move operation...")
-                    ' The move outcome goes to Status and the log.
+                    ' The move outcome goes to Status, the log, ErrorString and Result.
                     If Not APITarget.Move_This_Interface_to_Network(Me, NET.HomeID) Then
+                        ErrorString = "The operation to move interface " & APITarget.gFriendlyName & " to another network FAILED.  Please check the interface."
+                        Result = False
                         LogInfo("The operation to move interface " & APITarget.gFriendlyName & " to another network FAILED.  Please check the interface.", Me, "#FF0000")
                     Else
                         Status.Add("Move Operation Completed Successfully.")
+                        Result = True
                     End If
                     Try
                         DM.IFStuff_Verify()
@@ -1724,10 +1727,9 @@ SyncDone:
                     End If
                     If Terminate Then Exit Do
 
-' The GoTo jumps from the end of the loop land here or at OPLogic. They skip the response refresh
-' at the top of the loop and the 50 ms wait. Once one side has wrapped up, only the other side's
-' logic runs until it wraps up too.
-RCLOGIC:            If Not RC.OpResponse Is Nothing Then
+' Each side's logic is skipped once that side has wrapped up, so only the other side's logic runs
+' until it wraps up too.
+RCLOGIC:            If Not RC.OpResponse Is Nothing And Not RCwrapup Then
                         If RC.OpResponse.Started Then
                             If Not RCAS Then
                                 Status.Add("Replicate Receive started...")
@@ -1736,7 +1738,7 @@ RCLOGIC:            If Not RC.OpResponse Is Nothing Then
                             If Not RC.OpResponse.Error_Abort Then
                                 Select Case RC.OpResponse.StatusReturn.LEARN_MODE_Status
                                     Case ZW_ControllerConst.LEARN_MODE_Status.LEARN_MODE_STARTED
-                                        OperationTime = Now
+                                        If CheckMessage() Then Status.Add("Waiting for the SUC/SIS interface to include this interface...")
                                     Case ZW_ControllerConst.LEARN_MODE_Status.LEARN_MODE_FAILED
                                         ErrorString = "Error - Replicate Receive Failed reported by controller - you may try again.  Use ""Restart"" on your controller if necessary."
                                         Result = False
@@ -1802,15 +1804,21 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
                                             ' adding interface holds in LocalRoot and that its
                                             ' network lists with COMMAND_CLASS_SECURITY. A failure
                                             ' is logged at debug level and the add still counts as
-                                            ' done. Controller_Security_Add_Node works through
-                                            ' APITarget, while the node was added through API.
+                                            ' done. Controller_Security_Add_Node is run with
+                                            ' APITarget set to API, the interface that added the node.
                                             If Not (API.LocalRoot(NID) Is Nothing) Then
                                                 If API.MyNetwork.NodeSupportsClass(NID, CommandClasses.Types.COMMAND_CLASS_SECURITY) Then
                                                     ' locally assigned the default security scheme if this is a secure controller - otherwise, commands will not be sent to it unsecured.
                                                     LogInfo("Node " & NID.ToString & " supports the SECURITY command class - negotiating a security scheme...", Me, "")
-                                                    If Not Controller_Security_Add_Node(NID) Then
-                                                        LogDebug("New node " & NID.ToString & " failed to get a security scheme with us.", Nothing, "")
-                                                    End If
+                                                    Dim SecTarget As ZWaveAPI = APITarget
+                                                    APITarget = API
+                                                    Try
+                                                        If Not Controller_Security_Add_Node(NID) Then
+                                                            LogDebug("New node " & NID.ToString & " failed to get a security scheme with us.", Nothing, "")
+                                                        End If
+                                                    Finally
+                                                        APITarget = SecTarget
+                                                    End Try
                                                 End If
                                             End If
                                         Else
@@ -1860,8 +1868,8 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
                             End If
                         End If
                     End If
-                    ' OperationTime is refreshed by each progress status on either side, including
-                    ' the receiver's LEARN_MODE_STARTED.
+                    ' OperationTime is refreshed by progress statuses on either side, but not by
+                    ' the receiver's idle LEARN_MODE_STARTED.
                     If Now.Subtract(OperationTime).TotalSeconds > Op_Timeout.TotalSeconds Then
                         ErrorString = "No activity in over " & Op_Timeout.Minutes.ToString & " minutes - operation cancelled."
                         Status.Add(ErrorString)
@@ -1924,8 +1932,6 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
                     ' wrapped up. A wrap-up on one side alone keeps the loop going.
                     If RCwrapup And OPwrapup Then Exit Do
                     ' need to complete both before the next logic is enabled else it too soon
-                    If OPwrapup And Not RCwrapup Then GoTo RCLOGIC
-                    If RCwrapup And Not OPwrapup Then GoTo OPLogic
 
                     DoWait(50)
                 Loop
