@@ -62,13 +62,17 @@ Partial Public Class ControllersWebPage
 
             ' Each status line gets a leading line break and is sent with "appenddiv=", so the
             ' client adds to the div instead of replacing it. Entries that are Nothing are
-            ' skipped, and nothing is sent when no lines remain.
+            ' skipped, and nothing is sent when no lines remain. The lines read are taken off the
+            ' list, so the next poll sends only newer ones.
             If MyControllerFunc IsNot Nothing Then
                 Dim newStatus As String = ""
+                Dim sent As Integer = 0
                 For Each item As String In MyControllerFunc.Status
+                    sent += 1
                     If item Is Nothing Then Continue For
                     newStatus &= "<br>" & vbCrLf & item
                 Next
+                MyControllerFunc.Status.RemoveRange(0, sent)
                 If newStatus <> "" Then
                     divToUpdate.Add("ZWC_Func", newStatus)
                     propertySet.Add("ZWC_Func", "appenddiv=")
@@ -278,6 +282,9 @@ Partial Public Class ControllersWebPage
                     MyManageModeInProgress = False
                     MyManageModeGo = False
                     propertySet.Add("CLOSE_" & usersUnique & "_ID598385", "button=disabled=false")
+                    propertySet.Add("OpSelect_" & usersUnique & "_ID598385", "removeattr=disabled")
+                    propertySet.Add("OFFLINE_" & usersUnique & "_ID598385", "removeattr=disabled")
+                    propertySet.Add("SHOW_NEW_INTERFACE" & usersUnique & "_ID598385", "removeattr=disabled")
 
                     Dim swithid As String = "ABORT_" & usersUnique & "-" & Convert.ToInt32(MyManageMode).ToString & "_ID598385"
 
@@ -600,12 +607,15 @@ Partial Public Class ControllersWebPage
                                 s = Util.HomeIDRawToString(MyManageModeMoveTo)
 
                                 Try
+                                    If testSetting Is Nothing Then testSetting = gInterfaceSettings(u)
                                     MyManageModeMoveTo = Util.HomeIDRawFromINIString(thisVal.Trim)
                                     If s <> Util.HomeIDRawToString(MyManageModeMoveTo) Then
                                         MyManageModeConfirm = False
                                         MyManageModeGo = False
-                                        Dim myHTML As String = GetManageHTML(testSetting, PageUserName)
-                                        divToUpdate.Add("manage_result_" & testSetting.Unique, myHTML)
+                                        If testSetting IsNot Nothing Then
+                                            Dim myHTML As String = GetManageHTML(testSetting, PageUserName)
+                                            divToUpdate.Add("manage_result_" & testSetting.Unique, myHTML)
+                                        End If
 
                                     End If
                                 Catch ex As Exception
@@ -626,12 +636,15 @@ Partial Public Class ControllersWebPage
                                 s = Util.HomeIDRawToString(MyManageInclusionTo)
 
                                 Try
+                                    If testSetting Is Nothing Then testSetting = gInterfaceSettings(u)
                                     MyManageInclusionTo = Util.HomeIDRawFromINIString(thisVal.Trim)
                                     If s <> Util.HomeIDRawToString(MyManageInclusionTo) Then
                                         MyManageModeConfirm = False
                                         MyManageModeGo = False
-                                        Dim myHTML As String = GetManageHTML(testSetting, PageUserName)
-                                        divToUpdate.Add("manage_result_" & testSetting.Unique, myHTML)
+                                        If testSetting IsNot Nothing Then
+                                            Dim myHTML As String = GetManageHTML(testSetting, PageUserName)
+                                            divToUpdate.Add("manage_result_" & testSetting.Unique, myHTML)
+                                        End If
 
                                     End If
                                 Catch ex As Exception
