@@ -308,7 +308,11 @@ Partial Public Class ControllersWebPage
                             If tBool = False Then tBool = True
                             stb_Page.Append("</td>" & vbCrLf)
                             stb_Page.Append(Web_UI_Util.HTML_StartCell("tablecell", 1, Web_UI_Util.HTML_Align.LEFT) & vbCrLf)
-                            stb_Page.Append(tmp_ZW.CTRL_NodeCountLocal.ToString())
+                            If tmp_ZW Is Nothing Then
+                                stb_Page.Append("0")
+                            Else
+                                stb_Page.Append(tmp_ZW.CTRL_NodeCountLocal.ToString())
+                            End If
                             stb_Page.Append("</td>" & vbCrLf)
                             stb_Page.Append(Web_UI_Util.HTML_StartCell("tablecell", 1, Web_UI_Util.HTML_Align.LEFT) & vbCrLf)
                             If tmp_ZW Is Nothing Then
