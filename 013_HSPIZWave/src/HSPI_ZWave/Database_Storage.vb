@@ -26,7 +26,7 @@ Module Database_Storage
         ''' </summary>
         Private Sub CheckNamed()
             If Ncol Is Nothing Then
-                Ncol = New SortedList
+                System.Threading.Interlocked.CompareExchange(Ncol, New SortedList, Nothing)
             End If
         End Sub
 
@@ -180,7 +180,7 @@ Module Database_Storage
 
                 If Index < 0 Then Return ""
                 CheckNamed()
-                SyncLock Ncol
+                SyncLock Ncol.SyncRoot
                     If Index > Ncol.Count - 1 Then Return ""
                     Return Ncol.GetKey(Index).ToString
                 End SyncLock
@@ -209,15 +209,15 @@ Module Database_Storage
 
                 Dim L As IList
 
-                SyncLock Ncol.SyncRoot
-                    L = Ncol.GetKeyList
-                End SyncLock
-
                 Dim col As New List(Of String)
 
-                For n As Integer = 0 To L.Count - 1
-                    col.Add(L.Item(n).ToString)
-                Next
+                SyncLock Ncol.SyncRoot
+                    L = Ncol.GetKeyList
+
+                    For n As Integer = 0 To L.Count - 1
+                        col.Add(L.Item(n).ToString)
+                    Next
+                End SyncLock
 
                 Return col.ToArray
 
