@@ -30,6 +30,7 @@ Module Database_Utils
     ''' Created lazily by the save thread or DoDBConfigItem, whichever runs first.
     ''' </summary>
     Private SaveItemThread_MRE As ManualResetEvent = Nothing
+    Private bStopSaveItemThread As Boolean = False
     Friend SaveItemThread As Thread
     ''' <summary>
     ''' Gates full saves. SaveConfigDBReal does nothing until a load has finished or Reload_Database
@@ -77,7 +78,7 @@ Module Database_Utils
         sw.Start()
         While (1)
             Util.DoWait(100)
-            If sw.Elapsed.TotalSeconds Mod 20 = 0 Then
+            If Math.Floor(sw.Elapsed.TotalSeconds) Mod 20 = 0 Then
                 If bWarned = False Then
                     Util.LogWarning("Shutdown: Database 'Save Items' is still processing - " & DataBaseQ.Count.ToString & " items to go.")
                     bWarned = True
@@ -112,7 +113,7 @@ Module Database_Utils
     ' "SaveEverything", not a Save of an entire group, nor a delete or modification of a group item.
     Public Sub SaveItemThreadProc()
         ' Background worker that drains DataBaseQ. It runs while HSDB is set; Reload_Database
-        ' clears HSDB and sets the event, which ends the loop. Besides queued items, it runs a
+        ' raises bStopSaveItemThread and sets the event, which ends the loop. Besides queued items, it runs a
         ' pending full save (gSaveConfigPending) once the 29-second spacing allows.
         Dim QItem As SaveDBItem = Nothing
         Dim DummyItem As SaveDBItem = Nothing
@@ -123,7 +124,7 @@ Module Database_Utils
         Util.ManagedThreadAdd(SaveItemThread)
 
         Try
-            While Not HSDB Is Nothing
+            While Not HSDB Is Nothing AndAlso Not bStopSaveItemThread
                 If SaveItemThread_MRE Is Nothing Then SaveItemThread_MRE = New ManualResetEvent(False)
 
                 ' gLastSaveConfigTime is DateTime.MinValue until some save runs. Backdating it by
@@ -214,7 +215,7 @@ Module Database_Utils
                 Else
                     SaveItemThread_MRE.Reset()
                     SaveItemThread_MRE.WaitOne(10000, True)
-                    If HSDB Is Nothing Then Exit While
+                    If HSDB Is Nothing OrElse bStopSaveItemThread Then Exit While
                 End If
             End While
         Catch ex As ThreadAbortException
@@ -594,8 +595,9 @@ ZW_Exit:
                         Return False
                     End If
                     Util.LogInfo("A new configuration database was created successfully.")
+                    HSDB.SetDB(Left(sFile, Len(sFile) - 3) & ".db")
                 Else
-                    HSDB.SetDB(sFile)
+                    HSDB.SetDB(Left(sFile, Len(sFile) - 3) & ".db")
                 End If
             End If
             Return True
@@ -630,7 +632,7 @@ ZW_Exit:
                 If System.IO.File.Exists(Util.FixPath(Left(sFile, Len(sFile) - 3) & ".db")) = False Then
                     Return False
                 Else
-                    HSDB.SetDB(sFile)
+                    HSDB.SetDB(Left(sFile, Len(sFile) - 3) & ".db")
                 End If
             End If
             Return True
@@ -2154,23 +2156,26 @@ ZW_Scenes_Exit:
         ' to it in full. Returns "" on success or a message on failure. A failure before the
         ' delete leaves the original file in place.
         Dim sBackup As String = ""
-        ' Clearing HSDB makes the save thread leave its loop, and Set wakes it if it is waiting.
-        If Not HSDB Is Nothing Then
-            HSDB = Nothing
-        End If
+        ' The stop flag makes the save thread leave its loop, and Set wakes it if it is waiting.
+        ' HSDB is cleared only after the thread has ended.
+        bStopSaveItemThread = True
         If SaveItemThread_MRE Is Nothing Then
         Else
             SaveItemThread_MRE.Set()
         End If
-        If SaveItemThread Is Nothing Then
+        If SaveItemThread Is Nothing OrElse SaveItemThread Is Thread.CurrentThread Then
         Else
             While True
-                If SaveItemThread.IsAlive Then
+                If Not SaveItemThread.IsAlive Then
                     Exit While
                 Else
                     Util.DoWait(500)
                 End If
             End While
+        End If
+        bStopSaveItemThread = False
+        If Not HSDB Is Nothing Then
+            HSDB = Nothing
         End If
 
         ' Waits up to 90 seconds, checking once a second, for the file to be released before the
