@@ -144,9 +144,10 @@ Module DeviceDiagFeature
 		If HSPI.RemoveFailedNodeObject IsNot Nothing Then Return New Classes_JsonResponse.JsonResponse("Function already in progress.  Please try again.")
 
 		' The task from TestDeviceConnectivityAsync holds no Await, so the test has already run on
-		' this thread when ContinueWith is reached. The continuation ignores the test's result.
+		' this thread when ContinueWith is reached. The continuation skips removal when the test succeeded.
 		TestDeviceConnectivityAsync(zdFunction, False) _
 		.ContinueWith(Function(task)
+										If HSPI.IsTestConnectivitySuccessful Then Return System.Threading.Tasks.Task.FromResult(0)
 										Return StartRemoveNodeAsync(zdFunction)
 									End Function)
 
