@@ -80,16 +80,16 @@ Public Module DeviceFirmwareUpdate
                 u <<= 8
                 u = u Or zd.Firmware_Report(5)
                 ' CRC16 here to skip
-                u = zd.Firmware_Report(8)
-                ' For non-compliant devices with no value in this field. Happens more than you'd think.
-                If u = 0 Then
-                    ' When the high byte is zero, byte 9 is never read, e.g. bytes 0x00,0x20 give
-                    ' 40, not 32.
-                    u = 40
-                Else
-                    ' E.g. bytes 0x01,0x00 give a fragment size of 256.
+                u = 0
+                If zd.Firmware_Report.Length > 9 Then
+                    ' E.g. bytes 0x01,0x00 give a fragment size of 256, and 0x00,0x20 give 32.
+                    u = zd.Firmware_Report(8)
                     u <<= 8
                     u = u Or zd.Firmware_Report(9)
+                End If
+                ' For non-compliant devices with no value in this field. Happens more than you'd think.
+                If u = 0 Then
+                    u = 40
                 End If
                 zd.Firmware_Max_Frag_Size = u
             Else
@@ -114,7 +114,7 @@ Public Module DeviceFirmwareUpdate
                     If (file.ToLower.EndsWith(".hec")) Then
                         sx = "1"
                         ' encrypted file
-                        Dim cfildata As String = IO.File.ReadAllText(file)
+                        Dim cfildata As String = IO.File.ReadAllText(Util.FixPath(file.Trim))
                         ' The decrypted text is Intel hex and goes through the same parse as a
                         ' plain hex file.
                         cfildata = CryptoAPI.DecryptData(cfildata, Util.s1 & Util.s2 & Util.s3 & Util.s4 & Util.s5 & Util.s6 & Util.s7 & Util.s8 & Util.s9, "", "")
@@ -123,7 +123,7 @@ Public Module DeviceFirmwareUpdate
                     ElseIf (file.ToLower.EndsWith(".gbl")) Then
                         sx = "3"
                         ' Silicon labs binary format
-                        zd.FIRMWARE_UPDATE = System.IO.File.ReadAllBytes(file)
+                        zd.FIRMWARE_UPDATE = System.IO.File.ReadAllBytes(Util.FixPath(file.Trim))
                     Else
                         sx = "2"
                         raw_data = Zensys.Utils.Util.ReadIntelHexFile(Util.FixPath(file.Trim), 255)
@@ -135,11 +135,13 @@ Public Module DeviceFirmwareUpdate
                 Catch ex As Exception
                     Return New Classes_JsonResponse.JsonResponse(String.Format("Error reading firmware file {0} : {1} Error #: {2}", file, ex.Message, sx))
                 End Try
-                ' An image of 200 bytes or fewer does not set the CRC here. A CRC of zero,
+                ' An image of 200 bytes or fewer clears the CRC here. A CRC of zero,
                 ' including a computed one, ends the call with "Invalid Firmware CRC".
                 If Not zd.FIRMWARE_UPDATE Is Nothing AndAlso zd.FIRMWARE_UPDATE.Length > 200 Then
                     ' 200 bytes is the smallest size of a firmware file I've seen.
                     zd.Firmware_CRC = c
+                Else
+                    zd.Firmware_CRC = 0
                 End If
             Else
                 Return New Classes_JsonResponse.JsonResponse(String.Format("The file {0} was not found and the update cannot proceed", file))
@@ -170,7 +172,8 @@ Public Module DeviceFirmwareUpdate
                     fwMfgIdBytes(0) = ManufBytes(1)
                     fwMfgIdBytes(1) = ManufBytes(0)
                     ' Unlike the manufacturer bytes, ID and CRC go low byte first, e.g. CRC 0x1234
-                    ' -> 34 12.
+                    ' -> 34 12. The update request writes them reversed, so they go out high byte
+                    ' first.
                     fwIDbytes(0) = Convert.ToByte(zd.Firmware_ID And &HFF)
                     fwIDbytes(1) = Convert.ToByte((zd.Firmware_ID And &HFF00) >> 8)
                     fwCRCbytes(0) = Convert.ToByte(zd.Firmware_CRC And &HFF)
@@ -225,7 +228,7 @@ Public Module DeviceFirmwareUpdate
             Else
                 sb.Append(fwStatus)
             End If
-            If zd.Firmware_Byte_Count > 0 Then
+            If zd.Firmware_Byte_Count > 0 AndAlso zd.FIRMWARE_UPDATE IsNot Nothing Then
                 sb.Append(String.Format(" Count: {0} of {1}", zd.Firmware_Byte_Count.ToString, zd.FIRMWARE_UPDATE.Length))
             End If
             sb.AppendLine()
