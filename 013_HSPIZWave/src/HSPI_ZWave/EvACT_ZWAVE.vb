@@ -583,10 +583,9 @@ Friend Class EvACT_ZWAVE
                                 Dim devlist As List(Of clsZWaveDevice) = net.gZWave.NodeList_HSWX200()
                                 For Each d As clsZWaveDevice In devlist
                                     res = d.API.App.CONFIGURATION_CONFIGURATION_SET(d, 13, ZA_HSWX200_Mode, 1)
-                                    ' In the all-devices Mode path only a result of Nothing is
-                                    ' logged. A non-empty error string is ignored there, unlike
-                                    ' the single-device path.
-                                    If (res Is Nothing) Then LogError("Event Action Set HSWX200 action for event " & ename & " failed for device node " & d.Node_ID.ToString)
+                                    ' In the all-devices Mode path a result of Nothing or a
+                                    ' non-empty error string is logged, and the loop goes on.
+                                    If (res Is Nothing) OrElse (Not String.IsNullOrEmpty(res.Trim)) Then LogError("Event Action Set HSWX200 action for event " & ename & " failed for device node " & d.Node_ID.ToString)
                                 Next
                                 Return True
                             Else
