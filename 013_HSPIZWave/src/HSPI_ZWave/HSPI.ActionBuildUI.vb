@@ -409,7 +409,7 @@ Partial Public Class HSPI
                 If EVA.ZA_Level = k Then ISSelect = True
                 Select Case k
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.Key_Down
-                        dl.AddItem("Key Down", k.ToString, True)
+                        dl.AddItem("Key Down", k.ToString, ISSelect)
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.Key_Up
                         dl.AddItem("Key Up", k.ToString, ISSelect)
                     Case ZW_ConstantsEnums.ZW_SIMPLE_AV_CONTROL_Key.Key_Hold
