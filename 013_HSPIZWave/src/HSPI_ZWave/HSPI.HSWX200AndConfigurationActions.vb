@@ -190,9 +190,8 @@ Partial Public Class HSPI
         ddlParameters.AddItem("(Select)", "-1", True)
         ddlParameters.AddItem("All", "0", (EVA.ZA_ref = 0)) 'Default for HSWX200
         Dim bHasParams As Boolean = False
-        ' The sorted list is keyed by device name, so the dropdown is alphabetical. Two devices
-        ' with the same name make Add throw. The inner catch then replaces the whole list with the
-        ' exception text.
+        ' The sorted list is keyed by device name, so the dropdown is alphabetical. A repeated
+        ' name has the device reference appended so that each key stays unique.
         Dim sl As New Collections.SortedList
         Try
             ' Any Exit Try here leaves the list empty and falls through to the no-devices message.
@@ -208,7 +207,9 @@ Partial Public Class HSPI
                     If (Not ValidNode(zd.Node_ID)) Then Continue For
 
                     If (clsZwave.IsHSWX200(zd)) Then
-                        sl.Add(Util.DeviceName(zd.dvRef), zd.dvRef)
+                        Dim sName As String = Util.DeviceName(zd.dvRef)
+                        If (sl.ContainsKey(sName)) Then sName = sName & " (" & zd.dvRef.ToString & ")"
+                        sl.Add(sName, zd.dvRef)
                         bHasParams = True
                     End If
 
