@@ -579,12 +579,14 @@ Partial Public Class HSPI
                     If Util.SerializeObject(evx, dataOut) = False Then
                         Util.LogError("Serialization of the event trigger failed! ", Nothing, "")
                         TrigInfoRet.sResult = "Error, Trigger Serialization Failed."
+                        Return TrigInfoRet
                     Else
                         TrigInfoRet.DataOut = dataOut
                     End If
                 Catch exS As Exception
                     Util.LogError("Serialization of the event trigger failed, error= " & exS.Message, Nothing, "")
                     TrigInfoRet.sResult = "Error, Trigger Serialization Failed. Ex=" & exS.Message
+                    Return TrigInfoRet
                 End Try
 
 
