@@ -23,6 +23,7 @@ Partial Public Class HSPI
                 Dim theTrigs() As HomeSeerAPI.IPlugInAPI.strTrigActInfo
                 Dim key As String
                 Dim EG As MyTrigInfo
+                Dim seenKeys As New List(Of String)
 
                 key = ""
 
@@ -47,6 +48,7 @@ Partial Public Class HSPI
                         ' 12, TANumber 1, UID 3 gives "K12_1_3". The same trigger always maps to
                         ' the same entry, and the SortedList orders entries by this string.
                         key = "K" & TI.evRef.ToString & "_" & TI.TANumber.ToString & "_" & TI.UID.ToString
+                        seenKeys.Add(key)
 
                         ' The list is already synchronized. Holding SyncRoot keeps the
                         ' ContainsKey, Remove and Add sequence for one key atomic against
@@ -54,8 +56,8 @@ Partial Public Class HSPI
                         SyncLock colTrigs.SyncRoot
                             Try
 
-                                ' Entries are only added or replaced here. A trigger that
-                                ' GetTriggers no longer returns stays in colTrigs. An existing
+                                ' Entries are added or replaced here. A trigger that
+                                ' GetTriggers no longer returns is removed after the pass. An existing
                                 ' entry keeps its first TrigInfo; only evTrig is rebuilt.
                                 If colTrigs.ContainsKey(key) = True Then
 
@@ -138,6 +140,14 @@ Partial Public Class HSPI
                     Next
 
 
+                End If
+
+                If theTrigs IsNot Nothing Then
+                    SyncLock colTrigs.SyncRoot
+                        For i As Integer = colTrigs.Count - 1 To 0 Step -1
+                            If Not seenKeys.Contains(CStr(colTrigs.GetKey(i))) Then colTrigs.RemoveAt(i)
+                        Next
+                    End SyncLock
                 End If
 
                 ' The count is logged once, on the first pass, even if GetTriggers failed.
@@ -418,6 +428,7 @@ Partial Public Class HSPI
             If CI Is Nothing Then Continue For
             If ZWave_Utils.ValidNode(CI.Node_ID) = False Then Continue For
             If CI.PARENT = False Then Continue For
+            If CI.ZWRoot Is Nothing Then Continue For
             If CI.ZWRoot.CheckClass(CommandClasses.Types.User_Code_V1) = True Then
                 ' A count of 0 means the count is not known yet, so the device is asked. The
                 ' result is saved only when positive, so a device that reports 0 is asked again
