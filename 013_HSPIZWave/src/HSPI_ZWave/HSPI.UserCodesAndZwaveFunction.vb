@@ -47,7 +47,7 @@ Namespace HSPI_ZWave
                     Return "{ ""Response"":""Error, send failed"" }"
                 End If
             Catch ex As Exception
-
+                Return "{ ""Response"":""Error, system error"" }"
             End Try
         End Function
         ''' <summary>
