@@ -519,6 +519,7 @@ Partial Public Class HSPI
             settings.Disabled = True
             settings.InitAction = InitActionMode.IDLE
             gInterfaceSettings(unique) = settings
+            SaveSettings(False)
 
             '' stop
             settings.API.ShutDown_ZWaveAPI()
