@@ -38,6 +38,7 @@ Partial Public Class HSPI
 
             If myP Is Nothing Then
                 Util.LogError("Property " & proc & " does not exist in this plugin.", Nothing, "")
+                Return
             End If
 
             myP.SetValue(Me, value, Nothing)
