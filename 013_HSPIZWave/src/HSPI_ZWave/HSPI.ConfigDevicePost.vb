@@ -229,6 +229,10 @@ Namespace HSPI_ZWave
                                                         End If
                                                     End If
                                                 Catch ex As Exception
+                                                    Util.LogError("Exception in Z-Wave ConfigDevicePost(Firmware Start): " & ex.Message, Nothing, "")
+                                                    ConfigDeviceMessage = "Exception in Z-Wave ConfigDevicePost(Firmware Start): " & ex.Message
+                                                    zdDestination.Firmware_Status = ZW_ConstantsEnums.FIRMWARE_UPDATE_MD_REQUEST_REPORT_STATUS.Uninitialized
+                                                    FirmwareUpdateInProgress = False
                                                 End Try
                                             End If
                                     End Select
@@ -710,7 +714,7 @@ Namespace HSPI_ZWave
                                                     MyPC.ChangeAt = Nothing
                                                     MyPC.ChangeTo = -1
                                                 End Try
-                                                If MyPC.ChangeAt <> Nothing AndAlso MyPC.ChangeTo > 0 Then
+                                                If MyPC.ChangeAt <> Nothing AndAlso MyPC.ChangeTo >= 0 Then
                                                     Class_NoObfuscation.PollChanges_Remove(MyPC.ChangeAt, zdDestination.ZWData.PollChanges)
                                                     DoDBConfigItem(Util.DBDoWhat.SaveZWDevice, zdDestination, zdDestination.dvRef)
                                                 End If
