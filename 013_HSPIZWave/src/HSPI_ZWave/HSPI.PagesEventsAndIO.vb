@@ -377,13 +377,15 @@ Partial Public Class HSPI
                 Else
                     Dim list() As IPlugInAPI.strTrigActInfo
                     Dim act_key As String = ""
+                    Dim list_ok As Boolean = True
 
                     Try
-                        ' A failed call is treated like an empty list, so the list is cleared and
-                        ' stays empty until the next reload.
+                        ' A failed call keeps the list from the previous load until the next
+                        ' reload.
                         list = callback.GetActions("Z-Wave")
                     Catch ex As Exception
                         list = Nothing
+                        list_ok = False
                     End Try
 
 
@@ -394,29 +396,29 @@ Partial Public Class HSPI
                         colActs = SortedList.Synchronized(colActs_Sync)
                     End If
                     SyncLock colActs.SyncRoot
-                        ' Until the loop below ends, readers may see an empty or partial list.
-                        colActs.Clear()
+                        ' Readers wait until the loop below has rebuilt the list.
+                        If list_ok Then colActs.Clear()
+
+                        If list IsNot Nothing AndAlso list.Count > 0 Then
+
+                            For Each act As IPlugInAPI.strTrigActInfo In list
+                                ' Example: evRef 12, TANumber 1, UID 3 gives "K12_1_3"; a repeated key
+                                ' replaces the earlier entry, so the last one wins.
+                                act_key = "K" & act.evRef.ToString & "_" & act.TANumber.ToString & "_" & act.UID.ToString
+                                SyncLock colActs.SyncRoot
+                                    Try
+                                        If colActs.ContainsKey(act_key) Then colActs.Remove(act_key)
+                                    Catch ex As Exception
+                                    End Try
+                                    Try
+                                        colActs.Add(act_key, act)
+                                    Catch ex As Exception
+                                    End Try
+                                End SyncLock
+                            Next
+
+                        End If
                     End SyncLock
-
-                    If list IsNot Nothing AndAlso list.Count > 0 Then
-
-                        For Each act As IPlugInAPI.strTrigActInfo In list
-                            ' Example: evRef 12, TANumber 1, UID 3 gives "K12_1_3"; a repeated key
-                            ' replaces the earlier entry, so the last one wins.
-                            act_key = "K" & act.evRef.ToString & "_" & act.TANumber.ToString & "_" & act.UID.ToString
-                            SyncLock colActs.SyncRoot
-                                Try
-                                    If colActs.ContainsKey(act_key) Then colActs.Remove(act_key)
-                                Catch ex As Exception
-                                End Try
-                                Try
-                                    colActs.Add(act_key, act)
-                                Catch ex As Exception
-                                End Try
-                            End SyncLock
-                        Next
-
-                    End If
 
                     ' The count is written to the HomeSeer log only after the first load, not
                     ' after later reloads.
