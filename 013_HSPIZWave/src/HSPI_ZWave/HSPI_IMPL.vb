@@ -257,9 +257,9 @@ Partial Public Class HSPI
                             LID.Append(Web_UI_Util.HTML_Font("", "", "event_Txt_Error") & "(A Z-Wave device supporting User Code command class must be chosen first.)</font>")
                         Else
                             ' The location is accepted only when the device reports at least one
-                            ' code slot and ZA_int is greater than 0 and less than
+                            ' code slot and ZA_int is greater than 0 and not greater than
                             ' User_Codes_Count. Otherwise the location error is shown.
-                            If zDev.ZWData.User_Codes_Count > 0 AndAlso CA2.ZA_int > 0 AndAlso CA2.ZA_int < zDev.ZWData.User_Codes_Count Then
+                            If zDev.ZWData.User_Codes_Count > 0 AndAlso CA2.ZA_int > 0 AndAlso CA2.ZA_int <= zDev.ZWData.User_Codes_Count Then
                                 Dim sTmpCode As String = ""
                                 Try
                                     Dim bTmp() As Byte = Nothing
@@ -297,7 +297,7 @@ Partial Public Class HSPI
                         Else
                             ' Same location rule as Set User Code. Removing a code needs no code
                             ' value, so only the location is checked.
-                            If zDev.ZWData.User_Codes_Count > 0 AndAlso CA2.ZA_int > 0 AndAlso CA2.ZA_int < zDev.ZWData.User_Codes_Count Then
+                            If zDev.ZWData.User_Codes_Count > 0 AndAlso CA2.ZA_int > 0 AndAlso CA2.ZA_int <= zDev.ZWData.User_Codes_Count Then
                                 LID.Append("Remove user code ")
                                 LID.Append("<b>" & Web_UI_Util.HTML_Font("", "", "event_Txt_Selection") & CA2.ZA_int.ToString & "</font></b>")
                                 LID.Append(" on device ")
