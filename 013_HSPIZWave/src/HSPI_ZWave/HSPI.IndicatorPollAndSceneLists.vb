@@ -103,7 +103,9 @@ Partial Public Class HSPI
                                 ' Buttons" items, so the device has no real button and is dropped.
                                 ' This probe also writes EVA.ZA_int for single-button and
                                 ' scene-button devices.
+                                Dim iSavedInt As Integer = EVA.ZA_int
                                 Indicator_Buttons(zd, zNet, jqdBut, sUnique, EVA)
+                                EVA.ZA_int = iSavedInt
 
                                 If jqdBut Is Nothing Then
                                     bIndicator = False
@@ -188,6 +190,8 @@ Partial Public Class HSPI
             Catch ex As Exception
                 zd = Nothing
             End Try
+        Else
+            zd = Nothing
         End If
 
         '
