@@ -621,7 +621,7 @@ Partial Public Class HSPI
 
 
 
-        ret.sResult = ""
+        If ret.sResult Is Nothing Then ret.sResult = ""
         Return ret
     End Function
 
