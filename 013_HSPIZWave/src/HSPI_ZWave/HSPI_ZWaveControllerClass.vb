@@ -289,6 +289,8 @@ Partial Public Class HSPI
                         ElseIf MD.SceneType = ZW_ConstantsEnums.ZWave_Scene_Type.Standalone Then
                             sAdd = "Named (" & MD.SceneID.ToString & "): " & MD.dvScene
                         End If
+                        pair = New HomeSeerAPI.Pair
+                        pair.Value = CurrentSceneID.ToString
                         pair.Name = sAdd
                         PList.Add(pair)
                     End If
@@ -408,7 +410,7 @@ Partial Public Class HSPI
                         Continue For
                     End Try
                     locList2.Add(sData)
-                    If sData.Trim = Location2 Then
+                    If sData.Trim = Location2.Trim Then
                         FoundLocation2 = True
                         index2 = i + 1
                     End If
@@ -686,11 +688,11 @@ Partial Public Class HSPI
                                            zNet.bIndicator AndAlso
                                            zNet.bSwitchAll AndAlso
                                            zNet.bSimpleAV AndAlso
-                                           zNet.bUserCodes Then
+                                           zNet.bUserCodes AndAlso
+                                           zNet.bHasWX200Device Then
 
-                                        ' All nine flags are set now, so later devices cannot
-                                        ' change them. bHasWX200Device is not part of this test,
-                                        ' so devices after this point are not checked for it.
+                                        ' All nine flags and bHasWX200Device are set now, so later
+                                        ' devices cannot change them.
                                         Exit For
                                     End If
 
