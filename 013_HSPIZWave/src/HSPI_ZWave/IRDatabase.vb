@@ -116,7 +116,7 @@ Friend Class IRDatabase
             SQL &= "[ID] integer PRIMARY KEY NOT NULL UNIQUE,"
             SQL &= "Region_Name text NOT NULL UNIQUE"
             SQL &= ");"
-            SQL &= "CREATE INDEX [IX_ID] ON [Region] ([ID]);"
+            SQL &= "CREATE INDEX [IX_Region] ON [Region] ([ID]);"
 
             command = conn.CreateCommand()
             command.CommandText = SQL
@@ -127,7 +127,7 @@ Friend Class IRDatabase
             SQL &= "[ID] integer PRIMARY KEY NOT NULL UNIQUE,"
             SQL &= "MFG_Name text NOT NULL UNIQUE"
             SQL &= ");"
-            SQL &= "CREATE INDEX [IX_ID] ON [Manufacturer] ([ID]);"
+            SQL &= "CREATE INDEX [IX_Manufacturer] ON [Manufacturer] ([ID]);"
 
             command = conn.CreateCommand()
             command.CommandText = SQL
@@ -139,8 +139,8 @@ Friend Class IRDatabase
             SQL &= "Company_Prod_ID text,"
             SQL &= "Company_Prod_Type text"
             SQL &= ");"
-            SQL &= "CREATE INDEX [IX_ID] ON [ZWProduct] ([ID]);"
-            SQL &= "CREATE INDEX [IX_MFG_Key] ON [ZWProduct] ([Company_Key]);"
+            SQL &= "CREATE INDEX [IX_ZWProduct] ON [ZWProduct] ([ID]);"
+            SQL &= "CREATE INDEX [IX_MFG_Key] ON [ZWProduct] ([Company_ID]);"
 
             command = conn.CreateCommand()
             command.CommandText = SQL
@@ -150,7 +150,7 @@ Friend Class IRDatabase
             SQL &= "[ID] integer PRIMARY KEY NOT NULL UNIQUE,"
             SQL &= "Device_Name text NOT NULL UNIQUE"
             SQL &= ");"
-            SQL &= "CREATE INDEX [IX_ID] ON [Device] ([ID]);"
+            SQL &= "CREATE INDEX [IX_Device] ON [Device] ([ID]);"
 
             command = conn.CreateCommand()
             command.CommandText = SQL
@@ -165,7 +165,7 @@ Friend Class IRDatabase
             SQL &= "[Device_ID] integer KEY NOT NULL,"
             SQL &= "[Codes] text NOT NULL"
             SQL &= ");"
-            SQL &= "CREATE INDEX [IX_ID] ON [IRCodes] ([ID]);"
+            SQL &= "CREATE INDEX [IX_IRCodes] ON [IRCodes] ([ID]);"
             SQL &= "CREATE INDEX [IX_ZWCompany_ID] ON [IRCodes] ([ZWCompany_ID]);"
             SQL &= "CREATE INDEX [IX_Manufacturer_ID] ON [IRCodes] ([Manufacturer_ID]);"
             SQL &= "CREATE INDEX [IX_Region_ID] ON [IRCodes] ([Region_ID]);"
@@ -309,12 +309,9 @@ Friend Class IRDatabase
             If FileExists(FixPath(mDBFileName)) Then
 
 
-                ' Any leftover rollback journal is deleted before every open, read-only opens
-                ' included. If the delete throws, for example on a locked file, the outer Catch
-                ' returns Nothing.
-                If FileExists(FixPath(mDBFileName & "-journal")) Then
-                    System.IO.File.Delete(FixPath(mDBFileName & "-journal"))
-                End If
+                ' A leftover rollback journal is left in place for SQLite to roll back, which a
+                ' read-only connection cannot do, so that open is made read/write.
+                If FileExists(FixPath(mDBFileName & "-journal")) Then bReadOnly = False
 
                 ' The open message is logged the first time, and afterwards only when the previous
                 ' name is non-empty and differs from the current one.
@@ -1301,7 +1298,7 @@ Friend Class IRDatabase
             Dim rowdata As Classes_Infrared.IR_ZWProduct = Nothing
 
             comm = sqlConnection.CreateCommand()
-            comm.CommandText = "select * from ZWProduct where [Company_Key] = " & Company_ID.ToString(P)
+            comm.CommandText = "select * from ZWProduct where [Company_ID] = " & Company_ID.ToString(P)
             reader = comm.ExecuteReader()
 
             If reader.HasRows Then
@@ -2206,7 +2203,7 @@ Friend Class IRDatabase
             Dim sb As New StringBuilder
 
             sb.Append("INSERT INTO [ZWCompany] (")
-            sb.Append("[Company_ID],")
+            sb.Append("[Company_MFG_ID],")
             sb.Append("[Company_Name]")
             sb.Append(") VALUES (")
             sb.Append(DBTextQ(ZWC.Company_ID) & ",")
@@ -2237,7 +2234,7 @@ Friend Class IRDatabase
         Finally
 
             comm.Dispose()
-            trans.Dispose()
+            trans?.Dispose()
             sqlConnection.Close()
             sqlConnection.Dispose()
 
@@ -2287,7 +2284,7 @@ Friend Class IRDatabase
             Dim sb As New StringBuilder
 
             sb.Append("UPDATE [ZWCompany] SET ")
-            sb.Append("[Company_ID]=")
+            sb.Append("[Company_MFG_ID]=")
             sb.Append(DBTextQ(ZWC.Company_ID.Trim) & ",")
             sb.Append("[Company_Name]=")
             sb.Append(DBTextQ(ZWC.Company_Name.Trim))
@@ -2318,7 +2315,7 @@ Friend Class IRDatabase
 
         Finally
 
-            trans.Dispose()
+            trans?.Dispose()
             comm.Dispose()
             sqlConnection.Close()
             sqlConnection.Dispose()
