@@ -575,7 +575,7 @@ Public Class ScenesWebPage
                         Try
                             Database_Utils.DoDBConfigItem(Util.DBDoWhat.SaveZWScene, theScene, 0)
                         Catch Ex As Exception
-                            gLastSceneError = "Exception saving Z-Wave Scene(B): " & Ex.Message
+                            gLastSceneError &= "<br>Exception saving Z-Wave Scene(B): " & Ex.Message
                         End Try
                         ZW_Modify = True
                     Catch ex As Exception
@@ -881,7 +881,9 @@ SceneEnd:
         If (theScene IsNot Nothing And ZW_Modify = True) = True Then
             Try
                 Database_Utils.DoDBConfigItem(Util.DBDoWhat.SaveZWScene, theScene, 0)
-            Catch
+            Catch ex As Exception
+                Util.LogError("Exception saving Z-Wave Scene " & theScene.SceneName & " : " & ex.Message, Nothing, "")
+                gLastSceneError &= "<br>Exception saving Z-Wave Scene: " & HttpUtility.HtmlEncode(theScene.SceneName) & " : " & ex.Message
             End Try
         End If
 
@@ -1011,14 +1013,15 @@ SceneEnd:
                         selectSceneName = ""
                     End Try
                     If selectSceneName Is Nothing Then selectSceneName = ""
-                    If String.IsNullOrEmpty(selectSceneName.Trim) = False Then
+                End If
+                If String.IsNullOrEmpty(selectSceneName.Trim) = False Then
+                    SCENE_Selected = Nothing
+                    Try
+                        SCENE_Selected = theNetwork.Scene_Get(selectSceneName)
+                    Catch ex As Exception
                         SCENE_Selected = Nothing
-                        Try
-                            SCENE_Selected = theNetwork.Scene_Get(selectSceneName)
-                        Catch ex As Exception
-                            SCENE_Selected = Nothing
-                        End Try
-                    End If
+                    End Try
+                    If SCENE_Selected IsNot Nothing Then OriginalAspire = SCENE_Selected.InController
                 End If
             End If
             MyBase.reset()
@@ -1324,8 +1327,8 @@ SceneEnd:
                                 '**** Device Name column
                                 '****************************************************************************
                                 stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0))
+                                oneDevice = Nothing
                                 If (scenedata.dvRef > 0) Then
-                                    oneDevice = Nothing
                                     Try
                                         oneDevice = DM.Device_Get(scenedata.dvRef)
                                     Catch ex As Exception
@@ -1432,7 +1435,7 @@ SceneEnd:
                                                     If RplsStr IsNot Nothing AndAlso RpleStr IsNot Nothing Then
                                                         RangeString = "(" & RplsStr.GetRangePairString(thecontrol.Range.RangeStart, oneDevice.HSDV.ScaleText(hs), oneDevice.HSDV.AdditionalDisplayData(hs))
                                                         RangeString &= "..."
-                                                        RangeString &= RplsStr.GetRangePairString(thecontrol.Range.RangeEnd, oneDevice.HSDV.ScaleText(hs), oneDevice.HSDV.AdditionalDisplayData(hs)) & ")"
+                                                        RangeString &= RpleStr.GetRangePairString(thecontrol.Range.RangeEnd, oneDevice.HSDV.ScaleText(hs), oneDevice.HSDV.AdditionalDisplayData(hs)) & ")"
                                                         If (scenedata.ThermScene.ThermSetpoint > 0) And (scenedata.ThermScene.ThermSetpoint < 200) Then
                                                             RStrValue = scenedata.ThermScene.ThermSetpoint.ToString
                                                         Else
