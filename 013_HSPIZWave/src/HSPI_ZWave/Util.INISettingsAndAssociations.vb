@@ -135,6 +135,7 @@ Partial Module Util
         Else
             zd = zdx.GetParent
         End If
+        If zd Is Nothing Then Return True
         If zd.ZWData Is Nothing Then Return True
         ' A device with neither association command class never needs updating.
         If Not (zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) Or zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION)) Then Return False
