@@ -142,7 +142,7 @@ Partial Module Util
             ElseIf (zdAssDev.ZWRoot.CheckClass(cctypes.COMMAND_CLASS_MULTI_INSTANCE_ASSOCIATION)) Then
                 sAssHow = "Association Information"
                 bFrame = zdAssDev.API.App.ASSOCIATION_ASSOCIATIONS_GET(zdAssDev, 1, True).Success
-            ElseIf ((NetInfo.gZWave.ZWMain IsNot Nothing) AndAlso (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID) IsNot Nothing)) And (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = 3) Then
+            ElseIf ((NetInfo.gZWave.ZWMain IsNot Nothing) AndAlso (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID) IsNot Nothing)) AndAlso (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = 3) Then
                 sAssHow = "None - Slave Node"
                 bFrame = False
             Else
@@ -176,7 +176,7 @@ Partial Module Util
 
             ' Nodes whose BasicType is 1 or 2 get the not-applicable text. Every other type is
             ' rated and has its neighbor list printed.
-            If (Not ((NetInfo.gZWave Is Nothing) OrElse (NetInfo.gZWave.ZWMain Is Nothing) OrElse (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID) Is Nothing) OrElse (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType <> 1))) OrElse (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType = 2) Then
+            If (Not ((NetInfo.gZWave Is Nothing) OrElse (NetInfo.gZWave.ZWMain Is Nothing) OrElse (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID) Is Nothing) OrElse ((NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType <> 1) AndAlso (NetInfo.gZWave.ZWMain.LocalRoot(zd.Node_ID).BasicType <> 2)))) Then
                 strNeigh = "Neighbor Information is not Applicable for this node type."
                 WriteTerm("The node's neighbor rating is: " & strNeigh, sb)
             Else
