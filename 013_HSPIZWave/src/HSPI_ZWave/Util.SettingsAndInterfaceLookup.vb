@@ -155,7 +155,7 @@ Partial Module Util
         Dim Day As Integer
 
         If (TS.Days <> 0) Then
-            Yr = CInt((TS.Days / 365.25))
+            Yr = CInt(Fix(TS.Days / 365.25))
             If (Yr > 0) Then
                 WroteSomething = True
                 Day = CInt(TS.Days Mod 365.25)
@@ -685,6 +685,7 @@ Partial Module Util
         Catch ex As Exception
 
         End Try
+        WC.Dispose()
 
         Try
             Dim TArr() As String = ZIP.Split(ControlChars.Tab)
@@ -704,7 +705,7 @@ Partial Module Util
     End Function
 
     ''' <summary>
-    ''' Removes tags, &amp;nbsp; and all CR/LF characters. An empty input returns "", and if the
+    ''' Removes tags, &amp;nbsp; and, unless LeaveVBCrLF is set, all CR/LF characters. An empty input returns "", and if the
     ''' regex throws, the input is returned unchanged.
     ''' </summary>
     Public Function StripHTML(ByRef retbuf As String, Optional ByVal LeaveVBCrLF As Boolean = False) As String
@@ -714,9 +715,11 @@ Partial Module Util
         Try
             Result = Regex.Replace(retbuf, "<[^<>]+>", "")
             Result = Result.Replace("&nbsp;", "")
-            Result = Result.Replace(vbCrLf, "")
-            Result = Result.Replace(vbCr, "")
-            Result = Result.Replace(vbLf, "")
+            If Not LeaveVBCrLF Then
+                Result = Result.Replace(vbCrLf, "")
+                Result = Result.Replace(vbCr, "")
+                Result = Result.Replace(vbLf, "")
+            End If
             Return Result
         Catch ex As Exception
             Return retbuf
