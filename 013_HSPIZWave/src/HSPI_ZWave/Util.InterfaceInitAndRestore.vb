@@ -129,6 +129,7 @@ Partial Module Util
                 ISet.Node = ISet.API.CTRL_Node
 
                 If Not ISet.ValidHomeID() Then
+                    ReturnVal.Result = "Error, the interface did not return a valid Home ID."
                     Exit For
                 End If
 
@@ -193,7 +194,7 @@ Partial Module Util
                             End If
                         End If
 
-                        If IFStuff.gZWave Is Nothing Then
+                        If IFStuff.gZWave IsNot Nothing Then
                             IFStuff.gZWave.Init_clsZWave()
                         End If
                     Else
@@ -206,7 +207,7 @@ Partial Module Util
                 Try
                     ' Entries are keyed by the trimmed, upper-cased Unique. A failed remove or add
                     ' is only logged, so the function carries on to save the settings.
-                    HSPI.gInterfaceSettings.Remove(ISet.Unique)
+                    HSPI.gInterfaceSettings.Remove(ISet.Unique.Trim.ToUpper)
                 Catch ex As Exception
                     If ISet Is Nothing Then
                     ElseIf ISet.IFace Is Nothing Then
