@@ -390,7 +390,7 @@ GetANewGUID:
             Dim Rec As strLogHold
             ' Held messages are written before the current one so they keep their order. They are
             ' written with the current call's Color, not their own.
-            If LogHold Is Nothing = False Then
+            If LogHold Is Nothing = False AndAlso hs Is Nothing = False Then
                 If LogHold.Count > 0 Then
                     Do While LogHold.Count > 0
                         Rec = LogHold.Dequeue
