@@ -86,6 +86,8 @@ Partial Module Util
 	Friend Function Wakeup_Command_Name(ByRef CI As clsWakeUp_Queue_Item) As String
 
 		Select Case CI.item_type
+			Case ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.POLL_NODE
+				Return "Poll Device"
 			Case ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.ADD_RETURN_ROUTE
 				Return "Add Return Route"
 			Case ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.ASSOCIATION_SET
