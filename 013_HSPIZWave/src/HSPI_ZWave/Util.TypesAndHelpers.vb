@@ -209,13 +209,14 @@ Namespace HSPI_ZWave
             ''' This routine will return after PeriodMS milliseconds
             ''' </summary>
             Sub WaitPeriod()
-                Dim WaitEvent As New Threading.ManualResetEvent(False)
-                ' Zero or negative periods return at once. CInt overflows for periods above
-                ' Int32.MaxValue milliseconds.
-                If PeriodMS > 0 Then
-                    ' The event is never set, so this always waits the full period.
-                    WaitEvent.WaitOne(CInt(PeriodMS))
-                End If
+                Using WaitEvent As New Threading.ManualResetEvent(False)
+                    ' Zero or negative periods return at once. CInt overflows for periods above
+                    ' Int32.MaxValue milliseconds.
+                    If PeriodMS > 0 Then
+                        ' The event is never set, so this always waits the full period.
+                        WaitEvent.WaitOne(CInt(PeriodMS))
+                    End If
+                End Using
                 Finished = True
             End Sub
             Friend Finished As Boolean
