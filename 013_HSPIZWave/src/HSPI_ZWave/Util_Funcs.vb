@@ -204,7 +204,7 @@ Partial Module Util
             Dim ZWD As clsZWaveDevice = Nothing
             Try
                 DE = hs.GetDeviceEnumerator
-                If DE Is Nothing Then Exit Sub
+                If DE Is Nothing Then Exit Try
                 Do While Not DE.Finished
                     dv = DE.GetNext
                     If dv Is Nothing Then Continue Do
