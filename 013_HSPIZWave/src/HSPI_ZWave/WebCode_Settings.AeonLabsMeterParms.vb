@@ -70,6 +70,8 @@ Partial Public Class WebCode_Settings
                         st.Append(Web_UI_Util.FormCheckBox("Meter (A)", "AS" & (current_parm - 100).ToString & "_A", "2", CBool(Util.IIf((current_parm_val And 2) <> 0, True, False)), False) & vbCrLf)
                         st.Append(Web_UI_Util.FormCheckBox("Meter (V)", "AS" & (current_parm - 100).ToString & "_V", "1", CBool(Util.IIf((current_parm_val And 1) <> 0, True, False)), False) & vbCrLf)
                     ElseIf clsZwave.IsAEONEnergyPowerStrip(zd) Then
+                        ' The post turns 2 into &H7E (kWh, bits 1 to 6) and 32 into &H7E00 (W, bits 9
+                        ' to 14), so the W box is read back from bit 512; bit 32 is a kWh bit.
                         st.Append(Web_UI_Util.FormCheckBox("Meter (kWh)", "AS" & (current_parm - 100).ToString & "_kW_T", "2", CBool(Util.IIf((current_parm_val And 2) <> 0, True, False)), False) & vbCrLf)
                         st.Append(Web_UI_Util.FormCheckBox("Meter (W)", "AS" & (current_parm - 100).ToString & "_W_T", "32", CBool(Util.IIf((current_parm_val And 512) <> 0, True, False)), False) & vbCrLf)
                     Else
@@ -146,9 +148,20 @@ Partial Public Class WebCode_Settings
             st.Append(b.Build)
             st.Append("</td>")
             st.Append(Web_UI_Util.HTML_StartCell("tablecell", 3))
-            st.Append(Web_UI_Util.FormCheckBox("Enable", "report_change_90", "ON", CBool(Util.IIf((current_parm_val = 1), True, False)), False))
+            If success Then
+                st.Append(Web_UI_Util.FormCheckBox("Enable", "report_change_90", "ON", CBool(Util.IIf((current_parm_val = 1), True, False)), False))
+            Else
+                st.Append(Web_UI_Util.AddNBSP(1))
+            End If
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
+            If Not success Or post_error Then
+                st.Append(Web_UI_Util.HTML_StartRow)
+                st.Append(Web_UI_Util.HTML_StartCell("tablecell", 8))
+                st.Append("<font color=""#FF0000"">No response from the device.  Please make sure the device is powered and operating properly.</font>")
+                st.Append("</td>")
+                st.Append("</tr>" & vbCrLf)
+            End If
         End If
 
 
@@ -171,9 +184,20 @@ Partial Public Class WebCode_Settings
             st.Append(b.Build)
             st.Append("</td>")
             st.Append(Web_UI_Util.HTML_StartCell("tablecell", 3))
-            st.Append(Web_UI_Util.FormCheckBox("Enable", "report_change_3", "ON", CBool(Util.IIf((current_parm_val = 1), True, False)), False))
+            If success Then
+                st.Append(Web_UI_Util.FormCheckBox("Enable", "report_change_3", "ON", CBool(Util.IIf((current_parm_val = 1), True, False)), False))
+            Else
+                st.Append(Web_UI_Util.AddNBSP(1))
+            End If
             st.Append("</td>")
             st.Append("</tr>" & vbCrLf)
+            If Not success Or post_error Then
+                st.Append(Web_UI_Util.HTML_StartRow)
+                st.Append(Web_UI_Util.HTML_StartCell("tablecell", 8))
+                st.Append("<font color=""#FF0000"">No response from the device.  Please make sure the device is powered and operating properly.</font>")
+                st.Append("</td>")
+                st.Append("</tr>" & vbCrLf)
+            End If
 
         End If
 
