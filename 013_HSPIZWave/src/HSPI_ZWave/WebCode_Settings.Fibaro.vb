@@ -94,7 +94,7 @@ Partial Public Class WebCode_Settings
 
             If ok_rep = True Then
                 If current_parm_val < 0 Then current_parm_val = 0
-                Dim prev_val As String = ""
+                Dim prev_val As String = current_parm_val.ToString
                 st.Append(Me.FormTextBox("Motion timeout (seconds): (Current Value = " & prev_val & ")", "fibaro_no_motion_time", current_parm_val.ToString, 2, PageName, False))
             End If
             st.Append("</td>")
