@@ -64,7 +64,6 @@ Partial Public Class WebCode_Settings
         For m As Integer = 1 To 98
             ocb.AddItem("Dim " & m.ToString & "%", m.ToString, CBool(IIf(current_parm_val = m, True, False)))
         Next m
-        ocb.AddItem("Unknown", "-1", True)
 
         st.Append("Device Activation State:")
         st.Append(ocb.Build)
@@ -211,6 +210,8 @@ Partial Public Class WebCode_Settings
             st.Append("Light Level Report Interval minutes:")
             st.Append(ocb.Build)
         End If
+        st.Append("</td>")
+        st.Append("</tr>" & vbCrLf)
         '
         ' Temperature Report Interval
         '
