@@ -363,13 +363,14 @@ Partial Public Class WebCode_Settings
                 ok = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, pSize, zd.ZWData.CommandClass_Instance)
             End If
 
-            ' The parameter 7 text box below is written whether or not the read succeeded. On a
-            ' failed read it shows the value left over from the previous read or from the caller.
+            ' The parameter 7 text box below is written only when the read succeeded.
             current_parm_val = CITB(current_parm_val)
 
             'Only if the manual is to be believed, if not it overloads the Multilevel Switch timing
 
-            st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", CStr(current_parm_val), 3, PageName))
+            If ok Then
+                st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", CStr(current_parm_val), 3, PageName))
+            End If
             st.Append("<br>" & vbCrLf)
 
             If Rube Then
