@@ -104,6 +104,7 @@ Partial Public Class WebCode_Settings
         st.Append(HTML_StartRow())
         st.Append(HTML_StartCell("tablecell", 5)) : st.Append("The following setting requires firmware version 5.14 or later") : st.Append("</td>")
         st.Append("</tr>" & vbCrLf)
+        st.Append(HTML_StartRow())
         st.Append(HTML_StartCell("tablecell", 1)) : st.Append(FormButton("set_dimrate_remote", "Set", PageName, True)) : st.Append("</td>")
         st.Append(HTML_StartCell("tablecell", 3))
         If Rube = True Then
