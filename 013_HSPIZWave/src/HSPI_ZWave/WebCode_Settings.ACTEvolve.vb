@@ -66,10 +66,10 @@ Partial Public Class WebCode_Settings
                 dl.AddItem("0", "0", True)
                 ' Together with the 0 entry above, this offers every value from 0 to 255, the
                 ' range of one unsigned byte.
+                current_parm_val = CITB(current_parm_val)
                 For r As Integer = 1 To 255
                     dl.AddItem(r.ToString, r.ToString, (current_parm_val = r))
                 Next
-                current_parm_val = CITB(current_parm_val)
 
                 st.Append("Off Delay in minutes:" & dl.Build)
             End If
@@ -244,8 +244,10 @@ Partial Public Class WebCode_Settings
                         ok = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 7, current_parm_val, cfg_size, zd.ZWData.CommandClass_Instance)
                     End If
 
-                    current_parm_val = CITB(current_parm_val)
-                    st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName, False))
+                    If ok = True Then
+                        current_parm_val = CITB(current_parm_val)
+                        st.Append(FormTextBox("&nbsp;Ramp Rate for On Off commands<br>Step (1-99):", "onoff_step", current_parm_val, 3, PageName, False))
+                    End If
                     st.Append("<br>" & vbCrLf)
 
                     If Rube Then
@@ -306,7 +308,11 @@ Partial Public Class WebCode_Settings
                     st.Append(FormButton("set_dimrate_allonoff", "Set", PageName, True))
                     st.Append("</td>")
                     st.Append(HTML_StartCell("tablecell", 3))
-                    ok = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 11, current_parm_val, cfg_size, zd.ZWData.CommandClass_Instance)
+                    If Rube Then
+                        ok = False
+                    Else
+                        ok = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_GET(zd.ZWRoot.NodeID, 11, current_parm_val, cfg_size, zd.ZWData.CommandClass_Instance)
+                    End If
                     If ok = True Then
                         current_parm_val = CITB(current_parm_val)
                         st.Append(FormTextBox("&nbsp;Ramp Rate for All On/Off commands<br>Step (1-99):", "allonoff_step", current_parm_val, 3, PageName, False))
