@@ -24,6 +24,7 @@ Partial Public Class WebCode_Settings
     ''' </summary>
     Private Sub ModDevice_ZWave_Cooper(ByRef zd As clsZWaveDevice, ByRef zNet As clsZWNetwork_V3dot0, ByRef st As StringBuilder, ByRef current_parm_val As Integer, ByRef post_error As Boolean, ByVal PageName As String, Optional ByVal Rube As Boolean = False)
         Dim result As Boolean
+        Dim read_failed As Boolean = False
         Dim csv As Scheduler.clsJQuery.jqDropList = Nothing
         Dim ts As TimeSpan
         Dim size As Byte
@@ -53,6 +54,7 @@ Partial Public Class WebCode_Settings
                 ' Parameter 1 holds the off delay. The size output is not used afterwards.
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 1, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append(RM.GS("twosec_press"))
@@ -95,6 +97,7 @@ Partial Public Class WebCode_Settings
                 ' Parameter 6 holds panic mode enable.
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 6, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append(RM.GS("panic_mode"))
@@ -129,6 +132,7 @@ Partial Public Class WebCode_Settings
                 ' OFF time.
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 2, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append("Set the ON time for this device when panic mode is enabled.")
@@ -160,6 +164,7 @@ Partial Public Class WebCode_Settings
             Else
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 3, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append("Set the OFF time for this device when panic mode is enabled.")
@@ -195,6 +200,7 @@ Partial Public Class WebCode_Settings
                 ' Parameter 7 holds the ramp rate.
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 7, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append("Set dimming ramp rate in seconds.")
@@ -237,6 +243,7 @@ Partial Public Class WebCode_Settings
                 ' Parameter 5 holds the power-on state, offered as the values 1 to 3.
                 result = zd.API.App.CONFIGURATION_CONFIGURATION_GET(zd.Node_ID, 5, current_parm_val, size, zd.ZWData.CommandClass_Instance)
             End If
+            If result = False Then read_failed = True
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append("Set if the switch turns ON the load when it powers on, turns OFF the load, restores the load to the last state.")
@@ -263,11 +270,10 @@ Partial Public Class WebCode_Settings
 
 
 
-        ' result holds only the outcome of the last read that ran, so an earlier failed read
-        ' followed by a successful one shows no error. If no block ran, result keeps its default
-        ' False and the error row still appears. A True post_error from the caller also adds this
+        ' read_failed is set when any read that ran failed. If no block ran, read_failed stays
+        ' False and no error row appears. A True post_error from the caller also adds this
         ' row.
-        If result = False Or post_error = True Then
+        If read_failed = True Or post_error = True Then
             st.Append(HTML_StartRow())
             st.Append(HTML_StartCell("tablecell", 8))
             st.Append("<font color=""#FF0000"">The command failed to be sent.</font>")
