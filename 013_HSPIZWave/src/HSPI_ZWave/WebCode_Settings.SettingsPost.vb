@@ -192,6 +192,7 @@ Partial Public Class WebCode_Settings
 												End If
 
 											End If
+											If fNeedsUpdate Then Call DoDBConfigItem(DBDoWhat.SaveZWDevice, zd, zd.dvRef)
 											Return
 										Else
 											gLastGenericParmNumber = -1
@@ -251,7 +252,7 @@ Partial Public Class WebCode_Settings
 										End If
 										sd.NodeID = CByte(fnode)
 										If dvDevice IsNot Nothing Then sd.dvRef = dvDevice.dvRef
-										If s.AddDevice(sd) Then fNeedsUpdate = True
+										If s IsNot Nothing AndAlso s.AddDevice(sd) Then fNeedsUpdate = True
 								End Select
 							Next
 						Case "reload_sceneinfo"
@@ -845,6 +846,7 @@ Partial Public Class WebCode_Settings
 										Util.LogDebug(base_ID & ": Secondary K/V is " & subKeyName & "=" & subKeyValue)
 									End If
 									cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 3, Convert.ToInt32(subKeyValue), 1)
+									fNeedsUpdate = True
 									gLastConfigError = cresult
 									Call ZWave_MultiConfig_Type_Config(zd, 3, Convert.ToInt32(subKeyValue))
 									Exit For
@@ -1832,7 +1834,7 @@ Partial Public Class WebCode_Settings
 					If keyName Is Nothing Then Continue For
 					If String.IsNullOrEmpty(keyName.Trim) Then Continue For
 					If keyName = "action" And keyValue = "updatetime" Then Continue For
-					If keyName = "id" Then Continue For
+					If keyName = "id" AndAlso keyValue.Trim.ToLower <> "test_scene" Then Continue For
 					base_ID = keyName
 					If keyName.Trim.ToLower = "id" Then base_ID = keyValue.Trim
 					If base_ID.Contains(":") Then
@@ -2013,7 +2015,7 @@ Partial Public Class WebCode_Settings
 				If keyName Is Nothing Then Continue For
 				If String.IsNullOrEmpty(keyName.Trim) Then Continue For
 				If keyName = "action" And keyValue = "updatetime" Then Continue For
-				If keyName = "id" Then Continue For
+				If keyName = "id" AndAlso keyValue.Trim.ToLower <> "test_scene" Then Continue For
 				If keyName.Trim.ToLower = "id" And keyValue.Trim.ToLower = "test_scene" Then
 					Try
 						Dim cscene As Integer = zNet.gZWave.Get_Controller_SceneNumber(zd)
