@@ -182,7 +182,8 @@ Partial Public Class WebCode_Settings
             ' A zero byte at index 8 means the default fragment size of 40 is used and byte 9 is
             ' ignored. Otherwise bytes 8 and 9 are combined high byte first, so 0x01 and 0x00 give
             ' 256.
-            Dim fragsize As UInt16 = zd.Firmware_Report(8)
+            Dim fragsize As UInt16 = 0
+            If zd.Firmware_Report.Length > 9 Then fragsize = zd.Firmware_Report(8)
             If fragsize = 0 Then
                 fragsize = 40
             Else
@@ -375,17 +376,17 @@ Partial Public Class WebCode_Settings
                             ' parsed as Intel hex, a .gbl file is taken as raw bytes, and any
                             ' other file is parsed as an Intel hex file. Gaps in the hex data are
                             ' filled with 0xFF.
-                            If hecFirmware.ToLower.EndsWith(".hec") Then
+                            If hecFirmware.Trim.ToLower.EndsWith(".hec") Then
                                 ' errmsg records which reader was running, so the error text can
                                 ' show it: 1 for .hec, 2 for hex and other types, 3 for .gbl.
                                 errmsg = "1"
-                                Dim data As String = IO.File.ReadAllText(hecFirmware)
+                                Dim data As String = IO.File.ReadAllText(Util.FixPath(hecFirmware.Trim))
                                 data = CryptoAPI.DecryptData(data, Util.s1 & Util.s2 & Util.s3 & Util.s4 & Util.s5 & Util.s6 & Util.s7 & Util.s8 & Util.s9, "", "")
                                 Dim ch As SortedList(Of Int16, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexData(data, CByte(&HFF))
                                 zd.FIRMWARE_UPDATE = Zensys.Utils.Util.GetBytes(ch, &HFF)
-                            ElseIf hecFirmware.ToLower.EndsWith(".gbl") Then
+                            ElseIf hecFirmware.Trim.ToLower.EndsWith(".gbl") Then
                                 errmsg = "3"
-                                zd.FIRMWARE_UPDATE = System.IO.File.ReadAllBytes(hecFirmware)
+                                zd.FIRMWARE_UPDATE = System.IO.File.ReadAllBytes(Util.FixPath(hecFirmware.Trim))
                             Else
                                 errmsg = "2"
                                 Dim ch As SortedList(Of Int16, List(Of Byte)) = Zensys.Utils.Util.ReadIntelHexFile(Util.FixPath(hecFirmware.Trim), CByte(&HFF))
@@ -395,6 +396,7 @@ Partial Public Class WebCode_Settings
                             ' stored on the device after the size check below.
                             filecrc = Zensys.Utils.Util.CalcCrc16(New List(Of Byte)(zd.FIRMWARE_UPDATE))
                         Catch ex As Exception
+                            zd.FIRMWARE_UPDATE = Nothing
                             stb.Append(Web_UI_Util.HTML_StartFont("#FF0000") & "<b>")
                             stb.Append("Error reading firmware file: " & ex.Message & " Error #: " & errmsg)
                             stb.Append("</b></font>")
