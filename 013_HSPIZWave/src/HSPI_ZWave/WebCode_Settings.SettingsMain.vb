@@ -380,7 +380,7 @@ Partial Public Class WebCode_Settings
 
                             HR = zd.ZWRoot.WakeUp_Support.Interval_Time
                             If secondpage < 2 Then 'first page if more than 1 set as above if nonly one then set it to something, so first page allways set
-                                If HR < 1 Then HR = INTERval
+                                If HR < 1 Then HR = 60
                             Else
                                 HR = INTERval
                             End If
@@ -439,7 +439,7 @@ Partial Public Class WebCode_Settings
                     HR = zd.ZWRoot.WakeUp_Support.Interval_Time
                     ' This reuses the step chosen by the paging loop, so the listed entries match
                     ' the count made there.
-                    If HR < 1 Then HR = INTERval
+                    If HR < 1 Or INTERval > 0 Then HR = INTERval
 
                     For I = zd.ZWRoot.WakeUp_Support.Minimum_Time + 60 To zd.ZWRoot.WakeUp_Support.Maximum_Time Step HR
 
