@@ -257,6 +257,7 @@ Partial Public Class WebCode_Settings
         st.Append("</tr>" & vbCrLf)
 
 
+        st.Append(Web_UI_Util.HTML_StartRow())
         st.Append(Web_UI_Util.HTML_StartCell("tablecell", 1))
         b = New clsJQuery.jqButton("set_GENERIC", "Set", PageName, True)
         st.Append(b.Build)
