@@ -50,7 +50,7 @@ Partial Public Class WebCode_Settings
             is_scene_controlled = False
             ' A button counts as scene controlled only when its scene is not manual and its scene
             ' name still exists in the network.
-            If zsa.IsManual Then
+            If zsa IsNot Nothing AndAlso zsa.IsManual Then
                 is_scene_controlled = False
             Else
                 If zNet.Scene_Exists(zd.ZWData.SceneName) Then
@@ -143,7 +143,7 @@ skip_sceneauto:
                             start_idx = 0
                         Else
                             scene_list.AddItem(c_sel.ToString & " (Current)", c_sel.ToString, False)
-                            start_idx = 1
+                            start_idx = 0
                         End If
                         For c_idx = start_idx To freeIDs.Length - 1
                             ' When the current number is itself free, it is marked "(Current)" and
