@@ -200,10 +200,10 @@ Partial Public Class WebCode_Settings
                             stb.Append("</td>")
 
                             stb.Append(Web_UI_Util.HTML_StartCell("tablecell", 1, Web_UI_Util.HTML_Align.LEFT))
-                            ' The control field is keyed by this network's own controller node,
-                            ' while the delay field is keyed by the member's node. The controller
+                            ' The control and delay fields are both keyed by the member's node.
+                            ' The controller
                             ' always sends 255, with a delay of 0.
-                            stb.Append(Web_UI_Util.AddHidden("scene_control_" & zNet.gZWave.ZWMain.CTRL_Node.ToString, "255"))
+                            stb.Append(Web_UI_Util.AddHidden("scene_control_" & dv.NodeID.ToString, "255"))
                             stb.Append(Web_UI_Util.AddHidden("scene_delay_" & dv.NodeID.ToString, "0"))
                             btn = New clsJQuery.jqButton("remove_device_from_scene_" & dv.NodeID.ToString, RM.GS("Remove"), PageName, True)
                             stb.Append(btn.Build)
