@@ -24,10 +24,14 @@ Partial Public Class WebCode_Settings
     Dim gLastGenericParmNumber As Short
     Dim gLastGenericParmSize As Byte
     Dim user_code_current As Byte
+    Dim mLockPinSaveFailed As Boolean
+    Dim mLockPinLoadFailed As Boolean
 #End Region
 
     Sub SaveLockPinCodes()
+        mLockPinSaveFailed = False
         Try
+            If mLockPinLoadFailed Then Throw New InvalidOperationException("Stored lock PIN codes were not loaded, so the file is kept.")
             ' This path must match the one used in LockLoadPinCodes and LockGetAllLockCodes.
             Dim LockPinCodesFull As String = FixPath(gExePath & "\Data\Z-Wave\lock_pin_codes.json.enc")
 
@@ -40,10 +44,13 @@ Partial Public Class WebCode_Settings
                 IO.File.WriteAllText(LockPinCodesFull, enc)
             End If
         Catch ex As Exception
+            mLockPinSaveFailed = True
+            Util.LogError("The lock PIN codes were not saved: " & ex.Message, Nothing)
         End Try
     End Sub
 
     Sub LockLoadPinCodes()
+        mLockPinLoadFailed = False
         Try
             Dim LockPinCodesFull As String = FixPath(gExePath & "\Data\Z-Wave\lock_pin_codes.json.enc")
             If IO.File.Exists(LockPinCodesFull) Then
@@ -56,8 +63,11 @@ Partial Public Class WebCode_Settings
                 oSerializationSettings.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.None
 
                 LockPinCodesAll = Newtonsoft.Json.JsonConvert.DeserializeObject(Of LockPinCodesList)(sOut, oSerializationSettings)
+                ' A file that does not decrypt gives "" and so no list: it is kept as well.
+                If LockPinCodesAll Is Nothing AndAlso enc.Trim <> "" Then mLockPinLoadFailed = True
             End If
         Catch ex As Exception
+            mLockPinLoadFailed = True
         End Try
 
         ' A missing file or a failed decrypt or parse leaves an empty list, so the lookups never
@@ -169,8 +179,9 @@ Partial Public Class WebCode_Settings
                 End If
             End If
 
-            ' This saves even when nothing was removed, and True is returned in every case.
+            ' This saves even when nothing was removed. False is returned when the save fails.
             plugin.SettingsPage.SaveLockPinCodes()
+            If plugin.SettingsPage.mLockPinSaveFailed Then Return False
 
         Catch ex As Exception
         End Try
@@ -201,6 +212,7 @@ Partial Public Class WebCode_Settings
 
             plugin.SettingsPage.LockPinCodesAll.pin_nodes(parm_name_find).pin_values.Add(location.ToString, lp)
             plugin.SettingsPage.SaveLockPinCodes()
+            If plugin.SettingsPage.mLockPinSaveFailed Then Return False
         Catch ex As Exception
         End Try
 
