@@ -1197,7 +1197,7 @@ Partial Public Class WebCode_Settings
             new_zwave_settings_item.options.Add(New KeyValuePair(Of Integer, String)(0, "Disabled"))
             new_zwave_settings_item.options.Add(New KeyValuePair(Of Integer, String)(1, "Enabled"))
             new_zwave_settings_device.ZwaveSettingItems.Add(new_zwave_settings_item)
-            new_zwave_settings_item = New ZwaveSettingItem("Dimming steps/levels remote (1-99)", control_type_value.textbox, "Steps", 10, 1)
+            new_zwave_settings_item = New ZwaveSettingItem("Dimming steps/levels remote (1-99)", control_type_value.textbox, "Steps", 7, 1)
             new_zwave_settings_item.range_start = 1
             new_zwave_settings_item.range_end = 99
             new_zwave_settings_device.ZwaveSettingItems.Add(new_zwave_settings_item)
@@ -1389,7 +1389,7 @@ Partial Public Class WebCode_Settings
             new_zwave_settings_item.range_start = 1
             new_zwave_settings_item.range_end = 255
             new_zwave_settings_device.ZwaveSettingItems.Add(new_zwave_settings_item)
-            new_zwave_settings_item = New ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 3, 1)
+            new_zwave_settings_item = New ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 4, 1)
             new_zwave_settings_item.droplist_range_type = droplist_range_options.range
             new_zwave_settings_item.range_start = 5
             new_zwave_settings_item.range_end = 255
