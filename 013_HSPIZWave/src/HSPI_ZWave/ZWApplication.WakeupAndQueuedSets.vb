@@ -115,7 +115,7 @@ Partial Class ZWApplication
         ' An EndPoint of 0 falls back to the device's command class instance, the same way the add
         ' method does.
         If EndPoint < 1 Then
-            If zd.ZWData.CommandClass_Instance > 0 Then
+            If zd.ZWData IsNot Nothing AndAlso zd.ZWData.CommandClass_Instance > 0 Then
                 EndPoint = CByte(zd.ZWData.CommandClass_Instance)
             End If
         End If
