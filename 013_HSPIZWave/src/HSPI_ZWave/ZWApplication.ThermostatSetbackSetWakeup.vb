@@ -33,12 +33,11 @@ Partial Friend Class ZWApplication
         'Values 1872 through 2122 are sent with setback type 2.
 
         Select Case SetValue
-            ' Values outside the three bands queue nothing but still return True, so callers
-            ' cannot tell them from a queued change.
+            ' Values outside the three bands queue nothing and return False.
             Case -128 To 122, 872 To 1122, 1872 To 2122
                 ' valid value
             Case Else
-                Return True
+                Return False
         End Select
 
         ' The band sets p1 and the state is the offset from 0, 1000 or 2000. For example, 880
@@ -140,7 +139,7 @@ Partial Friend Class ZWApplication
                 Case -128 To 120
                     Dim DegreesF As Double
                     DegreesF = v / 10.0
-                    SetbackStateTxt = "Setback " & v.ToString & " Degrees"
+                    SetbackStateTxt = "Setback " & DegreesF.ToString & " Degrees"
 
                 Case Else
                     SetbackStateTxt = "(Unknown)"
@@ -157,14 +156,16 @@ Partial Friend Class ZWApplication
         Dim wi As New clsWakeUp_Queue_Item
         wi.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.GENERIC_SEND_BYTES
         wi.send_bytes = r
+        Dim Queued As Boolean = False
         Try
             zd.ZWRoot.WakeUp_CQ.Enqueue(wi)
+            Queued = True
 
             LogInfo(zd.API(Nothing).gFriendlyName & ": Thermostat Setback Mode: " & SetbackTypeText & ", State: " & SetbackStateTxt & " has been added to the Wake-Up queue for " & DeviceName(zd), Nothing, "")
         Catch ex As Exception
-            ' Enqueue runs before LogInfo, so an exception while logging returns False even though
-            ' the frame is already queued.
-            Return False
+            ' Enqueue runs before LogInfo, so an exception while logging still returns True
+            ' because the frame is already queued.
+            Return Queued
         End Try
 
         Return True
