@@ -217,9 +217,8 @@ Partial Friend Class ZWApplication
                 Return False
             End If
 
-            byte_cnt = 0
-
-            ' Bit b of the k-th bitmask byte (counting from index 3) stands for command k*8+b+1.
+            ' Bit b of the k-th bitmask byte (counting from index 3 of the first report and
+            ' continuing through later reports) stands for command k*8+b+1.
             ' For example, a first byte of &H05 gives commands 1 and 3, and a second byte of &H01
             ' gives command 9.
             For vCount3 As Integer = 3 To (supported.Length - 1)
@@ -360,6 +359,7 @@ Partial Friend Class ZWApplication
             tmpByte = MyReturn(2)
             tmpInt = CInt(tmpByte)
         Catch e As Exception
+            Return -1
         End Try
 
         Return tmpInt
@@ -381,6 +381,7 @@ Partial Friend Class ZWApplication
             If Not tmpBoolean Then Return "ERROR"
             Return ""
         Catch e As Exception
+            Return "ERROR"
         End Try
 
         Return strResult
