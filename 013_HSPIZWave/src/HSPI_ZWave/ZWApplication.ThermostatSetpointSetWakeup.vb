@@ -128,7 +128,7 @@ Partial Friend Class ZWApplication
                     Setpoint_Value_Data(1) = ConvertedLevel And &HFF
                 Case 4
                     ReDim Setpoint_Value_Data(3)
-                    Setpoint_Value_Data(0) = (ConvertedLevel And &HFF000000) >> 24
+                    Setpoint_Value_Data(0) = (ConvertedLevel >> 24) And &HFF
                     Setpoint_Value_Data(1) = (ConvertedLevel And &HFF0000) >> 16
                     Setpoint_Value_Data(2) = (ConvertedLevel And &HFF00) >> 8
                     Setpoint_Value_Data(3) = ConvertedLevel And &HFF
@@ -165,16 +165,16 @@ Partial Friend Class ZWApplication
         Dim wi As New clsWakeUp_Queue_Item
         wi.item_type = ZW_ConstantsEnums.enumWakeUp_Queue_Item_Types.GENERIC_SEND_BYTES
         wi.send_bytes = r
+        ' The frame is queued before the type name is formatted. A failure while formatting or
+        ' logging is logged and the frame stays queued.
+        zd.ZWRoot.WakeUp_CQ.Enqueue(wi)
         Try
-            ' The frame is queued before the type name is formatted. A failure while formatting or
-            ' logging returns False with the frame still queued.
-            zd.ZWRoot.WakeUp_CQ.Enqueue(wi)
             Dim SetpointTypeName As ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type = CType(zd.ZWData.ccs_Type, ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type)
             Dim SetpointTypeStr As String = SetpointTypeName.ToString.Substring(3).Replace("_", " ")
             LogInfo(zd.API(Nothing).gFriendlyName & ": Thermostat Setpoint " & SetpointTypeStr & _
                     " value " & ToValue.ToString & " has been added to the Wake-Up queue for " & DeviceName(zd), Nothing, "")
         Catch ex As Exception
-            Return False
+            LogError("Exception logging thermostat setpoint for WAKEUP on device " & DeviceName(zd) & ":=" & ex.Message, Nothing, "")
         End Try
 
         Return True
