@@ -231,6 +231,7 @@ Partial Friend Class ZWApplication
                     Return "ERROR - Association failed. Device may not support associations or could not be contacted."
                 End If
             Catch ex As Exception
+                Return "ERROR - Association failed. " & ex.Message
             End Try
 
             Util.LogDebug("SET ASSOCIATION FROM " & zd.Node_ID.ToString & " TO " & dest_id.Node.ToString & "/" & dest_id.Endpoint.ToString & " FOR GROUP " & group.ToString, Nothing, "")
@@ -322,7 +323,7 @@ Partial Friend Class ZWApplication
 
         If bteReturn Is Nothing Then Return GAR
         ' Report layout: [class, 3, group, max nodes, reports to follow, node ids...]. The node
-        ' list starts at index 5.
+        ' list starts at index 5. The report buffer ends with one pad byte, which is no node.
         If bteReturn.Length < 5 Then Return GAR
         If Not (bteReturn(1) = 3) Then Return GAR
         If Not (bteReturn(2) = group) Then Return GAR
@@ -338,7 +339,7 @@ Partial Friend Class ZWApplication
 
         bMarker = False
         iIndex = 5
-        Do
+        Do While iIndex < bteReturn.Length - 1
             Dim ANEP As AssNodeEnd
             ' A 0 byte in a multi-channel report is the marker before the node/endpoint pairs.
             ' Stepping back one here and then forward two lands on the byte after the marker. For
@@ -377,7 +378,7 @@ Partial Friend Class ZWApplication
                 End If
             End If
             iIndex = iIndex + Util.IIf(bMarker, 2, 1)
-        Loop While iIndex < bteReturn.Length - 1
+        Loop
 
         GAR.NodeList = lstNodes.ToArray
         GAR.Success = True
@@ -401,7 +402,7 @@ Partial Friend Class ZWApplication
         Else
             zdParent = zdx.GetParent()
         End If
-        If zdParent.ZWData Is Nothing Then Return GAR
+        If zdParent Is Nothing OrElse zdParent.ZWData Is Nothing Then Return GAR
 
         Dim bteFrame() As Byte
         Dim bteReturn() As Byte = Nothing
@@ -458,7 +459,7 @@ Partial Friend Class ZWApplication
 
         bMarker = False
         iIndex = 5
-        Do
+        Do While iIndex < bteReturn.Length - 1
             Dim ANEP As AssNodeEnd
             If MultiChannel AndAlso bteReturn(iIndex) = 0 Then
                 bMarker = True
@@ -492,7 +493,7 @@ Partial Friend Class ZWApplication
                 End If
             End If
             iIndex = iIndex + Util.IIf(bMarker, 2, 1)
-        Loop While iIndex < bteReturn.Length - 1
+        Loop
 
         ' The cached group is only replaced when it already exists. The device is saved either
         ' way, and errors while saving do not affect the returned result.
