@@ -425,7 +425,7 @@ Public Class CiniFile
                 If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
                     myOrderedDictionary = CType(AllSectionsKeyPairs(sectionName.ToLower), OrderedDictionary)
 
-                    If myOrderedDictionary.Contains(settingName.ToLower) Then
+                    If myOrderedDictionary.Contains(settingName.Trim.ToLower) Then
                         myOrderedDictionary.Remove(settingName.Trim.ToLower)
                         ' Saves only when a key was removed. SaveSettings takes the same lock
                         ' again, which is allowed.
