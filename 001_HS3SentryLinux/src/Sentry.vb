@@ -24,9 +24,8 @@ Public Class Sentry
 
     Public Sub Init()
         gEXEPath = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory()) 'get path in which this program is running
-        Dim GDE As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName())
         HostIP = GetINISetting("Settings", "SentryIP", "")
-        If HostIP = "" Then HostIP = GetIPv4_6(GDE, AddressFamily.InterNetwork).ToString
+        If HostIP = "" Then HostIP = GetIPv4_6(System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()), AddressFamily.InterNetwork).ToString
         SaveToFile(vbNewLine & Now & ":BravoBex HS3 Sentry Service Started, using IP: " & HostIP)
 
         ServerPort = Val(Trim(GetINISetting("Settings", "gWebSvrPort", 80))) 'check server port used
@@ -88,9 +87,8 @@ Public Class Sentry
         ' Port and IP are read again on every tick, so INI edits take effect without a restart.
         ServerPort = Val(Trim(GetINISetting("Settings", "gWebSvrPort", 80))) 'check server port used
 
-        Dim GDE As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName())
         HostIP = GetINISetting("Settings", "SentryIP", "")
-        If HostIP = "" Then HostIP = GetIPv4_6(GDE, AddressFamily.InterNetwork).ToString
+        If HostIP = "" Then HostIP = GetIPv4_6(System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()), AddressFamily.InterNetwork).ToString
 
         If IsWebServerOK() Then
             Exit Sub
