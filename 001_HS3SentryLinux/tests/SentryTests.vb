@@ -78,4 +78,14 @@ Public Class SentryTests
         sn.CheckFromTimer()
         Assert.True(WatchdogOpened(sn))
     End Sub
+
+    <Fact>
+    Public Sub SettingsAfterARepeatedSectionAreRead()
+        Dim iniPath = Path.Combine(ExeDir, "config", "repeated.ini")
+        File.WriteAllText(iniPath, "[Settings]" & vbLf & "SentryIP=127.0.0.1" & vbLf & "[settings]" & vbLf &
+            "WatchdogPath=/tmp/wd" & vbLf & "[Log]" & vbLf & "Level=2" & vbLf)
+        Dim ini As New CiniFile With {.INIFile = iniPath}
+        Assert.Equal("/tmp/wd", ini.GetFile("Settings", "WatchdogPath"))
+        Assert.Equal("2", ini.GetFile("Log", "Level"))
+    End Sub
 End Class
