@@ -146,7 +146,7 @@ common_exit:
                         End Select
                         If req = "" Then GoTo foundit
 
-                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/decoder_control.cgi?command=" & req & "&user=" & user & "&pwd=" & pass
+                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/decoder_control.cgi?command=" & req & "&user=" & Uri.EscapeDataString(user) & "&pwd=" & Uri.EscapeDataString(pass)
                         ret = "&fhs.GetURL(""" & url & ""","""",true,80);"
                     Else
                         ' h264 style
@@ -173,7 +173,7 @@ common_exit:
                         End Select
                         If req = "" Then GoTo foundit
 
-                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/cgi-bin/CGIProxy.fcgi?cmd=" & req & "&usr=" & user & "&pwd=" & pass
+                        url = "http://" & cd.CamIP & ":" & cd.CamPort.ToString & "/cgi-bin/CGIProxy.fcgi?cmd=" & req & "&usr=" & Uri.EscapeDataString(user) & "&pwd=" & Uri.EscapeDataString(pass)
                         ret = "&fhs.GetURL(""" & url & ""","""",true,80);"
 
                     End If
