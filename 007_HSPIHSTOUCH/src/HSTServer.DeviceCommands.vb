@@ -121,6 +121,8 @@ Partial Friend Class HSTServer
             dv = dvItem
             If dv IsNot Nothing Then
                 dvRef = dv.Ref(Nothing)
+            Else
+                Continue For
             End If
             Try
                 ' Version 3.1 clients get the extended control list. Older clients get the plain
