@@ -442,10 +442,10 @@ Partial Class HSTServer
                                 Next
 
                             End If
-                            If controlDone = True Then Exit For
+                            If controlDone = True OrElse ccobject.Label Is Nothing Then Exit For
                             If ccobject.Label.ToLower = "on" Then
                                 For Each oneccobject In ccobjects
-                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label.ToLower = "off" Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label IsNot Nothing AndAlso oneccobject.Label.ToLower = "off" Then
                                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         Exit For
@@ -453,7 +453,7 @@ Partial Class HSTServer
                                 Next
                             ElseIf ccobject.Label.ToLower = "off" Then
                                 For Each oneccobject In ccobjects
-                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label.ToLower = "on" Then
+                                    If oneccobject IsNot Nothing AndAlso oneccobject.Label IsNot Nothing AndAlso oneccobject.Label.ToLower = "on" Then
                                         Dim res As CAPI.CAPIControlResponse = hs.CAPIControlHandler(oneccobject)
                                         If res <> HomeSeerAPI.CAPI.CAPIControlResponse.All_Success Then hs.WriteLog("Warning", "HSTouch was not able to control device with reference number " & dvRef.ToString)
                                         Exit For
