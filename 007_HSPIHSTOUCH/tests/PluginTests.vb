@@ -297,3 +297,25 @@ Partial Public Class PluginTests
         End Using
     End Sub
 End Class
+
+Partial Public Class PluginTests
+    <Fact>
+    Public Sub ControlListEntriesSwitchTheDevice()
+        Using c As TouchClient = f.Panel("Office:1")
+            Dim controls() As String = c.Command("getdevicecontrol|" & f.Lamp).Split(ChrW(6))
+            Assert.Equal(4, controls.Length)
+            Assert.StartsWith("Toggle On/Off" & ChrW(3), controls(3))
+            f.Host.SetDeviceValueByRef(f.Lamp, 100, True)
+            Assert.Equal("OK", c.Command("setdevicevalue|" & f.Lamp & "|9000"))
+            Assert.Equal(0, f.Host.DeviceValueEx(f.Lamp))
+            ' A device whose controls are not marked On or Off: "on" and "off" take its highest and lowest.
+            Dim fan As Integer = f.Host.NewDeviceRef("Fan")
+            f.Host.DeviceVSP_AddPair(fan, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 0, .Status = "Stop"})
+            f.Host.DeviceVSP_AddPair(fan, New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 255, .Status = "Run"})
+            Assert.Equal("OK", c.Command("capihandlestatus|" & fan & "|on|0"))
+            Assert.Equal(255, f.Host.DeviceValueEx(fan))
+            Assert.Equal("OK", c.Command("capihandlestatus|" & fan & "|off|0"))
+            Assert.Equal(0, f.Host.DeviceValueEx(fan))
+        End Using
+    End Sub
+End Class
