@@ -127,6 +127,10 @@ Public Class TouchClient
         tcp.GetStream().Write(bytes, 0, bytes.Length)
     End Sub
 
+    Public Sub SendBytes(ByVal bytes() As Byte, ByVal start As Integer, ByVal count As Integer)
+        tcp.GetStream().Write(bytes, start, count)
+    End Sub
+
     ''' <summary>Sends a command with a new id and returns the payload of its reply.</summary>
     Public Function Command(ByVal cmd As String) As String
         nextId += 1
@@ -316,6 +320,22 @@ Partial Public Class PluginTests
             Assert.Equal(255, f.Host.DeviceValueEx(fan))
             Assert.Equal("OK", c.Command("capihandlestatus|" & fan & "|off|0"))
             Assert.Equal(0, f.Host.DeviceValueEx(fan))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachCommandOfAReadGetsItsOwnWholeText()
+        Using c As TouchClient = f.Panel("Pantry:1")
+            c.SendRaw("COMMAND|91|getdeviceinfo|" & f.Lamp & ChrW(2) & "COMMAND|92|getdeviceinfo" & ChrW(2))
+            Assert.Contains("Lamp", c.Expect("91|"))
+            Assert.Equal("92|", c.Expect("92|"))
+            Dim bytes() As Byte = Encoding.UTF8.GetBytes("COMMAND|93|recognize|K" & ChrW(&HFC) & "che an" & ChrW(2))
+            Dim cut As Integer = Encoding.UTF8.GetByteCount("COMMAND|93|recognize|K") + 1
+            c.SendBytes(bytes, 0, cut)
+            Thread.Sleep(200)
+            c.SendBytes(bytes, cut, bytes.Length - cut)
+            c.Expect("93|")
+            Assert.Contains("K" & ChrW(&HFC) & "che an", f.Host.Recognized)
         End Using
     End Sub
 End Class
