@@ -338,4 +338,21 @@ Partial Public Class PluginTests
             Assert.Contains("K" & ChrW(&HFC) & "che an", f.Host.Recognized)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ConfigPageDeleteButtonAndRenameKeepOtherCameras()
+        Dim url As Func(Of String, String) = Function(name) f.Host.GetINISetting("Manual Cameras", "url_" & name, "", "hspi_HSTouch.ini")
+        Dim hex As Func(Of String, String) = Function(name) HSPI_HSTOUCH.Util.EncodeHex(name)
+        f.Host.Execute("post HSTouchConfigPage id=add_cam")
+        f.Host.Execute("post HSTouchConfigPage url_" & hex("UnNamed") & "=http%3A%2F%2F127.0.0.1%3A10213%2Fgate.png")
+        f.Host.Execute("post HSTouchConfigPage cam_" & hex("UnNamed") & "=Gate")
+        f.Host.Execute("post HSTouchConfigPage id=add_cam")
+        f.Host.Execute("post HSTouchConfigPage cam_" & hex("UnNamed") & "=Gate")
+        Assert.Equal("http://127.0.0.1:10213/gate.png", url("Gate"))
+        Assert.Equal("http://", url("UnNamed"))
+        f.Host.Execute("post HSTouchConfigPage id=del_" & hex("UnNamed"))
+        f.Host.Execute("post HSTouchConfigPage id=del_" & hex("Gate"))
+        Assert.Equal("", url("UnNamed"))
+        Assert.Equal("", url("Gate"))
+    End Sub
 End Class
