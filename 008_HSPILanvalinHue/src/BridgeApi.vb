@@ -837,6 +837,7 @@ Friend Class BridgeApi
                 If CType(ex.Response, Net.HttpWebResponse).StatusCode = System.Net.HttpStatusCode.Forbidden Then
                     Dim ipaddress As String = URL.Replace("http://", "")
                     ipaddress = Left(ipaddress, InStr(ipaddress, "/") - 1)
+                    If ipaddress.Contains(":") Then ipaddress = ipaddress.Split(":"c)(0)
                     Dim bridge As HueDataSet.MyBridgesTableRow
                     Try
                         Dim linerow As HueDataSet.MyBridgesTableRow() = MyBridgesTable.Select("ipaddress='" & ipaddress & "'")
