@@ -228,3 +228,61 @@ Partial Public Class PluginTests
         End Using
     End Sub
 End Class
+
+Partial Public Class PluginTests
+    ''' <summary>
+    ''' A plug-in of its own on a bridge whose group "Garden" holds a lamp without a model id, which
+    ''' has no lamp type: the group still takes hue and off, and a trigger on it stays quiet while
+    ''' one on another group fires.
+    ''' </summary>
+    <Fact>
+    Public Sub GroupWithALampOfNoTypeIsControlledAndOnlyTriggersThatHoldFire()
+        Dim folder As String = Path.Combine(f.Folder, "Garden")
+        Dim bridge As HueBridge = PluginFixture.StartBridge(folder, False)
+        SyncLock bridge.State
+            bridge.State("lights")("4") = JObject.Parse("{'state':{'on':true,'bri':200,'alert':'none','reachable':true},'type':'Dimmable light','name':'Garden lamp','modelid':'','uniqueid':'00:17:88:01:00:00:00:04-0b'}")
+            bridge.State("lights")("5") = JObject.Parse("{'state':{'on':true,'bri':200,'hue':100,'sat':254,'xy':[0.4,0.4],'ct':300,'alert':'none','effect':'none','colormode':'hs','reachable':true},'type':'Extended color light','name':'Garden spot','modelid':'LCT007','uniqueid':'00:17:88:01:00:00:00:05-0b'}")
+            bridge.State("groups")("2") = JObject.Parse("{'name':'Garden','lights':['5','4'],'type':'Room','state':{'all_on':true,'any_on':true},'action':{'on':true,'bri':200,'hue':100,'sat':254,'alert':'none','effect':'none'}}")
+        End SyncLock
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_LanvalinHue.exe") & """") With {
+            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim lines As New Concurrent.ConcurrentQueue(Of String)
+        Dim saw = Function(text As String) PluginFixture.WaitFor(Function() lines.LastOrDefault(Function(l) l.Contains(text)), 30)
+        Dim spot = Function()
+                       SyncLock bridge.State
+                           Return bridge.State("lights")("5")("state").DeepClone()
+                       End SyncLock
+                   End Function
+        Using plugin As Process = Process.Start(start)
+            AddHandler plugin.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
+            plugin.BeginOutputReadLine()
+            Try
+                saw("Please register this bridge")
+                bridge.PressLinkButton()
+                plugin.StandardInput.WriteLine("post LanvalinHue_Configuration id=oBridgeReg_btnBridge_" & PluginFixture.Serial)
+                saw("Devices added for new group Garden")
+                plugin.StandardInput.WriteLine("devices")
+                Dim garden As String = saw(vbTab & "Garden" & vbTab).Split(vbTab(0))(0)
+                Dim gardenHue As String = saw(vbTab & "Garden (Hue)" & vbTab).Split(vbTab(0))(0)
+                plugin.StandardInput.WriteLine("trigger 1 Group_1=Living room") ' not all of its lamps are on
+                plugin.StandardInput.WriteLine("trigger 1 Group_2=Garden")
+                Dim fired = Function() lines.Where(Function(l) l.Contains("trigger 1 UID 1")).Count()
+                PluginFixture.WaitFor(Function() fired() >= 2, 30) ' two passes over both
+                Assert.DoesNotContain(lines, Function(l) l.Contains("trigger 1 UID 2"))
+                ' A scan for new lights reads the lights again, and the lamp's model id is empty once more.
+                plugin.StandardInput.WriteLine("post LanvalinHue_Configuration id=oScanNewLights_" & PluginFixture.Serial)
+                Dim passes As Integer = fired() + 3
+                PluginFixture.WaitFor(Function() fired() >= passes, 30)
+                plugin.StandardInput.WriteLine("set " & gardenHue & " 20000")
+                PluginFixture.WaitFor(Function() spot()("hue").Value(Of Integer)() = 20000)
+                plugin.StandardInput.WriteLine("set " & garden & " 0")
+                PluginFixture.WaitFor(Function() spot()("on").Value(Of Boolean)() = False)
+            Finally
+                plugin.StandardInput.WriteLine("quit")
+                If Not plugin.WaitForExit(10000) Then plugin.Kill()
+                bridge.Stop()
+            End Try
+        End Using
+    End Sub
+End Class
