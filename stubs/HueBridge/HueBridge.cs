@@ -57,6 +57,7 @@ namespace HueBridgeStandIn
                 config["devicename"] = "RaspBee";
                 config["apiversion"] = "1.16.0";
                 config["swversion"] = "2.5.0";
+                config["updatechannel"] = "stable";
             }
         }
 
