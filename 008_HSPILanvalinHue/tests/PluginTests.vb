@@ -229,7 +229,13 @@ Partial Public Class PluginTests
     End Sub
 End Class
 
-Partial Public Class PluginTests
+''' <summary>
+''' Plug-ins of their own, each in its own folder on its own stand-in, as a user starts them. They stay
+''' out of the shared plug-in's collection, so their run time falls between none of its tests.
+''' </summary>
+Public Class OwnPluginTests
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "LanvalinHue" & Guid.NewGuid().ToString("N"))
+
     ''' <summary>
     ''' A plug-in of its own on a bridge whose group "Garden" holds a lamp without a model id, which
     ''' has no lamp type: the group still takes hue and off, and a trigger on it stays quiet while
@@ -237,7 +243,7 @@ Partial Public Class PluginTests
     ''' </summary>
     <Fact>
     Public Sub GroupWithALampOfNoTypeIsControlledAndOnlyTriggersThatHoldFire()
-        Dim folder As String = Path.Combine(f.Folder, "Garden")
+        Dim folder As String = Path.Combine(Root, "Garden")
         Dim bridge As HueBridge = PluginFixture.StartBridge(folder, False)
         SyncLock bridge.State
             bridge.State("lights")("4") = JObject.Parse("{'state':{'on':true,'bri':200,'alert':'none','reachable':true},'type':'Dimmable light','name':'Garden lamp','modelid':'','uniqueid':'00:17:88:01:00:00:00:04-0b'}")
