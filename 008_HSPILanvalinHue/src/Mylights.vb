@@ -1003,6 +1003,7 @@ Public Class Mylights
                 lightrow.Delete()
 				MyLightsTable.AddMyLightsTableRow(NewLightrow)
                 MyLightsTable.AcceptChanges()
+                lightrow = NewLightrow
             End Try
         End Try
         lightrow.AcceptChanges()
@@ -1304,12 +1305,14 @@ Public Class Mylights
 						lightrow.SuspectAfterDeRegistration = False
 						lightrow.AcceptChanges()
 						RenameLight(lightrow)
-						devc = hs.GetDeviceByRef(lightrow.Ref)
-						objEds = devc.PlugExtraData_Get(hs)
-						PEDAdd(objEds, "ID", ID)
-						PEDAdd(objEds, "SuspectAfterDeRegistration", False)
-						devc.PlugExtraData_Set(hs) = objEds
-						hs.SaveEventsDevices()
+						If Not lightrow.Ref = 0 Then
+							devc = hs.GetDeviceByRef(lightrow.Ref)
+							objEds = devc.PlugExtraData_Get(hs)
+							PEDAdd(objEds, "ID", ID)
+							PEDAdd(objEds, "SuspectAfterDeRegistration", False)
+							devc.PlugExtraData_Set(hs) = objEds
+							hs.SaveEventsDevices()
+						End If
 						Exit For
 					End If
 				Next
