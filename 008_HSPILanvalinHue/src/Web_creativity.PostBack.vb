@@ -754,7 +754,7 @@ Partial Public Class Web_creativity
                         Dim NewGroup As String
 
                         CurGroup = HueTools.CtrlRename(parts("id").Replace("oGrp_", ""))
-                        NewGroup = HueTools.CtrlRename(parts(parts("id").Remove(0, 1)))
+                        NewGroup = HueTools.CtrlRename(parts(parts("id").Remove(0, 1))).Replace("'", "")
                         ScRows = CType(LanvalinProperties.MyScenesTable.Select("Group='" & CurGroup & "'"), HueDataSet.MyScenesTableRow())
                         TotalSc = ScRows.Count
                         ' The group is set on the row and accepted before RowtoScene reads it
