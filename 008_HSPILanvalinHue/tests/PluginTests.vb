@@ -191,6 +191,21 @@ Partial Public Class PluginTests
         Assert.False(File.Exists(Path.Combine(f.Folder, "Config", "LanvalinHueImports.xml")))
         Assert.NotEmpty(Directory.GetFiles(Path.Combine(f.Folder, "Data", "LanvalinHue", "Backup")))
     End Sub
+
+    <Fact>
+    Public Sub ConfigPageTakesTheHighestDimStepItStates()
+        f.Host.Execute("post LanvalinHue_Configuration id=oStandardDim&StandardDim=254")
+        Assert.Equal("254", f.Query("select Value from LanvalinHueSettings where Name='StandardDim'"))
+    End Sub
+
+    <Fact>
+    Public Sub PresetsKeepASnapshotOfAWhiteLampAndAChangedColourMode()
+        f.Host.Execute("post Creativity id=oLight&Light=" & PluginFixture.Serial & "_3")
+        PluginFixture.WaitFor(Function() f.Host.Execute("post Creativity id=oGrpPRSnapshotWhite").Contains("PRWhite_div")) ' the lamp's state comes with the first poll
+        Assert.Equal(1L, f.Query("select count(*) from Presets where presetgroup='White' and hue=0 and x=0"))
+        f.Host.Execute("post Creativity id=oPresetColorModeRadioCook_0&PresetColorModeRadioCook=0")
+        Assert.Equal("hs", f.Query("select colormode from Presets where name='Cook'"))
+    End Sub
 End Class
 
 Partial Public Class PluginTests
