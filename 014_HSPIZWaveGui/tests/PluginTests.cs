@@ -158,6 +158,23 @@ namespace HSPI_ZWaveGui.Tests
         }
 
         [Fact]
+        public void AStoppedInterfaceStaysStoppedAfterARestart()
+        {
+            Assert.DoesNotContain("\"error\"", Post("manage-interfaces.html", $"{{\"request\":\"disable-interface\",\"unique\":\"{_unique}\"}}"));
+            _run.Restart();
+            _run.WaitForOutput("STARTUP COMPLETE");
+            Assert.Contains("\"Disabled\":true", _run.Send("function GetInterfacesList"));
+        }
+
+        [Fact]
+        public void RemoveOfADeviceThatAnswersStopsAfterTheTest()
+        {
+            string devRef = IncludeDimmer();
+            Assert.Contains("\"callback\"", Post("device-diag.html", $"{{\"request\":\"start-func\",\"device-diag\":\"2\",\"ref\":\"{devRef}\"}}"));
+            Assert.Contains("Stopping node removal", _run.WaitFor($"post device-diag.html {{\"request\":\"get-func-status\",\"device-diag\":\"2\",\"ref\":\"{devRef}\"}}", "next_step", 60));
+        }
+
+        [Fact]
         public void DiagnosticsAndFirmwareUpdateStartAndAbort()
         {
             string devRef = IncludeDimmer();
