@@ -273,11 +273,9 @@ Partial Friend Class ZWDatabase
             ' This method never creates the file: a missing file returns Nothing, and callers
             ' treat that as an error.
             If FileExists(FixPath(mDBFileName)) Then
-                ' A leftover rollback journal beside the file is deleted before every open, so
-                ' SQLite opens the main file without replaying it.
-                If FileExists(FixPath(mDBFileName & "-journal")) Then
-                    IO.File.Delete(FixPath(mDBFileName & "-journal"))
-                End If
+                ' A leftover rollback journal is left in place for SQLite to roll back, which a
+                ' read-only connection cannot do, so that open is made read/write.
+                If FileExists(FixPath(mDBFileName & "-journal")) Then bReadOnly = False
 
                 ' And binds tighter than Or, so the open is logged on the first call, and again
                 ' only when gDBFileNamePrev is non-empty and differs from mDBFileName.
