@@ -613,7 +613,7 @@ Partial Module Util
                                         End If
                                     End If
 
-                                    If clobj.gZWave Is Nothing Then
+                                    If clobj.gZWave IsNot Nothing Then
                                         clobj.gZWave.Init_clsZWave()
                                     End If
                                 Else
@@ -626,7 +626,7 @@ Partial Module Util
                             Try
                                 ' The entry is re-stored under the trimmed, upper-cased Unique.
                                 ' Remove and Add errors, such as a duplicate key, are swallowed.
-                                HSPI.gInterfaceSettings.Remove(ifc.Unique)
+                                HSPI.gInterfaceSettings.Remove(ifc.Unique.Trim.ToUpper)
                             Catch ex As Exception
 
                             End Try
