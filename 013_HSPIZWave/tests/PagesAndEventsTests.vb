@@ -118,6 +118,23 @@ Public Class PagesAndEventsTests
         f.Run("action 1 Network=C0DE0001&ZWAType=6&PollNodeRoot=2", "device 2 GE-Jasco Switch-Sensor = 0")
     End Sub
 
+    <Fact>
+    Public Sub ScenesPageShowsTheSceneNamedInItsQuery()
+        f.Import()
+        f.Run("post ZWaveScenes scene_name_add=Night&Network=C0DE0001&id=scene_name_add", "REFRESH")
+        f.Run("post ZWaveScenes Network=C0DE0001&select_scene=Night&scene_device_add=2", "REFRESH")
+        f.Run("page ZWaveScenes Network=C0DE0001&Select_Scene=Night", "delete_device_2")
+    End Sub
+
+    <Fact>
+    Public Sub UserCodeActionTakesTheLocksLastSlot()
+        f.Import()
+        ' The lock reports 32 code slots; slot 32 is a valid location.
+        ConfigPost("node_settings_slider=tab_open", 8)
+        f.Run("action 1 Network=C0DE0001&ZWAType=9&UserDevice=8&UserCodeLocation=32&UserCode=4321", "Set user code <b><font class=""event_Txt_Selection"">32<")
+        Until("last slot", Function() f.Controller.Node(5).UserCodes.ContainsKey(32))
+    End Sub
+
     ''' <summary>
     ''' Starts a Controllers page function (OpSelect N; it starts once the page's timer post has
     ''' closed the one before it) until the node typed on the stand-in answers.
