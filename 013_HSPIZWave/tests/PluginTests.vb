@@ -34,6 +34,14 @@ Partial Public Class PluginFixture
         Return StartPlugin()
     End Function
 
+    ''' <summary>As Restart, doing what is given while the plug-in is stopped.</summary>
+    Public Function Restart(ByVal whileStopped As Action) As String
+        Plugin.StandardInput.WriteLine("quit")
+        If Not Plugin.WaitForExit(15000) Then Plugin.Kill()
+        whileStopped()
+        Return StartPlugin()
+    End Function
+
     Private Function StartPlugin() As String
         Dim from As Integer = Log.Length
         Dim start As New ProcessStartInfo("mono", "--debug """ & Exe & """") With {.WorkingDirectory = Folder, .UseShellExecute = False,
@@ -158,5 +166,34 @@ Partial Public Class PluginTests
         f.Run("actions", "Z-Wave Actions")
         f.Run("triggers", "Z-Wave Scene Activated")
         f.Run("trigger 1 Network=C0DE0001&TrigSceneID=5", "Scene ID 005 (5) is ACTIVATED")
+    End Sub
+
+    <Fact>
+    Public Sub RestartAfterDyingInAWriteRollsTheDatabaseBack()
+        f.Import()
+        ' The database as a process that died in a write leaves it: the devices' rows deleted in
+        ' the file, the rollback journal beside it.
+        Dim db As String = Path.Combine(Path.GetDirectoryName(f.Exe), "Data", "Z-Wave", "Z-Wave2.db")
+        Dim started As String = f.Restart(
+            Sub()
+                Dim saved As String = Path.Combine(f.Folder, "died.db")
+                Using cn As New System.Data.SQLite.SQLiteConnection("Data Source=" & db & ";Pooling=False")
+                    cn.Open()
+                    Dim cmd As System.Data.SQLite.SQLiteCommand = cn.CreateCommand()
+                    cmd.CommandText = "PRAGMA cache_size=1"
+                    cmd.ExecuteNonQuery()
+                    Using tr As System.Data.SQLite.SQLiteTransaction = cn.BeginTransaction()
+                        cmd.CommandText = "DELETE FROM ZWData; CREATE TABLE Junk (x); WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 300) INSERT INTO Junk SELECT randomblob(3000) FROM n;"
+                        cmd.ExecuteNonQuery()
+                        File.Copy(db, saved)
+                        File.Copy(db & "-journal", saved & "-journal")
+                        tr.Rollback()
+                    End Using
+                End Using
+                File.Copy(saved, db, True)
+                File.Copy(saved & "-journal", db & "-journal", True)
+            End Sub)
+        Assert.DoesNotContain("no device exists in this plug-in", started)
+        f.Run("set 3 50", "device 3 GE-Jasco Dimmer Switch-Sensor = 50")
     End Sub
 End Class
