@@ -169,7 +169,7 @@ Partial Public Class PluginTests
     End Sub
 
     <Fact>
-    Public Sub RestartAfterDyingInAWriteRollsTheDatabaseBack()
+    Public Sub StartAfterDyingInAWriteRollsTheDatabaseBack()
         f.Import()
         ' The database as a process that died in a write leaves it: the devices' rows deleted in
         ' the file, the rollback journal beside it.
