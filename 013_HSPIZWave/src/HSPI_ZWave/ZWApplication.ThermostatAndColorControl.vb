@@ -578,7 +578,7 @@ Partial Friend Class ZWApplication
                     ByteValue(1) = CByte(Converted And &HFF)
                 Case 4
                     ReDim ByteValue(3)
-                    ByteValue(0) = CByte((Converted And &HFF000000) >> 24)
+                    ByteValue(0) = CByte((Converted >> 24) And &HFF)
                     ByteValue(1) = CByte((Converted And &HFF0000) >> 16)
                     ByteValue(2) = CByte((Converted And &HFF00) >> 8)
                     ByteValue(3) = CByte(Converted And &HFF)
