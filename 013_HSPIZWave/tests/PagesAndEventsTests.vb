@@ -135,6 +135,22 @@ Public Class PagesAndEventsTests
         Until("last slot", Function() f.Controller.Node(5).UserCodes.ContainsKey(32))
     End Sub
 
+    <Fact>
+    Public Sub AStoredLockCodesFileThatCannotBeReadIsKept()
+        f.Import()
+        Dim file As String = IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "Data", "Z-Wave", "lock_pin_codes.json.enc")
+        IO.File.WriteAllText(file, "HSENC2c3RvcmVkIGVsc2V3aGVyZQ==")
+        Try
+            f.Restart()
+            f.Run("post ZWaveLocks ConfirmAddCode=Yes&ConfirmAddCodeHomeID=C0DE0001&ConfirmAddCodeNodeID=5&lockuser=Cy&lockpin=2468", "REFRESH")
+            Assert.Equal("HSENC2c3RvcmVkIGVsc2V3aGVyZQ==", IO.File.ReadAllText(file))
+        Finally
+            IO.File.Delete(file)
+            ' The restart left the host without triggers; the scene trigger test counts on one set before its own.
+            f.Run("trigger 1 Network=C0DE0001&TrigSceneID=5", "is ACTIVATED")
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Starts a Controllers page function (OpSelect N; it starts once the page's timer post has
     ''' closed the one before it) until the node typed on the stand-in answers.
