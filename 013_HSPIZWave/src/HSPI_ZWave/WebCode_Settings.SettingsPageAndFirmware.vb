@@ -179,16 +179,16 @@ Partial Public Class WebCode_Settings
             crc16 = zd.Firmware_Report(4)
             crc16 = crc16 << 8
             crc16 = crc16 Or zd.Firmware_Report(5)
-            ' A zero byte at index 8 means the default fragment size of 40 is used and byte 9 is
-            ' ignored. Otherwise bytes 8 and 9 are combined high byte first, so 0x01 and 0x00 give
-            ' 256.
+            ' Bytes 8 and 9 are combined high byte first, so 0x01 and 0x00 give 256 and 0x00 and
+            ' 0x20 give 32. A size of zero means the default fragment size of 40 is used.
             Dim fragsize As UInt16 = 0
-            If zd.Firmware_Report.Length > 9 Then fragsize = zd.Firmware_Report(8)
-            If fragsize = 0 Then
-                fragsize = 40
-            Else
+            If zd.Firmware_Report.Length > 9 Then
+                fragsize = zd.Firmware_Report(8)
                 fragsize = fragsize << 8
                 fragsize = fragsize Or zd.Firmware_Report(9)
+            End If
+            If fragsize = 0 Then
+                fragsize = 40
             End If
             zd.Firmware_Max_Frag_Size = fragsize
 
@@ -402,11 +402,13 @@ Partial Public Class WebCode_Settings
                             stb.Append("</b></font>")
                         End Try
 
-                        ' An image of 200 bytes or fewer counts as unreadable. No CRC is stored
+                        ' An image of 200 bytes or fewer counts as unreadable. The CRC is cleared
                         ' and the Start button is not shown.
                         If zd.FIRMWARE_UPDATE IsNot Nothing AndAlso zd.FIRMWARE_UPDATE.Length > 200 Then
                             zd.Firmware_CRC = filecrc
                             updatefile_read_ok = True
+                        Else
+                            zd.Firmware_CRC = 0
                         End If
                         stb.Append("<br>" & vbCrLf)
                     Else
