@@ -1604,7 +1604,7 @@ namespace HSPI_ZWaveGui.Model.Devices.DeviceConfig {
             item.range_end = 255;
             device.ZwaveSettingItems.Add(item);
 
-            item = new ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 0x03, 1);
+            item = new ZwaveSettingItem("Length of each beep after initial alarm (5-255 seconds)", control_type_value.droplist, "Seconds", 0x04, 1);
             item.droplist_range_type = droplist_range_options.range;
             item.range_start = 5;
             item.range_end = 255;
