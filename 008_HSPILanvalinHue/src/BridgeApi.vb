@@ -392,7 +392,8 @@ Friend Class BridgeApi
                 ' If hue or sat is not provided use existing values
                 Dim group As HueDataSet.MyGroupsTableRow = MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID)
                 For Each light As String In group.Lights
-                    If MyLightsTable.FindByBridgeSerialID(group.BridgeSerial, light).LampTypesTableRow IsNot Nothing AndAlso Not MyLightsTable.FindByBridgeSerialID(group.BridgeSerial, light).LampTypesTableRow.HueEnabled AndAlso MyLightsTable.FindByBridgeSerialID(group.BridgeSerial, light).LampTypesTableRow.xyEnabled Then
+                    Dim lampType As HueDataSet.LampTypesTableRow = MyLightsTable.FindByBridgeSerialID(group.BridgeSerial, light).LampTypesTableRow
+                    If lampType IsNot Nothing AndAlso Not lampType.HueEnabled AndAlso lampType.xyEnabled Then
                         If Hue Is Nothing Then Hue = group.state.hue
                         If Sat Is Nothing Then Sat = group.state.sat
                         If Bri Is Nothing Then Bri = group.state.bri

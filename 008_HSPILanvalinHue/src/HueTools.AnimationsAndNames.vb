@@ -342,15 +342,11 @@ Partial Module HueTools
 
             SingleAction = New classes.action
             For Each item As String In tAction.Keys
-                If item.IndexOf(typeString) <> -1 Then
-                    If tAction.Item(item) = oldName Then
-                        SingleAction.Add(Newname, item)
-                        SingleAction.Item(item) = Newname
-                        noErrShow = True
-                        If TrSwitchAll.TraceVerbose Then Log("Renamed " & typeString & " Action " & item & vbTab & vbTab & vbTab & " Detail " & SingleAction.Item(item), LogLevel.Verbose)
-                    Else
-                        SingleAction.Add(tAction.Item(item), item)
-                    End If
+                If item.IndexOf(typeString) <> -1 AndAlso tAction.Item(item) = oldName Then
+                    SingleAction.Add(Newname, item)
+                    SingleAction.Item(item) = Newname
+                    noErrShow = True
+                    If TrSwitchAll.TraceVerbose Then Log("Renamed " & typeString & " Action " & item & vbTab & vbTab & vbTab & " Detail " & SingleAction.Item(item), LogLevel.Verbose)
                 Else
                     SingleAction.Add(tAction.Item(item), item)
                 End If

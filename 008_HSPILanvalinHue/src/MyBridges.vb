@@ -642,21 +642,14 @@ Public Class MyBridges
 
             'Give bridgecache 1.5 seconds to come up. Then refresh devices
             Dim wait As Integer = 0
-            If BridgeRow.Philips Then
-                ' Waits at least 15 rounds of 100 ms, so 1.5 seconds, even when the cache config
-                ' is already loaded. After that it keeps waiting, up to 30 seconds in all, for as
-                ' long as the config is still Nothing. The IpAddress read below depends on the
-                ' config being there.
-                Do While (Not BridgeCacheReady(BridgeRow) AndAlso wait < 300) OrElse wait < 15
-                    Thread.Sleep(100)
-                    wait = wait + 1
-                Loop
-            Else
-                Do While (Not BridgeCacheReady(BridgeRow) AndAlso wait < 300) OrElse wait < 15
-                    Thread.Sleep(100)
-                    wait = wait + 1
-                Loop
-            End If
+            ' Waits at least 15 rounds of 100 ms, so 1.5 seconds, even when the cache config is
+            ' already loaded. After that it keeps waiting, up to 30 seconds in all, for as long as
+            ' the config of the bridge's Hue or deCONZ cache is still Nothing. The IpAddress read
+            ' below depends on the config being there.
+            Do While (Not BridgeCacheReady(BridgeRow) AndAlso wait < 300) OrElse wait < 15
+                Thread.Sleep(100)
+                wait = wait + 1
+            Loop
 
             ' A Ref of 0 means the device does not exist yet. RefreshDevices below runs either
             ' way.

@@ -1538,11 +1538,9 @@ Module SQLiteFunctions
 
                 Catch ex As Exception
                     Log(ex.Message, _Error)
-                    Connection.Close()
                 End Try
 
                 RecoverLightTable.AcceptChanges()
-                Connection.Close()
             End If
         Catch ex As Exception
             Log(ex.Message, _Error)
@@ -1595,7 +1593,6 @@ Module SQLiteFunctions
                 Catch ex As Exception
                     ' The new row stays pending, so the next save of the table writes it.
                     Log(ex.Message, _Error)
-                    Connection.Close()
                 End Try
             End If
         Catch ex As Exception
