@@ -50,6 +50,17 @@ Partial Public Class PluginFixture
         Return bridge
     End Function
 
+    ''' <summary>The plug-in's own exe, started in its own folder as a user starts it; each line it prints goes to lines.</summary>
+    Public Shared Function StartPlugin(ByVal folder As String, ByVal lines As Concurrent.ConcurrentQueue(Of String)) As Process
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_LanvalinHue.exe") & """") With {
+            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim plugin As Process = Process.Start(start)
+        AddHandler plugin.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
+        plugin.BeginOutputReadLine()
+        Return plugin
+    End Function
+
     Public Function Ref(ByVal name As String) As Integer
         Return Host.Devices.Values.First(Function(d) d.Name(Nothing) = name).Ref(Nothing)
     End Function
@@ -214,14 +225,9 @@ Partial Public Class PluginTests
     Public Sub DeconzGatewayMakesDevicesThatFollowItsWebsocket()
         Dim folder As String = Path.Combine(f.Folder, "deCONZ")
         Dim gateway As HueBridge = PluginFixture.StartBridge(folder, True)
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_LanvalinHue.exe") & """") With {
-            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        start.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim lines As New Concurrent.ConcurrentQueue(Of String)
         Dim saw = Function(text As String) PluginFixture.WaitFor(Function() lines.Any(Function(l) l.Contains(text)), 30)
-        Using plugin As Process = Process.Start(start)
-            AddHandler plugin.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
-            plugin.BeginOutputReadLine()
+        Using plugin As Process = PluginFixture.StartPlugin(folder, lines)
             Try
                 saw("Please register this bridge")
                 gateway.PressLinkButton()
@@ -265,9 +271,6 @@ Public Class OwnPluginTests
             bridge.State("lights")("5") = JObject.Parse("{'state':{'on':true,'bri':200,'hue':100,'sat':254,'xy':[0.4,0.4],'ct':300,'alert':'none','effect':'none','colormode':'hs','reachable':true},'type':'Extended color light','name':'Garden spot','modelid':'LCT007','uniqueid':'00:17:88:01:00:00:00:05-0b'}")
             bridge.State("groups")("2") = JObject.Parse("{'name':'Garden','lights':['5','4'],'type':'Room','state':{'all_on':true,'any_on':true},'action':{'on':true,'bri':200,'hue':100,'sat':254,'alert':'none','effect':'none'}}")
         End SyncLock
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HSPI_LanvalinHue.exe") & """") With {
-            .WorkingDirectory = folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        start.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim lines As New Concurrent.ConcurrentQueue(Of String)
         Dim saw = Function(text As String) PluginFixture.WaitFor(Function() lines.LastOrDefault(Function(l) l.Contains(text)), 30)
         Dim spot = Function()
@@ -275,9 +278,7 @@ Public Class OwnPluginTests
                            Return bridge.State("lights")("5")("state").DeepClone()
                        End SyncLock
                    End Function
-        Using plugin As Process = Process.Start(start)
-            AddHandler plugin.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then lines.Enqueue(e.Data)
-            plugin.BeginOutputReadLine()
+        Using plugin As Process = PluginFixture.StartPlugin(folder, lines)
             Try
                 saw("Please register this bridge")
                 bridge.PressLinkButton()
