@@ -405,16 +405,14 @@ Partial Public Class HSPI
                                 ' Example: evRef 12, TANumber 1, UID 3 gives "K12_1_3"; a repeated key
                                 ' replaces the earlier entry, so the last one wins.
                                 act_key = "K" & act.evRef.ToString & "_" & act.TANumber.ToString & "_" & act.UID.ToString
-                                SyncLock colActs.SyncRoot
-                                    Try
-                                        If colActs.ContainsKey(act_key) Then colActs.Remove(act_key)
-                                    Catch ex As Exception
-                                    End Try
-                                    Try
-                                        colActs.Add(act_key, act)
-                                    Catch ex As Exception
-                                    End Try
-                                End SyncLock
+                                Try
+                                    If colActs.ContainsKey(act_key) Then colActs.Remove(act_key)
+                                Catch ex As Exception
+                                End Try
+                                Try
+                                    colActs.Add(act_key, act)
+                                Catch ex As Exception
+                                End Try
                             Next
 
                         End If

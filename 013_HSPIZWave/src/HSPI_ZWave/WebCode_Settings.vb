@@ -24,12 +24,11 @@ Partial Public Class WebCode_Settings
     Dim gLastGenericParmNumber As Short
     Dim gLastGenericParmSize As Byte
     Dim user_code_current As Byte
-    Dim mLockPinSaveFailed As Boolean
     Dim mLockPinLoadFailed As Boolean
 #End Region
 
-    Sub SaveLockPinCodes()
-        mLockPinSaveFailed = False
+    ''' <summary>Returns False when the codes could not be saved.</summary>
+    Function SaveLockPinCodes() As Boolean
         Try
             If mLockPinLoadFailed Then Throw New InvalidOperationException("Stored lock PIN codes were not loaded, so the file is kept.")
             ' This path must match the one used in LockLoadPinCodes and LockGetAllLockCodes.
@@ -43,11 +42,12 @@ Partial Public Class WebCode_Settings
                 Dim enc As String = CryptoAPI.EncryptData(sOut, s1 + s2 + s3 + s4 + s5 + s6 + s7 + s8 + s9, "", "")
                 IO.File.WriteAllText(LockPinCodesFull, enc)
             End If
+            Return True
         Catch ex As Exception
-            mLockPinSaveFailed = True
             Util.LogError("The lock PIN codes were not saved: " & ex.Message, Nothing)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Sub LockLoadPinCodes()
         mLockPinLoadFailed = False
@@ -180,8 +180,7 @@ Partial Public Class WebCode_Settings
             End If
 
             ' This saves even when nothing was removed. False is returned when the save fails.
-            plugin.SettingsPage.SaveLockPinCodes()
-            If plugin.SettingsPage.mLockPinSaveFailed Then Return False
+            If Not plugin.SettingsPage.SaveLockPinCodes() Then Return False
 
         Catch ex As Exception
         End Try
@@ -211,8 +210,7 @@ Partial Public Class WebCode_Settings
             End If
 
             plugin.SettingsPage.LockPinCodesAll.pin_nodes(parm_name_find).pin_values.Add(location.ToString, lp)
-            plugin.SettingsPage.SaveLockPinCodes()
-            If plugin.SettingsPage.mLockPinSaveFailed Then Return False
+            If Not plugin.SettingsPage.SaveLockPinCodes() Then Return False
         Catch ex As Exception
         End Try
 
