@@ -27,18 +27,14 @@ Partial Public Class PluginFixture
         StartPlugin()
     End Sub
 
-    ''' <summary>Quits the plug-in and starts it again on its database and the host's devices; returns what it printed.</summary>
-    Public Function Restart() As String
+    ''' <summary>
+    ''' Quits the plug-in and starts it again on its database and the host's devices, doing what is
+    ''' given while it is stopped; returns what it printed.
+    ''' </summary>
+    Public Function Restart(Optional ByVal whileStopped As Action = Nothing) As String
         Plugin.StandardInput.WriteLine("quit")
         If Not Plugin.WaitForExit(15000) Then Plugin.Kill()
-        Return StartPlugin()
-    End Function
-
-    ''' <summary>As Restart, doing what is given while the plug-in is stopped.</summary>
-    Public Function Restart(ByVal whileStopped As Action) As String
-        Plugin.StandardInput.WriteLine("quit")
-        If Not Plugin.WaitForExit(15000) Then Plugin.Kill()
-        whileStopped()
+        If whileStopped IsNot Nothing Then whileStopped()
         Return StartPlugin()
     End Function
 
