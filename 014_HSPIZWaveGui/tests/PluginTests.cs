@@ -215,6 +215,7 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("saved", _run.Send($"configpost {devRef} 11-99-12340-18765-1-11={value}"));
             _run.Restart();
             _run.WaitFor("function GetInterfacesList", "\"Disabled\":false,\"Trouble\":false", 60);
+            _run.WaitForOutput("FINISHED ....."); // until then 013 answers that the node's interface is not fully initialized
             Assert.Contains($"11-99-12340-18765-1-11 (Dimming steps/levels with ALL ON/OFF (1-99)) = {value}", _run.Send("config " + devRef));
         }
     }
