@@ -115,7 +115,8 @@ namespace HSPI_ZWaveGui.Tests
             Assert.Contains("\"callback\"", Post("add-device.html", "{\"request\":\"start-include\"}"));
             _run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "Add to Network", 60);
             _controller.StandardInput.WriteLine("include dimmer");
-            return Regex.Match(_run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device", 60), @"adding device (\d+)").Groups[1].Value;
+            // 013's import after the add waits up to 60 s for each controller request (WaitForFinish), so a busy machine can take over a minute
+            return Regex.Match(_run.WaitFor("post add-device.html {\"request\":\"get-include-status\"}", "SUCCEEDED adding device", 180), @"adding device (\d+)").Groups[1].Value;
         }
 
         [Fact]
