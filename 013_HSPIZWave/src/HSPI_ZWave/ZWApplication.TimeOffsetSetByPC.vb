@@ -12,7 +12,7 @@ Namespace HSPI_ZWave
 Partial Friend Class ZWApplication
 
     ''' <summary>
-    ''' Sends a Time Offset Set to the node right away. It uses the PC's current UTC offset and the
+    ''' Sends a Time Offset Set to the node right away. It uses the PC's standard UTC offset and the
     ''' daylight-saving rules for the current year.
     ''' </summary>
     Friend Function TIME_OFFSET_TIME_OFFSET_SET_by_PC_Real(ByVal NodeID As Byte, ByVal Endpoint As Integer) As Boolean
@@ -30,6 +30,7 @@ Partial Friend Class ZWApplication
             Dim tz As TimeZone = TimeZone.CurrentTimeZone
             Dim tsUTC As TimeSpan
             tsUTC = tz.GetUtcOffset(DateTime.Now)
+            If tz.IsDaylightSavingTime(DateTime.Now) Then tsUTC = tsUTC.Subtract(tz.GetDaylightChanges(DateTime.Now.Year).Delta)
 
             Dim tz_dst As DaylightTime
             tz_dst = tz.GetDaylightChanges(DateTime.Now.Year)
