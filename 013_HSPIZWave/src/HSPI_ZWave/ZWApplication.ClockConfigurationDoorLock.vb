@@ -171,7 +171,7 @@ Partial Friend Class ZWApplication
                     Return False
                 End If
             Else
-                If mvarAPI.MASTER_Send_Data(NodeID, -1, pkt, False, Types.CLIMATE_CONTROL_SCHEDULE, Nothing, RData, False, csec, ccrc16, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+                If mvarAPI.MASTER_Send_Data(NodeID, -1, pkt, False, Types.CLOCK, Nothing, RData, False, csec, ccrc16, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
                 Else
                     Util.LogWarning("Error Sending CLOCK.CLOCK_REPORT information to node " & NodeID.ToString() & ", Send failed.")
                     Return False
