@@ -270,7 +270,7 @@ Partial Friend Class ZWApplication
 
         Dim Data As Byte() = MANUFACTURER_SPECIFIC_MANUFACTURER_SPECIFIC_GET(node_id, False)
 
-        If Data Is Nothing Then Return False
+        If Data Is Nothing OrElse Data.Length < 1 Then Return False
 
         If Data.Length = 5 Then
             ' A five-byte reply that spells ERROR is the failure marker from the request layer,
@@ -521,7 +521,7 @@ Partial Friend Class ZWApplication
                 If gDebugLog Then LogDebug("GetSet_Door_Lock called for " & DeviceName(zd.dvRef) & ", the request was made but the return was too short.", Nothing, "")
                 If Lock_Type = ZW_ConstantsEnums.Schlage_Lock_Enum.Version1 Then
                     If gDebugLog Then LogDebug("GetSet_Door_Lock failed, but this is a Schlage and so now attempting BASIC_GET", Nothing, "")
-
+                    Ignore = True
                 Else
                     Ignore = True
                 End If
@@ -531,7 +531,7 @@ Partial Friend Class ZWApplication
             Ignore = True
         End If
 
-        ' -3 means a missing reply, or a reply under 7 bytes, from the regular door lock request.
+        ' -3 means a missing reply, or a reply under 7 bytes, from the door lock or BASIC_GET request.
         If Ignore Then Return -3
 
         If Lock_Type = ZW_ConstantsEnums.Schlage_Lock_Enum.Version1 Then
@@ -671,6 +671,8 @@ Partial Friend Class ZWApplication
             LogDebug("GetSet_ScreenMD called for " & DeviceName(zd.dvRef) & ", the request was made but the return was incomplete.", Nothing, "")
             INeedToGet = True
         End If
+
+        If INeedToGet Then Return
 
         mvarAPI.gZWave.Set_New_Level_Enqueue(zd, Zensys.ZWave.CommandClasses.Types.Screen_Meter, Data, zd.ZWData.CommandClass_Instance)
 
