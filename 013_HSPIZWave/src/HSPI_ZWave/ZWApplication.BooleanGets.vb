@@ -139,6 +139,7 @@ Partial Class ZWApplication
     ''' </summary>
     Friend Function SWITCH_SWITCH_MULTILEVEL_BINARY_GET_Boolean(ByRef zd As clsZWaveDevice, ByVal eWait As ZW.eWaitOrNot, ByVal Priority As Boolean, Optional ByVal Data() As Byte = Nothing) As Boolean
         If zd Is Nothing Then Return False
+        If zd.ZWData Is Nothing Then Return False
 
         Dim Result As Boolean = False
         If Data IsNot Nothing Then
