@@ -218,8 +218,7 @@ Partial Friend Class ZWApplication
             Try
                 ' Removal runs only when a local root exists for the node, but node info is
                 ' cleared whenever the node number is valid. Exceptions inside this block are
-                ' dropped without logging, so the outer error message covers only the earlier
-                ' steps.
+                ' logged with the same advice to remove the node using the UI.
                 If ValidNode(NR) Then
                     If mvarAPI.LocalRoot(NR) IsNot Nothing Then
 
@@ -268,7 +267,7 @@ Partial Friend Class ZWApplication
                 End If
 
             Catch ex As Exception
-
+                Call LogError("Exception removing node " & NR.ToString & " from the system after DEVICE RESET LOCALLY - please remove the node using the UI.  Ex=" & ex.Message)
             End Try
 
         Catch ex As Exception
@@ -363,6 +362,7 @@ Partial Friend Class ZWApplication
 
         ' A leading 122, 2 header is skipped; without that header the values are read from offset
         ' 0.
+        If bteIN.Length < 6 Then Return Nothing
         If bteIN(0) = 122 And bteIN(1) = 2 Then OffSet = 2 Else OffSet = 0
         If bteIN.Length < (OffSet + 6) Then Return Nothing
 
