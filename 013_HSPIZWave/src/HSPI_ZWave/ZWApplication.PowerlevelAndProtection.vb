@@ -195,6 +195,7 @@ Partial Friend Class ZWApplication
         Dim API As ZWaveAPI = Nothing
         Dim ResponseData() As Byte = Nothing
         Dim Success As Boolean = False
+        Dim BroadcastFailed As Boolean = False
         If Broadcast Then
             ' One broadcast to node 255 goes out for each interface that owns at least one listed
             ' node.
@@ -208,12 +209,13 @@ Partial Friend Class ZWApplication
                                 Success = apiList(apiIdx).ZWAPI.MASTER_Send_Data(255, -1, outData,
                                                                                  False, Nothing,
                                                                                  Nothing, ResponseData, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
+                                If Not Success Then BroadcastFailed = True
                             End If
                         End If
                     Next
                 End If
             End If
-            LogDebug("Broadcast PROTECTION_SET sent to " & NodeList.Length.ToString & " nodes, transmission " & IIf(Success, "was completed successfully.", "failed."))
+            LogDebug("Broadcast PROTECTION_SET sent to " & NodeList.Length.ToString & " nodes, transmission " & IIf(Success AndAlso Not BroadcastFailed, "was completed successfully.", "failed."))
         Else
             ' Multicast is used only for two or more nodes, and its outcome is not checked.
             If NodeList.Length > 1 Then    'Normal Multicast
