@@ -357,7 +357,7 @@ Partial Friend Class ZWApplication
                                 ' stored ccs_Type, so a report for a different sensor type is
                                 ' rejected.
                                 If zd.ZWData.CommandClass_Version > 1 Then
-                                    If Not (BinaryReport(3) = zd.ZWData.ccs_Type) Then bBinaryFailed = True
+                                    If BinaryReport.Length < 4 OrElse Not (BinaryReport(3) = zd.ZWData.ccs_Type) Then bBinaryFailed = True
                                 End If
                             End If
                             If bBinaryFailed Then
