@@ -329,7 +329,7 @@ Partial Friend Class ZWApplication
                 Case 1          'ASSOCIATION_SET
                     num_nodes = Math.Min(CInt(frame(5)) - 3, frame.Length - 9)
                     For ii = 0 To num_nodes - 1
-                        mvarAPI.AssociatedNodes.Add(frame(9 + ii), frame(9 + ii))
+                        If Not mvarAPI.AssociatedNodes.ContainsKey(frame(9 + ii)) Then mvarAPI.AssociatedNodes.Add(frame(9 + ii), frame(9 + ii))
                     Next
             End Select
 
@@ -357,8 +357,8 @@ Partial Friend Class ZWApplication
                 Return True
             End If
 
-            ' frame(8)=0 clears both collections, whatever list follows.
-            If frame(8) = 0 Then
+            ' frame(8)=0 with no list clears both collections. A list is removed entry by entry below.
+            If frame(8) = 0 And num_nodes <= 0 Then
                 mvarAPI.AssociatedNodes.Clear()
                 mvarAPI.MCAssociatedNodesEndPoints.Clear()
                 Return True
@@ -413,12 +413,12 @@ Partial Friend Class ZWApplication
 
             num_nodes = CInt(frame(5)) - 3
             ' With an empty list, frame(8) of 0 or 1 clears all nodes. A list is applied only when
-            ' frame(8) is 0. Other combinations change nothing.
+            ' frame(8) is 0 or 1. Other combinations change nothing.
             If frame(8) = 0 And num_nodes = 0 Then
                 mvarAPI.AssociatedNodes.Clear()
             ElseIf frame(8) = 1 And num_nodes = 0 Then
                 mvarAPI.AssociatedNodes.Clear()
-            ElseIf frame(8) = 0 And num_nodes > 0 Then
+            ElseIf (frame(8) = 0 Or frame(8) = 1) And num_nodes > 0 Then
                 For ii = 0 To Math.Min(num_nodes, frame.Length - 9) - 1
                     mvarAPI.AssociatedNodes.Remove(frame(9 + ii))
                 Next
