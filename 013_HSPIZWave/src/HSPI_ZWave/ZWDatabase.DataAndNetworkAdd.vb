@@ -57,7 +57,7 @@ Partial Friend Class ZWDatabase
          ' already added, e.g. @HomeID1, @HomeID2.
          For Each z In ZWD
             If (z Is Nothing) Then Continue For
-            If (String.IsNullOrEmpty(z.HomeID.Trim)) Then Continue For
+            If (z.HomeID Is Nothing) OrElse (String.IsNullOrEmpty(z.HomeID.Trim)) Then Continue For
             If (z.dvRef < 1) Then Continue For
 
             Try
