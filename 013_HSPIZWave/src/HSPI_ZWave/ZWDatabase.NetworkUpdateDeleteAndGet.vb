@@ -312,7 +312,7 @@ Partial Friend Class ZWDatabase
                 Call LogError("Exception updating Z-Wave Network record in the database: " & ex.Message, Nothing, "")
                 Return False
             Finally
-                tx.Dispose()
+                If tx IsNot Nothing Then tx.Dispose()
                 cmd.Dispose()
                 conn.Close()
                 conn.Dispose()
@@ -395,9 +395,9 @@ Partial Friend Class ZWDatabase
                 Call LogError("Error, Exception in GetZWNetworkS: " & ex.Message, Nothing, "")
                 Return Nothing
             Finally
-                cmd.Dispose()
-                conn.Close()
-                conn.Dispose()
+                If cmd IsNot Nothing Then cmd.Dispose()
+                If conn IsNot Nothing Then conn.Close()
+                If conn IsNot Nothing Then conn.Dispose()
             End Try
         End SyncLock
     End Function
@@ -491,9 +491,9 @@ Partial Friend Class ZWDatabase
                 If (gDebugLog) Then Call LogDebugDB("Exception in GetZWDatas: " & ex.Message, Nothing, "")
                 Return Nothing
             Finally
-                cmd.Dispose()
-                conn.Close()
-                conn.Dispose()
+                If cmd IsNot Nothing Then cmd.Dispose()
+                If conn IsNot Nothing Then conn.Close()
+                If conn IsNot Nothing Then conn.Dispose()
             End Try
         End SyncLock
     End Function
