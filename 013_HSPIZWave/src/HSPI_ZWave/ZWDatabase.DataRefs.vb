@@ -42,8 +42,8 @@ Partial Friend Class ZWDatabase
                 Return datas
             Catch e As Exception
                 If gDebugLog Then LogDebugDB("Exception in GetZWDatasRefs: " & e.Message, Nothing, "")
-                ' Returns the references collected before the failure, so the list may be partial.
-                Return datas
+                ' Returns Nothing so callers can tell a failed read from a complete list.
+                Return Nothing
             Finally
                 If SQLCmd IsNot Nothing Then SQLCmd.Dispose()
                 If SQLCon IsNot Nothing Then
