@@ -39,10 +39,10 @@ Namespace HSPI_ZWave
                 RootHomeID(3) = &HDD
 
                 Dim RootZERO(3) As Byte
-                RootHomeID(0) = &HAA
-                RootHomeID(1) = &HBB
-                RootHomeID(2) = &HCC
-                RootHomeID(3) = &HDE
+                RootZERO(0) = &HAA
+                RootZERO(1) = &HBB
+                RootZERO(2) = &HCC
+                RootZERO(3) = &HDE
 
                 Dim vDev As Scheduler.Classes.DeviceClass = Nothing
                 Dim theExtraData As HomeSeerAPI.PlugExtraData.clsPlugExtraData = Nothing
