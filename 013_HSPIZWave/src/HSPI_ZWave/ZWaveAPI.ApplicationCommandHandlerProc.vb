@@ -45,7 +45,7 @@ Partial Friend Class ZWaveAPI
                                 End If
                             End If
                         Catch ex As Exception
-
+                            If gDebugLog Then Util.LogDebug(gFriendlyName & ": Exception handling received packet in Application Command Handler PROC=" & ex.Message, Nothing, "")
                         End Try
                     End If
                 End If
