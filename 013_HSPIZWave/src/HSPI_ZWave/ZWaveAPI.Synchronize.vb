@@ -242,6 +242,7 @@ Partial Friend Class ZWaveAPI
                     LogError(Me.gFriendlyName & ": Exception sending controller node information to interface(" & Erl().ToString & ") (RNIFCD) : " & ex.Message, Nothing, "")
                     Res.ErrorString = "<b>Error, exception sending controller node information to interface " & Me.gFriendlyName & ": </b>" & ex.Message
                     Res.Result = False
+                    Return False
                 End Try
 nextnode:
                 ' Every path through the loop body, skips included, must reach this label or the
