@@ -119,6 +119,7 @@ Partial Friend Class ZWaveAPI
                 ' A node that fails the no-operation ping returns RNNU_Cannot_Reach. No neighbour
                 ' update or soft reset is attempted.
                 If Not .API.App.NO_OPERATION_NO_OPERATION_SET(zd.Node_ID, True) Then
+                    ErrorList &= zd.Node_ID & " "
                     Return RNNU_ARR_Returns.RNNU_Cannot_Reach
                 End If
 
@@ -198,6 +199,12 @@ UpdateManager1:
                 Else
                     Select Case tmp
 
+                        ' DONE is the only status that falls through to interface selection and
+                        ' return routes.
+                        Case ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_DONE
+                            sw.Stop()
+                            LogDebug("Optimize: " & "Time=" & sw.Elapsed.ToString & ", Allowed=" & TimeToWait.ToString & " for device " & Util.DeviceName(zd.dvRef))
+
                         ' The initial value of 0 lands here, meaning no status was ever read.
                         Case Is < 34 ' timeout
                             If Not Quietly Then
@@ -224,12 +231,6 @@ UpdateManager1:
 
                             End Try
                             Return RNNU_ARR_Returns.RNNU_Error_ARR_Not_Done
-
-                        ' DONE is the only status that falls through to interface selection and
-                        ' return routes.
-                        Case ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_DONE
-                            sw.Stop()
-                            LogDebug("Optimize: " & "Time=" & sw.Elapsed.ToString & ", Allowed=" & TimeToWait.ToString & " for device " & Util.DeviceName(zd.dvRef))
 
                         Case ZW_ControllerConst.REQUEST_NODE_NEIGHBOR_UPDATE_status.REQUEST_NEIGHBOR_UPDATE_FAILED
                             If Not Quietly Then
@@ -259,7 +260,9 @@ UpdateManager1:
                 End If
 
             Catch ex As Exception
-
+                ErrorList &= zd.Node_ID & " "
+                LogDebug("Optimize: exception for node " & zd.Node_ID.ToString & ": " & ex.Message)
+                Return RNNU_ARR_Returns.RNNU_Error_ARR_Not_Done
             End Try
 
 
@@ -380,7 +383,7 @@ UpdateManager1:
                 Return ARR_Returns.Controller_No_Function
             End If
 
-            If LocalRoot(.Node_ID).BasicType = Zensys.ZWave.Xml.BasicDeviceClass.StaticController Or LocalRoot(.Node_ID).BasicType = Zensys.ZWave.Xml.BasicDeviceClass.Controller Then
+            If LocalRoot(.Node_ID) IsNot Nothing AndAlso (LocalRoot(.Node_ID).BasicType = Zensys.ZWave.Xml.BasicDeviceClass.StaticController Or LocalRoot(.Node_ID).BasicType = Zensys.ZWave.Xml.BasicDeviceClass.Controller) Then
                 Return ARR_Returns.Controller_No_Function
             End If
 
@@ -422,6 +425,7 @@ UpdateManager1:
                 End If
             Catch ex As Exception
                 LogDebug("Delete Return Route for all routes in node " & .Node_ID.ToString & " FAILED: " & ex.Message)
+                Return ARR_Returns.ARR_Error
             End Try
             Return App.DS_AssignRoutesForAllDestNodes(zd, Priority)
 
