@@ -22,8 +22,8 @@ Partial Class ZWaveAPI
         Dim NoReponseCount As Integer
 
         ManagedThreadAdd(ZWaveAPIThread)
-        Try
-            While True
+        While True
+            Try
 
                 ' Make Sure the queues are initialized
                 If ZWaveAPIThread_Queue Is Nothing Then ZWaveAPIThread_Queue = New Queue
@@ -342,17 +342,18 @@ Partial Class ZWaveAPI
 
                 End Select
 
-            End While
+            Catch ex As ThreadAbortException
 
-        Catch ex As ThreadAbortException
+                ' The thread is normally stopped by Abort, which lands here. Any other exception is
+                ' logged and the loop goes on with the next item.
+                If gDebugLog Then LogDebug(gFriendlyName & ": ZWaveAPI Thread is aborted/aborting")
+                Exit While
 
-            ' The thread is normally stopped by Abort, which lands here. Any other exception also
-            ' ends the loop, and with it all command sending.
-            If gDebugLog Then LogDebug(gFriendlyName & ": ZWaveAPI Thread is aborted/aborting")
+            Catch ex As Exception
+                LogError(gFriendlyName & ": Error in the Z-Wave API thread: " & ex.Message)
+            End Try
 
-        Catch ex As Exception
-
-        End Try
+        End While
 
     End Sub
 
