@@ -62,6 +62,7 @@ Partial Friend Class ZWaveAPI
                 If Exec_ZW.CC = 0 Then
                     If gDebugLog Then Util.LogDebugExec("Eliminated (Fail) because CC is 0 for " & Util.DeviceName(Exec_ZW.zd))
                     dontDoAnything.Add(Exec_ZW)
+                    Continue For
                 End If
                 ' v and ControlValue_Value are overwritten on every pass, so after the loop they
                 ' hold the class and value of the last item that reached this line. Every branch
@@ -177,8 +178,7 @@ Partial Friend Class ZWaveAPI
                                 If Exec_ZW.CAPI.ControlString Is Nothing Then Continue For
                                 ' Example: "#FF8000" becomes "FF8000". SetValueSuccess is &HFF8000
                                 ' = 16744448, and the loop below sets b(2)=&H00, b(1)=&H80,
-                                ' b(0)=&HFF. A malformed hex string throws and sets ActionRet to
-                                ' -1.
+                                ' b(0)=&HFF. A malformed hex string throws and sets ret to -1.
                                 H_S = Exec_ZW.CAPI.ControlString
                                 If H_S.StartsWith("#") Then H_S = H_S.TrimStart("#")
                                 Exec_ZW.SetValueSuccess = Convert.ToInt32(H_S, 16)
@@ -208,6 +208,7 @@ Partial Friend Class ZWaveAPI
                                 ColorCZW.Clear()
                                 ColorCZW.Add(Exec_ZW)
                                 ActionRet = App.COLOR_CONTROL_COLOR_CONTROL_STATE_SET(ccp, ColorCZW, No_Queue)
+                                ret = IIf(ActionRet = -1 OrElse ret = -1, -1, ret + ActionRet)
                             Next
                         End If
                         ' The single-capability pass runs only when some items in wAction did not
@@ -237,16 +238,17 @@ Partial Friend Class ZWaveAPI
                                             ccp(0).Capability_State = Convert.ToByte(lControlValue)
                                             ccp(0).Capability_ID = Convert.ToByte(Exec_ZW.zd.ZWData.ccs_SubType)
                                         End If
-                                        ActionRet = ActionRet + App.COLOR_CONTROL_COLOR_CONTROL_STATE_SET(ccp, actionList, No_Queue)
+                                        ActionRet = App.COLOR_CONTROL_COLOR_CONTROL_STATE_SET(ccp, actionList, No_Queue)
+                                        ret = IIf(ActionRet = -1 OrElse ret = -1, -1, ret + ActionRet)
                                         actionList.Clear()
                                     Else
-                                        ActionRet = -1
+                                        ret = -1
                                     End If
                                 End If
                             Next
                         End If
                     Catch ex As Exception
-                        ActionRet = -1
+                        ret = -1
                     End Try
 
                 Case Types.Notification
@@ -638,7 +640,7 @@ Partial Friend Class ZWaveAPI
                         If Exec_ZW.zd Is Nothing Then Continue For
                         If App.IRRIGATION_VALVE_RUN(Duration, Exec_ZW.zd, True, False) Then
                             'Irrigation controller
-                            ret = IIf(ActionRet = -1, -1, ret + ActionRet)
+                            ret = IIf(ret = -1, -1, ret + 1)
                             Util.UpdateValueMarkChange(Exec_ZW.zd, ControlValue_Value, "", "", "", False)
                         Else
                             Util.SetDeviceInvalidValue(Exec_ZW.zd.dvRef)
@@ -776,14 +778,14 @@ Partial Friend Class ZWaveAPI
                                     'close (0)
                                 End If
 
-                                For Each z In wAction
+                                For Each z In New ZW_ConstantsEnums.ZWExecSet() {Exec_ZW}
                                     If z.zd Is Nothing Then Continue For
                                     If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SIGNAL_SET_Wakeup(z.zd, index_Byte, v_Byte) Then
                                         cWakeUpa += 1
                                     End If
                                     App.BARRIER_OPERATOR_BARRIER_OPERATOR_GET(z.zd, ret_Na, ZW_ConstantsEnums.eWaitOrNot.DoNotWait)
                                 Next
-                                If cWakeUpa = wAction.Count Then
+                                If cWakeUpa = 1 Then
                                     ret += cWakeUpa
                                 Else
                                     ret = -1
@@ -798,11 +800,11 @@ Partial Friend Class ZWaveAPI
                                     v_Byte = 255
                                 End If
 
-                                For Each z In wAction
+                                For Each z In New ZW_ConstantsEnums.ZWExecSet() {Exec_ZW}
                                     If z.zd Is Nothing Then Continue For
                                     If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SET_WakeUp(z.zd, v_Byte) Then cWakeUpa += 1
                                 Next
-                                If cWakeUpa = wAction.Count Then
+                                If cWakeUpa = 1 Then
                                     ret += cWakeUpa
                                 Else
                                     ret = -1
@@ -922,8 +924,13 @@ Partial Friend Class ZWaveAPI
                                 ret = -1
                             End If
                         Case Types.Switch_Multilevel
-                            ' 100 becomes 99 and anything above 99 becomes 255. No start/stop
-                            ' codes are queued.
+                            ' 100 becomes 99 and 101 to 255 become 255. Start/stop codes (above
+                            ' 255) are not queued and count as a failure.
+                            If ControlValue_Value > 255 Then
+                                If gDebugLog Then Util.LogDebugExec("SWITCH MULTILEVEL START/STOP command on " & Util.DeviceName(Exec_ZW.zd) & " cannot be QUEUED for Wake-Up.")
+                                ret = -1
+                                Continue For
+                            End If
                             If ControlValue_Value = 100 Then ControlValue_Value = 99
                             If ControlValue_Value > 99 Then ControlValue_Value = 255
                             If ZWApplication.SWITCH_MULTILEVEL_SWITCH_MULTILEVEL_SET_Wakeup(Convert.ToByte(ControlValue_Value), Exec_ZW.zd) Then
@@ -990,7 +997,7 @@ Partial Friend Class ZWaveAPI
                             ' Accepts 1–255 or -128..-1. A value of 0 matches neither range and is
                             ' reported as a bad value.
                             If (ControlValue_Value > 0 AndAlso ControlValue_Value < 256) Or (ControlValue_Value < 0 AndAlso ControlValue_Value > -129) Then
-                                If ZWApplication.BASIC_BASIC_SET_Wakeup(Convert.ToByte(ControlValue_Value), Exec_ZW.zd) Then
+                                If ZWApplication.BASIC_BASIC_SET_Wakeup(CByte(CLng(Math.Round(ControlValue_Value)) And &HFF&), Exec_ZW.zd) Then
                                     ret += 1
                                 Else
                                     If gDebugLog Then Util.LogDebugExec("FALL THROUGH BASIC command on " & Util.DeviceName(Exec_ZW.zd) & " failed to be QUEUED for Wake-Up.")
