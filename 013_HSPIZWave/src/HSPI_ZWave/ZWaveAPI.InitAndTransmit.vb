@@ -279,6 +279,7 @@ Partial Friend Class ZWaveAPI
 					homenet = MyNetwork()
 				Else
 					' this is a serious error
+					InitProcDone.Set()
 					Exit Sub
 				End If
 			End If
@@ -591,6 +592,8 @@ Partial Friend Class ZWaveAPI
 			' successful read.
 			If (Not (bStart)) Then
 				Thread.Sleep(100)
+				cBytes += 1
+				If (cBytes > 1024) Then Exit Do
 			Else
 				Dim i As Integer
 				For i = 0 To (32 - 1)
@@ -611,8 +614,8 @@ Partial Friend Class ZWaveAPI
 				sbV = ""
 				offset += 32
 				cBytes += 1
-				' cBytes starts at 1, so the loop stops after 1024 successful 32-byte blocks,
-				' which is 32768 bytes.
+				' cBytes starts at 1 and counts failed reads too, so the loop stops after 1024
+				' reads in all; with no failures that is 1024 32-byte blocks, which is 32768 bytes.
 				If (cBytes > 1024) Then Exit Do
 			End If
 		Loop
