@@ -308,7 +308,7 @@ Done:
 									If SB.Length < 1 Then Continue For
 
 									'if length of these will exceed the limit then send what it full, start a new one
-									If data_length + SB.Length > 42 Then
+									If data_length + cmd_cnt + SB.Length + 1 > 42 Then
 										If cmd_cnt > 0 Then
 											ReDim GenSB.send_bytes(data.Count + 2)
 											GenSB.send_bytes(0) = 143
@@ -374,7 +374,7 @@ Done:
 									If gDebugLog Then Util.LogDebug("Frame for " & Util.DeviceName(DQI) & " is " & Debug_Frame(BS))
 
 									'if length of these will exceed the limit then send what it full, start a new one
-									If data_length + BS.Length > 42 Then
+									If data_length + cmd_cnt + BS.Length + 1 > 42 Then
 										If cmd_cnt > 0 Then
 											ReDim GenSB.send_bytes(data.Count + 2)
 											GenSB.send_bytes(0) = 143
