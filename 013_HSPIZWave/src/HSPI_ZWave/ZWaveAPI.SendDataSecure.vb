@@ -209,6 +209,9 @@ Partial Friend Class ZWaveAPI
                 If Send2Frames = True Then
                     If Nonces.WaitForTheirNonce(nodeId) = Classes_Other_Security.NonceWaitState.Got_It Then
                         tempReceivedNonceId = Nonces.RetrieveTheirNonce(nodeId, tempReceivedNonce)
+                    Else
+                        tempReceivedNonceId = 0
+                        tempReceivedNonce = Nothing
                     End If
                 Else
                     Return ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_OK
@@ -363,7 +366,11 @@ Partial Friend Class ZWaveAPI
 
             If gDebugLog = True Then LogDebugSecure("(N" & nodeId.ToString & ")ZW_SendDataSecure (SECOND FRAME): NONCE REQUESTED AND RECEIVED - SENDING ENCRYPTED PAYLOAD to Node " & nodeId.ToString, Nothing, "")
             LogDebugSecure("(N" & nodeId.ToString & ")SendDataSecure (2nd Frame, PAYLOAD) for node " & nodeId.ToString, Nothing, "")
-            NS = FUNC_ID_ZW_SEND_DATA(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            If META = True Then
+                NS = FUNC_ID_ZW_SEND_DATA_META(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            Else
+                NS = FUNC_ID_ZW_SEND_DATA(nodeId, senddata, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, True, True)
+            End If
             Dim tSuccess1 As Boolean = WaitForFinish(NS, "(N" & nodeId.ToString & ")SendDataSecure-SECOND FRAME Sending Encrypted Payload", True, False)
 
             Item = Response(NS)
