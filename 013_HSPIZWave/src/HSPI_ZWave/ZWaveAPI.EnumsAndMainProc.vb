@@ -224,7 +224,7 @@ Partial Class ZWaveAPI
                     doRelease = True
 
 
-                Case eAddRemRep_Op.Add_Node_to_Network
+                Case eAddRemRep_Op.Add_Node_to_Network, eAddRemRep_Op.Add_Node_to_Network_Replicate_Send
 
                     OpRet = mvarAPI.FUNC_ID_ZW_AddNodeToNetwork()
 
