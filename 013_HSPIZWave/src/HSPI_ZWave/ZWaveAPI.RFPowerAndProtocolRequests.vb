@@ -125,7 +125,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(2) = &H1E
             OutgoingData(3) = PowerLevel
             O = New Response_Frame_Object
-            O.FuncID = &H17
+            O.FuncID = &H1E
             rf.FuncID = O.FuncID
             O.SendID = 0
             rf.SendID = O.SendID
@@ -652,7 +652,7 @@ Partial Friend Class ZWaveAPI
         Try
             OutgoingData(0) = OutgoingData.Length
             OutgoingData(1) = 0
-            OutgoingData(2) = &H4A
+            OutgoingData(2) = &H4B
             OutgoingData(3) = 5
             If Not Transmit(OutgoingData, OutgoingData.Length) Then
                 Call LogError(gFriendlyName & ": Error, Remove Node Protocol Terminate signal failed to be sent - RESTART the controller at end of the operation.")
