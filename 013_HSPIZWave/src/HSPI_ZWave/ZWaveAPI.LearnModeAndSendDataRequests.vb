@@ -530,8 +530,10 @@ Namespace HSPI_ZWave
 
                 OutB(indx) = txoptions
 
-                ZW_Send_ID_Inc()
-                OutB(indx + 1) = zw_Send_ID  'This Global is used to track DCB' Time out Timer
+                SyncLock SendLock
+                    ZW_Send_ID_Inc()
+                    OutB(indx + 1) = zw_Send_ID  'This Global is used to track DCB' Time out Timer
+                End SyncLock
                 ' The length byte counts every filled byte. It is written last because it depends
                 ' on indx.
                 OutB(0) = Convert.ToByte(indx + 2) 'length
@@ -748,9 +750,9 @@ Namespace HSPI_ZWave
             OutB(17) = &HEF
             OutB(18) = &H82
             OutB(19) = &H55
-            ' The payload is a fixed 20-byte frame sent to node 255 through FUNC_ID_ZW_SEND_DATA.
+            ' The payload is a fixed 20-byte frame sent to DestinationNode through FUNC_ID_ZW_SEND_DATA.
             ' It shares SendLock and zw_Send_ID with every other data frame.
-            myResp = FUNC_ID_ZW_SEND_DATA(255, OutB, OutB.Length, txoptions <> 0, False)
+            myResp = FUNC_ID_ZW_SEND_DATA(DestinationNode, OutB, txoptions, Priority, False)
 
 
             Return myResp
