@@ -315,7 +315,7 @@ Partial Class ZWaveAPI
             End If
 
         Catch ex As Exception
-
+            LogError("Exception in SaveAssociations, controller associations were not saved: " & ex.Message, Nothing, "")
         End Try
 
     End Sub
