@@ -184,7 +184,7 @@ Partial Class ZWaveAPI
                         Case 1  'SOF
                             Reset()
                             GotSOF = True
-                            ReceiveTimeout.Reset()
+                            ReceiveTimeout.Restart()
                         ' 21 is NAK and 24 is CAN. Either one abandons any frame in progress.
                         Case 21, 24 ''see if nak or can (cancel)
                             GotNak = True
@@ -371,10 +371,11 @@ StoppedWorking:
                 If Not client Is Nothing Then
                     Try
                         client.Client.Disconnect(False)
-                        client = Nothing
                     Catch ex As Exception
 
                     End Try
+                    client.Close()
+                    client = Nothing
                 End If
 
                 'Alright give a go at connecting to the socket server...
@@ -576,10 +577,11 @@ StoppedWorking:
                         If Not client Is Nothing Then
                             Try
                                 client.Client.Disconnect(False)
-                                client = Nothing
                             Catch ex As Exception
 
                             End Try
+                            client.Close()
+                            client = Nothing
                         End If
                         ' "shutdown" stops RThreadCheck from restarting this thread.
                         PortInitStatus = "shutdown"
