@@ -235,6 +235,7 @@ Partial Friend Class ZWaveAPI
                 Dim Supported() As Byte = Nothing
                 Dim Controlled() As Byte = Nothing
                 Dim SECURITY_COMMANDS_SUPPORTED_REPORT() As Byte = Nothing
+                SupportedCommandClasses(Supported, Controlled, Mark)
 
                 Dim tempPacket As New List(Of Byte)
 
