@@ -46,7 +46,7 @@ Module ZWave_Utils
         Next
         ' Extra parts in File 2 count only through the last one, e.g. "1.2" vs "1.2.3" gives -1
         ' and "1.2" vs "1.2.0" gives 0.
-        If UBound(nSplit2) > UBound(nSplit1) And Not (Convert.ToInt32(nSplit2(UBound(nSplit2))) = 0) Then result = -1
+        If result = 0 AndAlso UBound(nSplit2) > UBound(nSplit1) AndAlso Not (Convert.ToInt32(nSplit2(UBound(nSplit2))) = 0) Then result = -1
         Return result
     End Function
 
@@ -821,10 +821,10 @@ Module ZWave_Utils
             ' Only the low two bits hold the type; the value 3 is rejected below.
             SetBackType = CType(bteIN(2) And &H3, ZW_ConstantsEnums.THERMOSTAT_SETBACK_REPORT_SETBACK_TYPE)
             If SetBackType > 2 Then Return False
-            ' A byte with bit 7 set becomes its own value negated, e.g. &H85 (133) gives -133 and
-            ' so a setback of -13.3.
+            ' A byte with bit 7 set is read as two's complement, e.g. &H85 (133) gives -123 and
+            ' so a setback of -12.3.
             SetBackValueInt = CShort(bteIN(3))
-            If (bteIN(3) And &H80) Then SetBackValueInt = CShort(SetBackValueInt * -1)
+            If (bteIN(3) And &H80) Then SetBackValueInt = CShort(SetBackValueInt - 256)
             ' Every negative value lands in this branch. Values 0 to 120 are tenths of a degree,
             ' e.g. 25 gives 2.5.
             If SetBackValueInt < 121 Then
@@ -1623,12 +1623,12 @@ Module ZWave_Utils
 
             'Use the Size to get the correct [signed] type
             Select Case Size
-                ' Size 1 reads the byte unsigned, so &HFF gives 255. The size-less path below
-                ' reads a lone byte as signed, so &HFF gives -1 there.
+                ' Size 1 reads the byte signed, so &HFF gives -1, as the size-less path below
+                ' does for a lone byte.
                 Case 1
                     'One byte signed = byte
                     b = DataIn(0)
-                    Result = Convert.ToDouble(b)
+                    Result = Convert.ToDouble(b) - If(b > 127, 256, 0)
                 ' The data is most significant byte first and is reversed for BitConverter on a
                 ' little-endian host, e.g. {&H01, &H2C} gives 300 and {&HFF, &H38} gives -200.
                 Case 2
