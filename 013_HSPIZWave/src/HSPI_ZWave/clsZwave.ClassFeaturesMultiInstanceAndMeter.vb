@@ -285,6 +285,7 @@ Partial Class clsZwave
 															 Zensys.ZWave.FrameGenerator.Zw_MeterGetFrame(),
 															 Instance,
 															 False)
+						If (Res3 Is Nothing OrElse Res3.Length < 2) Then REMF = False
 						If (REMF) Then
 							If Not (Res3(0) = CType(&H32, Byte)) Then REMF = False
 						End If
@@ -455,6 +456,8 @@ Partial Class clsZwave
 				End Try
 
 			Catch ex As Exception
+
+				Call LogWarning("Exception in Devices_06_XDS_NodeClassFeatures_ClassUtil_METER for node " & Dev.Node_ID.ToString & ":=" & ex.Message, Res)
 
 			End Try
 
