@@ -303,7 +303,7 @@ Partial Friend Class clsZwave
                 ' Add the root device to device management
                 If Not DM.Device_Add(FoundDevice) Then
                     Try
-                        If iDevice_HSRef > 1 Then hs.DeleteDevice(iDevice_HSRef)
+                        If iDevice_HSRef > 0 Then hs.DeleteDevice(iDevice_HSRef)
                     Catch ex As Exception
                     End Try
                     LogError("Failed to add new Z-Wave device in CreateRootDevice (Ref=" & iDevice_HSRef.ToString & ")", Res, "")
