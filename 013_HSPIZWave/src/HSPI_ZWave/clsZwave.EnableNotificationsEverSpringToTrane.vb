@@ -328,7 +328,7 @@ Partial Friend Class clsZwave
 
             ' This runs after the thermostat check so that it can cancel the association requested
             ' there.
-            If (zd.ZWRoot.Manufacturer_Prod_Type = &H1 And zd.ZWRoot.Manufacturer_Prod_Type = &H1) Then
+            If (zd.ZWRoot.Manufacturer_Prod_Type = &H1 And zd.ZWRoot.Manufacturer_Prod_ID = &H1) Then
                 'This is for a bogus device that asserts is a thermostat
                 bAssocNeeded = False
             End If
