@@ -50,8 +50,8 @@ Partial Friend Class clsZwave
     ''' Parses a notification report, moves the value to the device that matches the notification
     ''' type, updates its value and display text, and keeps the door lock device in step. It returns
     ''' False when the child is missing, the frame is short, the report does not parse, no matching
-    ''' device exists or the event has no text. It returns True otherwise, including after a caught
-    ''' exception.
+    ''' device exists, the event has no text or a general exception is caught. It returns True
+    ''' otherwise.
     ''' </summary>
     Private Function Set_New_Level_Real_CC_NOTIFICATION(ByRef SLD As SetLevelData, ByRef dvChild As clsZWaveDevice, ByRef dvParent As clsZWaveDevice) As Boolean
         If (dvChild Is Nothing) Then Return False
@@ -309,10 +309,11 @@ SET_NEW_LEVEL_CC_NOTIFICATION_FINISHING1:
         Catch ex As Exception
             Dim ErrInfo As String = "Set_New_Level (NOTIFICATION) Exception: " & ex.Message
             Util.LogError(ErrInfo)
+            Return False
 
         End Try
 
-        ' Also reached after a caught exception, so True does not prove the value was applied.
+        ' Reached on success, and also after a ThreadAbortException.
         Return True
 
     End Function
@@ -789,10 +790,11 @@ SET_NEW_LEVEL_CC_NOTIFICATION_FINISHING1:
             Dim ErrInfo As String = "Set_New_Level (BASIC) Exception: " & ex.Message
             Util.LogError(ErrInfo)
             Util.LogDebugSNL(ErrInfo)
+            Return False
 
         End Try
 
-        ' Also reached after a caught exception. ThreadAbortException is caught without logging.
+        ' Reached on success and after a ThreadAbortException, which is caught without logging.
         Return True
 
     End Function
