@@ -128,7 +128,7 @@ Partial Friend Class clsZwave
                                 Else
                                     t1 = New TimeSpan(0, CInt(EVParms(0)), 0)
                                 End If
-                                AdditionalData = Util.FormatTimeSpan(t1, True, True, False)
+                                AdditionalData = " " & Util.FormatTimeSpan(t1, True, True, False)
 
                             Case ZW_ConstantsEnums.NOTIFICATION_EVENT_ACCESS_CONTROL.Barrier_Safety_Beam_Obstacle_DATA
                                 If EVParms(0) = 0 Then
