@@ -587,7 +587,7 @@ Partial Class clsZwave
 
                             VGPTemp = New VSVGPairs.VGPair
                             VGPTemp.PairType = VSVGPairs.VSVGPairType.SingleValue
-                            VGPTemp.Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v1_Heat
+                            VGPTemp.Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v2_Energy_Save_Heat
                             VGPTemp.Graphic = "/images/HomeSeer/status/Heat.png"
 
                             Default_VG_Pairs_AddUpdateUtil(dv.dvRef, VGPTemp)
@@ -605,7 +605,7 @@ Partial Class clsZwave
 
                             VGPTemp = New VSVGPairs.VGPair
                             VGPTemp.PairType = VSVGPairs.VSVGPairType.SingleValue
-                            VGPTemp.Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v1_Cool
+                            VGPTemp.Set_Value = ZW_ConstantsEnums.ZW_Thermostat_Mode_Type.v2_Energy_Save_Cool
                             VGPTemp.Graphic = "/images/HomeSeer/status/Cool.png"
 
                             Default_VG_Pairs_AddUpdateUtil(dv.dvRef, VGPTemp)
