@@ -105,10 +105,10 @@ Partial Friend Class clsZwave
                     Data(3) = Duration
                     GroupResult = Send_To_Collection(Groups(idx), Data, Priority, False)
                     ' A negative group result replaces the running total. Non-negative results add
-                    ' to it.
+                    ' to it while it is not negative.
                     If GroupResult < 0 Then
                         DurationResult = GroupResult
-                    Else
+                    ElseIf DurationResult >= 0 Then
                         DurationResult = DurationResult + GroupResult
                     End If
                 End If
@@ -219,7 +219,7 @@ Partial Friend Class clsZwave
                         GroupResult = Send_To_Collection(Groups(idx), Data, Priority)
                         If GroupResult < 0 Then
                             DurationResult = GroupResult
-                        Else
+                        ElseIf DurationResult >= 0 Then
                             DurationResult = DurationResult + GroupResult
                         End If
                     End If
@@ -330,7 +330,7 @@ Partial Friend Class clsZwave
                 Else
                     ' Thermostat devices are held back and handled after all switches, and only on
                     ' activation.
-                    If Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE Or Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_MODE Or Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETPOINT Then
+                    If Device.ZWData IsNot Nothing AndAlso (Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE Or Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_MODE Or Device.ZWData.CommandClass = CommandClasses.Types.COMMAND_CLASS_THERMOSTAT_SETPOINT) Then
                         ThermostatData.Add(SceneData)
                     Else
                         Pair = New ZW_ConstantsEnums.ScenePair
@@ -358,7 +358,7 @@ Partial Friend Class clsZwave
             Next
             If SceneNodes.Count > 0 Then
                 If Activate Then
-                    Util.LogInfoOK("Activating SAVED scene " & SceneID.ToString() & " on nodes " & NodeListStr & " to Level " & SceneData.Level.ToString() & " at Ramp Rate " & Scene.RampRate.ToString(), OKToLogLocal, Nothing, "")
+                    Util.LogInfoOK("Activating SAVED scene " & SceneID.ToString() & " on nodes " & NodeListStr & " to Level " & SceneNodes(SceneNodes.Count - 1).Level.ToString() & " at Ramp Rate " & Scene.RampRate.ToString(), OKToLogLocal, Nothing, "")
                     Result = Result + Set_Scene_Activate(NodeListStr, SceneID, Scene.RampRate, No_Queue)
                 Else
                     Util.LogInfoOK("DE-Activating SAVED scene " & SceneID.ToString() & " on nodes " & NodeListStr, OKToLogLocal, Nothing, "")
