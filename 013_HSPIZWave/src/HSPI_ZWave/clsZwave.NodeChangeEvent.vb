@@ -450,7 +450,7 @@ NextButton:
 
                             Else
                                 'stop level change
-                                If dv.ZWData.LevelChangeStart = Date.MaxValue Then Exit Sub
+                                If dv.ZWData.LevelChangeStart = Nothing Then Exit Sub
                                 Dim s As TimeSpan = Now.Subtract(dv.ZWData.LevelChangeStart)
                                 Util.LogDebugNC("SWITCH MULTILEVEL LEVEL " & Util.IIf(StartChange, "Start CHANGE", "STOP CHANGE") & ": Time=" & s.TotalMilliseconds.ToString)
                                 ' Clearing the start makes the next start pass the 3 second
