@@ -459,6 +459,7 @@ Partial Friend Class clsZwave
             If IFStuff IsNot Nothing Then
                 For j As Integer = 0 To IFStuff.IFace_Count_MinusOne
                     zi = IFStuff.IFace_Get_ByIndex(j)
+                    If zi Is Nothing Then Continue For
                     If zi.InitFull = True Then
                         ' Controller keys are "K" plus the unpadded node ID. The device check
                         ' below builds its key the same way, so both sides must keep one format.
@@ -518,6 +519,7 @@ Partial Friend Class clsZwave
                     'fails here with wrong info  7/13/2012
 
 
+                    ztype = 0
                     If DEV.API.Root Is Nothing Then
                         If DEV.API.MyNetwork IsNot Nothing AndAlso DEV.API.MyNetwork.ZWRoot(DEV.Node_ID) IsNot Nothing Then
                             ztype = DEV.API.MyNetwork.ZWRoot(DEV.Node_ID).BasicType
@@ -573,6 +575,7 @@ Partial Friend Class clsZwave
             If IFStuff IsNot Nothing Then
                 For j As Integer = 0 To IFStuff.IFace_Count_MinusOne
                     zi = IFStuff.IFace_Get_ByIndex(j)
+                    If zi Is Nothing Then Continue For
                     If zi.InitFull = True Then
                         If cArr.ContainsKey("K" & zi.CTRL_Node.ToString) = True Then Continue For
                         Try
@@ -809,7 +812,7 @@ Partial Friend Class clsZwave
                 ' button is returned, and Nothing is returned when none matches or there are no
                 ' devices.
                 If dv.CHILD = False Then Continue For  'only children being tested here--the scene thing is a child in the device
-                If dv.Node_ID = NodeID AndAlso dv.ZWData.Scene_Button = ButtonID Then Return dv
+                If dv.Node_ID = NodeID AndAlso dv.ZWData IsNot Nothing AndAlso dv.ZWData.Scene_Button = ButtonID Then Return dv
             Next
         End If
 
