@@ -273,7 +273,7 @@ Partial Friend Class clsZwave
             ' caller passed. Type 1 goes to endpoint 1 and type 5 goes to endpoint 2. It runs
             ' before the routing decision below, so the rewritten endpoint decides which device is
             ' updated.
-            If IsHomeManageablesTempHumidity(SLD.zd) And SLD.ccType = Types.SENSOR_MULTILEVEL And SLD.Frame(1) = 5 Then
+            If IsHomeManageablesTempHumidity(SLD.zd) AndAlso SLD.ccType = Types.SENSOR_MULTILEVEL AndAlso SLD.Frame.Length > 2 AndAlso SLD.Frame(1) = 5 Then
                 If SLD.Frame(2) = 1 Or SLD.Frame(2) = 5 Then
                     If gDebugLog Then
                         Util.LogDebugSNL(
