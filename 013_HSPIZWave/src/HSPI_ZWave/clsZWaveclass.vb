@@ -44,6 +44,8 @@ Partial Friend Class clsZwave
                 bErr = True
             End If
 
+            If bErr Then Exit Sub
+
             Dim seq_no As Byte = CInt(SLD.Frame(3) And 3)
             Dim data_type As ZW_ConstantsEnums.ZW_ENTRYCONTROL_EVENTS = SLD.Frame(4)
             Dim data_len As Byte = SLD.Frame(5)
@@ -77,6 +79,8 @@ Partial Friend Class clsZwave
             Else
                 bErr = True
             End If
+
+            If bErr Then Exit Sub
 
             ' The frame is variable length: value_id and then reserved1 shift every later field.
             ' For example, with Frame(4)=2 and reserved1=1, the open cycles are at Frame(9),
@@ -144,6 +148,8 @@ Partial Friend Class clsZwave
             Else
                 bErr = True
             End If
+
+            If bErr Then Exit Sub
 
             Dim barrierlabel = ""
             ' The handler fills barrierlabel through ByRef. The raw Frame(2) value, not the
