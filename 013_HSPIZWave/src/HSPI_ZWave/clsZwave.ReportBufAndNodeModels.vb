@@ -242,7 +242,7 @@ Partial Friend Class clsZwave
 
                         For n = 0 To MoreMatch.Length - 1
                             If n = 2 And skip_third Then Continue For
-                            If n <= rd.ReportBuffer.Length - 1 Then
+                            If n + 1 <= rd.ReportBuffer.Length - 1 Then
                                 ' MoreMatch is compared from ReportBuffer index 1 onward, so
                                 ' MoreMatch(0) lines up with the byte after the first one.
                                 ' MoreMatch bytes past the end of the report are not compared, so
@@ -302,7 +302,7 @@ Partial Friend Class clsZwave
 
                                 For n = 0 To MoreMatch.Length - 1
                                     If n = 2 And skip_third Then Continue For
-                                    If n <= rd.ReportBuffer.Length - 1 Then
+                                    If n + 1 <= rd.ReportBuffer.Length - 1 Then
                                         If MoreMatch(n) <> rd.ReportBuffer(n + 1) Then
                                             If n = 0 And OneOfThem(MoreMatch(n)) And OneOfThem(rd.ReportBuffer(n + 1)) Then
                                                 'This would be ok Node 16 report includes both CC and Command class
@@ -508,14 +508,14 @@ Partial Friend Class clsZwave
         If zd Is Nothing Then Return False
         If zd.ZWData Is Nothing Then Return False
         If zd.ZWRoot.Manufacturer_ID <> &H86 Then Return False
-        If zd.ZWRoot.Manufacturer_Prod_Type = &H2 And zd.ZWRoot.Manufacturer_ID = &H2D Then Return True
+        If zd.ZWRoot.Manufacturer_Prod_Type = &H2 And zd.ZWRoot.Manufacturer_Prod_ID = &H2D Then Return True
         Return False
     End Function
 
     Friend Shared Function IsAEONMultiSensor(ByRef zd As clsZWaveDevice) As Boolean
         If zd Is Nothing Then Return False
         If zd.ZWData Is Nothing Then Return False
-        If zd.ZWRoot.Manufacturer_ID = &H16A And zd.ZWRoot.Manufacturer_ID = &H64 And zd.ZWRoot.Manufacturer_Prod_Type = &H202 Then Return True
+        If zd.ZWRoot.Manufacturer_ID = &H16A And zd.ZWRoot.Manufacturer_Prod_ID = &H64 And zd.ZWRoot.Manufacturer_Prod_Type = &H202 Then Return True
         ' Any device with manufacturer &H86 and type &H2 passes, whatever its product ID. That
         ' includes devices accepted by IsAEONWallMote, IsAEONHomeEnergyMeterG1 and
         ' IsAeonDSB05ZW_US, so this test alone does not tell them apart.
@@ -549,7 +549,7 @@ Partial Friend Class clsZwave
 
 
     Friend Shared Function IsAEONMultiSensor(ByRef CD As clsDevicesInfo) As Boolean
-        If CD.Manufacturer_ID = &H16A And CD.Manufacturer_ID = &H64 And CD.Manufacturer_Prod_Type = &H202 Then Return True
+        If CD.Manufacturer_ID = &H16A And CD.Manufacturer_Prod_ID = &H64 And CD.Manufacturer_Prod_Type = &H202 Then Return True
         If CD.Manufacturer_ID <> &H86 Then Return False
         If CD.Manufacturer_Prod_Type <> &H2 Then Return False
         Return True
