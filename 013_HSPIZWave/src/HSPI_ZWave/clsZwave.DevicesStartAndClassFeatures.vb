@@ -404,7 +404,14 @@ Partial Friend Class clsZwave
                                     wakeup.ValidData = True
                                     cd.WakeUp_Support = wakeup
                                 End If
-                            Catch
+                            Catch ex As Exception
+                                cd.StopCreate = True
+                                Try
+                                    colDevicesCreate.Item(DevIndex) = cd
+                                Catch
+                                End Try
+                                LogError("Node " & cd.Node_ID.ToString & " did not provide Wake-Up Command Class information - it will not be processed further: " & ex.Message, Res)
+                                Continue For
                             End Try
                         End If
                     End If
