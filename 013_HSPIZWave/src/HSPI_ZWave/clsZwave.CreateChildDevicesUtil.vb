@@ -539,7 +539,7 @@ Partial Class clsZwave
                                 If (CurZWChildClass.ccs_SubType = 9) Then
                                     Value1 = "Custom RGB"
                                 Else
-                                    Value1 = Value1 & ColorEnum.ToString.Replace("_", "_") & " Channel"
+                                    Value1 = Value1 & ColorEnum.ToString.Replace("_", " ") & " Channel"
                                 End If
                             End If
 
