@@ -204,10 +204,10 @@ Namespace HSPI_ZWave
                 If tempCom Is Nothing Then Return "No valid interface was found."
                 If Not tempCom.InitCOM Then Return "The interface found was not initialized."
 
-                ' initDone is set even when the interface is only partly initialized, so later
-                ' calls will not rescan for a fully initialized one.
-                initDone = True
+                ' initDone is set only once the interface is fully initialized, so later
+                ' calls rescan until a fully initialized one is found.
                 If tempCom.InitFull = False Then Return ""
+                initDone = True
 
                 'ALL Good, finish full initialization
                 SyncPolling()
@@ -582,9 +582,8 @@ jLoadButtons:
                                     NodeData.Delay = TempScene.Delay
                                     If NodeData.dvRef = 0 Then NodeData.dvRef = TempScene.dvRef
                                     var.ZWData.Scene.NodeDataDelete(AssociatedNodeID)
+                                    var.ZWData.Scene.AddDevice(NodeData)
                                 End If
-
-                                var.ZWData.Scene.AddDevice(NodeData)
                             End If
 
                         Else
@@ -605,6 +604,8 @@ jLoadButtons:
                         If NET.HomeID <> var.HomeID Then
                             NET = Globals.DM.Network_Get(var.HomeIDRaw)
                         End If
+                    Else
+                        NET = Globals.DM.Network_Get(var.HomeIDRaw)
                     End If
                     If NET Is Nothing Then
                         bLinkToZWCS = False
