@@ -201,12 +201,15 @@ Partial Class clsZwave
                         Dim ReturnData() As Byte = Nothing
 
                         Try
-                            ' A failed or throwing send is ignored, and the loop goes on to the
-                            ' next button.
+                            ' A failed or throwing send is logged and exits the routine, as the
+                            ' Part 1 configuration writes do.
                             If Not zd.API.MASTER_Send_Data(zd.Node_ID, zd.ZWData.CommandClass_Instance, send_data, False, , Nothing, ReturnData, , , , ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK) Then
+                                Util.LogWarning("FAILED to program Aeon Labs Minimote " & Util.DeviceName(zd) & " (" & zd.Node_ID.ToString & "), Button " & (I + 1).ToString & " - Check the log for more details.", Res)
+                                Exit Sub
                             End If
                         Catch ex As Exception
-
+                            Util.LogWarning("FAILED to program Aeon Labs Minimote " & Util.DeviceName(zd) & " (" & zd.Node_ID.ToString & "), Button " & (I + 1).ToString & ": " & ex.Message, Res)
+                            Exit Sub
                         End Try
 
                     End If
@@ -283,7 +286,7 @@ Partial Class clsZwave
                     Else
                         config_setting_B = 6 ' include Meter and Sensor reporting
                     End If
-                    Dim group3 As Integer = 0 'config item
+                    Dim group3 As Integer = 103 'config item
                     Util.LogInfo("Configuring Aeon Labs device " & Util.DeviceName(zd) & " (" & zd.Node_ID.ToString & ") to report Meter and Sensor data in Groups 1-3 to HomeSeer.", Res)
                     'enable for group 1
                     sError = zd.API.App.CONFIGURATION_CONFIGURATION_SET(zd, 101, config_setting_A, 4)
