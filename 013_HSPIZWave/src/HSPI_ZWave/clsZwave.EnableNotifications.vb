@@ -181,6 +181,7 @@ Partial Friend Class clsZwave
                             zd.ZWRoot.WakeUp_CQ.Enqueue(WKIQ)
                         End If
                     Catch ex As Exception
+                        Util.LogWarning("Failed to set the wake-up interval on " & Util.DeviceName(zd) & ": " & ex.Message, Res, "")
                     End Try
                 End If
 
@@ -263,7 +264,7 @@ Partial Friend Class clsZwave
                 Util.Remove_Wrong_Interface_Node_Associations(zd)
 
                 'It seems like some devices don't enjoy the Sim tool setting the class settings.
-                If MyNetwork.Optimizing Then Exit Sub
+                If MyNetwork() IsNot Nothing AndAlso MyNetwork.Optimizing Then Exit Sub
                 ' This block only logs. A failure here does not stop the clock from being set
                 ' below.
                 Try
