@@ -45,7 +45,7 @@ Partial Class clsZwave
         Relations = Nothing
         MainDV = Nothing
 
-        LogInfo("Getting Z-Wave node list for network " & MyNetwork.HomeID & "...", Res)
+        If MyNetwork IsNot Nothing Then LogInfo("Getting Z-Wave node list for network " & MyNetwork.HomeID & "...", Res)
         LogDebug(" ")
         LogDebug("PROCEDURE: Devices_Createlist - Started")
         LogDebug(" ")
@@ -203,6 +203,7 @@ Partial Class clsZwave
                 Try
                     ' A failed lookup counts as not found, so the node falls through to the
                     ' broader search.
+                    MyType = Node.Node_Type
                     FoundParent = Find_Root_Device_Using_ZWave_NodeID(NodeID)
                     If FoundParent IsNot Nothing Then
                         If FoundParent.ZWRoot.Node_Type = MyType Then DevExists = True
@@ -253,7 +254,7 @@ Partial Class clsZwave
                         DevInfo.SecuritySchemeDone = FoundParent.ZWRoot.SecuritySchemeDone
 
                         Try
-                            If FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY) Then
+                            If FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY) Or FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY_2) Then
                                 DevInfo.SecurityDevice = True
                             End If
                         Catch ex As Exception
@@ -340,7 +341,7 @@ Node1:
                             ' not the live node from the network list.
                             DevInfo.ZWRoot = FoundParent.ZWRoot
                             Try
-                                If FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY) Then
+                                If FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY) Or FoundParent.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SECURITY_2) Then
                                     DevInfo.SecurityDevice = True
                                 End If
                             Catch ex As Exception
