@@ -120,6 +120,7 @@ Partial Friend Class clsZwave
 
          CDI.Node_ID = zwii.NodeID
          CDI.ZWRoot = zwii
+         ThisNodeType = zwii.Node_Type
 
          ' Matching is skipped when the database holds no devices, so the node is then counted as
          ' new.
