@@ -205,7 +205,7 @@ Partial Class clsZwave
                 ' Scales reported as NOT_SUPPORTED are left out.
                 For sValue As Byte = 0 To 7
                     Dim Flag As Byte = CByte(2 ^ sValue)
-                    ' Only the bit 0 entry is written without a leading ", " separator.
+                    ' Only the first listed entry is written without a leading ", " separator.
                     If sValue = 0 Then
                         tVal = Nod.Meter_Support_Obj.Scale_Supported(Flag).ToString
                         If Not tVal.ToUpper = "NOT_SUPPORTED" Then
@@ -214,7 +214,7 @@ Partial Class clsZwave
                     Else
                         tVal = Nod.Meter_Support_Obj.Scale_Supported(Flag).ToString
                         If Not tVal.ToUpper = "NOT_SUPPORTED" Then
-                            MyText &= ", " & sValue.ToString & "=" & tVal
+                            MyText &= Util.IIf(MyText.EndsWith(" Scale Supp="), "", ", ") & sValue.ToString & "=" & tVal
                         End If
                     End If
                 Next
