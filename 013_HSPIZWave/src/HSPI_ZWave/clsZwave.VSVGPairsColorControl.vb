@@ -32,14 +32,14 @@ Partial Class clsZwave
             ' overwritten with the list of subtype numbers. The rewritten list only holds values 0
             ' to 15, so it can never begin with &H33 again, and a later call skips this
             ' conversion.
-            If zd.ZWData.Support_Byte(0) = &H33 And zd.ZWData.Support_Byte(1) = &H2 Then
+            If zd.ZWData.Support_Byte.Length >= 2 AndAlso zd.ZWData.Support_Byte(0) = &H33 AndAlso zd.ZWData.Support_Byte(1) = &H2 Then
                 'Version 2 color control returns the supported components as a bit mask.
                 'Byte 2 holds subtypes 0 through 7 and byte 3 holds subtypes 8 through 15.
                 'Here the mask is turned into a list of the supported subtypes.
                 Dim nsb As New List(Of Byte)
                 ' Example: byte 2 = &H1C (bits 2, 3, 4) and byte 3 = &H01 (bit 0) give the list 2,
                 ' 3, 4, 8. If no bit is set the list is empty.
-                For j As Integer = 2 To 3
+                For j As Integer = 2 To Math.Min(3, zd.ZWData.Support_Byte.Length - 1)
                     For i As Byte = &H0 To 7
                         ' Math.Pow(2, i) gives 1 through 128, the single bit for subtype i within
                         ' this byte.
