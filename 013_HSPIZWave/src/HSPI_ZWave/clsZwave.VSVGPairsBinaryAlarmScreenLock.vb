@@ -52,7 +52,7 @@ Partial Friend Class clsZwave
 
             VSP = New VSVGPairs.VSPair(ePairStatusControl.Control)
             VSP.PairType = VSVGPairs.VSVGPairType.SingleValue
-            VSP.ControlUse = ePairControlUse._On
+            VSP.ControlUse = ePairControlUse._Off
 
             VSP.Value = 0
             VSP.Status = "Close"
@@ -61,7 +61,7 @@ Partial Friend Class clsZwave
 
             VSP = New VSVGPairs.VSPair(ePairStatusControl.Control)
             VSP.PairType = VSVGPairs.VSVGPairType.SingleValue
-            VSP.ControlUse = ePairControlUse._Off
+            VSP.ControlUse = ePairControlUse._On
 
             VSP.Value = &HFF
             VSP.Status = "Open"
