@@ -265,8 +265,8 @@ Partial Class clsZwave
             Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vPairUp)
             Default_VG_Pairs_AddUpdateUtil(zd.dvRef, gPairUp)
         Else
-            Try
-                For Each s As clsCentralSceneKeys In zd.ZWData.CentralScene
+            For Each s As clsCentralSceneKeys In zd.ZWData.CentralScene
+                Try
                     ' Slots 0 to 6 hold the seven key events in a fixed order (pressed 1 to 5
                     ' times, held, released), whatever order the enum lists them in. Index 7 is
                     ' never filled. New arrays for each scene keep one scene's pairs out of the
@@ -352,14 +352,14 @@ Partial Class clsZwave
                             Next
                         End If
                     Next
-                Next
 
 
-            Catch ex As Exception
-                ' An exception stops all remaining scenes. Pairs already added stay, and the only
-                ' trace is this console line.
-                Console.WriteLine("Error creating value/graphics pairs for switch multilevel")
-            End Try
+                Catch ex As Exception
+                    ' An exception stops only the current scene. Pairs already added stay, and the
+                    ' error is written to the console.
+                    Console.WriteLine("Error creating value/graphics pairs for central scene " & s.SceneNumber.ToString() & ": " & ex.Message)
+                End Try
+            Next
         End If
     End Sub
 
