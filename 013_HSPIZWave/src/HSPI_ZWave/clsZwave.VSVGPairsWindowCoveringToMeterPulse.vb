@@ -297,7 +297,7 @@ Partial Friend Class clsZwave
                 .PairType = VSVGPairType.SingleValue
                 .Render = CAPIControlType.Values
                 .Value = 18
-                .Status = "S2 Dimming"
+                .Status = "S1 Dimming"
             End With
             Default_VS_Pairs_AddUpdateUtil(zd.dvRef, vsp)
 
@@ -636,6 +636,7 @@ Partial Friend Class clsZwave
         ' meters, leave the device type unchanged.
         Select Case METER_TYPE
             Case METER_REPORT_METER_TYPE.Electric_meter
+                If zd.ZWData.Meter_Support_Obj Is Nothing OrElse zd.HSDV Is Nothing Then Exit Select
                 Dim val = Util.Convert_Meter_Report_to_Support(zd.ZWData.Meter_Support_Obj.Meter_Type, zd.ZWData.ccs_Scale)
 
                 Select Case val
