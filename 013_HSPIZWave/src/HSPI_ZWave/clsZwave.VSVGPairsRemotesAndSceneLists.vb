@@ -546,7 +546,7 @@ no_scene:
         Dim ZWS_Scene As clsZWScene = Nothing
         ' Network scenes are marked by both their Aspire and HomeSeer IDs. Only values from 1 to
         ' 255 mark a slot.
-        For i As Integer = 0 To MyNetwork.Scene_Count_MinusOne
+        For i As Integer = 0 To If(MyNetwork Is Nothing, -1, MyNetwork.Scene_Count_MinusOne)
             ZWS_Scene = MyNetwork.Scene_Get_ByIndex(i)
             If ZWS_Scene IsNot Nothing Then
                 If ZWS_Scene.AspireScene > 0 And ZWS_Scene.AspireScene < 256 Then SceneList(ZWS_Scene.AspireScene) = True
@@ -599,6 +599,7 @@ no_scene:
 
                 If dv Is Nothing Then Continue For
                 If dv.ZWData Is Nothing Then Continue For
+                If dv.ZWData.Scene Is Nothing Then Continue For
                 If dv.ZWRoot Is Nothing Then Continue For
                 If dv.ZWRoot.CheckClass(ZW_COMMAND_CLASS.COMMAND_CLASS_SCENE_CONTROLLER_CONF) = False Then Continue For
 
@@ -637,7 +638,7 @@ no_scene:
 no_scene:
 
             Dim ZWS_Scene As clsZWScene = Nothing
-            For i As Integer = 0 To MyNetwork.Scene_Count_MinusOne
+            For i As Integer = 0 To If(MyNetwork Is Nothing, -1, MyNetwork.Scene_Count_MinusOne)
                 ZWS_Scene = MyNetwork.Scene_Get_ByIndex(i)
                 If ZWS_Scene IsNot Nothing Then
                     If ZWS_Scene.AspireScene > 0 And ZWS_Scene.AspireScene < 256 Then SceneList(ZWS_Scene.AspireScene) = True
