@@ -85,7 +85,7 @@ Partial Class clsZwave
         End If
 
         If intsaved_zw_scene_mode = ZW_ConstantsEnums.saved_zw_scene_mode.Device Then
-            If objzw_scene_button.ZWData.Scene.IsManual Then
+            If objzw_scene_button.ZWData.Scene IsNot Nothing AndAlso objzw_scene_button.ZWData.Scene.IsManual Then
                 Util.LogDebug("An attempt was made to program a saved scene for a device that indicates it is a manual scene: " & Util.DeviceName(objzw_scene_button))
                 Return False
             End If
@@ -96,7 +96,7 @@ Partial Class clsZwave
             ' anything passed in.
             objzw_scene = objzw_scene_button.ZWData.Scene
             If objzw_scene Is Nothing Then
-                Util.LogWarning(Util.DeviceName(objzw_scene_button) & " references a Z-Wave scene named " & objzw_scene_button.ZWData.Scene.SceneName & " which cannot be found in the system.")
+                Util.LogWarning(Util.DeviceName(objzw_scene_button) & " references a Z-Wave scene which cannot be found in the system.")
                 Return False
             End If
         End If
@@ -477,6 +477,7 @@ Partial Class clsZwave
         ' counts as success.
         If zd.ZWData.Scene.Count < 1 Then
             Util.LogWarning("Programming manual Z-Wave scene for " & Util.DeviceName(zd) & ": There are no scene devices.")
+            Add_HomeSeer_To_Scene(zd)
             Return True
         End If
 
