@@ -245,13 +245,14 @@ Partial Friend Class clsZwave
                 Try
                     ' 255 marks the version as unknown. In that case the highest
                     ' CommandClass_Version among this node's meter devices is used. If none is
-                    ' higher, it stays 255.
+                    ' above 0, it stays 255.
                     Version = MyNetwork.CCVersion(NodeID, Types.Meter)
                 Catch ex As Exception
                     Version = 255
                 End Try
 
                 If Version = 255 Then
+                    Version = 0
                     devices_for_class = Find_Devices_Using_NodeID_and_Class(NodeID, Types.Meter)
                     If devices_for_class IsNot Nothing Then
                         If devices_for_class.Count > 0 Then
@@ -264,6 +265,7 @@ Partial Friend Class clsZwave
                             Next
                         End If
                     End If
+                    If Version = 0 Then Version = 255
                 End If
 
                 'Set the CC Version, find the real device(s) for this report...
@@ -577,7 +579,6 @@ Partial Friend Class clsZwave
                 If xScale > -1 Then
                     If Not table(i).ZWData.ccs_Scale = xScale Then Continue For
                 End If
-                possibledv = table(i)
                 If Instance < 1 Then
                     If table(i).ZWData.CommandClass_Instance > 0 Then
                         If IsEverSpringST814(table(i)) Then
@@ -588,6 +589,7 @@ Partial Friend Class clsZwave
                         End If
                     End If
                 End If
+                possibledv = table(i)
             Next
             Return possibledv
         Catch ex As Exception
