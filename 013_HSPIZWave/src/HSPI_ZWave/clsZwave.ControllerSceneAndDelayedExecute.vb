@@ -167,7 +167,7 @@ Partial Friend Class clsZwave
 								Next
 								If slvlsAdd.Count > 0 Then
 									If Activate = True Then 'only do if we are activating
-										Util.LogDebug("Activating CONTROLLER SAVED scene " & iSceneID.ToString & " on nodes " & znode & " to Level " & sd.Level.ToString & " at Ramp Rate " & sc.RampRate.ToString, Nothing, "")
+										Util.LogDebug("Activating CONTROLLER SAVED scene " & iSceneID.ToString & " on nodes " & znode & " to Level " & If(sd Is Nothing, "", sd.Level.ToString) & " at Ramp Rate " & sc.RampRate.ToString, Nothing, "")
 										' All scene-capable nodes are sent in one call as a
 										' comma-separated list, for example "5,7,12".
 										dstat = Set_Scene_Activate(znode, iSceneID, sc.RampRate, No_Queue)
@@ -521,7 +521,9 @@ Partial Friend Class clsZwave
 		If QObj Is Nothing Then
 			Exit Sub
 		Else
-			DelayedExecute_Queue.Enqueue(QObj)	'add it to the Queue...
+			SyncLock DelayedExecute_Queue.SyncRoot
+				DelayedExecute_Queue.Enqueue(QObj)	'add it to the Queue...
+			End SyncLock
 		End If
 		' One thread is started per queued object. It sleeps until that object's RunAt, so several
 		' delays can run at the same time.
@@ -536,7 +538,7 @@ Partial Friend Class clsZwave
 		' Dead or empty thread entries are removed without advancing the index. Cleaning only runs
 		' while more than one entry is tracked, so at least one entry is always left in the list.
 		Do
-			If DelayedExecute_Threads.Count > 1 Then
+			If DelayedExecute_Threads.Count > 1 AndAlso i < DelayedExecute_Threads.Count Then
 				Dim sThread As Threading.Thread = DelayedExecute_Threads.Item(i)
 				If sThread Is Nothing Then
 					Try
@@ -573,12 +575,14 @@ Partial Friend Class clsZwave
 
 		Dim QObj As DelayedExecute_Obj = Nothing
 		' This event is never set, so WaitOne below only serves as a timed sleep until RunAt.
-		Dim TmpMRE As New Threading.ManualResetEvent(False)
+		Dim TmpMRE As Threading.ManualResetEvent = Nothing
 
 		' Every delayed thread takes whatever object is at the front of the queue, not the one it
 		' was started for. This works because there is one thread per enqueued object, so each
 		' object is still taken exactly once.
-		QObj = DelayedExecute_Queue.Dequeue	'get the top object.
+		SyncLock DelayedExecute_Queue.SyncRoot
+			QObj = DelayedExecute_Queue.Dequeue	'get the top object.
+		End SyncLock
 
 		'quick sanity checks before sub continues
 		If QObj Is Nothing Then
@@ -597,7 +601,12 @@ Partial Friend Class clsZwave
 			'diffDates now contains the time to wait from NOW until the command is to execute...
 			If diffDates.TotalMilliseconds < 1 Then
 			Else
-				TmpMRE.WaitOne(diffDates, True)
+				TmpMRE = New Threading.ManualResetEvent(False)
+				Try
+					TmpMRE.WaitOne(diffDates, True)
+				Finally
+					TmpMRE.Close()
+				End Try
 			End If
 		End If
 
