@@ -482,6 +482,7 @@ Partial Friend Class clsZwave
         ElseIf Not Me.MyNetwork.NodeSupportsClass(zd, Zensys.ZWave.CommandClasses.Types.Node_Naming) Then
             Return "ERROR: Device " & Util.DeviceName(zd) & " does not support the Z-Wave Node Naming Class"
         End If
+        Dim bLocOK As Boolean = True
         If Which = ZW_ConstantsEnums.Program_NodeName_Function.Both Or Which = ZW_ConstantsEnums.Program_NodeName_Function.Location Then
             Dim sLoc As String = ""
             If zd.HSDV Is Nothing Then
@@ -504,9 +505,13 @@ Partial Friend Class clsZwave
                 If sLoc.Length > 16 Then
                     sLoc = Left(sLoc, 16)
                 End If
-                Return "Return: " & Util.IIf(zd.API.App.NODE_NAMING_NODE_LOCATION_SET(zd.Node_ID, sLoc, True), "Success", "Failed")
+                bLocOK = zd.API.App.NODE_NAMING_NODE_LOCATION_SET(zd.Node_ID, sLoc, True)
+                If Which = ZW_ConstantsEnums.Program_NodeName_Function.Location Then
+                    Return "Return: " & Util.IIf(bLocOK, "Success", "Failed")
+                End If
             End If
-        ElseIf Which = ZW_ConstantsEnums.Program_NodeName_Function.Both Or Which = ZW_ConstantsEnums.Program_NodeName_Function.Name Then
+        End If
+        If Which = ZW_ConstantsEnums.Program_NodeName_Function.Both Or Which = ZW_ConstantsEnums.Program_NodeName_Function.Name Then
             Dim sName As String = ""
             If zd.HSDV Is Nothing Then
                 Return "Error, Node Name cannot be programmed because the HomeSeer device reference is invalid."
@@ -522,7 +527,7 @@ Partial Friend Class clsZwave
                     sName = "_____ Node " & zd.Node_ID.ToString
                     zd.HSDV.Name(hs) = sName
                 End If
-                Return "Return: " & Util.IIf(zd.API.App.NODE_NAMING_NODE_NAME_SET(zd.Node_ID, sName.Trim, True), "Success", "Failed")
+                Return "Return: " & Util.IIf(zd.API.App.NODE_NAMING_NODE_NAME_SET(zd.Node_ID, sName.Trim, True) And bLocOK, "Success", "Failed")
             End If
         Else
             Return "ERROR: Invalid function provided."
