@@ -730,7 +730,7 @@ Partial Friend Class clsZwave
 
                     Dim sText As New StringBuilder
 
-                    For i = 1 To 16
+                    For i = 0 To 16
                         If j >= MsgReps Then Exit For
 
                         If xml_values(i) <> "" Then
