@@ -174,7 +174,7 @@ Partial Class clsZwave
             End If
 
             Dim duration As Byte
-            If (version > 1) AndAlso (SLD.Frame.Length > 3) Then
+            If (version > 1) AndAlso (SLD.Frame IsNot Nothing) AndAlso (SLD.Frame.Length > 3) Then
                 duration = SLD.Frame(3)
             End If
 
