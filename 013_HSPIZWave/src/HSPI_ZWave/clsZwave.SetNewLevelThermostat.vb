@@ -519,10 +519,10 @@ Partial Friend Class clsZwave
                 ScaleT = ""
             End Try
 
-            ' do_commit tells the caller whether the reading differs from the previous device
+            ' do_commit tells the caller whether the stored value differs from the previous device
             ' value. With status pairs, the string is cleared so the pair text shows. Without
             ' them, it shows number and scale; for example, 12.5 with scale "F" gives "12.5 F".
-            If ONValue <> Value Then
+            If ONValue <> If(Value = 0, 0, 255) Then
                 do_commit = True
                 If hs.DeviceVSP_CountStatus(dvTempN.dvRef) < 1 Then
                     hs.SetDeviceString(dvTempN.dvRef, Format(Value, "##########.#####") & " " & ScaleT, True)
