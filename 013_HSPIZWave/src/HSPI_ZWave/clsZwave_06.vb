@@ -254,13 +254,13 @@ Namespace HSPI_ZWave
             'dont touch here because we use the association field for here as rapid road address
             'This is only for the retremis driver
             'Hope that other devices will not use the first association group
-          Else
+          ElseIf i = 1 Then
             CD.Associations.ClearAll()
           End If
 
-          ' Each pass resets the reported group count to 1 and adds only the group for the current
-          ' button.
-          CD.Associations.Num_Ass_Groups_Reported = 1
+          ' Each pass sets the reported group count to the number of buttons and adds the group for
+          ' the current button.
+          CD.Associations.Num_Ass_Groups_Reported = AssGroups
           CD.Associations.AddGroup(i)
 
           CI.CCBasic = True
