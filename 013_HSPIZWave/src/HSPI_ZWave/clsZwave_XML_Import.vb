@@ -125,7 +125,7 @@ Partial Friend Class clsZwave
                         Continue For
                     End If
                     'Try to get information about this node again.
-                    ClassesLoaded = IIf(MyNetwork() Is Nothing, False, MyNetwork.Classes_Present(clsDev.Node_ID))
+                    ClassesLoaded = If(MyNetwork() Is Nothing, False, MyNetwork.Classes_Present(clsDev.Node_ID))
                 End If
 
                 If ClassesLoaded = False Then
