@@ -251,6 +251,7 @@ Class BackupRestoreNodes
                             r = APITarget.FUNC_ID_NVRAM_BACKUP_RESTORE(offset, data, ZWaveAPI.NVM_BACKUP_OPERATION.NVM_WRITE)
                             If Not APITarget.WaitForFinish(r, "RestoreNodeInfoFromFile_2", False, False) Then
                                 Res.ErrorString = "Error restoring node info for node. Transmit did not start or failed."
+                                err = True
                                 Exit Do
                             End If
                         End If
@@ -384,7 +385,8 @@ Class BackupRestoreNodes
 
             Return ""
         Catch ex As Exception
-
+            Res.ErrorString = "Error creating NVM file: " & ex.Message
+            Res.Status.Add(Res.ErrorString)
         End Try
 
     End Function
@@ -496,8 +498,8 @@ Class BackupRestoreNodes
 
                     Dim temp As New NodeTable
 
-                    ' Keeps the lowest existing node id, which is later written as lastUsedNodeId.
-                    If address = 0 Then address = i
+                    ' Keeps the highest existing node id, which is later written as lastUsedNodeId.
+                    If i > address Then address = i
 
                     temp.nodeId = i.ToString
                     temp.controllerSucUpdateIndex = 255
