@@ -16,8 +16,8 @@ Public Class LinuxCommand
             Dim pi As New System.Diagnostics.ProcessStartInfo(exe, args)
             pi.UseShellExecute = False
             pi.CreateNoWindow = False
-            ' Relative paths in args resolve against bin\Z-Wave under the current directory.
-            pi.WorkingDirectory = System.Environment.CurrentDirectory & "\bin\Z-Wave"
+            ' Relative paths in args resolve against bin/Z-Wave under the current directory.
+            pi.WorkingDirectory = System.IO.Path.Combine(System.Environment.CurrentDirectory, "bin", "Z-Wave")
 
             If wait_for_exit Then
                 pi.RedirectStandardOutput = True
@@ -27,28 +27,31 @@ Public Class LinuxCommand
             Dim so As System.IO.StreamReader = Nothing
             Dim se As System.IO.StreamReader = Nothing
 
-            Dim p As Process = Process.Start(pi)
-
-            ' Stdout is read to the end before WaitForExit, so the child cannot block on a full
-            ' output pipe.
-            output = p.StandardOutput.ReadToEnd
+            Using p As Process = Process.Start(pi)
 
             If wait_for_exit = True Then
+
+                ' Stdout is read to the end, with stderr drained alongside it, before WaitForExit,
+                ' so the child cannot block on a full output pipe.
+                Dim errRead As System.Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync()
+                output = p.StandardOutput.ReadToEnd
 
                 p.WaitForExit()
 
                 'get reference to output streams
                 so = p.StandardOutput
-                StandardOutput = so.ReadToEnd
+                StandardOutput = output
 
                 se = p.StandardError
-                StandardError = se.ReadToEnd
+                StandardError = errRead.Result
 
                 Execute = p.ExitCode
 
                 p.Close()
 
             End If
+
+            End Using
 
         Catch ex As Exception
             StandardOutput = ex.Message
