@@ -364,7 +364,7 @@ Partial Public Class WebCode_Settings
                         Else
                             displayName = displayName & ts.ToString()
                         End If
-                        displayName = displayName & ")"
+                        If Not ((oVer > 2) And (oVer < 255)) Then displayName = displayName & ")"
                         ' The start behaviour is shown only for the same versions that offer the
                         ' start options above.
                         If (oVer > 2) And (oVer < 255) Then
