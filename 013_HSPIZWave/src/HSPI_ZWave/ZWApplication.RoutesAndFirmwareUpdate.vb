@@ -487,6 +487,7 @@ Partial Friend Class ZWApplication
         'Report: 0x07 (payload size: 6) - UploadStatus, WaitTimeMSB, WaitTimeLSB
 
         If Payload Is Nothing Then Return False
+        If Payload.Length < 5 Then Return False
         If Payload(0) <> 122 Then Return False
         If Payload(1) <> 7 Then Return False
 
