@@ -417,8 +417,9 @@ Partial Class ZWApplication
                 zd.ZWData.Poll_Failures += 1
                 ' Once the count reaches the network's gZwavePollFailures threshold, the device is
                 ' marked invalid and the count restarts. With a threshold of 3, the third failed
-                ' waiting poll in a row marks it invalid and sets the count back to 0.
-                If zd.ZWData.Poll_Failures >= hz.gZwavePollFailures Then
+                ' waiting poll in a row marks it invalid and sets the count back to 0. With no
+                ' network the threshold is 0, as in Request_Node_Level_Real.
+                If hz Is Nothing OrElse zd.ZWData.Poll_Failures >= hz.gZwavePollFailures Then
 
                     Try
                         If Globals.gDebugLog Then Util.LogDebugExec("Device being set to Invalid in GetAllLevels: " & Util.DeviceName(zd))
