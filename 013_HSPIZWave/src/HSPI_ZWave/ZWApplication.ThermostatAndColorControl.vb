@@ -744,7 +744,7 @@ Partial Friend Class ZWApplication
 
         If zd Is Nothing Then Return False
         If zd.ZWData Is Nothing Then Return False
-        If ZWave_Utils.InvalidNode(zd.Node_ID) Then Return True
+        If ZWave_Utils.InvalidNode(zd.Node_ID) Then Return False
         If Capabilities Is Nothing Then Return False
         If Capabilities.Length < 1 Then Return False
 
