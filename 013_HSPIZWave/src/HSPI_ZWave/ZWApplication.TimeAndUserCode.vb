@@ -47,7 +47,7 @@ Partial Friend Class ZWApplication
 
 			' Sends the message and waits for a reply.
 			Dim ExpectReply As Boolean = True
-			Dim isok As Boolean = mvarAPI.MASTER_Send_Data(NodeID, Endpoint, msg_array, ExpectReply, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_TIME, New Byte() {Zensys.ZWave.CommandClasses.TimeCmd.TIME_REPORT}, ReplyCC_msgval, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
+			Dim isok As Boolean = mvarAPI.MASTER_Send_Data(NodeID, Endpoint, msg_array, ExpectReply, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_TIME_PARAMETERS, New Byte() {Zensys.ZWave.CommandClasses.TimeParametersCmd.TIME_PARAMETERS_REPORT}, ReplyCC_msgval, False, ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
 			If Not isok Then
 				LogWarning("Error getting TIME PARAMETERS information for node " & NodeID.ToString & ", Send failed.")
 				Return Encoding.ASCII.GetBytes("ERROR")
@@ -83,15 +83,15 @@ Partial Friend Class ZWApplication
 		Try
 			' Gets the time
 			utcTime = DateTime.Now.ToUniversalTime
-			year_utc = Convert.ToUInt16(DateTime.Now.Year)
+			year_utc = Convert.ToUInt16(utcTime.Year)
 			' Constructs the msg_array contents
 			msg_array(0) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_TIME_PARAMETERS
 			msg_array(1) = Zensys.ZWave.CommandClasses.TimeParametersCmd.TIME_PARAMETERS_REPORT
 			' The year goes high byte first. 2024 is 0x07E8, so year1 is 7 and year2 is 232.
 			msg_array(2) = Convert.ToByte((year_utc >> 8))	' year1
 			msg_array(3) = Convert.ToByte(year_utc And 255)	' year2
-			msg_array(4) = Convert.ToByte(DateTime.Now.Month)	' month
-			msg_array(5) = Convert.ToByte(DateTime.Now.Day)	' day
+			msg_array(4) = Convert.ToByte(utcTime.Month)	' month
+			msg_array(5) = Convert.ToByte(utcTime.Day)	' day
 			msg_array(6) = Convert.ToByte(utcTime.Hour) 	' hourUTC
 			msg_array(7) = Convert.ToByte(utcTime.Minute)	' minuteUTC
 			msg_array(8) = Convert.ToByte(utcTime.Second)	' secondUTC
@@ -455,7 +455,7 @@ Partial Friend Class ZWApplication
 			msg_array(0) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_TIME
 			msg_array(1) = Zensys.ZWave.CommandClasses.TimeCmd.TIME_OFFSET_SET
 			If HourTZO < 0 Then
-				msg_array(2) = HourTZO And 127
+				msg_array(2) = Convert.ToByte(Math.Abs(CInt(HourTZO)) And 127)
 				msg_array(2) = msg_array(2) Or 128
 			Else
 				msg_array(2) = HourTZO And 127
@@ -464,7 +464,7 @@ Partial Friend Class ZWApplication
 			' have a sign bit.
 			msg_array(3) = MinuteTZO
 			If MinuteOffsetDST < 0 Then
-				msg_array(4) = MinuteOffsetDST And 127
+				msg_array(4) = Convert.ToByte(Math.Abs(CInt(MinuteOffsetDST)) And 127)
 				msg_array(4) = msg_array(4) Or 128
 			Else
 				msg_array(4) = MinuteOffsetDST And 127
