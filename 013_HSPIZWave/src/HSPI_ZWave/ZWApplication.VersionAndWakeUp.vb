@@ -158,11 +158,11 @@ Namespace HSPI_ZWave
                     Send_Command(2) = CByte(mvarAPI.m_LibType)
                     ' The ZDK version is split into a whole part and hundredths. With 6.02, byte 3
                     ' is 6 and byte 4 is 2.
-                    Send_Command(3) = CByte(Convert.ToInt16(Convert.ToByte(mvarAPI.CTRL_ZDKVersion)))
+                    Send_Command(3) = CByte(Fix(mvarAPI.CTRL_ZDKVersion))
 
                     Dim sv As Int16
                     Try
-                        sv = CShort(CSng(mvarAPI.CTRL_ZDKVersion - Convert.ToInt16(mvarAPI.CTRL_ZDKVersion)) * 100)
+                        sv = CShort(CSng(mvarAPI.CTRL_ZDKVersion - Fix(mvarAPI.CTRL_ZDKVersion)) * 100)
                     Catch ex As Exception
                         sv = 0
                     End Try
@@ -200,11 +200,11 @@ Namespace HSPI_ZWave
                     Send_Command(0) = 134
                     Send_Command(1) = 18
                     Send_Command(2) = CByte(mvarAPI.m_LibType)
-                    Send_Command(3) = CByte(Convert.ToInt16(Convert.ToByte(mvarAPI.CTRL_ZDKVersion)))
+                    Send_Command(3) = CByte(Fix(mvarAPI.CTRL_ZDKVersion))
 
                     Dim sv As Int16
                     Try
-                        sv = CShort(CSng(mvarAPI.CTRL_ZDKVersion - Convert.ToInt16(mvarAPI.CTRL_ZDKVersion)) * 100)
+                        sv = CShort(CSng(mvarAPI.CTRL_ZDKVersion - Fix(mvarAPI.CTRL_ZDKVersion)) * 100)
                     Catch ex As Exception
                         sv = 0
                     End Try
@@ -394,6 +394,7 @@ Namespace HSPI_ZWave
                 i <<= 8
                 Results += i + Resp(4)
             Catch ex As Exception
+                Return -1
             End Try
 
             Return Results
