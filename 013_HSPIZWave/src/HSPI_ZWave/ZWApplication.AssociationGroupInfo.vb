@@ -391,9 +391,9 @@ Partial Friend Class ZWApplication
 
 						Continue For
 					End If
-					' The profile is taken from the last two bytes of each 7-byte entry.
-					Dim MSB As Byte = bteIN(ptr + 5)
-					Dim LSB As Byte = bteIN(ptr + 6)
+					' The profile is taken from the third and fourth bytes of each 7-byte entry.
+					Dim MSB As Byte = bteIN(ptr + 2)
+					Dim LSB As Byte = bteIN(ptr + 3)
 
 					If Not zdParent Is Nothing Then
 						Dim bAssTable = zdParent.ZWRoot.Associations.AGIEndPoint(EP, bteGROUP)
