@@ -304,6 +304,7 @@ Partial Friend Class ZWApplication
 				offsetSign = bteIN(2) And &H7F
 			End If
 			offsetHour = bteIN(3)
+			If (bteIN(2) And &H80US) > 0 Then offsetHour = offsetHour * -1 ' minutes share the sign of the hours.
 			' Same sign rule for the DST minutes: 0x3C gives 60, 0xBC gives -60.
 			If (bteIN(4) And &H80US) > 0 Then
 				DST_Minutes_Offset = bteIN(4) And &H7FUS
@@ -465,7 +466,7 @@ Partial Friend Class ZWApplication
 			If DataIn.Length > 12 Then ' there is a user-code
 				UserCodeLength = DataIn(12)
 				If UserCodeLength > 0 Then
-					ReDim UserCode(UserCodeLength)
+					ReDim UserCode(UserCodeLength - 1)
 					Try
 						' If the length byte claims more bytes than the frame holds, the copy
 						' throws and only the user code is dropped. The other fields are still
@@ -684,7 +685,8 @@ Partial Friend Class ZWApplication
 				Else
 					Prev_Value = dvChild.EnergyPrevValue
 					dvChild.EnergyPrevValue = Value
-					Delta = (DateTime.Now - dvChild.EnergyLastReportTime).Seconds
+					Delta = CInt((DateTime.Now - dvChild.EnergyLastReportTime).TotalSeconds)
+					dvChild.EnergyLastReportTime = Date.Now()
 					If Delta < 0 Then 'can't be
 						Delta = 0
 						Prev_Value = 0
