@@ -82,9 +82,9 @@ Partial Class ZWDatabase
                 LogError("Exception in ZWNetworkExistsInDB (HomeID=" & HomeID.ToString & "): " & ex.Message)
                 Return enumExistsDB.Error_Occurred
             Finally
-                AdoCmd.Dispose()
-                AdoCon.Close()
-                AdoCon.Dispose()
+                If AdoCmd IsNot Nothing Then AdoCmd.Dispose()
+                If AdoCon IsNot Nothing Then AdoCon.Close()
+                If AdoCon IsNot Nothing Then AdoCon.Dispose()
             End Try
 
         End SyncLock
@@ -285,8 +285,8 @@ Partial Class ZWDatabase
                 LogError("Exception in SaveZWScenes(Array): " & ex.Message)
                 Return False
             Finally
-                AdoTrans.Dispose()
-                AdoCmd.Dispose()
+                If AdoTrans IsNot Nothing Then AdoTrans.Dispose()
+                If AdoCmd IsNot Nothing Then AdoCmd.Dispose()
                 AdoCon.Close()
                 AdoCon.Dispose()
             End Try
@@ -398,7 +398,7 @@ Partial Class ZWDatabase
                 sqlCmd.Append("[object_data]=@ByteArray")
                 ' Matching on the upper-cased name means a scene whose name differs only in case
                 ' updates the same row and rewrites SceneName with the new casing.
-                sqlCmd.Append(" WHERE [SceneNameUCASE]=" & DBTextQ(Scene.SceneName.Trim.ToUpper) & " AND [HomeID]=" & DBTextQ(Scene.HomeID))
+                sqlCmd.Append(" WHERE [SceneNameUCASE]=" & DBTextQ(Scene.SceneName.Trim.ToUpper) & " AND [HomeID]=" & DBTextQ(Scene.HomeID.Trim.ToUpper))
                 sqlCmd.Append(";")
 
                 AdoCmd.CommandText = sqlCmd.ToString
