@@ -118,7 +118,7 @@ Partial Friend Class ZWaveAPI
                 Loop
             End If
 
-            If Item Is Nothing Then GoTo Errored
+            If Item Is Nothing Then GoTo Done
             If Item.Error_Abort = True Then GoTo Errored
             If Item.Complete Then GoTo Done
             If WaitForStartOnly Then GoTo Done
@@ -127,6 +127,7 @@ Partial Friend Class ZWaveAPI
             ' Response stores the value, so a later call finds FuncTimeout already set and keeps
             ' it.
             Item = Response(Keys)
+            If Item Is Nothing Then GoTo Done
             If Item.FuncTimeout < 1 Then
                 Set_Response_Frame_Timeout(Item)
                 Response(Keys) = Item
@@ -158,7 +159,7 @@ Partial Friend Class ZWaveAPI
                             ' These two command types are expected to run long, so the early
                             ' in-progress warnings are held back for them.
                             If (Item.FuncID = FUNC.ZW_ASSIGN_RETURN_ROUTE And TimeWait.Elapsed.Seconds < 15) Then LogIt = False
-                            If (Item.FuncID = FUNC.ZW_REQUEST_NODE_NEIGHBOR_UPDATE And TimeWait.Elapsed.Seconds < 30) Then LogIt = False
+                            If (Item.FuncID = FUNC.ZW_REQUEST_NODE_NEIGHBOR_UPDATE And TimeWait.Elapsed.TotalSeconds < 30) Then LogIt = False
 
                             If LogIt Then
                                 LastLog = s
