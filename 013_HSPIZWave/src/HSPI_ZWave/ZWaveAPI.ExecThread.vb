@@ -90,7 +90,7 @@ Partial Friend Class ZWaveAPI
                         execCmdQ.Start()
                     End If
 
-                    If (zwCmdQ.Count < 1) And (zwPollDeviceQ.Count < 1) Then
+                    If (zwCmdQ.Count < 1) And (zwPollDeviceQ.Count < 1) And (zwCooperIndicatorQ.Count < 1) Then
                         'Nothing to process
                     Else
 
@@ -497,7 +497,7 @@ Partial Friend Class ZWaveAPI
                                             ' result of the routine above.
                                             zqent.returned_level = CInt(Cmd_DequeueResult)
                                             If bFail = True Then
-                                                zqent.response_boolean = True
+                                                zqent.response_boolean = False
                                             Else
                                                 If bARFail AndAlso bARNeeded Then
                                                     zqent.response_boolean = True
@@ -528,7 +528,7 @@ Partial Friend Class ZWaveAPI
                                     ElseIf Not InitFull Then
                                         RequeueCommand(zqent, cSource)
                                     Else
-                                        If Globals.gDeviceDebug Then Util.LogInfo("Polling device: " & zqent.zd.Name, Nothing, "")
+                                        If Globals.gDeviceDebug AndAlso zqent.zd IsNot Nothing Then Util.LogInfo("Polling device: " & zqent.zd.Name, Nothing, "")
                                         Dim zz As clsZWNetwork_V3dot0 = Nothing
                                         Try
                                             zz = Globals.DM.Network_Get(zqent.zd.HomeIDRaw)
@@ -589,7 +589,7 @@ Partial Friend Class ZWaveAPI
                                             End If
                                             ' Restarts this device's poll countdown from its poll
                                             ' rate.
-                                            zqent.zd.ZWData.PollCounter = zqent.zd.ZWData.PollRate
+                                            If zqent.zd.ZWData IsNot Nothing Then zqent.zd.ZWData.PollCounter = zqent.zd.ZWData.PollRate
                                             zqent.Result = True
                                             zqent.response_boolean = True
                                         Else
@@ -653,15 +653,15 @@ Partial Friend Class ZWaveAPI
                                 End If
                             End If
                         End If
-                        ' Whenever either queue held entries, this skips the creation trap and the
+                        ' Whenever any queue held entries, this skips the creation trap and the
                         ' wait below, so the next pass starts at once. The loop only sleeps when
-                        ' both queues are empty.
+                        ' all three queues are empty.
                         Exit Try
                     End If
                 End If
 
-                ' The same trap, for passes that get here: those with no network yet, or with both
-                ' queues empty.
+                ' The same trap, for passes that get here: those with no network yet, or with all
+                ' three queues empty.
                 If (gZWave IsNot Nothing) AndAlso Globals.CreatingDevices Then
                     If execPollQ.IsRunning Then
                         If execPollQ.Elapsed.TotalSeconds > 899 Then
