@@ -85,9 +85,9 @@ Partial Friend Class ZWaveAPI
                 If RespObj IsNot Nothing Then
                     RespObj.Frame = Frame
                     Try
-                        ' Takes every byte from index 4 to the end, the last byte included. For
-                        ' example, a 6-byte frame yields 2 bytes. A frame under 5 bytes aborts.
-                        Dim DataLen As Integer = Frame.Length - 4
+                        ' Skips the 4 leading bytes and the final byte. For example, a 6-byte
+                        ' frame yields 1 byte, at index 4. A frame under 6 bytes aborts.
+                        Dim DataLen As Integer = Frame.Length - 5
                         If DataLen < 1 Then
                             RespObj.Error_Abort = True
                             Exit Sub
