@@ -160,13 +160,13 @@ Partial Friend Class ZWaveAPI
             Dim FuncID As Byte = 0
             Dim SendID As ZW_ConstantsEnums.ZW_Response_Frame_Keys
             If Not Frame Is Nothing Then
-                If Frame.Length > 2 Then
+                If RR = ZW_ControllerConst.RR.Request AndAlso Frame.Length > 2 Then
                     FuncID = Frame(3)
                 End If
             End If
-            ' Byte 3 carries the callback id of the test-frame send. When that byte is zero, the
-            ' frame is null or it has 2 bytes or fewer, the id saved in SendTestFrame_FuncID
-            ' selects the pending entry instead.
+            ' Byte 3 of the callback request carries the callback id of the test-frame send. When
+            ' that byte is zero, the frame is the immediate response, null or it has 2 bytes or
+            ' fewer, the id saved in SendTestFrame_FuncID selects the pending entry instead.
             If FuncID = 0 Then
                 FuncID = SendTestFrame_FuncID
             End If
