@@ -76,7 +76,7 @@ Partial Friend Class ZWaveAPI
                 If gDebugLog Then
                     LogDebug(gFriendlyName & ": RESPONSE: ZW_DELETE_SUC_RETURN_ROUTE, Frame=" & Debug_Frame(Frame))
                 End If
-                If RFO.FuncID = FUNC.ZW_DELETE_RETURN_ROUTE Then
+                If RFO.FuncID = FUNC.ZW_DELETE_SUC_RETURN_ROUTE Then
                     RFO.StatusReturn.Retrn = Frame(3)
                     If RFO.StatusReturn.DELETE_RETURN_ROUTE_Return = False Then
                         RFO.Error_Abort = True
