@@ -233,6 +233,26 @@ Partial Friend Class ZWaveAPI
             Return False
         End If
 
+        Dim NodeInfoAry(3) As Byte
+        Dim HomeNodeID As Byte
+
+        ' Two hex digits make each home ID byte. For example, "C0FFEE01" gives C0, FF, EE, 01. A
+        ' first line shorter than 8 characters throws here, before the erase.
+        Try
+            NodeInfoAry(0) = HexToByte(sl(0).Substring(0, 2))
+            NodeInfoAry(1) = HexToByte(sl(0).Substring(2, 2))
+            NodeInfoAry(2) = HexToByte(sl(0).Substring(4, 2))
+            NodeInfoAry(3) = HexToByte(sl(0).Substring(6, 2))
+
+            ' Convert.ToByte throws for text that is not a number from 0 to 255.
+            HomeNodeID = Convert.ToByte(sl(1))
+        Catch ex As Exception
+            Res.ErrorString = "Error reading controller information from file - the file does not appear to be valid."
+            Res.Status.Add(Res.ErrorString)
+            Res.Result = False
+            Return False
+        End Try
+
         Util.LogWarning(gFriendlyName & ": Erasing the interface...", Nothing, "")
 
         Res.Status.Add("Erasing the interface...")
@@ -249,20 +269,9 @@ Partial Friend Class ZWaveAPI
 
 
         ResObject = Nothing
-        Dim NodeInfoAry(3) As Byte
-
-        ' Two hex digits make each home ID byte. For example, "C0FFEE01" gives C0, FF, EE, 01. A
-        ' first line shorter than 8 characters throws here, outside any Try.
-        NodeInfoAry(0) = HexToByte(sl(0).Substring(0, 2))
-        NodeInfoAry(1) = HexToByte(sl(0).Substring(2, 2))
-        NodeInfoAry(2) = HexToByte(sl(0).Substring(4, 2))
-        NodeInfoAry(3) = HexToByte(sl(0).Substring(6, 2))
         Dim Line As Integer
         Dim cnt As Byte
         Dim RestoredCount As Byte
-
-        ' Convert.ToByte throws for text that is not a number from 0 to 255.
-        Dim HomeNodeID As Byte = Convert.ToByte(sl(1))
 
         If CTRL_ChipType = ChipTypes.NEW_ZWAVE Then
             If LowMem Then
@@ -392,6 +401,9 @@ Partial Friend Class ZWaveAPI
                         FuncKey = FUNC_ID_MEMORY_PUT_BUFFER(PutAPI + (cnt - 1) * 5, OutBuffer, False)
                         If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
                             Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
+                            Res.Status.Add(Res.ErrorString)
+                            Res.Result = False
+                            Return False
                         End If
 
                         Util.DoWait(100)
@@ -418,6 +430,7 @@ Partial Friend Class ZWaveAPI
                 Dim i As Integer
 
                 Dim progressCnt As Integer
+                Dim writeFailed As Boolean
                 FuncKey = FUNC_ID_NVRAM_BACKUP_RESTORE(i, Nothing, NVM_BACKUP_OPERATION.NVM_OPEN)
                 If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
                     Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
@@ -437,6 +450,7 @@ Partial Friend Class ZWaveAPI
 
                         If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
                             Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
+                            writeFailed = True
                             Exit Do
                         End If
                         Util.DoWait(100)
@@ -448,6 +462,7 @@ Partial Friend Class ZWaveAPI
                         FuncKey = FUNC_ID_NVRAM_BACKUP_RESTORE(i, outData, NVM_BACKUP_OPERATION.NVM_WRITE)
                         If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
                             Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
+                            writeFailed = True
                             Exit Do
                         End If
                         Exit Do
@@ -466,6 +481,12 @@ Partial Friend Class ZWaveAPI
 
                 If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
                     Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
+                End If
+
+                If writeFailed Then
+                    Res.Status.Add(Res.ErrorString)
+                    Res.Result = False
+                    Return False
                 End If
 
 
@@ -529,6 +550,10 @@ Partial Friend Class ZWaveAPI
                         FuncKey = Nothing
                         FuncKey = FUNC_ID_ZW_StoreNodeInfo(OutBuffer(3), OutBuffer(4), OutBuffer(5), OutBuffer(6), OutBuffer(7), OutBuffer(8), OutBuffer(9), True)
                         If WaitForFinish(FuncKey, "RestoreNodeInfoFromFile_2", False, False) = False Then
+                            Res.ErrorString = "Error restoring node info for node " & OutBuffer(3).ToString & ". Transmit did not start or failed."
+                            Res.Status.Add(Res.ErrorString)
+                            Res.Result = False
+                            Return False
                         End If
 
                     Catch ex As Exception
@@ -651,8 +676,8 @@ Partial Friend Class ZWaveAPI
             End If
 
 
-            ' The result is decided by the first COMMAND_CLASS_SECURITY entry found. Security bit
-            ' 64 makes it False, and its absence makes it True.
+            ' The result is decided by the first COMMAND_CLASS_SECURITY entry found, which makes it
+            ' False.
             If MyNetwork.Classes_Present(Node_ID) Then
                 'we know this node must support security, so this device must be physically listening
                 If MyNetwork.Classes_Supported(Node_ID) Is Nothing Then Return False
@@ -662,7 +687,7 @@ Partial Friend Class ZWaveAPI
                         'exists as a node in the network, and supports security, so listening node
                         'zero out the listening flag and proceed
                         If (LocalRoot(Node_ID).Security And 64) = 64 Then Return False
-                        Return True 'listening node, easy button
+                        Return False 'listening node, easy button
                     End If
                 Next
             End If
