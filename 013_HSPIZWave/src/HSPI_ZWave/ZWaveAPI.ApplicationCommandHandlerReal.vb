@@ -585,9 +585,10 @@ Partial Friend Class ZWaveAPI
                                             ' The rebuilt frame keeps this frame's first six
                                             ' header bytes, so frame(4) is still the source node
                                             ' and the inner command class lands at index 6.
-                                            ' frame(5) still holds the segment's length byte.
+                                            ' frame(5) is then set to the rebuilt data length.
                                             Array.Copy(frame, 0, asemLoad, 0, 6)
                                             Array.Copy(ts.Payload, 0, asemLoad, 6, ts.BytesReceived)
+                                            asemLoad(5) = CByte(Math.Min(ts.BytesReceived, Byte.MaxValue))
                                             ' The rebuilt frame goes through every check in this
                                             ' method again, including the duplicate filter and the
                                             ' class dispatch.
@@ -653,6 +654,7 @@ Partial Friend Class ZWaveAPI
 
                                                 Array.Copy(frame, 0, asemLoad, 0, 6)
                                                 Array.Copy(ts.Payload, 0, asemLoad, 6, ts.BytesReceived)
+                                                asemLoad(5) = CByte(Math.Min(ts.BytesReceived, Byte.MaxValue))
 
                                                 ApplicationCommandHandler_Real(asemLoad, ReceiveFlags)
 
@@ -677,6 +679,7 @@ Partial Friend Class ZWaveAPI
 
                             End Select
                         Catch ex As Exception
+                            Util.LogError("In ApplicationCommandHandler Transport Service: " & ex.Message, Nothing, "")
                         End Try
                         ' Transport service frames always end here and never reach the node change
                         ' or report queue handling below.
