@@ -10,10 +10,31 @@ Partial Class ZWaveAPI
 
 #Region "Global Variables and Types"
 
+    Private Shared ReadOnly inCGI_Lock As New Object
+
 #End Region
 
 
 #Region "Public Methods - Actions without returns"
+
+    ''' <summary>
+    ''' Takes the inCGI busy flag, checked and set under inCGI_Lock, polling every 50 ms; False if
+    ''' another caller still holds it after 3000 ms.
+    ''' </summary>
+    Private Function Take_inCGI() As Boolean
+        Dim SW As New Stopwatch()
+        SW.Start()
+        Do
+            SyncLock inCGI_Lock
+                If Not inCGI Then
+                    inCGI = True
+                    Return True
+                End If
+            End SyncLock
+            If SW.ElapsedMilliseconds > 3000 Then Return False
+            DoWait(50)
+        Loop
+    End Function
 
     ''' <summary>
     ''' Reads this controller's home ID and node ID, then the protocol info of every known node, or
@@ -27,19 +48,11 @@ Partial Class ZWaveAPI
         ' Rather than loading the static data in the SerialAPIGetInitData call like we did with XMLs,
         ' we call a third function, ZW_GetNodeProtocolInfo - the data cannot be changed thereafter.
 
-        If inCGI Then
-            ' inCGI is a busy flag shared by callers. A second caller polls every 50 ms for up to
-            ' 3000 ms, then gives up without taking the flag.
-            Dim SW As New Stopwatch()
-            SW.Start()
-            Do
-                DoWait(50)
-            Loop Until inCGI = False Or SW.ElapsedMilliseconds > 3000
-            If inCGI Then Return False
-        End If
+        ' inCGI is a busy flag shared by callers. A second caller polls every 50 ms for up to
+        ' 3000 ms, then gives up without taking the flag.
+        If Not Take_inCGI() Then Return False
         ' From here on, every exit must clear inCGI. Both the normal return and the ShutDown label
         ' do so, and the Catch jumps to ShutDown.
-        inCGI = True
         LogDebug(gFriendlyName & ":  =============================================================")
         LogDebug(gFriendlyName & ": PROCEDURE: GetControllerInfo_Simple - START")
         Dim MayNotBeReady As Boolean = False
