@@ -211,7 +211,7 @@ Namespace HSPI_ZWave
                 ' 2.95 also fall through to False.
                 If mvarZDK < 2.74 Then Return False
                 If mvarZDK = 3.28F Then Return False
-                If mvarZDK > 2.95 Then Return True
+                If mvarZDK > 2.95F Then Return True
                 Return False
             End Get
         End Property
