@@ -370,17 +370,20 @@ Partial Friend Class ZWaveAPI
     ''' the flag from here until it sets it back to False.
     ''' </summary>
     Private Sub MASTER_Send_Data_REAL_Busy_Check_Wait()
-        If (MASTER_Send_Data_REAL_Busy = True) Then
+        Do
+            SyncLock MASTER_Send_Data_REAL_Busy_Lock
+                If (MASTER_Send_Data_REAL_Busy = False) Then
+                    'Not busy
+                    MASTER_Send_Data_REAL_Busy = True
+                    Exit Sub
+                End If
+            End SyncLock
             'While busy
-            While (MASTER_Send_Data_REAL_Busy = True)
-                Thread.Sleep(10)
-            End While
-            MASTER_Send_Data_REAL_Busy = True
-        Else
-            'Not busy
-            MASTER_Send_Data_REAL_Busy = True
-        End If
+            Thread.Sleep(10)
+        Loop
     End Sub
+
+    Private Shared ReadOnly MASTER_Send_Data_REAL_Busy_Lock As New Object
     ''' <summary>
     ''' Returns True on success. For a non-META send to an endpoint above 0 it wraps the frame in a
     ''' multi-channel or multi-instance frame and unwraps the reply into RespFrame. Each send holds
