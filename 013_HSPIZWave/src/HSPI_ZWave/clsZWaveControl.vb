@@ -140,22 +140,36 @@ Partial Class clsZwave
             ' result into -1, and a later success does not restore it.
             If objColScene.Count > 0 Then
                 For Each SP In objColScene
-                    API = SP.zd.API()
-                    Result = API.MASTER_Send_Data(SP.Node, SP.zd.ZWData.CommandClass_Instance, Frame, False,
+                    Dim SceneInstance As Integer
+                    If SP.zd IsNot Nothing Then
+                        API = SP.zd.API()
+                        SceneInstance = SP.zd.ZWData.CommandClass_Instance
+                    Else
+                        API = Globals.DM.GetNodeIF(SP.Node, MyNetwork().HomeID)
+                        SceneInstance = SP.Instance
+                    End If
+                    Result = False
+                    If API IsNot Nothing Then
+                        Result = API.MASTER_Send_Data(SP.Node, SceneInstance, Frame, False,
                                                   CType(Nothing, CommandClasses.Types), Nothing, retData, False,
                                                   ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
+                    End If
                     If Result Then
                         ' On success, the poll counter restarts from the current poll interval
                         ' when that interval is positive. On failure, the device is marked
                         ' invalid.
-                        If Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate) > 0 Then
-                            SP.zd.ZWData.PollCounter = Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate)
+                        If SP.zd IsNot Nothing Then
+                            If Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate) > 0 Then
+                                SP.zd.ZWData.PollCounter = Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate)
+                            End If
+                            Util.UpdateValueMarkChange(SP.zd, SP.SetValueIfSuccess)  '    setvalue is set by level change, in Util.ScenePair class
                         End If
-                        Util.UpdateValueMarkChange(SP.zd, SP.SetValueIfSuccess)  '    setvalue is set by level change, in Util.ScenePair class
                     Else
                         Send_To_Collection = -1
-                        If Globals.gDebugLog Then Util.LogDebugExec("Device being set to INVALID due to failure in Send_To_Collection: " & Util.DeviceName(SP.zd), Nothing, "")
-                        Util.SetDeviceInvalidValue(SP.zd.dvRef)
+                        If SP.zd IsNot Nothing Then
+                            If Globals.gDebugLog Then Util.LogDebugExec("Device being set to INVALID due to failure in Send_To_Collection: " & Util.DeviceName(SP.zd), Nothing, "")
+                            Util.SetDeviceInvalidValue(SP.zd.dvRef)
+                        End If
                     End If
                 Next
 
@@ -278,7 +292,7 @@ Partial Class clsZwave
                                                   CType(Nothing, CommandClasses.Types), Nothing, retData, False,
                                                   ZW_ConstantsEnums.ZWSecureTrans.Undefined, ZW_ConstantsEnums.ZWCRC16Trans.Undefined, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
                     If Result Then
-                        Send_To_Collection += 1
+                        If Send_To_Collection >= 0 Then Send_To_Collection += 1
                         If Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate) > 0 Then
                             SP.zd.ZWData.PollCounter = Class_NoObfuscation.PollChanges_GetCurrent(SP.zd.ZWData.PollChanges, SP.zd.ZWData.PollRate)
                         End If
@@ -561,9 +575,9 @@ Partial Class clsZwave
                 If bIsLockKey Then
                     'fix for yale locks with lockkey...update door lock with lockKey result as well
                     If (notificationValue >= 501 AndAlso notificationValue <= 530) OrElse notificationValue = 22 OrElse notificationValue = 25 Then     ' open
-                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 0)
+                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent IsNot Nothing, dvParent, dvChild).Node_ID, SLD.Instance, 0)
                     ElseIf notificationValue = 18 OrElse notificationValue = 21 OrElse notificationValue = 24 OrElse notificationValue = 27 Then     ' close
-                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 255)
+                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent IsNot Nothing, dvParent, dvChild).Node_ID, SLD.Instance, 255)
                     End If
                 End If
 
@@ -589,7 +603,7 @@ Partial Class clsZwave
                 Try
                     ' The Select below replaces this value for every listed type. Only an unlisted
                     ' type keeps it.
-                    notificationValue = (AlarmType << 8) + AlarmLevel
+                    notificationValue = (CInt(AlarmType) << 8) + CInt(AlarmLevel)
                 Catch ex As Exception
                     notificationValue = 0
                 End Try
@@ -633,9 +647,9 @@ Partial Class clsZwave
                 If (notificationValue >= 1000 AndAlso notificationValue <= 1249) OrElse notificationValue = 111 OrElse notificationValue = 110 OrElse notificationValue = 121 OrElse notificationValue = 120 OrElse notificationValue = 131 OrElse notificationValue = 140 Then bIsLockKey = True
                 If bIsLockKey Then
                     If (notificationValue >= 1000 AndAlso notificationValue <= 1249) OrElse notificationValue = 110 OrElse notificationValue = 120 OrElse notificationValue = 140 Then     ' open
-                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 0)
+                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent IsNot Nothing, dvParent, dvChild).Node_ID, SLD.Instance, 0)
                     ElseIf notificationValue = 111 OrElse notificationValue = 121 OrElse notificationValue = 131 Then     ' close
-                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(dvParent.Node_ID, SLD.Instance, 255)
+                        Set_New_Level_Real_CC_NOTIFICATION_Set_DOOR_LOCK(If(dvParent IsNot Nothing, dvParent, dvChild).Node_ID, SLD.Instance, 255)
                     End If
                 End If
 
