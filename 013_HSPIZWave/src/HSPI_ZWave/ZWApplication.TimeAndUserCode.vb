@@ -339,13 +339,14 @@ Partial Friend Class ZWApplication
 		Try
 
 			myTZ = TimeZone.CurrentTimeZone
-			' GetUtcOffset for the current moment includes any daylight shift in effect. In
-			' summer, a zone five hours behind UTC with a one-hour shift therefore reports −4:00
-			' here, not −5:00.
+			' GetUtcOffset for the current moment includes any daylight shift in effect. The shift
+			' is taken off below, as it is sent on its own in byte 4: in summer, a zone five hours
+			' behind UTC with a one-hour shift reports −5:00 and 60 minutes.
 			myTS = myTZ.GetUtcOffset(DateTime.Now)
 			' The daylight start and end come from the current year's rules only. Only the month,
 			' day and hour of each are sent.
 			Savings = myTZ.GetDaylightChanges(DateTime.Now.Year)
+			If myTZ.IsDaylightSavingTime(DateTime.Now) Then myTS = myTS.Subtract(Savings.Delta)
 
 			msg_array(0) = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_TIME
 			msg_array(1) = Zensys.ZWave.CommandClasses.TimeCmd.TIME_OFFSET_REPORT
