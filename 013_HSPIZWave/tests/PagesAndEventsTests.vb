@@ -151,6 +151,22 @@ Public Class PagesAndEventsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub NetworkBackupNamesTheHighestNodeAsTheLastUsed()
+        f.Import()
+        Dim from As Integer = f.Log.Length
+        Until("backup", Function()
+                            f.Run("post ZWaveControllers action=updatetime", "[")
+                            f.Run(String.Format("post ZWaveControllers OpSelect_{0}=24&id=GO_{0}-24", PluginFixture.Unique), "[")
+                            Return f.Log.Substring(from).Contains("Done!")
+                        End Function)
+        For Each backup As String In IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "Data", "Z-Wave"), "*.nodes")
+            Dim json As String = IO.File.ReadAllText(backup)
+            Dim highest As Integer = Regex.Matches(json, """nodeId"":""?(\d+)").Cast(Of Match).Max(Function(m) CInt(m.Groups(1).Value))
+            Assert.Equal(highest, CInt(Regex.Match(json, """lastUsedNodeId"":(\d+)").Groups(1).Value))
+        Next
+    End Sub
+
     ''' <summary>
     ''' Starts a Controllers page function (OpSelect N; it starts once the page's timer post has
     ''' closed the one before it) until the node typed on the stand-in answers.
