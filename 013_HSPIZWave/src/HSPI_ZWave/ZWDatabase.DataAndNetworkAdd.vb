@@ -505,7 +505,7 @@ Partial Friend Class ZWDatabase
             Util.LogError("Exception adding Z-Wave Network record to the database: " & ex.Message)
             Return False
          Finally
-            transaction.Dispose()
+            If transaction IsNot Nothing Then transaction.Dispose()
             command.Dispose()
             connection.Close()
             connection.Dispose()

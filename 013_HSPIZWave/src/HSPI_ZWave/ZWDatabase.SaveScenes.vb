@@ -353,7 +353,7 @@ Partial Class ZWDatabase
                 LogError("Exception adding ZWave Scene record to the database: " & ex.Message)
                 Return False
             Finally
-                AdoTrans.Dispose()
+                If AdoTrans IsNot Nothing Then AdoTrans.Dispose()
                 AdoCmd.Dispose()
                 AdoCon.Close()
                 AdoCon.Dispose()
@@ -413,7 +413,7 @@ Partial Class ZWDatabase
                 LogError("Exception updating ZWave Scene record in the database: " & ex.Message)
                 Return False
             Finally
-                AdoTrans.Dispose()
+                If AdoTrans IsNot Nothing Then AdoTrans.Dispose()
                 AdoCmd.Dispose()
                 AdoCon.Close()
                 AdoCon.Dispose()
