@@ -79,6 +79,7 @@ Partial Friend Class ZWDatabase
             sSQL &= "1, " & newdbversion.ToString
             sSQL &= ");"
 
+            cmdDB.Dispose()
             cmdDB = DBConn.CreateCommand
             cmdDB.CommandText = sSQL
             cmdDB.ExecuteNonQuery()
@@ -103,6 +104,7 @@ Partial Friend Class ZWDatabase
             ' in turn.
             sSQL &= "CREATE INDEX [IX_HomeID] ON [ZWNetwork] ([HomeID]);"
 
+            cmdDB.Dispose()
             cmdDB = DBConn.CreateCommand
             cmdDB.CommandText = sSQL
             cmdDB.ExecuteNonQuery()
@@ -116,6 +118,7 @@ Partial Friend Class ZWDatabase
             sSQL &= ");"
             sSQL &= "CREATE INDEX [IX_HomeID_Data] ON [ZWData] ([HomeID]);"
 
+            cmdDB.Dispose()
             cmdDB = DBConn.CreateCommand
             cmdDB.CommandText = sSQL
             cmdDB.ExecuteNonQuery()
@@ -132,6 +135,7 @@ Partial Friend Class ZWDatabase
             sSQL &= "CREATE INDEX [IX_SceneNameUCASE] ON [ZWScenes] ([SceneNameUCASE]);"
             sSQL &= "CREATE INDEX [IX_HomeID_Scene] ON [ZWScenes] ([HomeID]);"
 
+            cmdDB.Dispose()
             cmdDB = DBConn.CreateCommand
             cmdDB.CommandText = sSQL
             cmdDB.ExecuteNonQuery()
