@@ -136,6 +136,14 @@ Public Class PagesAndEventsTests
     End Sub
 
     <Fact>
+    Public Sub FullOptimizeOfANodeThatAnswersSucceeds()
+        f.Import()
+        ' The node config tab's Full Optimize button; the stand-in's neighbour update ends DONE.
+        ConfigPost("ref=3&Optimize_Regular=Full+Optimize", 3)
+        Assert.Contains(">Optimization succeeded<", f.Run("config 3", "functionmessage"))
+    End Sub
+
+    <Fact>
     Public Sub AStoredLockCodesFileThatCannotBeReadIsKept()
         f.Import()
         Dim file As String = IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "Data", "Z-Wave", "lock_pin_codes.json.enc")
