@@ -255,18 +255,10 @@ Partial Friend Class ZWaveAPI
     Friend Function GetControllerInfo(ByVal RecheckNetwork As Boolean, ByVal ResetAllNodes As Boolean) As Boolean
         'Just FUNC_ID_ZW_GET_... any and all init info.
 
-        If inCGI Then
-            Dim sw As New Stopwatch
-            sw.Start()
-            Do
-                Util.DoWait(50)
-                If sw.ElapsedMilliseconds > 3000 Then Exit Do
-            Loop Until inCGI = False
-            If inCGI Then Return False
-        End If
-        ' Every path out of the Try, including the Catch, goes through either the success return
-        ' or SoftExit, and both clear this flag again.
-        inCGI = True
+        ' inCGI is the busy flag that GetControllerInfo_Simple shares. Every path out of the Try,
+        ' including the Catch, goes through either the success return or SoftExit, and both clear
+        ' this flag again.
+        If Not Take_inCGI() Then Return False
 
         Util.LogDebug(" ")
         Util.LogDebug("PROCEDURE: GetControllerInfo - START")
