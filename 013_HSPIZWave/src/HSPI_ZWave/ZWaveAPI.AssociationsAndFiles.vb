@@ -178,8 +178,10 @@ Partial Class ZWaveAPI
                 outgoing(i) = txoptions
                 ' The send ID is advanced before it is written, so each frame carries a new ID.
                 ' Together with FuncID it forms the key the response is matched on.
-                ZW_Send_ID_Inc()
-                outgoing(i + 1) = zw_Send_ID
+                SyncLock SendLock
+                    ZW_Send_ID_Inc()
+                    outgoing(i + 1) = zw_Send_ID
+                End SyncLock
                 outgoing(0) = Convert.ToByte(i + 2)
 
                 RFO.FuncID = ZW_Controller_Enums.FUNC.VIRTUAL_SLAVE_SEND_DATA_MULTI_EXHAUSTIVE
@@ -209,8 +211,10 @@ Partial Class ZWaveAPI
                 End If
                 'move to the next byte
                 outgoing(i) = txoptions
-                ZW_Send_ID_Inc()
-                outgoing(i + 1) = zw_Send_ID
+                SyncLock SendLock
+                    ZW_Send_ID_Inc()
+                    outgoing(i + 1) = zw_Send_ID
+                End SyncLock
                 outgoing(0) = Convert.ToByte(i + 2)
 
                 RFO.FuncID = ZW_Controller_Enums.FUNC.SEND_DATA_MULTI
