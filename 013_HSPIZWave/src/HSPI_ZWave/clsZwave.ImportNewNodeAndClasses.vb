@@ -169,7 +169,7 @@ Partial Friend Class clsZwave
                      CDI.Multi_Instance_Info = ZWDev.ZWRoot.Multi_Instance_Info
                      ' Look for any class versions that were recorded for each device
                      Try
-                        If ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY) Then
+                        If ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY) Or ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY_2) Then
                            CDI.SecurityDevice = True
                         End If
                      Catch ex As Exception
@@ -237,7 +237,7 @@ Partial Friend Class clsZwave
                      CDI.WakeUp_Support = ZWDev.ZWRoot.WakeUp_Support
                      ' Look for any class versions that were recorded for each device
                      Try
-                        If ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY) Then
+                        If ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY) Or ZWDev.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.SECURITY_2) Then
                            CDI.SecurityDevice = True
                         End If
                      Catch ex As Exception
