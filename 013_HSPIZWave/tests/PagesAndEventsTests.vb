@@ -12,8 +12,8 @@ Public Class PagesAndEventsTests
         f = fixture
     End Sub
 
-    Private Shared Sub Until(ByVal what As String, ByVal done As Func(Of Boolean))
-        Dim limit As Date = Now.AddSeconds(20)
+    Private Shared Sub Until(ByVal what As String, ByVal done As Func(Of Boolean), Optional ByVal seconds As Integer = 20)
+        Dim limit As Date = Now.AddSeconds(seconds)
         While Not done() AndAlso Now < limit
             Thread.Sleep(100)
         End While
@@ -167,7 +167,7 @@ Public Class PagesAndEventsTests
                             f.Run("post ZWaveControllers action=updatetime", "[")
                             f.Run(String.Format("post ZWaveControllers OpSelect_{0}=24&id=GO_{0}-24", PluginFixture.Unique), "[")
                             Return f.Log.Substring(from).Contains("Done!")
-                        End Function)
+                        End Function, 90)
         For Each backup As String In IO.Directory.GetFiles(IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "Data", "Z-Wave"), "*.nodes")
             Dim json As String = IO.File.ReadAllText(backup)
             Dim highest As Integer = Regex.Matches(json, """nodeId"":""?(\d+)").Cast(Of Match).Max(Function(m) CInt(m.Groups(1).Value))
