@@ -24,9 +24,6 @@ Public Class LinuxCommand
                 pi.RedirectStandardError = True
             End If
 
-            Dim so As System.IO.StreamReader = Nothing
-            Dim se As System.IO.StreamReader = Nothing
-
             Using p As Process = Process.Start(pi)
 
             If wait_for_exit = True Then
@@ -38,11 +35,7 @@ Public Class LinuxCommand
 
                 p.WaitForExit()
 
-                'get reference to output streams
-                so = p.StandardOutput
                 StandardOutput = output
-
-                se = p.StandardError
                 StandardError = errRead.Result
 
                 Execute = p.ExitCode

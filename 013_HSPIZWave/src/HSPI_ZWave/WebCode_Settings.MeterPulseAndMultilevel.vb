@@ -364,7 +364,6 @@ Partial Public Class WebCode_Settings
                         Else
                             displayName = displayName & ts.ToString()
                         End If
-                        If Not ((oVer > 2) And (oVer < 255)) Then displayName = displayName & ")"
                         ' The start behaviour is shown only for the same versions that offer the
                         ' start options above.
                         If (oVer > 2) And (oVer < 255) Then
@@ -377,6 +376,8 @@ Partial Public Class WebCode_Settings
                                     displayName = displayName & ", Start=0/99)"
                                 End If
                             End If
+                        Else
+                            displayName = displayName & ")"
                         End If
                         ' Each checkbox key carries the child's dvRef, so each child is selected
                         ' on its own. All start unchecked.

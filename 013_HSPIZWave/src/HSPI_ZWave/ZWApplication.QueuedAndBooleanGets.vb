@@ -521,10 +521,8 @@ Partial Friend Class ZWApplication
                 If gDebugLog Then LogDebug("GetSet_Door_Lock called for " & DeviceName(zd.dvRef) & ", the request was made but the return was too short.", Nothing, "")
                 If Lock_Type = ZW_ConstantsEnums.Schlage_Lock_Enum.Version1 Then
                     If gDebugLog Then LogDebug("GetSet_Door_Lock failed, but this is a Schlage and so now attempting BASIC_GET", Nothing, "")
-                    Ignore = True
-                Else
-                    Ignore = True
                 End If
+                Ignore = True
             End If
         Else
             LogDebug("GetSet_Door_Lock called for " & DeviceName(zd.dvRef) & ", the request was made but the return was NOTHING.", Nothing, "")

@@ -778,13 +778,10 @@ Partial Friend Class ZWaveAPI
                                     'close (0)
                                 End If
 
-                                For Each z In New ZW_ConstantsEnums.ZWExecSet() {Exec_ZW}
-                                    If z.zd Is Nothing Then Continue For
-                                    If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SIGNAL_SET_Wakeup(z.zd, index_Byte, v_Byte) Then
-                                        cWakeUpa += 1
-                                    End If
-                                    App.BARRIER_OPERATOR_BARRIER_OPERATOR_GET(z.zd, ret_Na, ZW_ConstantsEnums.eWaitOrNot.DoNotWait)
-                                Next
+                                If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SIGNAL_SET_Wakeup(Exec_ZW.zd, index_Byte, v_Byte) Then
+                                    cWakeUpa += 1
+                                End If
+                                App.BARRIER_OPERATOR_BARRIER_OPERATOR_GET(Exec_ZW.zd, ret_Na, ZW_ConstantsEnums.eWaitOrNot.DoNotWait)
                                 If cWakeUpa = 1 Then
                                     ret += cWakeUpa
                                 Else
@@ -800,10 +797,7 @@ Partial Friend Class ZWaveAPI
                                     v_Byte = 255
                                 End If
 
-                                For Each z In New ZW_ConstantsEnums.ZWExecSet() {Exec_ZW}
-                                    If z.zd Is Nothing Then Continue For
-                                    If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SET_WakeUp(z.zd, v_Byte) Then cWakeUpa += 1
-                                Next
+                                If App.BARRIER_OPERATOR_BARRIER_OPERATOR_SET_WakeUp(Exec_ZW.zd, v_Byte) Then cWakeUpa += 1
                                 If cWakeUpa = 1 Then
                                     ret += cWakeUpa
                                 Else
