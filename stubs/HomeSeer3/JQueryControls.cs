@@ -81,7 +81,7 @@ namespace Scheduler
             public string Build() => $"<input type=\"color\"{Attributes()} value=\"#{HttpUtility.HtmlAttributeEncode(color)}\">";
         }
 
-        /// <summary>The spinner's size; part 013's Part013.cs has the rest of it.</summary>
+        /// <summary>The spinner's size; WebTablesPairsAndPolling.cs has the rest of it.</summary>
         public partial class jqDynSpinner { public int radius; }
 
         public partial class jqOverlay : jqControl

@@ -381,7 +381,7 @@ namespace Scheduler.PageBuilderAndMenu
         public string PageUserName = "";
         public bool UsesJqAll, UsesJqTabs, UsesJqTimePicker, UsesjqCheckBox, UsesjqDynSpinner, UsesjqScrollingRegion;
 
-        /// <summary>A script that posts data to the page every RefreshIntervalMilliSeconds (also in part 008's Part008.cs: once merged, one goes).</summary>
+        /// <summary>A script that posts data to the page every RefreshIntervalMilliSeconds.</summary>
         public string AddAjaxHandlerPost(string data, string pageName)
             => $"<script>setInterval(function(){{$.post('/{pageName}','{HttpUtility.JavaScriptStringEncode(data)}');}},{(RefreshIntervalMilliSeconds > 0 ? RefreshIntervalMilliSeconds : 1000)});</script>";
 

@@ -334,7 +334,6 @@ namespace HomeSeer3.StandIn
     }
 }
 
-// The members below are also in part 008's Part008.cs: once it is merged, this block goes and 007 builds on those.
 namespace HomeSeerAPI
 {
     public partial interface IAppCallbackAPI
