@@ -555,10 +555,10 @@ namespace HSPI_Tuya
 
         private HsDevice CreateRootDevice()
         {
-            int deviceId = _controller.CreateHsDevice(_tuyaDevice.Name, _tuyaDevice.DeviceId);
+            int deviceRef = _controller.CreateHsDevice(_tuyaDevice.Name, _tuyaDevice.DeviceId);
             Logger.LogDebug("Created Root HS Device for device {0}", _tuyaDevice.Name);
 
-            return _controller.HS.GetDeviceByRef(deviceId);
+            return _controller.HS.GetDeviceByRef(deviceRef);
         }
 
         private void UpdateOneStatus(DeviceStatus status)
