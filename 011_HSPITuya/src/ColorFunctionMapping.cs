@@ -89,8 +89,8 @@ namespace HSPI_Tuya
                         update.Code = "bright_value_v2";
                     }
                     update.Value = Code == "colour_data_v2"
-                        ? Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 10, 1000, 1, 100)
-                        : Utils.CustomScaleValueToCustomScale((double)tuyaColor.V, 2.55, 255, 1, 100);
+                        ? Utils.CustomScaleValueToCustomScale(tuyaColor.V, 10, 1000, 1, 100)
+                        : Utils.CustomScaleValueToCustomScale(tuyaColor.V, 2.55, 255, 1, 100);
                     updates.Add(update);
 
                 }
