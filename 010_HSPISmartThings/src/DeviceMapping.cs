@@ -128,14 +128,14 @@ namespace HSPI_SmartThings
                     {
                         int featRef = 0;
 
-                        var newRef = new Tuple<string, string>(componentId, capabilityId);
+                        var key = new Tuple<string, string>(componentId, capabilityId);
                         // TryGetValue leaves featRef at 0 when the key is missing, and 0 is used
                         // throughout as "no feature".
-                        _hsFeatures.TryGetValue(newRef, out featRef);
+                        _hsFeatures.TryGetValue(key, out featRef);
                         if (createDevices && featRef == 0)
                         {
                             featRef = CreateFeatureForCapability(componentId, cap.id, cap.name);
-                            _hsFeatures.Add(newRef, featRef);
+                            _hsFeatures.Add(key, featRef);
                         }
 
                         if (featRef != 0)
@@ -499,12 +499,12 @@ namespace HSPI_SmartThings
         {
             int featRef = 0;
 
-            var newRef = new Tuple<string, string>(componentId, ColorControlCapabilityId);
-            _hsFeatures.TryGetValue(newRef, out featRef);
+            var key = new Tuple<string, string>(componentId, ColorControlCapabilityId);
+            _hsFeatures.TryGetValue(key, out featRef);
             if (createDevices && featRef == 0)
             {
                 featRef = CreateFeatureForCapability(componentId, ColorControlCapabilityId, ColorControlCapabilityName);
-                _hsFeatures.Add(newRef, featRef);
+                _hsFeatures.Add(key, featRef);
             }
 
             if (featRef != 0)
@@ -541,12 +541,12 @@ namespace HSPI_SmartThings
             int featRef = 0;
 
             // Cooling setpoint
-            var newRef = new Tuple<string, string>(componentId, ThermostatCoolingSetpointSubCapabilityId);
-            _hsFeatures.TryGetValue(newRef, out featRef);
+            var key = new Tuple<string, string>(componentId, ThermostatCoolingSetpointSubCapabilityId);
+            _hsFeatures.TryGetValue(key, out featRef);
             if (createDevices && featRef == 0)
             {
                 featRef = CreateFeatureForCapability(componentId, ThermostatCoolingSetpointSubCapabilityId, ThermostatCoolingSetpointSubCapabilityName);
-                _hsFeatures.Add(newRef, featRef);
+                _hsFeatures.Add(key, featRef);
             }
 
             if (featRef != 0)
@@ -557,15 +557,15 @@ namespace HSPI_SmartThings
             }
 
             // Heating setpoint
-            newRef = new Tuple<string, string>(componentId, ThermostatHeatingSetpointSubCapabilityId);
+            key = new Tuple<string, string>(componentId, ThermostatHeatingSetpointSubCapabilityId);
             // Reset before the second lookup, because a missing key would otherwise leave the
             // cooling ref in place.
             featRef = 0;
-            _hsFeatures.TryGetValue(newRef, out featRef);
+            _hsFeatures.TryGetValue(key, out featRef);
             if (createDevices && featRef == 0)
             {
                 featRef = CreateFeatureForCapability(componentId, ThermostatHeatingSetpointSubCapabilityId, ThermostatHeatingSetpointSubCapabilityName);
-                _hsFeatures.Add(newRef, featRef);
+                _hsFeatures.Add(key, featRef);
             }
 
             if (featRef != 0)
