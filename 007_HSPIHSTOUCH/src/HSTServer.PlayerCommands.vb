@@ -331,7 +331,7 @@ Partial Friend Class HSTServer
         Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
     End Sub
 
-    Protected Sub MusicCommand_XXXXXXXXXXXXXX(ByVal Command_Args As Command_Data)
+    Protected Sub MusicCommand_PlayerDurationCommentLyrics(ByVal Command_Args As Command_Data)
         Dim x As Object
         Dim myAPI As clsMusicAPIHold = Nothing
 
