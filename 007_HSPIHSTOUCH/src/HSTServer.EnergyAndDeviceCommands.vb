@@ -135,19 +135,19 @@ Partial Friend Class HSTServer
 
         Dim dev As DeviceTypeInfo_m.DeviceTypeInfo
         Dim ndv As DeviceClass
-        Dim EAbstract As clsDeviceEnumeration
+        Dim hs_devenum As clsDeviceEnumeration
 
         ' The enumerator is fetched once and kept in gDE. Every later call in this class reuses it
         ' and walks its LocalCopy.
         If gDE IsNot Nothing Then
-            EAbstract = gDE
+            hs_devenum = gDE
         Else
-            EAbstract = hs.GetDeviceEnumerator
-            gDE = EAbstract
+            hs_devenum = hs.GetDeviceEnumerator
+            gDE = hs_devenum
         End If
 
         ' With no enumerator the client gets no reply at all, only a log entry.
-        If EAbstract Is Nothing Then
+        If hs_devenum Is Nothing Then
             hs.WriteLog("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.")
             Exit Sub
         End If
@@ -266,16 +266,16 @@ Partial Friend Class HSTServer
 
             WriteDebug("Got data from " + Command_Args.sender.Name + " : " + Command_Args.data + " ")
 
-            Dim EAbstract As clsDeviceEnumeration
+            Dim hs_devenum As clsDeviceEnumeration
 
             If gDE IsNot Nothing Then
-                EAbstract = gDE
+                hs_devenum = gDE
             Else
-                EAbstract = hs.GetDeviceEnumerator
-                gDE = EAbstract
+                hs_devenum = hs.GetDeviceEnumerator
+                gDE = hs_devenum
             End If
 
-            If EAbstract Is Nothing Then
+            If hs_devenum Is Nothing Then
                 hs.WriteLog("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.")
                 Exit Sub
             End If
@@ -403,16 +403,16 @@ Partial Friend Class HSTServer
 
             WriteDebug("Got data from " + Command_Args.sender.Name + " : " + Command_Args.data + " ")
 
-            Dim EAbstract As clsDeviceEnumeration
+            Dim hs_devenum As clsDeviceEnumeration
 
             If gDE IsNot Nothing Then
-                EAbstract = gDE
+                hs_devenum = gDE
             Else
-                EAbstract = hs.GetDeviceEnumerator
-                gDE = EAbstract
+                hs_devenum = hs.GetDeviceEnumerator
+                gDE = hs_devenum
             End If
 
-            If EAbstract Is Nothing Then
+            If hs_devenum Is Nothing Then
                 hs.WriteLog("HSTouch Server Error", "Could not get an enumerator from HomeSeer for devices.")
                 Exit Sub
             End If
