@@ -323,7 +323,6 @@ Module Module1
         ' used with exec.vb.
 
         Dim filez As ReadOnlyCollection(Of String) = Nothing
-        Dim yurika As String()
         Dim list As List(Of String)
 
         Dim ext(3) As String
@@ -354,8 +353,7 @@ Module Module1
             End If
 
             If list.Count = 0 Then Return ""
-            yurika = list.ToArray
-            Return Join(yurika, Chr(3))
+            Return Join(list.ToArray, Chr(3))
         Catch ex As Exception
             Return ""
         End Try
