@@ -324,8 +324,7 @@ Partial Friend Class HSTServer
             End Try
 
             Command_Args.sRet = ""
-            Dim fVal As Double = hs.DeviceValueEx(iDevRef)
-            Command_Args.sRet = fVal.ToString
+            Command_Args.sRet = hs.DeviceValueEx(iDevRef).ToString
             Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         Catch ex As Exception
             hs.WriteLog("HSTouch Server Error", "Exception in GetDeviceValue: " & ex.Message)

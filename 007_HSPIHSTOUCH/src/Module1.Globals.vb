@@ -809,8 +809,7 @@ lb1:
                             If rss.use_toolkit = True Then
 
                             ElseIf rss.use_rssparser = True Then
-                                Dim rp As New clsRSSParser
-                                ds = rp.ProcessData(data)
+                                ds = New clsRSSParser().ProcessData(data)
                             Else
                                 If ds Is Nothing Then ds = New DataSet
                                 ds.Clear()
@@ -827,8 +826,7 @@ lb1:
                                         ' worldweatheronline.com: when the global temperature scale is not Fahrenheit,
                                         ' report a Celsius item under the Fahrenheit name the client asked for
                                         If rss.url.Contains("worldweatheronline.com") = True Then
-                                            Dim tInt As Boolean = CBool(hs.GetINISetting("Settings", "GlobalTempScaleF", "True", "settings.ini"))
-                                            If tInt = False Then
+                                            If CBool(hs.GetINISetting("Settings", "GlobalTempScaleF", "True", "settings.ini")) = False Then
                                                 Select Case itemname
                                                     Case "temp_C"
                                                         itemname = "temp_F"
@@ -880,8 +878,7 @@ lb1:
             ' worldweatheronline.com: when the global temperature scale is not Fahrenheit,
             ' read the Celsius version of a Fahrenheit item
             If url.Contains("worldweatheronline.com") = True Then
-                Dim tInt As Boolean = CBool(hs.GetINISetting("Settings", "GlobalTempScaleF", "True", "settings.ini"))
-                If tInt = False Then
+                If CBool(hs.GetINISetting("Settings", "GlobalTempScaleF", "True", "settings.ini")) = False Then
                     Select Case item
                         Case "temp_F"
                             item = "temp_C"
@@ -1098,8 +1095,7 @@ lb1:
         txt = txt.Replace("'", "'\''")
         If fname IsNot Nothing Then fname = fname.Replace("'", "'\''")
 
-        Dim logpath As String = "./speak_to_file.sh"
-        Dim si As New ProcessStartInfo(logpath, "'" & fname & "' '" & txt & "'")
+        Dim si As New ProcessStartInfo("./speak_to_file.sh", "'" & fname & "' '" & txt & "'")
         si.UseShellExecute = False
         si.RedirectStandardOutput = True
         Using x As Process = Process.Start(si)

@@ -71,8 +71,7 @@ Public Class MusicAPI
     End Sub
 
     Public Sub StartPlay()
-        Dim l As New Lib_Entry_Key
-        MusicClient.Play(l)
+        MusicClient.Play(New Lib_Entry_Key)
     End Sub
 
     Public Sub VolumeUp()
@@ -402,8 +401,7 @@ Public Class MusicAPI
     ''' </summary>
     Public ReadOnly Property CurrentTrack As String
         Get
-            Dim l As Lib_Entry_Key = MusicClient.CurrentlyPlaying()
-            sCurrentTrack = l.Title
+            sCurrentTrack = MusicClient.CurrentlyPlaying().Title
             Return sCurrentTrack
         End Get
     End Property
@@ -423,8 +421,7 @@ Public Class MusicAPI
     Public ReadOnly Property CurrentAlbum As String
         Get
             Dim e As Lib_Entry
-            Dim l As Lib_Entry_Key = MusicClient.CurrentlyPlaying()
-            e = MusicClient.LibGetEntry(l)
+            e = MusicClient.LibGetEntry(MusicClient.CurrentlyPlaying())
             sCurrentAlbum = e.Album
             Return sCurrentAlbum
         End Get
@@ -433,8 +430,7 @@ Public Class MusicAPI
     Public ReadOnly Property CurrentArtist As String
         Get
             Dim e As Lib_Entry
-            Dim l As Lib_Entry_Key = MusicClient.CurrentlyPlaying()
-            e = MusicClient.LibGetEntry(l)
+            e = MusicClient.LibGetEntry(MusicClient.CurrentlyPlaying())
             sCurrentArtist = e.Artist
             Return sCurrentArtist
         End Get
@@ -443,8 +439,7 @@ Public Class MusicAPI
     Public ReadOnly Property CurrentAlbumArtPath As String
         Get
             Dim e As Lib_Entry
-            Dim l As Lib_Entry_Key = MusicClient.CurrentlyPlaying()
-            e = MusicClient.LibGetEntry(l)
+            e = MusicClient.LibGetEntry(MusicClient.CurrentlyPlaying())
             sCurrentAlbumArtPath = e.Cover_path
             Return sCurrentAlbumArtPath
         End Get

@@ -96,8 +96,7 @@ Public Class SpeakerClient
     End Function
 
     Public Function Recognize(ByVal phrase As String, ByVal instance As String)
-        Dim sAns As String = gSpeakHost.RecognizeRaw(phrase, host, instance)
-        Return sAns
+        Return gSpeakHost.RecognizeRaw(phrase, host, instance)
     End Function
 
     ''' <summary>

@@ -29,8 +29,7 @@ Public Class HSPI
     ''' </summary>
     Public Shadows Function PluginFunction(ByVal proc As String, ByVal parms() As Object) As Object Implements IPlugInAPI.PluginFunction
         Try
-            Dim rettype As Type = Me.GetType()
-            Dim MI As System.Reflection.MethodInfo = rettype.GetMethod(proc)
+            Dim MI As System.Reflection.MethodInfo = Me.GetType().GetMethod(proc)
 
             If MI Is Nothing Then
                 hs.WriteLog("HSTouch Server", "Method " & proc & " does not exist in this plugin.")
@@ -49,8 +48,7 @@ Public Class HSPI
     ''' </summary>
     Public Shadows Function PluginPropertyGet(ByVal proc As String, ByVal parms() As Object) As Object Implements IPlugInAPI.PluginPropertyGet
         Try
-            Dim rettype As Type = Me.GetType()
-            Dim MI As System.Reflection.PropertyInfo = rettype.GetProperty(proc)
+            Dim MI As System.Reflection.PropertyInfo = Me.GetType().GetProperty(proc)
 
             If MI Is Nothing Then
                 Return Nothing
@@ -68,8 +66,7 @@ Public Class HSPI
     ''' </summary>
     Public Shadows Sub PluginPropertySet(ByVal proc As String, ByVal value As Object) Implements IPlugInAPI.PluginPropertySet
         Try
-            Dim rettype As Type = Me.GetType()
-            Dim MI As System.Reflection.PropertyInfo = rettype.GetProperty(proc)
+            Dim MI As System.Reflection.PropertyInfo = Me.GetType().GetProperty(proc)
             MI.SetValue(Me, value, Nothing)
         Catch ex As Exception
         End Try
