@@ -173,7 +173,7 @@ Partial Friend Class HSTServer
                             '*** Send data about the Control Range, if appropriate
                             If ctrl.Range IsNot Nothing Then
                                 '*** get the range information
-                                Dim crt As CAPI.CAPIControl.clsValueRange = CType(ctrl.Range, CAPI.CAPIControl.clsValueRange)
+                                Dim crt As CAPI.CAPIControl.clsValueRange = ctrl.Range
                                 sAllDevData = sAllDevData & crt.RangeStart.ToString & Chr(3)
                                 sAllDevData = sAllDevData & crt.RangeEnd.ToString & Chr(3)
                             Else
