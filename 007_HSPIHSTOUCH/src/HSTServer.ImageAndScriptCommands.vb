@@ -520,7 +520,7 @@ create:
 
                     che = dc
                     If che.Relationship(Nothing) = Enums.eRelationship.Parent_Root Then
-                        If che.DeviceType_Get(Nothing).Device_API = 16 Then '16 is a thermostat device
+                        If che.DeviceType_Get(Nothing).Device_API = DeviceTypeInfo_m.DeviceTypeInfo.eDeviceAPI.Thermostat Then
                             'start with default sub values
                             Dim AssocDevs() As Integer = che.AssociatedDevices(Nothing)
                             IsCoolerOnly = False
@@ -531,15 +531,15 @@ create:
 
                                 tht = GetDeviceByRefLocal(DRef, True)
                                 Select Case tht.DeviceType_Get(Nothing).Device_Type
-                                    Case 6
+                                    Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Setpoint
                                         If tht.DeviceType_Get(Nothing).Device_SubType = 2 Then
                                             IsCoolerOnly = True
                                         End If
-                                    Case 3
+                                    Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Mode_Set
                                         IsFanType = True
-                                    Case 1
+                                    Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Operating_State
                                         IsHeaterOnly = True
-                                    Case 8
+                                    Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Setback
                                         IsEnabled = True
                                 End Select
 

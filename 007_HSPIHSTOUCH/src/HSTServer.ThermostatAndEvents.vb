@@ -104,7 +104,7 @@ Partial Friend Class HSTServer
             If dSetPoint >= 0 Then
                 Try
                     Dim d1 As DeviceClass
-                    d1 = GetThermChildDevice(ThermR, 6, 1, uselocal)
+                    d1 = GetThermChildDevice(ThermR, eDeviceType_Thermostat.Setpoint, 1, uselocal)
                     ' If no matching child device is found, the step is skipped silently and still
                     ' counts as success.
                     If d1 IsNot Nothing Then
@@ -139,7 +139,7 @@ Partial Friend Class HSTServer
                 Try
 
                     Dim d2 As DeviceClass
-                    d2 = GetThermChildDevice(ThermR, 6, 2, uselocal)
+                    d2 = GetThermChildDevice(ThermR, eDeviceType_Thermostat.Setpoint, 2, uselocal)
                     If d2 IsNot Nothing Then
                         Dim c As New CAPI.CAPIControl(d2.Ref(Nothing))
                         c.ControlValue = dCSetPoint
@@ -171,7 +171,7 @@ Partial Friend Class HSTServer
                 Try
 
                     Dim d As DeviceClass
-                    d = GetThermChildDevice(ThermR, 3, -1, uselocal)
+                    d = GetThermChildDevice(ThermR, eDeviceType_Thermostat.Mode_Set, -1, uselocal)
                     If d IsNot Nothing Then
                         Dim c As New CAPI.CAPIControl(d.Ref(Nothing))
 
@@ -203,7 +203,7 @@ Partial Friend Class HSTServer
             If FanMode >= 0 Then
                 Try
                     Dim d As DeviceClass
-                    d = GetThermChildDevice(ThermR, 4, -1, uselocal)
+                    d = GetThermChildDevice(ThermR, eDeviceType_Thermostat.Fan_Mode_Set, -1, uselocal)
                     If d IsNot Nothing Then
                         Dim c As New CAPI.CAPIControl(d.Ref(Nothing))
                         c.ControlValue = FanMode
@@ -233,7 +233,7 @@ Partial Friend Class HSTServer
             If holdtype >= 0 Then
                 Try
                     Dim d As DeviceClass
-                    d = GetThermChildDevice(ThermR, 8, -1, uselocal)
+                    d = GetThermChildDevice(ThermR, eDeviceType_Thermostat.Setback, -1, uselocal)
                     If d IsNot Nothing Then
                         Dim c As New CAPI.CAPIControl(d.Ref(Nothing))
                         c.ControlValue = holdtype

@@ -160,7 +160,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 2
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Temperature
 
                     If (dvProw.DeviceType_Get(Nothing).Device_SubType = 1 Or dvProw.DeviceType_Get(Nothing).Device_SubType = 0) Then
                         Return dvProw.devValue(Nothing)
@@ -189,7 +189,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 6
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Setpoint
 
                     If (dvProw.DeviceType_Get(Nothing).Device_SubType = 1) Then
                         Return dvProw.devValue(Nothing)
@@ -214,7 +214,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 6
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Setpoint
 
                     If (dvProw.DeviceType_Get(Nothing).Device_SubType = 2) Then
                         Return dvProw.devValue(Nothing)
@@ -243,7 +243,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 3
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Mode_Set
 
                     Return CInt(dvProw.devValue(Nothing))
 
@@ -266,7 +266,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 4
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Fan_Mode_Set
 
                     Return CInt(dvProw.devValue(Nothing))
 
@@ -289,7 +289,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 8
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Setback
 
                     Return CInt(dvProw.devValue(Nothing))
 
@@ -345,7 +345,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 5
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Fan_Status
 
                     Return CInt(dvProw.devValue(Nothing))
 
@@ -371,7 +371,7 @@ Partial Friend Class HSTServer
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
-                Case 1
+                Case DeviceTypeInfo_m.DeviceTypeInfo.eDeviceType_Thermostat.Operating_State
 
                     Return CInt(dvProw.devValue(Nothing))
 
