@@ -180,21 +180,21 @@ Public Class HSPI
         Dim dl As New clsJQuery.jqDropList("HSType-" & uid & sUnique, Pagename, True)
         ' The numeric values stored here must equal the ActionSubType values. Close Screen is 7
         ' but is listed before Set URL, so list order is display order only.
-        dl.AddItem("(Choose an HSTouch Action)", CInt(0), IIf(stype = ActionSubType.not_set, True, False))
-        dl.AddItem("Send Message to Client(s)", CInt(1), IIf(stype = ActionSubType.message, True, False))
-        dl.AddItem("Display a Screen by itself", CInt(2), IIf(stype = ActionSubType.screen, True, False))
-        dl.AddItem("Display a Screen on Top of Another Screen", CInt(3), IIf(stype = ActionSubType.screen_top, True, False))
-        dl.AddItem("Close a Screen", CInt(7), IIf(stype = ActionSubType.close_screen, True, False))
-        dl.AddItem("Set URL property of an Element", CInt(4), IIf(stype = ActionSubType.set_url, True, False))
-        dl.AddItem("Simulate a Press of an Element", CInt(5), IIf(stype = ActionSubType.sim_press, True, False))
-        dl.AddItem("Simulate a Release of an Element", CInt(6), IIf(stype = ActionSubType.sim_release, True, False))
+        dl.AddItem("(Choose an HSTouch Action)", CInt(ActionSubType.not_set), IIf(stype = ActionSubType.not_set, True, False))
+        dl.AddItem("Send Message to Client(s)", CInt(ActionSubType.message), IIf(stype = ActionSubType.message, True, False))
+        dl.AddItem("Display a Screen by itself", CInt(ActionSubType.screen), IIf(stype = ActionSubType.screen, True, False))
+        dl.AddItem("Display a Screen on Top of Another Screen", CInt(ActionSubType.screen_top), IIf(stype = ActionSubType.screen_top, True, False))
+        dl.AddItem("Close a Screen", CInt(ActionSubType.close_screen), IIf(stype = ActionSubType.close_screen, True, False))
+        dl.AddItem("Set URL property of an Element", CInt(ActionSubType.set_url), IIf(stype = ActionSubType.set_url, True, False))
+        dl.AddItem("Simulate a Press of an Element", CInt(ActionSubType.sim_press), IIf(stype = ActionSubType.sim_press, True, False))
+        dl.AddItem("Simulate a Release of an Element", CInt(ActionSubType.sim_release), IIf(stype = ActionSubType.sim_release, True, False))
 
         stb.Append(dl.Build)
         stb.Append("<br>")
 
         ' Client and detail fields are only shown once a real type has been chosen; not_set (0)
         ' shows the type list alone.
-        If stype > 0 Then
+        If stype > ActionSubType.not_set Then
             Dim dlclients As New clsJQuery.jqDropList("client-" & uid & sUnique, Pagename, True)
             stb.Append("Client(s):")
             Dim selected As Boolean
@@ -524,7 +524,7 @@ Public Class HSPI
     End Function
 
     Public Function ConfigDevicePost(ByVal ref As Integer, ByVal data As String, ByVal user As String, ByVal userRights As Integer) As HomeSeerAPI.Enums.ConfigDevicePostReturn Implements HomeSeerAPI.IPlugInAPI.ConfigDevicePost
-        Return CType(4, Enums.ConfigDevicePostReturn)
+        Return Enums.ConfigDevicePostReturn.CallbackOnce
     End Function
 
     Public Function GenPage(ByVal link As String) As String Implements HomeSeerAPI.IPlugInAPI.GenPage
