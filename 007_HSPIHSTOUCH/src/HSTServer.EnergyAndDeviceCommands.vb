@@ -481,7 +481,7 @@ Partial Friend Class HSTServer
             Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id & "|" & Chr(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & vbStx)
             hs.WriteLog("HSTouch Server Error", "Exception in GetAllDevices: " + ex.Message)
         End Try
 

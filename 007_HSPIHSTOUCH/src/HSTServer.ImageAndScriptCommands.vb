@@ -159,7 +159,7 @@ wait:
                     End Try
 norm:
                     Command_Args.sRet = "NOTHING"
-                    Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
                     Exit Sub
 have_data:
 
@@ -234,10 +234,10 @@ have_data:
 
 create:
                     If base64Data <> "" Then 'we found a valid file to send
-                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & base64Data & ChrW(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & base64Data & vbStx)
                     Else
                         Command_Args.sRet = "NOTHING"
-                        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
                     End If
 
 
@@ -322,12 +322,12 @@ create:
                             mybytes = My.Computer.FileSystem.ReadAllBytes(fileName)
                         End If
 
-                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(mybytes) & ChrW(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(mybytes) & vbStx)
                     Else
                         Util.hs.WriteLog("Warning", "Image file does not exist, returning blank image: " & fileName)
                         fileName = FixPath(Util.gEXEPath & "\html\images\HomeSeer\ui\5-x-5_trans_spacer.gif")
                         mybytes = My.Computer.FileSystem.ReadAllBytes(fileName)
-                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(mybytes) & ChrW(2))
+                        Command_Args.sender.SendData(Command_Args.id & "|FILE" & Convert.ToBase64String(mybytes) & vbStx)
                     End If
 
                 End If
@@ -338,12 +338,12 @@ create:
             Util.hs.WriteLog("ERROR", "sending back nothing")
 
             Command_Args.sRet = "NOTHING"
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
         Catch ex As Exception
             Util.hs.WriteLog("HSTouch Server", "Error in GetImage: " & ex.Message)
             Command_Args.sRet = "NOTHING"
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
         End Try
 
         Return
@@ -374,7 +374,7 @@ create:
         Catch ex As Exception
 
         End Try
-        Dim sRet As String = Command_Args.id & "|" & thisVersion & "|" & hs.Version() & ChrW(2)
+        Dim sRet As String = Command_Args.id & "|" & thisVersion & "|" & hs.Version() & vbStx
         WriteDebug("Returning version: " & sRet)
         Command_Args.sender.SendData(sRet)
 
@@ -395,7 +395,7 @@ create:
         If Command_Args.dataArray IsNot Nothing Then
             If UBound(Command_Args.dataArray) < 2 Then
                 Util.hs.WriteLog("HSTouch Server Error", "(1) RunScript was not provided with a complete set of parameters.")
-                Command_Args.sender.SendData(Command_Args.id & "|ERROR (1) RunScript was not provided with a complete set of parameters." & ChrW(2))
+                Command_Args.sender.SendData(Command_Args.id & "|ERROR (1) RunScript was not provided with a complete set of parameters." & vbStx)
                 Exit Sub
             End If
 
@@ -409,21 +409,21 @@ create:
 
             If Command_Args.dataArray(0).Trim = "" Then
                 Util.hs.WriteLog("HSTouch Server Error", "(2) RunScript was not provided with a complete set of parameters.")
-                Command_Args.sender.SendData(Command_Args.id & "|ERROR (2) RunScript was not provided with a complete set of parameters." & ChrW(2))
+                Command_Args.sender.SendData(Command_Args.id & "|ERROR (2) RunScript was not provided with a complete set of parameters." & vbStx)
                 Exit Sub
             End If
 
             If Not (Command_Args.dataArray(0).StartsWith("&")) Then
                 If IO.File.Exists(Util.gEXEPath & "\scripts\" & Command_Args.dataArray(0)) = False Then
                     Util.hs.WriteLog("HSTouch Server Error", "(4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0))
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0) & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (4) RunScript was provided with a script file that does not exist: " & Command_Args.dataArray(0) & vbStx)
                     Exit Sub
                 End If
             End If
 
         Else
             Util.hs.WriteLog("HSTouch Server Error", "(3) RunScript was not provided with a complete set of parameters.")
-            Command_Args.sender.SendData(Command_Args.id & "|ERROR (3) RunScript was not provided with a complete set of parameters." & ChrW(2))
+            Command_Args.sender.SendData(Command_Args.id & "|ERROR (3) RunScript was not provided with a complete set of parameters." & vbStx)
             Exit Sub
         End If
 
@@ -437,14 +437,14 @@ create:
                 Try
                     ret = hs.RunScript(scriptName, True, True)
                 Catch ex As Exception
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (1)Error executing script with hs.Run - check the HomeSeer log for more information." & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (1)Error executing script with hs.Run - check the HomeSeer log for more information." & vbStx)
                     Exit Sub
                 End Try
             Else
                 Try
                     ret = hs.RunScriptFunc(scriptName, scriptFunc, Nothing, True, True)
                 Catch ex As Exception
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (2)Error executing script with hs.RunEx - check the HomeSeer log for more information." & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (2)Error executing script with hs.RunEx - check the HomeSeer log for more information." & vbStx)
                     Exit Sub
                 End Try
             End If
@@ -454,7 +454,7 @@ create:
                 Try
                     ret = hs.RunScriptFunc(scriptName, scriptFunc, p, True, True)
                 Catch ex As Exception
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (3)Error executing script with hs.RunEx - check the HomeSeer log for more information." & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (3)Error executing script with hs.RunEx - check the HomeSeer log for more information." & vbStx)
                     Exit Sub
                 End Try
             Else
@@ -463,7 +463,7 @@ create:
                 Try
                     ret = hs.RunScriptFunc(scriptName, scriptFunc, s, True, True)
                 Catch ex As Exception
-                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (4)Error executing script with hs.RunEx - check the HomeSeer log for more information." & ChrW(2))
+                    Command_Args.sender.SendData(Command_Args.id & "|ERROR (4)Error executing script with hs.RunEx - check the HomeSeer log for more information." & vbStx)
                     Exit Sub
                 End Try
             End If
@@ -474,7 +474,7 @@ create:
             ret = 0
         End If
         Command_Args.sender.Last_OK_Trans_ID = Command_Args.id
-        Command_Args.sender.SendData(Command_Args.id & "|" & ret.ToString & ChrW(2))
+        Command_Args.sender.SendData(Command_Args.id & "|" & ret.ToString & vbStx)
         WriteDebug("Done running script: " & scriptName)
 
     End Sub
@@ -572,10 +572,10 @@ create:
             If sAll = "" Then sAll = "NONE"
             Command_Args.sRet = sAll
 
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
 
         Catch ex As Exception
-            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & ChrW(2))
+            Command_Args.sender.SendData(Command_Args.id & "|" & Command_Args.sRet & vbStx)
             WriteDebug("Exception in GetAllThermostats: " & ex.Message)
         End Try
 
