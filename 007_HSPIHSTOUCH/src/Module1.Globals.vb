@@ -1177,11 +1177,11 @@ lb1:
 
             ReDim retarr(d)
             Dim e As Integer = 0
-            Dim argg As track_desc
+            Dim track As track_desc
             For c = b To maxindex
                 Try
-                    argg = mvarList_CurrentPlaylist(c)
-                    retarr(e) = argg.name & Chr(5) & argg.artist & Chr(5) & argg.album & Chr(5) & argg.length & Chr(5) & c.ToString
+                    track = mvarList_CurrentPlaylist(c)
+                    retarr(e) = track.name & Chr(5) & track.artist & Chr(5) & track.album & Chr(5) & track.length & Chr(5) & c.ToString
                 Catch ex As Exception
                     retarr(e) = ""
                 End Try
