@@ -250,16 +250,16 @@ Common_exit:
                         If temp_buff(4) = 1 And temp_buff(5) = 0 Then
 
                             Dim tbuff(20) As Byte
-                            Dim txll As Integer
+                            Dim i As Integer
 
                             Array.Copy(temp_buff, text_offset, tbuff, 0, name_offset)
                             Dim txt As String
                             txt = System.Text.Encoding.UTF8.GetString(tbuff)
 
                             ReDim tbuff(20)
-                            For txll = 0 To 20
-                                If temp_buff(36 + txll) = 0 Then Exit For
-                                tbuff(txll) = temp_buff(36 + txll)
+                            For i = 0 To 20
+                                If temp_buff(36 + i) = 0 Then Exit For
+                                tbuff(i) = temp_buff(36 + i)
                             Next
                             Dim cname As String
                             cname = System.Text.Encoding.UTF8.GetString(tbuff).TrimEnd(Chr(0))
