@@ -119,13 +119,13 @@ Partial Friend Class HSTServer
     Private Function GetThermChildDevice(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal device_type As Integer, ByVal subtype As Integer, ByVal uselocal As Boolean) As Scheduler.Classes.DeviceClass
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         ' Returns the first associated device of the given type. A subtype of -1 matches any
         ' subtype, and Nothing is returned when nothing matches.
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
             If dvProw.DeviceType_Get(Nothing).Device_Type = device_type Then
                 If Not subtype = -1 Then
                     If dvProw.DeviceType_Get(Nothing).Device_SubType = subtype Then
@@ -152,11 +152,11 @@ Partial Friend Class HSTServer
     Private Function GetTemp(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Double
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -181,11 +181,11 @@ Partial Friend Class HSTServer
     Private Function GetHeatSet(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Double
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -206,11 +206,11 @@ Partial Friend Class HSTServer
     Private Function GetCoolSet(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Double
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -235,11 +235,11 @@ Partial Friend Class HSTServer
     Private Function GetModeSet(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -258,11 +258,11 @@ Partial Friend Class HSTServer
     Private Function GetFanMode(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -281,11 +281,11 @@ Partial Friend Class HSTServer
     Private Function GetHoldMode(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -309,12 +309,12 @@ Partial Friend Class HSTServer
     Private Function GetCurrentMode(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
         Dim devtype As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             devtype = dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -337,11 +337,11 @@ Partial Friend Class HSTServer
     Private Function GetCurrentFan(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
@@ -363,11 +363,11 @@ Partial Friend Class HSTServer
     Private Function GetOperating(ByRef dvRoot As Scheduler.Classes.DeviceClass, ByVal uselocal As Boolean) As Integer
 
         Dim dvProw As Scheduler.Classes.DeviceClass
-        Dim lic As Integer
+        Dim DRef As Integer
 
         Dim arr() As Integer = dvRoot.AssociatedDevices(Nothing)
-        For Each lic In arr
-            dvProw = GetDeviceByRefLocal(lic, uselocal)
+        For Each DRef In arr
+            dvProw = GetDeviceByRefLocal(DRef, uselocal)
 
             Select Case dvProw.DeviceType_Get(Nothing).Device_Type
 
