@@ -133,11 +133,11 @@ Public Class HSPI
 
     Sub SetIOMulti(ByVal colSend As List(Of CAPI.CAPIControl)) Implements IPlugInAPI.SetIOMulti
         Dim CC As CAPI.CAPIControl
-        Dim Host As String
+        Dim HouseCode As String
         Dim dev As String
         Dim oSend As Scheduler.Classes.DeviceClass = Nothing
 
-        Host = "A"
+        HouseCode = "A"
         dev = "1"
         Dim CurVal As Double
         Dim ReqVal As Double
@@ -147,13 +147,13 @@ Public Class HSPI
             Dim X15 As New Classes.X15_Device
             X15 = CType(PEDGet(PED, "X15Device"), Classes.X15_Device)
             If X15 IsNot Nothing Then
-                Host = X15.Housecode
+                HouseCode = X15.Housecode
                 dev = X15.DeviceCode
             End If
 
             Select Case CC.ControlType
                 Case HomeSeerAPI.Enums.CAPIControlType.Button
-                    oComm.SendCommand(Host, dev, CType(CC.ControlValue, Integer), 0, 0, 0)
+                    oComm.SendCommand(HouseCode, dev, CType(CC.ControlValue, Integer), 0, 0, 0)
                     hs.SetDeviceValueByRef(CC.Ref, CC.ControlValue, False)
                     If X15 IsNot Nothing Then
                         X15.Value = CC.ControlValue
@@ -166,10 +166,10 @@ Public Class HSPI
                     ReqVal = CC.ControlValue
                     If CurVal < ReqVal Then
                         Console.WriteLine("bright " & (ReqVal - CurVal))
-                        oComm.SendCommand(Host, dev, Classes.X10Commands.Bright, CType(ReqVal - CurVal, Integer), 0, 0)
+                        oComm.SendCommand(HouseCode, dev, Classes.X10Commands.Bright, CType(ReqVal - CurVal, Integer), 0, 0)
                     Else
                         Console.WriteLine("dim " & CurVal - ReqVal)
-                        oComm.SendCommand(Host, dev, Classes.X10Commands.Dim, CType(CurVal - ReqVal, Integer), 0, 0)
+                        oComm.SendCommand(HouseCode, dev, Classes.X10Commands.Dim, CType(CurVal - ReqVal, Integer), 0, 0)
                     End If
                     X15.Value = CC.ControlValue
                     hs.SetDeviceValueByRef(CC.Ref, CC.ControlValue, False)
