@@ -306,7 +306,7 @@ Public Class HSPI
 
     Function ActionConfigured(ByVal ActInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.ActionConfigured
         Dim result As Boolean = False
-        Dim NotConfigured As Integer = 0
+        Dim iNumConfigured As Integer = 0
         Dim iNumControls As Integer = 3
         Dim UID As String = ActInfo.UID.ToString
         If ActInfo.DataIn IsNot Nothing Then
@@ -321,16 +321,16 @@ Public Class HSPI
             For Each k As String In action.Keys
                 Select Case True
                     Case (InStr(k, "HouseCodes_" & UID) > 0) AndAlso (action.Item(k) <> "")
-                        NotConfigured += 1
+                        iNumConfigured += 1
                     Case (InStr(k, "DeviceCodes_" & UID) > 0) AndAlso (action.Item(k) <> "")
-                        NotConfigured += 1
+                        iNumConfigured += 1
                     Case (InStr(k, "Commands_" & UID) > 0) AndAlso (action.Item(k) <> "")
-                        NotConfigured += 1
+                        iNumConfigured += 1
                     Case (InStr(k, "Value_" & UID) > 0) AndAlso (action.Item(k) <> "")
-                        NotConfigured += 1
+                        iNumConfigured += 1
                 End Select
             Next
-            If NotConfigured = iNumControls Then result = True
+            If iNumConfigured = iNumControls Then result = True
         End If
         Return result
 
@@ -605,7 +605,7 @@ Public Class HSPI
     ReadOnly Property TriggerConfigured(ByVal TrigInfo As IPlugInAPI.strTrigActInfo) As Boolean Implements IPlugInAPI.TriggerConfigured
         Get
             Dim result As Boolean = False
-            Dim NotConfigured As Integer = 0
+            Dim iNumConfigured As Integer = 0
             Dim iNumControls As Integer = 3
             Dim UID As String = TrigInfo.UID.ToString
             If TrigInfo.DataIn IsNot Nothing Then
@@ -613,14 +613,14 @@ Public Class HSPI
                 For Each k As String In trigger.Keys
                     Select Case True
                         Case (InStr(k, "HouseCodes_" & UID) > 0) AndAlso (trigger.Item(k) <> "")
-                            NotConfigured += 1
+                            iNumConfigured += 1
                         Case (InStr(k, "DeviceCodes_" & UID) > 0) AndAlso (trigger.Item(k) <> "")
-                            NotConfigured += 1
+                            iNumConfigured += 1
                         Case (InStr(k, "Commands_" & UID) > 0) AndAlso (trigger.Item(k) <> "")
-                            NotConfigured += 1
+                            iNumConfigured += 1
                     End Select
                 Next
-                If NotConfigured = iNumControls Then result = True
+                If iNumConfigured = iNumControls Then result = True
             End If
             Return result
         End Get
