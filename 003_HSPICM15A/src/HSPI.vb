@@ -819,7 +819,7 @@ Public Class HSPI
         Dim X15 As New Classes.X15_Device
         Dim bIsNewDevice As Boolean
 
-        ret = 2
+        ret = Enums.ConfigDevicePostReturn.DoneAndCancel
         bIsNewDevice = False
 
         Try
