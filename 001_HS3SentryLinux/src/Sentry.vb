@@ -122,8 +122,7 @@ Public Class Sentry
             AccessError += 1
             Return False
         End Try
-        Dim utf8 As UTF8Encoding = New UTF8Encoding
-        Dim strReceiveData As String = utf8.GetString(data)
+        Dim strReceiveData As String = New UTF8Encoding().GetString(data)
         ' Only a non-empty body counts as success and clears the counter. An empty body returns
         ' False without adding to the count.
         If Not strReceiveData = "" Then
