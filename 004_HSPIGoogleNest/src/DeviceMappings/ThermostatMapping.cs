@@ -396,12 +396,12 @@ namespace HSPI_GoogleNest.DeviceMappings
                 var sCtrl = new StatusControl(HomeSeer.PluginSdk.Devices.Controls.EControlType.Button)
                 {
                     Label = "Off",
-                    TargetValue = 0,
+                    TargetValue = (double)HVACMode.OFF,
                     ControlUse = EControlUse.ThermModeOff
                 };
                 _hs.AddStatusControlToFeature(fRef, sCtrl);
                 var sG = new StatusGraphic("images/HomeSeer/status/off.gif",
-                                                                0, "");
+                                                                (double)HVACMode.OFF, "");
                 _hs.AddStatusGraphicToFeature(fRef, sG);
 
                 if (_heatSupported)
@@ -409,12 +409,12 @@ namespace HSPI_GoogleNest.DeviceMappings
                     sCtrl = new StatusControl(HomeSeer.PluginSdk.Devices.Controls.EControlType.Button)
                     {
                         Label = "Heat",
-                        TargetValue = 1,
+                        TargetValue = (double)HVACMode.HEAT,
                         ControlUse = EControlUse.ThermModeHeat
                     };
                     _hs.AddStatusControlToFeature(fRef, sCtrl);
                     sG = new StatusGraphic("images/HomeSeer/status/heating.png",
-                                                                    1, "");
+                                                                    (double)HVACMode.HEAT, "");
                     _hs.AddStatusGraphicToFeature(fRef, sG);
                 }
 
@@ -423,12 +423,12 @@ namespace HSPI_GoogleNest.DeviceMappings
                     sCtrl = new StatusControl(HomeSeer.PluginSdk.Devices.Controls.EControlType.Button)
                     {
                         Label = "Cool",
-                        TargetValue = 2,
+                        TargetValue = (double)HVACMode.COOL,
                         ControlUse = EControlUse.ThermModeCool
                     };
                     _hs.AddStatusControlToFeature(fRef, sCtrl);
                     sG = new StatusGraphic("images/HomeSeer/status/cooling.png",
-                                                                    2, "");
+                                                                    (double)HVACMode.COOL, "");
                     _hs.AddStatusGraphicToFeature(fRef, sG);
                 }
 
@@ -437,11 +437,11 @@ namespace HSPI_GoogleNest.DeviceMappings
                     sCtrl = new StatusControl(HomeSeer.PluginSdk.Devices.Controls.EControlType.Button)
                     {
                         Label = "Auto",
-                        TargetValue = 3,
+                        TargetValue = (double)HVACMode.HEATCOOL,
                         ControlUse = EControlUse.ThermModeAuto
                     };
                     _hs.AddStatusControlToFeature(fRef, sCtrl);
-                    sG = new StatusGraphic("images/HomeSeer/status/auto-mode.png", 3, "");
+                    sG = new StatusGraphic("images/HomeSeer/status/auto-mode.png", (double)HVACMode.HEATCOOL, "");
                     _hs.AddStatusGraphicToFeature(fRef, sG);
                 }
 
