@@ -364,7 +364,7 @@ namespace HSPI_ZigbeePlus
                 IsInstalling = true;
 
                 // Node.js check
-                bool n = CheckNodeJsInstallation();
+                bool nodeJsInstalled = CheckNodeJsInstallation();
 
                 // Becomes true when Node.js was just installed. Reinstalling the bridge then
                 // rebuilds its packages for the new runtime.
@@ -380,7 +380,7 @@ namespace HSPI_ZigbeePlus
                     // recorded version is older. For example, "1.40.2" > "1.39.0" triggers a
                     // reinstall. A recorded value that is not a version makes Version.Parse throw,
                     // and the whole check ends in the catch.
-                    if (n || string.IsNullOrEmpty(z2mVersion) || Version.Parse(Z2M_VERSION) > Version.Parse(z2mVersion))
+                    if (nodeJsInstalled || string.IsNullOrEmpty(z2mVersion) || Version.Parse(Z2M_VERSION) > Version.Parse(z2mVersion))
                     {
                         updateZ2MInstall = true;
                     }
