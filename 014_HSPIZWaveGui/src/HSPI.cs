@@ -84,8 +84,7 @@ namespace HSPI_ZWaveGui
 
                 // To persist the user choices, we commit the changes by ourselves and
                 // we don't let the framework handle this.
-                var dataStore = ZWaveInterfaceDataStore.GetInstance();
-                dataStore.SetTargetInterfaceByIndex(tivSelectListView.Selection);
+                ZWaveInterfaceDataStore.GetInstance().SetTargetInterfaceByIndex(tivSelectListView.Selection);
 
                 // Tell the framework not to save anything for us.
                 return true;

@@ -92,10 +92,8 @@ namespace HSPI_ZWaveGui.Model.Data
 				}
 			}
 
-			var task = RequestHasEnabledInterfacesAsync();
-
 			// Blocks the caller until the fetch finishes.
-			return WaitForRequest(task).Result;
+			return WaitForRequest(RequestHasEnabledInterfacesAsync()).Result;
 		}
 
 		public List<ZwaveInterface> GetInterfaces(bool noCache = false)
@@ -110,9 +108,7 @@ namespace HSPI_ZWaveGui.Model.Data
 				}
 			}
 
-			var task = RequestGetInterfacesAsync();
-
-			return WaitForRequest(task).Result;
+			return WaitForRequest(RequestGetInterfacesAsync()).Result;
 		}
 
 		public void QueueGetInterfacesAsync(IGetInterfacesListener listener)

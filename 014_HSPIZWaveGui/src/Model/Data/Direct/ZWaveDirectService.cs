@@ -137,10 +137,8 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         }
         public async Task<JsonResponse> ZWaveDataResetMethodAsync(string func, string interfaceId) {
             try {
-                var response =
-                    JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
                         "", "AdvancedControllerFunctionUi", new object[] { func, interfaceId }) as string);
-                return response;
             }
             catch (ArgumentNullException)
             {
@@ -154,11 +152,9 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         }
         public async Task<JsonResponse> ZWaveAbortProcessAsync() {
             try {
-                var response =
-                    JsonConvert.DeserializeObject<JsonResponse>(
+                return JsonConvert.DeserializeObject<JsonResponse>(
                         _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction",
                             new object[] { "abort", null }) as string);
-                return response;
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -169,11 +165,9 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
         public async Task<JsonResponse> ZWaveProcessIsRunningAsync() {
             try {
-                var response =
-                    JsonConvert.DeserializeObject<JsonResponse>(
+                return JsonConvert.DeserializeObject<JsonResponse>(
                         _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveFunction",
                             new object[] { "isrunning", null }) as string);
-                return response;
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -183,10 +177,8 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         }
         public async Task<JsonResponse> ZWaveClearStatusAsync() {
             try {
-                var response =
-                    JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
+                return JsonConvert.DeserializeObject<JsonResponse>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
                         "", "ZwaveFunction", new object[] { "clearstatus", null }) as string);
-                return response;
             }
             catch (Exception e) {
                 Console.WriteLine(e);
@@ -200,10 +192,8 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
         /// </summary>
         public async Task<JsonResponseResult> GetZWaveProcessResultAsync(string unique) {
 	        try {
-		        var response =
-			        JsonConvert.DeserializeObject<JsonResponseResult>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
+		        return JsonConvert.DeserializeObject<JsonResponseResult>(_homeSeerSystem.LegacyPluginFunction("Z-Wave",
 				        "", "ZwaveFunction", new object[] { "result", unique}) as string);
-		        return response;
 	        }
 	        catch (Exception e) {
 		        Console.WriteLine(e);
@@ -218,12 +208,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 	    /// </summary>
 	    public async Task<string> ShowFeaturePages() {
 			try {
-		        var response = _homeSeerSystem.LegacyPluginFunction(
+		        return _homeSeerSystem.LegacyPluginFunction(
 			        "Z-Wave",
 			        "",
 			        "ManageFeaturePages",
 			        new object[] { "show-combo-pages", "z-wave-gui" }) as string;
-		        return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -238,12 +227,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 	    /// </summary>
 	    public async Task<string> HideFeaturePages() {
 			try {
-		        var response = _homeSeerSystem.LegacyPluginFunction(
+		        return _homeSeerSystem.LegacyPluginFunction(
 			        "Z-Wave",
 			        "",
 			        "ManageFeaturePages",
 			        new object[] { "show-ui-pages", "z-wave-gui" }) as string;
-		        return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -254,12 +242,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 	    public async Task<string> ShowDeviceConfigPage() {
 			try {
-		        var response = _homeSeerSystem.LegacyPluginFunction(
+		        return _homeSeerSystem.LegacyPluginFunction(
 			        "Z-Wave",
 			        "",
 			        "ManageDeviceConfigPage",
 			        new object[] { "show", "z-wave-gui" }) as string;
-		        return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -270,12 +257,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 	    public async Task<string> HideDeviceConfigPage() {
 			try {
-		        var response = _homeSeerSystem.LegacyPluginFunction(
+		        return _homeSeerSystem.LegacyPluginFunction(
 			        "Z-Wave",
 			        "",
 			        "ManageDeviceConfigPage",
 			        new object[] { "hide", "z-wave-gui" }) as string;
-		        return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine (e);
@@ -317,12 +303,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 			    // The result is unboxed directly rather than cast with "as". A null result throws
 			    // NullReferenceException, and a non-bool result throws InvalidCastException. Both
 			    // are logged and rethrown.
-			    bool response = (bool) _homeSeerSystem.LegacyPluginFunction(
+			    return (bool) _homeSeerSystem.LegacyPluginFunction(
 				    "Z-Wave",
 				    "",
 				    "DeviceSupportsCommandClass",
 				    new object[] { homeId, nodeId, commandClassId });
-			    return response;
 		    }
 		    catch (Exception e) {
 			    Console.WriteLine(e);
@@ -360,9 +345,8 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 	    public async Task<JsonResponseDeviceDiagStatus> GetZWaveDeviceDiagStatusAsync(string func, string dvRef) {
 		    try {
-			    var response = JsonConvert.DeserializeObject<JsonResponseDeviceDiagStatus>(
+			    return JsonConvert.DeserializeObject<JsonResponseDeviceDiagStatus>(
 				    _homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceDiagFunction", new object[] { "status", func, dvRef }) as string);
-			    return response;
 		    }
 		    catch (Exception e) {
 			    Console.WriteLine(e);
@@ -398,9 +382,8 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 
 		public async Task<JsonResponseDeviceDiagStatus> GetZWaveDeviceFirmwareUpdateStatusAsync(string dvRef) {
 			try {
-				var response = JsonConvert.DeserializeObject<JsonResponseDeviceDiagStatus>(
+				return JsonConvert.DeserializeObject<JsonResponseDeviceDiagStatus>(
 					_homeSeerSystem.LegacyPluginFunction("Z-Wave", "", "ZwaveDeviceFirmwareUpdate", new object[] { "status", dvRef, null }) as string);
-				return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
@@ -414,12 +397,11 @@ namespace HSPI_ZWaveGui.Model.Data.Direct
 		/// </summary>
 		public async Task<JsonResponseAddInterface> AddInterfaceAsync(string model, string name, string config1, string config2) {
 			try {
-						var response = JsonConvert.DeserializeObject<JsonResponseAddInterface>(_homeSeerSystem.LegacyPluginFunction(
+						return JsonConvert.DeserializeObject<JsonResponseAddInterface>(_homeSeerSystem.LegacyPluginFunction(
 							"Z-Wave",
 							"",
 							"AddInterface",
 					new object[] { model,  name,  config1, config2}) as string);
-						return response;
 			}
 			catch (Exception e) {
 				Console.WriteLine(e);
