@@ -735,8 +735,7 @@ namespace HSPI_ZigbeePlus
                     if (!path.Contains(nodeJsPath))
                     {
                         Logger.LogDebug("Setting NodeJs in the Path");
-                        string newPath = path + ";" + nodeJsPath;
-                        Environment.SetEnvironmentVariable("Path", newPath);
+                        Environment.SetEnvironmentVariable("Path", path + ";" + nodeJsPath);
                     }
                 }
 
