@@ -397,7 +397,7 @@ Partial Module HueTools
 				If LightRow.Ref = 0 Then
 					' A light that is part of a luminaire gets no device while LimitLuminairs is
 					' set.
-					If LightRow.LuminaireUniqueID = "" Or Not LimitLuminairs Then CreateNewDevice(lightid, Bridgser, 1, LightRow, Nothing)
+					If LightRow.LuminaireUniqueID = "" Or Not LimitLuminairs Then CreateNewDevice(lightid, Bridgser, ApiSubTypes.Light, LightRow, Nothing)
 					If PluginInited Then Groupscheck()
 					' New lights skip the rename check, as their device was just named from the
 					' row.
@@ -428,7 +428,7 @@ Partial Module HueTools
 						Continue For
 					End If
 
-					CreateNewDevice(groupID, Bridgser, 2, Nothing, Grouprow)
+					CreateNewDevice(groupID, Bridgser, ApiSubTypes.Group, Nothing, Grouprow)
 
 				ElseIf Not Grouprow.ID = "new" And Not Grouprow.Ref = 0 Then
 					'check name

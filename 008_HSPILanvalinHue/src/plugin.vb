@@ -133,7 +133,7 @@ Public Class plugin
                 hspage.Append(" </table>")
                 hspage.Append("</form>")
                 Return hspage.ToString
-            ElseIf dt.Device_SubType = 1 Then 'lighting
+            ElseIf dt.Device_SubType = ApiSubTypes.Light Then 'lighting
                 Dim ID As String = PEDGet(Data, "ID")
                 Dim MyDevice = Mylights.GetLightByRef(dv.Ref(Nothing), True)
                 hspage.Append("<form id='frmlight' name='LightTab' method='Post'>")
@@ -278,7 +278,7 @@ Public Class plugin
                 hspage.Append(" </table>")
                 hspage.Append("</form>")
                 Return hspage.ToString
-            ElseIf dt.Device_SubType = 2 Then
+            ElseIf dt.Device_SubType = ApiSubTypes.Group Then
                 'lightgroup
                 Dim ID As String = PEDGet(Data, "ID")
                 Dim MyDevice = MyGroups.GetGroupRowByRef(dv.Ref(hs))
@@ -348,7 +348,7 @@ Public Class plugin
                 hspage.Append(" </table>")
                 hspage.Append("</form>")
                 Return hspage.ToString
-            ElseIf dt.Device_SubType = 7 Then
+            ElseIf dt.Device_SubType = ApiSubTypes.Sensor Then
                 'Sensor
                 Dim ID As String = PEDGet(Data, "ID")
                 Dim MyDevice = MySensorsTable.FindByBridgeSerialID(BridgeSerial, ID)
@@ -423,7 +423,7 @@ Public Class plugin
                 hspage.Append("  </tr>")
                 hspage.Append(" </table>")
                 Return hspage.ToString
-            ElseIf dt.Device_SubType = 3 OrElse dt.Device_SubType = 4 OrElse dt.Device_SubType = 5 Then
+            ElseIf dt.Device_SubType = ApiSubTypes.LightBri OrElse dt.Device_SubType = ApiSubTypes.LightHue OrElse dt.Device_SubType = ApiSubTypes.LightSat Then
                 hspage.Append(" <table cellspacing='0' width='100%' >")
                 hspage.Append("  <tr><td colspan='1' align='Center' style='width:150px'; height:50px'; nowrap></td></tr>")
                 hspage.Append("  <tr><td colspan='4' align='Center' nowrap>Configuration for this light should be viewed on the parent device.</td></tr>")
