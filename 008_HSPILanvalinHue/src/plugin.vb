@@ -2107,7 +2107,7 @@ Public Class plugin
             ' known before the first Log call below.
             SQLiteFunctions.LoadSettings()
             SetTraceOptions(True)
-            Log("Starting plugin LanvalinHue " & My.Application.Info.Version.ToString & " on " & If(hs.GetOSType = 1, "Linux", "Windows"), LogLevel.Normal)
+            Log("Starting plugin LanvalinHue " & My.Application.Info.Version.ToString & " on " & If(hs.GetOSType = HomeSeerAPI.eOSType.Linux, "Linux", "Windows"), LogLevel.Normal)
             If TrSwitchAll.TraceVerbose Then Log("===================== start plugin at " & Now & " ========================", LogLevel.Verbose)
             Log("Database location " & HueDatabase, LogLevel.Debug)
             SQLiteFunctions.InitDatabase()
