@@ -309,7 +309,7 @@ Friend Class ConvertColor
         Dim yy As Double = P.Y
         Dim zz As Double = 1.0 - xx - yy
         ' Brightness 0-255 becomes luminance Y 0-1. The default Bri of 254 gives about 0.996.
-        Y = CDbl(Bri / 255)
+        Y = Bri / 255
         ' xyY to XYZ needs yy to be non-zero. For example, x=0.3, y=0.3, Y=1 gives X=1 and Z=1.33.
         X = (Y / yy) * xx
         Z = (Y / yy) * zz

@@ -772,7 +772,7 @@ Public Class HSPI
             For Each name In MyLightsTable.Select(filter)
                 msg = ""
                 ' Days since purchase. Lights without a usage row count 0 days.
-                days = If(Not name.UsageTableRow Is Nothing, DateDiff(DateInterval.Day, CDate(name.UsageTableRow.PurchaseDate), Now), 0)
+                days = If(Not name.UsageTableRow Is Nothing, DateDiff(DateInterval.Day, name.UsageTableRow.PurchaseDate, Now), 0)
                 If GetUsage(name.UsageTableRow, False) > 0 Then
                     ' This is usage per day since purchase. For example, 2000 hours over 400
                     ' days gives 5 per day; with a MaxUsage of 25000 that leaves (25000 -
@@ -787,7 +787,7 @@ Public Class HSPI
                 End If
                 ' Usage is cut to an Integer before formatting, so the hours column always
                 ' ends in ".0". Lights without a usage row show 0 in the purchased column.
-                msg = String.Format(printformat, name.Name.PadRight(maxlen, "."), name.Modelid.PadLeft(8, "."), If(Not name.UsageTableRow Is Nothing, CDate(name.UsageTableRow.PurchaseDate).ToString("d").PadLeft(10, "."), 0), CInt(GetUsage(name.UsageTableRow, False)).ToString("####0.0").PadLeft(8, "."), endtime.ToString("d").PadLeft(10, "."))
+                msg = String.Format(printformat, name.Name.PadRight(maxlen, "."), name.Modelid.PadLeft(8, "."), If(Not name.UsageTableRow Is Nothing, name.UsageTableRow.PurchaseDate.ToString("d").PadLeft(10, "."), 0), CInt(GetUsage(name.UsageTableRow, False)).ToString("####0.0").PadLeft(8, "."), endtime.ToString("d").PadLeft(10, "."))
 
                 hs.WriteLogEx("LanvalinHue Report", msg, "#660099")
 

@@ -666,7 +666,7 @@ Public Class MyGroups
         ' its device but never on the bridge.
         If mygroup.ID <> "new" And mygroup.Ref <> 0 Then
             ' update hs name
-            Dim groupdevice As Scheduler.Classes.DeviceClass = CType(hs.GetDeviceByRef(mygroup.Ref), Scheduler.Classes.DeviceClass)
+            Dim groupdevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(mygroup.Ref)
             RenameDevice(groupdevice, NewName)
             If mygroup.ID <> "0" Then BridgeApi.GroupRename(idkey, NewName)
         End If
@@ -689,7 +689,7 @@ Public Class MyGroups
         Try
             If mygroup IsNot Nothing AndAlso mygroup.ID <> "new" Then
 
-                Dim groupdevice As Scheduler.Classes.DeviceClass = CType(hs.GetDeviceByRef(mygroup.Ref), Scheduler.Classes.DeviceClass)
+                Dim groupdevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(mygroup.Ref)
                 If groupdevice IsNot Nothing Then
                     Dim associatedlights() As Integer = groupdevice.AssociatedDevices(hs)
                     For Each associatedlight In associatedlights

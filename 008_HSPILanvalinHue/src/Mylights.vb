@@ -328,7 +328,7 @@ Public Class Mylights
                         If Lightrow.state Is Nothing OrElse firstrun Then
                             Lightrow.state = Light.state
                             Lightrow.AcceptChanges()
-                            UpdateLight(CType(Lightrow, HueDataSet.MyLightsTableRow))
+                            UpdateLight(Lightrow)
                         Else
                             ' The row's reachable flag is rebuilt from the device value: -1 is the
                             ' marker UpdateLight and SetLightSuspected write for an unreachable
@@ -366,7 +366,7 @@ Public Class Mylights
 								'lanvalin: if the state has changed: update the state to the row and update the Homeseer device.
                                 Lightrow.state = Light.state
                                 Lightrow.AcceptChanges()
-                                UpdateLight(CType(Lightrow, HueDataSet.MyLightsTableRow))
+                                UpdateLight(Lightrow)
                             End If
                         End If
                     Else
@@ -430,7 +430,7 @@ Public Class Mylights
                         If Lightrow.state Is Nothing OrElse firstrun Then
                             Lightrow.state = Light.state
                             Lightrow.AcceptChanges()
-                            UpdateLight(CType(Lightrow, HueDataSet.MyLightsTableRow))
+                            UpdateLight(Lightrow)
                         Else
                             If Not Lightrow.Ref = 0 Then  ' added reachable flag
                                 If hs.DeviceValue(Lightrow.Ref) = -1 Then
@@ -462,7 +462,7 @@ Public Class Mylights
                                 'lanvalin: if the state has changed: update the state to the row and update the Homeseer device.
                                 Lightrow.state = Light.state
                                 Lightrow.AcceptChanges()
-                                UpdateLight(CType(Lightrow, HueDataSet.MyLightsTableRow))
+                                UpdateLight(Lightrow)
                             End If
                         End If
                     Else

@@ -143,7 +143,7 @@ Partial Public Class Web_creativity
                     ' shown value, so the Kelvin conversion below never gets zero.
                     If preset.ct = 0 Then preset.ct = 152
 
-                    builder.Append(BuildTextbox("DetailPRct" & PresetName, CType(preset.ct, Integer), 2, "Enter a value between 152 and 501"))
+                    builder.Append(BuildTextbox("DetailPRct" & PresetName, preset.ct, 2, "Enter a value between 152 and 501"))
                     builder.Append(" or ")
                     Dim kelvin As String = ""
                     color = New ConvertColor
