@@ -542,12 +542,11 @@ Friend Class BridgeApi
                     S = MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).action.sat
                     H = MyGroupsTable.FindByBridgeSerialID(IDKey.BridgeSerial, IDKey.ID).action.hue
                 End If
-                Dim tmp As Boolean = True
                 ' Select Case True picks the first flag that is True, so only one of bri, sat and
                 ' hue changes per call, in that order. Values are absolute: the stored value plus
                 ' or minus the step. For example, B=200, Up=False and incValue=30 give bri=170.
                 ' Nothing here keeps the result in range.
-                Select Case tmp
+                Select Case True
                     Case DimBri : CommandStateSet.bri = B + If(Up, If(incValue > 0, incValue, StandardDim), If(incValue > 0, incValue, StandardDim) * -1)
                     Case DimSat : CommandStateSet.sat = S + If(Up, If(incValue > 0, incValue, StandardSat), If(incValue > 0, incValue, StandardSat) * -1)
                     Case DimHue : CommandStateSet.hue = H + If(Up, If(incValue > 0, incValue, StandardHue), If(incValue > 0, incValue, StandardHue) * -1)

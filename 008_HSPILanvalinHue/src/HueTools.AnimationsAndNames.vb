@@ -54,8 +54,7 @@ Partial Module HueTools
                     ' A fresh StateSet is made for each light because the SceneDetail created
                     ' below keeps this exact instance. Reusing one object would give every group
                     ' the last light's state.
-                    Dim Dardevices As New StateSet With {.bri = srow.state.bri}
-                    newStateSet = Dardevices
+                    newStateSet = New StateSet With {.bri = srow.state.bri}
 
                     If HueTools.HueSatEnabled(srow.Type) Then
                         If srow.state.colormode = "hs" Then

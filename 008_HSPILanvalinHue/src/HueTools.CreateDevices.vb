@@ -660,12 +660,11 @@ Partial Module HueTools
     If Not NoDim Then
       ' The slider starts at 1 so that value 0 stays with the Off pair. Its top is 100 in percent
       ' mode and 254 otherwise, the bridge's brightness maximum.
-      Dim DVSPair = New VSVGPairs.VSPair(ePairStatusControl.Both) With _
+      VSPair = New VSVGPairs.VSPair(ePairStatusControl.Both) With _
       {
         .PairType = VSVGPairs.VSVGPairType.Range, .Render = Enums.CAPIControlType.ValuesRangeSlider,
         .RangeStart = 1, .RangeEnd = If(DimPercentage, 100, 254)
         }
-      VSPair = DVSPair
       VSPair.Render_Location.Row = 2
       VSPair.Render_Location.Column = 1
       ' The slider spans three columns of row 2, below the Off, On and Alert buttons in row 1.
@@ -674,10 +673,9 @@ Partial Module HueTools
       VSPair.RangeStatusSuffix = If(DimPercentage, "%", "")
       hs.DeviceVSP_AddPair(ref, VSPair)
 
-      Dim DGP = _
+      GP = _
         New VSVGPairs.VGPair() _
         With {.PairType = VSVGPairs.VSVGPairType.Range, .RangeStart = 1, .RangeEnd = If(DimPercentage, 100,  254)}
-      GP = DGP
 
       GP.Graphic = If(subtype = ApiSubTypes.Group, "images/LanvalinHue/LanvalinHueGroupLarge_small.png", "images/LanvalinHue/" & LampType.IconType & "_on.png")
 

@@ -754,10 +754,8 @@ Public Class MySensors
             Dim temperature As Integer
             Dim motionbatteryref As Integer
             For Each Sensorrow In sensorrows
-                Dim isenabled As Boolean = True
-
                 ' Select Case True: the first capability flag that is True picks the branch.
-                Select Case isenabled
+                Select Case True
                     Case Sensorrow.SensorTypesTableRow.PresenceEnabled
 
                         Sensorrow.ref = CreateSensorMotionDevice(Sensorrow)
@@ -809,9 +807,7 @@ Public Class MySensors
             Dim motiondevice As Integer
             Dim motionbatteryref As Integer
             For Each Sensorrow In sensorrows
-                Dim isenabled As Boolean = True
-
-                Select Case isenabled
+                Select Case True
                     Case Sensorrow.SensorTypesTableRow.PresenceEnabled
 
                         Sensorrow.ref = CreateSensorMotionDevice(Sensorrow)
