@@ -257,7 +257,7 @@ Partial Module HueTools
       End Select
 
       'add plugindata
-      PEDAdd(pExtraData, "Version", "10")
+      PEDAdd(pExtraData, "Version", DeviceVersion)
       PEDAdd(pExtraData, "ID", ID)
       PEDAdd(pExtraData, "Lamptype", Lamptype)
       PEDAdd(pExtraData, "BridgeSerial", BridgeSerial)

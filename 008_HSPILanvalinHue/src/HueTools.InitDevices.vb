@@ -545,7 +545,7 @@ Partial Module HueTools
                     strVersion = PEDGet(PED, "Version")
                     ' Devices whose Version is below 10 are upgraded, and indicated keeps the
                     ' notice to one log line per run.
-                    If CInt(strVersion) < CInt("10") Then
+                    If CInt(strVersion) < CInt(DeviceVersion) Then
                         If Not indicated Then
                             Log("Upgrading devices to latest version 10", LogLevel.Normal)
                             indicated = True

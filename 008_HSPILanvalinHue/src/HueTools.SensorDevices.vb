@@ -25,7 +25,7 @@ Partial Module HueTools
             HSDevice.Device_Type_String(hs) = DEVICE_TYPE
             ' Every device created here stores Version "10" together with the bridge ID, bridge
             ' serial and uniqueid in its plug extra data.
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", TapRow.ID)
             PEDAdd(devpedx, "BridgeSerial", TapRow.BridgeSerial)
             PEDAdd(devpedx, "uniqueid", TapRow.uniqueid)
@@ -92,7 +92,7 @@ Partial Module HueTools
             InitHSDevice(HSDevice, Sensorrow.name, 7)
             HSDevice.Address(hs) = Address
             HSDevice.Device_Type_String(hs) = Description
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", Sensorrow.ID)
             PEDAdd(devpedx, "BridgeSerial", Sensorrow.BridgeSerial)
             PEDAdd(devpedx, "uniqueid", Sensorrow.uniqueid)
@@ -255,7 +255,7 @@ Partial Module HueTools
             InitHSDevice(HSDevice, DEVICE_NAME, 10)
             HSDevice.Address(hs) = Address
             HSDevice.Device_Type_String(hs) = Description
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", Sensorrow.ID)
             PEDAdd(devpedx, "BridgeSerial", Sensorrow.BridgeSerial)
             PEDAdd(devpedx, "SensorBattery", True)
@@ -344,7 +344,7 @@ Partial Module HueTools
             InitHSDevice(HSDevice, DEVICE_NAME, 7)
             HSDevice.Address(hs) = Address
             HSDevice.Device_Type_String(hs) = Description
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", Sensorrow.ID)
             PEDAdd(devpedx, "BridgeSerial", Sensorrow.BridgeSerial)
             PEDAdd(devpedx, "SensorLightLevel", True)
@@ -464,7 +464,7 @@ Partial Module HueTools
             InitHSDevice(HSDevice, DEVICE_NAME, 7)
             HSDevice.Address(hs) = Address
             HSDevice.Device_Type_String(hs) = Description
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", Sensorrow.ID)
             PEDAdd(devpedx, "BridgeSerial", Sensorrow.BridgeSerial)
             PEDAdd(devpedx, "SensorMotion", True)
@@ -519,7 +519,7 @@ Partial Module HueTools
             InitHSDevice(HSDevice, DEVICE_NAME, 7)
             HSDevice.Address(hs) = Address
             HSDevice.Device_Type_String(hs) = Description
-            PEDAdd(devpedx, "Version", "10")
+            PEDAdd(devpedx, "Version", DeviceVersion)
             PEDAdd(devpedx, "ID", Sensorrow.ID)
             PEDAdd(devpedx, "BridgeSerial", Sensorrow.BridgeSerial)
             PEDAdd(devpedx, "SensorTemperature", True)

@@ -241,7 +241,7 @@ Partial Module HueTools
 
 		PEDAdd(ped, "IpAddress", BridgeRow.IPAddress & ":" & BridgeRow.Port)
 		' New bridges start at version 10, so UpgradeDevice has nothing to do for them.
-		PEDAdd(ped, "Version", "10")
+		PEDAdd(ped, "Version", DeviceVersion)
 		PEDAdd(ped, "BridgeSerial", BridgeRow.BridgeSerial)
 		PEDAdd(ped, "User", BridgeRow.User)
 		dv.PlugExtraData_Set(hs) = ped

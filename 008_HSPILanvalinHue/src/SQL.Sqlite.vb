@@ -313,7 +313,7 @@ Module SQLiteFunctions
 
             End If
 
-            If version < "4" Then
+            If version < DatabaseVersion Then
 
             End If
 
@@ -750,7 +750,7 @@ Module SQLiteFunctions
             Select Case key
                 Case "Version"
                     ' Any stored version other than "4" runs the upgrade, which then stores "4".
-                    If SettingsCollection(key) <> "4" Then UpgradeDBVersion(SettingsCollection(key))
+                    If SettingsCollection(key) <> DatabaseVersion Then UpgradeDBVersion(SettingsCollection(key))
                 Case "Debug"
                     DebugTrace = CType(SettingsCollection(key), Integer)
                     If TrSwitchAll.TraceVerbose() Then Log("DebugTrace=" & DebugTrace, Verbose)
