@@ -376,7 +376,7 @@ Public Class Web_Maintenance
 
             stb.Append(Me.AddAjaxHandlerPost("id=timer", pageName))
 
-            If hs.WEBCheckUserRights(1) Then
+            If hs.WEBCheckUserRights(USER_GUEST) Then
                 stb.Append("Access not allowed, please check back with authorised user")
             Else
                 stb.Append(Me.BuildContent)

@@ -50,7 +50,7 @@ Partial Public Class Web_creativity
             Me.RefreshIntervalMilliSeconds = 3000
             stb.Append(Me.AddAjaxHandlerPost("id=timer", pageName))
 
-            If hs.WEBCheckUserRights(1) Then
+            If hs.WEBCheckUserRights(USER_GUEST) Then
                 stb.Append("Access not allowed, please check back with authorised user")
             Else
                 stb.Append(BuildContent())

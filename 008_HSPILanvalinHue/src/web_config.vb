@@ -454,7 +454,7 @@ Public Class web_config
             stb.Append(AddAjaxHandlerPost("id=timer", pageName))
 
 
-            If hs.WEBCheckUserRights(1) Then
+            If hs.WEBCheckUserRights(USER_GUEST) Then
                 stb.Append("Access not allowed, please check back with authorised user")
             Else
                 stb.Append(BuildContent())
