@@ -811,7 +811,7 @@ Friend Class BridgeApi
                     Log("Addressed an unavailable resource, ignoring command", LogLevel.Debug)
                 Case JSONErrorCode.NoPortalConnection
                     Log("No portal connection available for bridge.", LogLevel.Debug)
-                Case 111
+                Case JSONErrorCode.InvalidUpdateState
                 Case Else
                     Try
                         Log("SendJsonCommand unexpected reply from bridge: " & LanvalinEnums.GetDescription(CType(errorcode, JSONErrorCode)), LogLevel.Warning)
@@ -1102,11 +1102,11 @@ Friend Class BridgeApi
                 If r.Ok Then
                     result = JSONErrorCode.Success
                 Else
-                    If r.error.type <> 6 Then
-                        If r.error.type = 201 Then
+                    If r.error.type <> JSONErrorCode.ParameterNotAvailable Then
+                        If r.error.type = JSONErrorCode.DeviceIsOff Then
                             result = JSONErrorCode.DeviceIsOff
                         Else
-                            If r.error.type = 1 Then
+                            If r.error.type = JSONErrorCode.UnAuthorizedUser Then
                                 result = JSONErrorCode.UnAuthorizedUser
                             Else
                                 result = r.error.type

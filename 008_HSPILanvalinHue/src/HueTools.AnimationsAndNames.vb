@@ -385,7 +385,7 @@ Partial Module HueTools
             ret = BridgeApi.SendJsonCommand(URLtoCall, bridgeConfig, "PUT", json)
             ' A SendJsonCommand result of 0 counts as success, and any other code is logged as a
             ' failure.
-            If ret = 0 Then
+            If ret = JSONErrorCode.Success Then
                 Log("TouchLink signal has been send. If the light blinks, the operation has been succesfull", LogLevel.Normal)
                 Return "success"
             Else
