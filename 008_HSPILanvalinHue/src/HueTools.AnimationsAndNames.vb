@@ -509,48 +509,48 @@ Partial Module HueTools
 
         If Manufacturer = "Philips" Then
             Select Case button
-                Case 34
+                Case TapValues.Button1
                     Return "1"
-                Case 16
+                Case TapValues.Button2
                     Return "2"
-                Case 17
+                Case TapValues.Button3
                     Return "3"
-                Case 18
+                Case TapValues.Button4
                     Return "4"
-                Case 1000
+                Case RemotePhilips.ON_INITIAL
                     Return "On"
-                Case 1001
+                Case RemotePhilips.ON_HOLD
                     Return "On holding"
-                Case 1002
+                Case RemotePhilips.ON_SHORT
                     Return "On.."
-                Case 1003
+                Case RemotePhilips.ON_RELEASE
                     Return "On released"
 
-                Case 4000
+                Case RemotePhilips.OFF_INITIAL
                     Return "Off"
-                Case 4001
+                Case RemotePhilips.OFF_HOLD
                     Return "Off holding"
-                Case 4002
+                Case RemotePhilips.OFF_SHORT
                     Return "Off .."
-                Case 4003
+                Case RemotePhilips.OFF_RELEASE
                     Return "Off released"
 
-                Case 2000
+                Case RemotePhilips.UP_INITIAL
                     Return "Dim up"
-                Case 2001
+                Case RemotePhilips.UP_HOLD
                     Return "Dim up holding"
-                Case 2002
+                Case RemotePhilips.UP_SHORT
                     Return "Dim up .."
-                Case 2003
+                Case RemotePhilips.UP_RELEASE
                     Return "Dim up released"
 
-                Case 3000
+                Case RemotePhilips.DOWN_INITIAL
                     Return "Dim down"
-                Case 3001
+                Case RemotePhilips.DOWN_HOLD
                     Return "Dim down holding"
-                Case 3002
+                Case RemotePhilips.DOWN_SHORT
                     Return "Dim down .."
-                Case 3003
+                Case RemotePhilips.DOWN_RELEASE
                     Return "Dim down released"
 
                 Case Else
@@ -558,31 +558,31 @@ Partial Module HueTools
             End Select
         ElseIf Manufacturer = "IKEA" Then
             Select Case button
-                Case 1002
+                Case RemoteIKEA.ON_OFF
                     Return "On/Off"
-                Case 3001
+                Case RemoteIKEA.DOWN_HOLD
                     Return "Dim down holding"
-                Case 3002
+                Case RemoteIKEA.DOWN_INITIAL
                     Return "Dim down"
-                Case 3003
+                Case RemoteIKEA.DOWN_RELEASE
                     Return "Dim down released"
-                Case 2002
+                Case RemoteIKEA.UP_INITIAL
                     Return "Dim up"
-                Case 2001
+                Case RemoteIKEA.UP_HOLD
                     Return "Dim up holding"
-                Case 2003
+                Case RemoteIKEA.UP_RELEASE
                     Return "Dim up released"
-                Case 5002
+                Case RemoteIKEA.NEXT_INITIAL
                     Return "Next"
-                Case 5001
+                Case RemoteIKEA.NEXT_HOLD
                     Return "Next holding"
-                Case 5003
+                Case RemoteIKEA.NEXT_RELEASE
                     Return "Next released"
-                Case 4002
+                Case RemoteIKEA.PREVIOUS_INITIAL
                     Return "Previous"
-                Case 4001
+                Case RemoteIKEA.PREVIOUS_HOLD
                     Return "Previous holding"
-                Case 4003
+                Case RemoteIKEA.PREVIOUS_RELEASE
                     Return "Previous released"
                 Case Else
                     Return "Unknown button code"
@@ -592,93 +592,93 @@ Partial Module HueTools
             ' tap (3003), 0 means push (3000), and another side means a flip from that side (3005
             ' is flip to side 3 from 5).
             Select Case button
-                Case 1001
+                Case RemoteLUMICube.DOUBLE_1
                     Return "Double tap side 1"
-                Case 2002
+                Case RemoteLUMICube.DOUBLE_2
                     Return "Double tap side 2"
-                Case 3003
+                Case RemoteLUMICube.DOUBLE_3
                     Return "Double tap side 3"
-                Case 4004
+                Case RemoteLUMICube.DOUBLE_4
                     Return "Double tap side 4"
-                Case 5005
+                Case RemoteLUMICube.DOUBLE_5
                     Return "Double tap side 5"
-                Case 6006
+                Case RemoteLUMICube.DOUBLE_6
                     Return "Double tap side 6"
-                Case 1000
+                Case RemoteLUMICube.PUSH_1
                     Return "Push side 1"
-                Case 2000
+                Case RemoteLUMICube.PUSH_2
                     Return "Push side 2"
-                Case 3000
+                Case RemoteLUMICube.PUSH_3
                     Return "Push side 3"
-                Case 4000
+                Case RemoteLUMICube.PUSH_4
                     Return "Push side 4"
-                Case 5000
+                Case RemoteLUMICube.PUSH_5
                     Return "Push side 5"
-                Case 6000
+                Case RemoteLUMICube.PUSH_6
                     Return "Push side 6"
-                Case 1002
+                Case RemoteLUMICube.FLIP_1_2
                     Return "Flip to side 1 from 2"
-                Case 1003
+                Case RemoteLUMICube.FLIP_1_3
                     Return "Flip to side 1 from 3"
-                Case 1004
+                Case RemoteLUMICube.FLIP_1_4
                     Return "Flip to side 1 from 4"
-                Case 1005
+                Case RemoteLUMICube.FLIP_1_5
                     Return "Flip to side 1 from 5"
-                Case 1006
+                Case RemoteLUMICube.FLIP_1_6
                     Return "Flip to side 1 from 6"
-                Case 2001
+                Case RemoteLUMICube.FLIP_2_1
                     Return "Flip to side 2 from 1"
-                Case 2003
+                Case RemoteLUMICube.FLIP_2_3
                     Return "Flip to side 2 from 3"
-                Case 2004
+                Case RemoteLUMICube.FLIP_2_4
                     Return "Flip to side 2 from 4"
-                Case 2005
+                Case RemoteLUMICube.FLIP_2_5
                     Return "Flip to side 2 from 5"
-                Case 2006
+                Case RemoteLUMICube.FLIP_2_6
                     Return "Flip to side 2 from 6"
-                Case 3001
+                Case RemoteLUMICube.FLIP_3_1
                     Return "Flip to side 3 from 1"
-                Case 3002
+                Case RemoteLUMICube.FLIP_3_2
                     Return "Flip to side 3 from 2"
-                Case 3004
+                Case RemoteLUMICube.FLIP_3_4
                     Return "Flip to side 3 from 4"
-                Case 3005
+                Case RemoteLUMICube.FLIP_3_5
                     Return "Flip to side 3 from 5"
-                Case 3006
+                Case RemoteLUMICube.FLIP_3_6
                     Return "Flip to side 3 from 6"
-                Case 4001
+                Case RemoteLUMICube.FLIP_4_1
                     Return "Flip to side 4 from 1"
-                Case 4002
+                Case RemoteLUMICube.FLIP_4_2
                     Return "Flip to side 4 from 2"
-                Case 4003
+                Case RemoteLUMICube.FLIP_4_3
                     Return "Flip to side 4 from 3"
-                Case 4005
+                Case RemoteLUMICube.FLIP_4_5
                     Return "Flip to side 4 from 5"
-                Case 4006
+                Case RemoteLUMICube.FLIP_4_6
                     Return "Flip to side 4 from 6"
-                Case 5001
+                Case RemoteLUMICube.FLIP_5_1
                     Return "Flip to side 5 from 1"
-                Case 5002
+                Case RemoteLUMICube.FLIP_5_2
                     Return "Flip to side 5 from 2"
-                Case 5003
+                Case RemoteLUMICube.FLIP_5_3
                     Return "Flip to side 5 from 3"
-                Case 5004
+                Case RemoteLUMICube.FLIP_5_4
                     Return "Flip to side 5 from 4"
-                Case 5006
+                Case RemoteLUMICube.FLIP_5_6
                     Return "Flip to side 5 from 6"
-                Case 6001
+                Case RemoteLUMICube.FLIP_6_1
                     Return "Flip to side 6 from 1"
-                Case 6002
+                Case RemoteLUMICube.FLIP_6_2
                     Return "Flip to side 6 from 2"
-                Case 6003
+                Case RemoteLUMICube.FLIP_6_3
                     Return "Flip to side 6 from 3"
-                Case 6004
+                Case RemoteLUMICube.FLIP_6_4
                     Return "Flip to side 6 from 4"
-                Case 6005
+                Case RemoteLUMICube.FLIP_6_5
                     Return "Flip to side 6 from 5"
-                Case 7007
+                Case RemoteLUMICube.SHAKE
                     Return "Stirred well"
-                Case 7000
+                Case RemoteLUMICube.WAKEUP
                     Return "Waking up"
             End Select
         End If
