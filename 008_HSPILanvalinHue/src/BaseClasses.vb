@@ -203,7 +203,7 @@ Public MustInherit Class BaseCache
             counter += 1
             If counter = 5 Then
                 Log("+ Bridge '" & BridgeRow.Name & "' is disconnected - IP " & BridgeRow.IPAddress, LogLevel.Warning)
-                hs.SetDeviceValueByRef(BridgeRow.Ref, -1, True)
+                hs.SetDeviceValueByRef(BridgeRow.Ref, BridgeValues.Unreachable, True)
             End If
         End If
         BridgeRow.AcceptChanges()

@@ -456,7 +456,7 @@ Partial Friend Module HueTools
                 ' device is not written again. The value is set to 255 at the same time.
                 If hs.DeviceString(bridge.Ref) <> "" Then
                     hs.SetDeviceString(bridge.Ref, "", False)
-                    hs.SetDeviceValueByRef(bridge.Ref, 255, True)
+                    hs.SetDeviceValueByRef(bridge.Ref, BridgeValues.Available, True)
                     lastNumberOfAnimations = 0
                 End If
             End If

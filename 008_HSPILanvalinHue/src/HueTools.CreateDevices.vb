@@ -363,11 +363,11 @@ Partial Module HueTools
       If SubType = ApiSubTypes.Bridge Then
         ' OFF
         VSPair = New VSVGPairs.VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-        .Value = -1, .Status = "Unreachable"}
+        .Value = BridgeValues.Unreachable, .Status = "Unreachable"}
 
         UseOk = hs.DeviceVSP_AddPair(ref, VSPair)
         VSPair = New VSVGPairs.VSPair(ePairStatusControl.Status) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-        .Value = 255, _
+        .Value = BridgeValues.Available, _
         .Status = "Available"}
         hs.DeviceVSP_AddPair(ref, VSPair)
         VSPair = New VSVGPairs.VSPair(ePairStatusControl.Control) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
@@ -376,11 +376,11 @@ Partial Module HueTools
                                                                         .Render = Enums.CAPIControlType.Button}
         hs.DeviceVSP_AddPair(ref, VSPair)
         VGPair = New VSVGPairs.VGPair() With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-                                              .Set_Value = -1, _
+                                              .Set_Value = BridgeValues.Unreachable, _
                                               .Graphic = "images/LanvalinHue/" & strDeviceType & "_unreachable.png"}
         hs.DeviceVGP_AddPair(ref, VGPair)
         VGPair = New VSVGPairs.VGPair() With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-                                              .Set_Value = 255, _
+                                              .Set_Value = BridgeValues.Available, _
                                               .Graphic = "images/LanvalinHue/" & strDeviceType & ".png"}
 
         hs.DeviceVGP_AddPair(ref, VGPair)

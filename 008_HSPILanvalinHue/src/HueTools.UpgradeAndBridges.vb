@@ -253,7 +253,7 @@ Partial Module HueTools
 
 		CreatePairs(BridgeRow.Ref, LanvalinEnums.ApiSubTypes.Bridge, BridgeRow.modelid, False)
 		' 255 selects the normal bridge graphic.
-		hs.SetDeviceValueByRef(BridgeRow.Ref, 255, True)
+		hs.SetDeviceValueByRef(BridgeRow.Ref, BridgeValues.Available, True)
 
 		' The new Ref is written into the caller's row and committed here.
 		BridgeRow.AcceptChanges()

@@ -361,7 +361,7 @@ Public Class MyBridges
                 End If
 
                 ' BridgeRow.IPAddress might be changed, therefor redirect to new address for all hs activities
-                hs.SetDeviceValueByRef(BridgeRow.Ref, 255, True) 'make bridge live for service checks
+                hs.SetDeviceValueByRef(BridgeRow.Ref, BridgeValues.Available, True) 'make bridge live for service checks
             End If
 
             ' Only applies to a row created in this call whose serial had no stored user. A known
@@ -848,7 +848,7 @@ Public Class MyBridges
                 bridgerow.IPAddress = IPAddress
             End If
             ' Sets -1 when the bridge is unreachable and 255 when it is live.
-            hs.SetDeviceValueByRef(HSdevice.Ref(hs), If(bridge Is Nothing, -1, 255), True) 'make bridge live for service checks
+            hs.SetDeviceValueByRef(HSdevice.Ref(hs), If(bridge Is Nothing, BridgeValues.Unreachable, BridgeValues.Available), True) 'make bridge live for service checks
 
             'based on bridge info update status in HS
             bridgerow.Reachable = If(bridge Is Nothing, 0, 1)

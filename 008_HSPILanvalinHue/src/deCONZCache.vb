@@ -323,7 +323,7 @@ Imports System.Threading
 				' logged.
 				If counter = 5 Then
 					Log("+ Bridge '" & BridgeRow.Name & "' is disconnected - IP " & BridgeRow.IPAddress,LogLevel.Warning)
-					hs.SetDeviceValueByRef(BridgeRow.Ref, -1, True)
+					hs.SetDeviceValueByRef(BridgeRow.Ref, BridgeValues.Unreachable, True)
 					BridgeRow.Reachable = False
 					BridgeRow.AcceptChanges()
 				End If 
