@@ -522,7 +522,7 @@ Partial Module HueTools
 
     Dim VSPair = _
       New VSVGPairs.VSPair(ePairStatusControl.Control) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-                                                             .Value = 257, _
+                                                             .Value = LightsValues.Dim_Down, _
                                                              .Render = Enums.CAPIControlType.Button, _
                                                              .Status = "Down", _
                                                              .ControlUse = ePairControlUse.Not_Specified}
@@ -530,7 +530,7 @@ Partial Module HueTools
 
     VSPair = _
       New VSVGPairs.VSPair(ePairStatusControl.Control) With {.PairType = VSVGPairs.VSVGPairType.SingleValue, _
-                                                             .Value = 256, _
+                                                             .Value = LightsValues.Dim_Up, _
                                                              .Render = Enums.CAPIControlType.Button, _
                                                              .Status = "Up", _
                                                              .ControlUse = ePairControlUse.Not_Specified}
@@ -554,14 +554,14 @@ Partial Module HueTools
     hs.DeviceVSP_ClearAll(ref, True)
     ' Add status_graphic pairs for ON/OFF 
     VSPair.PairType = VSVGPairs.VSVGPairType.SingleValue
-    VSPair.Value = 0
+    VSPair.Value = LightsValues.Off
     Dim LampType As HueDataSet.LampTypesTableRow = Nothing
     Dim GP = New VSVGPairs.VGPair()
     ' Any other subtype returns here after the clears above, which leaves the device with no
     ' pairs.
     If Not subtype = ApiSubTypes.Group AndAlso  Not subtype = ApiSubTypes.Light Then  Return
     GP.PairType = VSVGPairs.VSVGPairType.SingleValue
-    GP.Set_Value = 0
+    GP.Set_Value = LightsValues.Off
     If subtype = ApiSubTypes.Light Then
       LampType = LampTypesTable.FindByModelID(strDeviceType)
       ' For example, IconType "ZLL_Light" gives "images/LanvalinHue/ZLL_Light_off.png".
@@ -575,7 +575,7 @@ Partial Module HueTools
       End If
     End If
 
-    VSPair.Value = 0
+    VSPair.Value = LightsValues.Off
     VSPair.Status = "Off"
     VSPair.Render = Enums.CAPIControlType.Button
     VSPair.Render_Location.Row = 1
@@ -585,13 +585,13 @@ Partial Module HueTools
     hs.DeviceVGP_AddPair(ref, GP)
     'On/Off button
     VSPair = _
-      New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = 255, .PairType = VSVGPairs.VSVGPairType.SingleValue, _
+      New VSVGPairs.VSPair(ePairStatusControl.Both) With {.Value = LightsValues.[On], .PairType = VSVGPairs.VSVGPairType.SingleValue, _
                                                           .Render = Enums.CAPIControlType.Button, .Status = "On"}
     VSPair.Render_Location.Row = 1
     VSPair.Render_Location.Column = 2
     VSPair.ControlUse = ePairControlUse._On
     hs.DeviceVSP_AddPair(ref, VSPair)
-    GP.Set_Value = 255
+    GP.Set_Value = LightsValues.[On]
     If subtype = ApiSubTypes.Light Then
       GP.Graphic = "images/LanvalinHue/" & LampType.IconType & "_on.png"
     Else
@@ -613,7 +613,7 @@ Partial Module HueTools
         New VSVGPairs.VSPair(ePairStatusControl.Control) With _
         {
           .PairType = VSVGPairs.VSVGPairType.SingleValue,
-          .Value = 256,
+          .Value = LightsValues.Alert,
           .Render = Enums.CAPIControlType.Button,
           .Status = "Alert",
           .ControlUse = ePairControlUse.Not_Specified _
@@ -627,7 +627,7 @@ Partial Module HueTools
       VSPair.Render_Location.Row = 1
       VSPair.Render_Location.Column = 4
       VSPair.PairType = VSVGPairs.VSVGPairType.SingleValue
-      VSPair.Value = 257
+      VSPair.Value = LightsValues.Colourloop
       VSPair.Status = "Colour loop"
       VSPair.Render = Enums.CAPIControlType.Button
       VSPair.ControlUse = ePairControlUse.Not_Specified
@@ -645,13 +645,13 @@ Partial Module HueTools
       'Adding reachable pair for lights
       VSPair = _
         New VSVGPairs.VSPair(ePairStatusControl.Status) _
-        With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = -1, .Status = "Unreachable"}
+        With {.PairType = VSVGPairs.VSVGPairType.SingleValue, .Value = LightsValues.Unreachable, .Status = "Unreachable"}
       ' Only lights get an Unreachable status at -1; this routine gives groups none.
       hs.DeviceVSP_AddPair(ref, VSPair)
       'add corresponding  graphic
       GP = New VSVGPairs.VGPair() With _
       {
-        .PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = -1, _
+        .PairType = VSVGPairs.VSVGPairType.SingleValue, .Set_Value = LightsValues.Unreachable, _
         .Graphic = "images/LanvalinHue/" & LampType.IconType & "_unreachable.png"
         }
       hs.DeviceVGP_AddPair(ref, GP)

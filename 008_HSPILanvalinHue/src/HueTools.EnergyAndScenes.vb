@@ -322,7 +322,7 @@ Partial Module HueTools
             Select Case st.Device_SubType
                 Case ApiSubTypes.Light, ApiSubTypes.Group
                     'On and off
-                    If Action = 255 Then
+                    If Action = LightsValues.[On] Then
                         'ON
                         StopAnimations(False)
                         ' deCONZ bridges get no brightness; Hue bridges are sent 254, the top of
@@ -339,7 +339,7 @@ Partial Module HueTools
                             ' Usage is only tracked for single lights, counted as a switch.
                             EnergyProcess(mID.ID, mID.BridgeSerial, True, True)
                         End If
-                    ElseIf Action = 0 Then
+                    ElseIf Action = LightsValues.Off Then
                         StopAnimations(False)
                         'OFF
                         If st.Device_SubType = ApiSubTypes.Light Then
@@ -366,11 +366,11 @@ Partial Module HueTools
                         If st.Device_SubType = ApiSubTypes.Light Then
                             EnergyProcess(mID.ID, mID.BridgeSerial, False, True)
                         End If
-                    ElseIf Action = 256 Then
+                    ElseIf Action = LightsValues.Alert Then
                         'toggle
                         SetLights(st.Device_SubType, mID, , , , , , , "lselect")
 
-                    ElseIf Action = 257 Then
+                    ElseIf Action = LightsValues.Colourloop Then
                         'colour loop
                         StopAnimations(False)
                         SetLights(st.Device_SubType, mID, , , , , , , , "colorloop")
@@ -387,11 +387,11 @@ Partial Module HueTools
                 Case ApiSubTypes.LightHue
                     'RGB and other
                     'X This works, since 2016-07-05 hue adds support for bri together with XY http://www.developers.meethue.com/documentation/core-concepts
-                    If Action = 257 Then
+                    If Action = LightsValues.Dim_Down Then
                         'dim
                         DimLights(subtype, mID, False, True, False, False, False, 0)
 
-                    ElseIf Action = 256 Then
+                    ElseIf Action = LightsValues.Dim_Up Then
                         'toggle
                         DimLights(subtype, mID, False, True, False, False, True, 0)
                     Else
@@ -401,10 +401,10 @@ Partial Module HueTools
                     End If
 
                 Case ApiSubTypes.LightSat
-                    If Action = 257 Then
+                    If Action = LightsValues.Dim_Down Then
                         'dim
                         DimLights(subtype, mID, False, False, True, False, False, 0)
-                    ElseIf Action = 256 Then
+                    ElseIf Action = LightsValues.Dim_Up Then
                         'toggle
                         DimLights(subtype, mID, False, False, True, False, True, 0)
                     Else
@@ -415,10 +415,10 @@ Partial Module HueTools
 
                 Case ApiSubTypes.LightCT
                     'Color Temp
-                    If Action = 257 Then
+                    If Action = LightsValues.Dim_Down Then
                         'dim
                         DimLights(subtype, mID, False, False, False, True, False, 0)
-                    ElseIf Action = 256 Then
+                    ElseIf Action = LightsValues.Dim_Up Then
                         'toggle
                         DimLights(subtype, mID, False, False, False, True, True, 0)
                     Else

@@ -160,7 +160,7 @@ Partial Module HueTools
                                         ' -1 is the value written for a light behind a bridge that
                                         ' is not reachable. The call is made whether or not the
                                         ' light is already in the lights table.
-                                        hs.SetDeviceValueByRef(dv.Ref(hs), -1, True)
+                                        hs.SetDeviceValueByRef(dv.Ref(hs), LightsValues.Unreachable, True)
                                         hs.SaveEventsDevices()
                                     Else
                                         'no bridgetableentry at all...should not happen...
@@ -222,7 +222,7 @@ Partial Module HueTools
                                 ' unreachable, even though the light row itself was found.
                                 If Not tstrow.MyBridgesTableRow.Reachable Then
                                     If TrSwitchAll.TraceVerbose Then Log("Light unreachable due to disconnected bridge " & light.name, LogLevel.Verbose)
-                                    hs.SetDeviceValueByRef(dv.Ref(hs), -1, True)
+                                    hs.SetDeviceValueByRef(dv.Ref(hs), LightsValues.Unreachable, True)
                                     hs.SaveEventsDevices()
                                 End If
                                 'remove usage data from device so we are sure no longer present
@@ -331,7 +331,7 @@ Partial Module HueTools
                                     'this one holds also a check if the bridge is reachable at all
                                     If Not MyBridgesTable.FindByBridgeSerial(light.BridgeSerial) Is Nothing AndAlso Not MyBridgesTable.FindByBridgeSerial(light.BridgeSerial).Reachable Then
                                         If TrSwitchAll.TraceVerbose Then Log("Light unreachable due to disconnected bridge " & light.name, LogLevel.Verbose)
-                                        hs.SetDeviceValueByRef(dv.Ref(hs), -1, True)
+                                        hs.SetDeviceValueByRef(dv.Ref(hs), LightsValues.Unreachable, True)
                                         hs.SaveEventsDevices()
                                     Else
                                         'no bridgetableentry at all...should not happen...
@@ -375,7 +375,7 @@ Partial Module HueTools
 
                                 If Not tstrow.MyBridgesTableRow.Reachable Then
                                     If TrSwitchAll.TraceVerbose Then Log("Light unreachable due to disconnected bridge " & light.name, LogLevel.Verbose)
-                                    hs.SetDeviceValueByRef(dv.Ref(hs), -1, True)
+                                    hs.SetDeviceValueByRef(dv.Ref(hs), LightsValues.Unreachable, True)
                                     hs.SaveEventsDevices()
                                 End If
                                 'remove usage data from device so we are sure no longer present

@@ -335,7 +335,7 @@ Public Class Mylights
                             ' light. The transition checks below therefore compare the bridge with
                             ' what the device shows.
                             If Not Lightrow.Ref = 0 Then  ' added reachable flag
-                                If hs.DeviceValue(Lightrow.Ref) = -1 Then
+                                If hs.DeviceValue(Lightrow.Ref) = LightsValues.Unreachable Then
                                     Lightrow.state.reachable = False
                                 Else ' set it to true
                                     Lightrow.state.reachable = True
@@ -433,7 +433,7 @@ Public Class Mylights
                             UpdateLight(Lightrow)
                         Else
                             If Not Lightrow.Ref = 0 Then  ' added reachable flag
-                                If hs.DeviceValue(Lightrow.Ref) = -1 Then
+                                If hs.DeviceValue(Lightrow.Ref) = LightsValues.Unreachable Then
                                     Lightrow.state.reachable = False
                                 Else ' set it to true
                                     Lightrow.state.reachable = True
@@ -507,21 +507,21 @@ Public Class Mylights
 				If luminaire AndAlso Grouprow IsNot Nothing Then
 					' The switch-off goes to EnergyProcess only if the group device was at 255 and
 					' the plugin is initialised.
-					If PluginInited And hs.DeviceValue(Grouprow.Ref) = 255 Then HueTools.EnergyProcess(lightrow.ID, lightrow.BridgeSerial, False, True)
+					If PluginInited And hs.DeviceValue(Grouprow.Ref) = LightsValues.[On] Then HueTools.EnergyProcess(lightrow.ID, lightrow.BridgeSerial, False, True)
 
-					If Not hs.DeviceValue(Grouprow.Ref) = -1 Then
-						hs.SetDeviceValueByRef(Grouprow.Ref, -1, True)
+					If Not hs.DeviceValue(Grouprow.Ref) = LightsValues.Unreachable Then
+						hs.SetDeviceValueByRef(Grouprow.Ref, LightsValues.Unreachable, True)
 						If TrSwitchAll.TraceVerbose Then Log(lightrow.Name & " is unreachable ", LogLevel.Verbose)
 					End If
 					' Without LimitLuminairs the light's own device is marked unreachable along
 					' with its group.
-					If Not LimitLuminairs Then hs.SetDeviceValueByRef(lightrow.Ref, -1, True)
+					If Not LimitLuminairs Then hs.SetDeviceValueByRef(lightrow.Ref, LightsValues.Unreachable, True)
 				Else
 					If PluginInited And hs.DeviceValue(lightrow.Ref) > 0 Then HueTools.EnergyProcess(lightrow.ID, lightrow.BridgeSerial, False, True)
 					' The value is written only when it is not already -1, so repeated polls do
 					' not rewrite it or repeat the log line.
-					If Not hs.DeviceValue(lightrow.Ref) = -1 Then
-						hs.SetDeviceValueByRef(lightrow.Ref, -1, True)
+					If Not hs.DeviceValue(lightrow.Ref) = LightsValues.Unreachable Then
+						hs.SetDeviceValueByRef(lightrow.Ref, LightsValues.Unreachable, True)
 						If TrSwitchAll.TraceVerbose Then Log(lightrow.Name & " is unreachable ", LogLevel.Verbose)
 					End If
 				End If
@@ -1348,7 +1348,7 @@ Public Class Mylights
                 PEDAdd(objEds, "SuspectAfterDeRegistration", True)
                 devc.PlugExtraData_Set(hs) = objEds
                 ' -1 is the same unreachable marker that UpdateLight writes.
-                hs.SetDeviceValueByRef(devc.Ref(hs), -1, True)
+                hs.SetDeviceValueByRef(devc.Ref(hs), LightsValues.Unreachable, True)
                 hs.SaveEventsDevices()
             End If
         Next
