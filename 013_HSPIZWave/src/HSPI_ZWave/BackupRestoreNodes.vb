@@ -504,7 +504,7 @@ Class BackupRestoreNodes
                     temp.nodeId = i.ToString
                     temp.controllerSucUpdateIndex = 255
                     temp.nodeInfo.specific = (nodes(i).SpecificType)
-                    temp.nodeInfo.generic = CByte(nodes(i).GenericType)
+                    temp.nodeInfo.generic = nodes(i).GenericType
                     temp.nodeInfo.capability = (nodes(i).Capability)
                     temp.nodeInfo.security = (nodes(i).Security)
                     temp.nodeInfo.reserved = (nodes(i).Reserved)

@@ -1410,7 +1410,7 @@ ZW_Exit:
             If znRoot Is Nothing Then Return Nothing
             ZD = New clsZWaveDataV3dot0(znRoot, ZDS.dvRef)
             ZD.AdditionalDisplayData = ZDS.AdditionalDisplayData
-            ZD.Alarm_Types = CType(ZDS.Alarm_Types, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE())
+            ZD.Alarm_Types = ZDS.Alarm_Types
             ZD.CCBasic = ZDS.CCBasic
             ZD.Climate_Control_Setback = ZDS.Climate_Control_Setback
             ZD.CommandClass = CType(ZDS.CommandClass, Zensys.ZWave.CommandClasses.Types)
@@ -1485,7 +1485,7 @@ ZW_Exit:
             If znRoot Is Nothing Then Return Nothing
             ZD = New clsZWaveDataV2dot2(znRoot, ZDS.dvRef)
             ZD.AdditionalDisplayData = ZDS.AdditionalDisplayData
-            ZD.Alarm_Types = CType(ZDS.Alarm_Types, ZW_ConstantsEnums.ZW_NOTIFICATION_TYPE())
+            ZD.Alarm_Types = ZDS.Alarm_Types
             ' Associations that fail to copy are logged by device name, and the conversion
             ' continues without them.
             Try

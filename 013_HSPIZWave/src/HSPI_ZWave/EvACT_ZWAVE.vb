@@ -426,43 +426,43 @@ Friend Class EvACT_ZWAVE
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 1)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(1))
+                                                    current_indicator_value = current_indicator_value Or CByte(1)
                                                 End If
                                             Case 2
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 2)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(2))
+                                                    current_indicator_value = current_indicator_value Or CByte(2)
                                                 End If
                                             Case 3
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 4)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(4))
+                                                    current_indicator_value = current_indicator_value Or CByte(4)
                                                 End If
                                             Case 4
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 8)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(8))
+                                                    current_indicator_value = current_indicator_value Or CByte(8)
                                                 End If
                                             Case 5
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 16)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(16))
+                                                    current_indicator_value = current_indicator_value Or CByte(16)
                                                 End If
                                             Case 6
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 32)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(32))
+                                                    current_indicator_value = current_indicator_value Or CByte(32)
                                                 End If
                                             Case 7
                                                 If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                     current_indicator_value = CByte(current_indicator_value And Not 64)
                                                 Else
-                                                    current_indicator_value = CByte(current_indicator_value Or CByte(64))
+                                                    current_indicator_value = current_indicator_value Or CByte(64)
                                                 End If
                                         End Select
 
@@ -520,43 +520,43 @@ Friend Class EvACT_ZWAVE
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 1)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(1))
+                                                current_indicator_value = current_indicator_value Or CByte(1)
                                             End If
                                         Case 2
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 2)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(2))
+                                                current_indicator_value = current_indicator_value Or CByte(2)
                                             End If
                                         Case 3
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 4)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(4))
+                                                current_indicator_value = current_indicator_value Or CByte(4)
                                             End If
                                         Case 4
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 8)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(8))
+                                                current_indicator_value = current_indicator_value Or CByte(8)
                                             End If
                                         Case 5
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 16)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(16))
+                                                current_indicator_value = current_indicator_value Or CByte(16)
                                             End If
                                         Case 6
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 32)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(32))
+                                                current_indicator_value = current_indicator_value Or CByte(32)
                                             End If
                                         Case 7
                                             If (ZA_HSWX200_BlinkEnable = 0 Or ZA_HSWX200_Color = 0) Then
                                                 current_indicator_value = CByte(current_indicator_value And Not 64)
                                             Else
-                                                current_indicator_value = CByte(current_indicator_value Or CByte(64))
+                                                current_indicator_value = current_indicator_value Or CByte(64)
                                             End If
                                     End Select
 

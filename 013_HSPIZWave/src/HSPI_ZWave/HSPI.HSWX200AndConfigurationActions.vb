@@ -84,7 +84,7 @@ Partial Public Class HSPI
             sb.Append(ddlParameters.Build)
 
             ' An action type outside 0 to 2, including -1, adds no controls after the type list.
-            Select Case CInt(EVA.ZA_HSWX200_ActionType)
+            Select Case EVA.ZA_HSWX200_ActionType
                 Case 0 'Normal Mode
                     Dim jd_HSWX200Color As New Scheduler.clsJQuery.jqDropList("HSWX200DimmerColor" & sUnique, "Events", True)
                     jd_HSWX200Color.AddItem("(Select)", "-1", True)

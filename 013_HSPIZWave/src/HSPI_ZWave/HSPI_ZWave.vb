@@ -383,7 +383,7 @@ Partial Public Class HSPI
                                             ' handle scene/association group special case of dev select
                                             Dim dummy_dev As clsZWaveDevice = Nothing
                                             Try
-                                                dummy_dev = DM.Device_Get(CInt(x))
+                                                dummy_dev = DM.Device_Get(x)
 
                                             Catch ex As Exception
                                                 dummy_dev = Nothing

@@ -61,7 +61,7 @@ Public Class LockPinCodesPage
                 End If
 
             ElseIf parts("id") IsNot Nothing Then
-                id = CType(parts("id"), String)
+                id = parts("id")
 
                 If id.StartsWith("AddPinCode") Then
 

@@ -759,7 +759,7 @@ Public Class ScenesWebPage
                                     one_device = Nothing
                                 End Try
                                 If (one_device IsNot Nothing) Then
-                                    theSceneData.NodeID = CByte(one_device.Node_ID)
+                                    theSceneData.NodeID = one_device.Node_ID
                                 End If
                             End If
                         End If
@@ -795,7 +795,7 @@ Public Class ScenesWebPage
                                     one_device = Nothing
                                 End Try
                                 If (one_device IsNot Nothing) Then
-                                    theSceneData.ThermScene.ZWNodeID = CByte(one_device.Node_ID)
+                                    theSceneData.ThermScene.ZWNodeID = one_device.Node_ID
                                 End If
                             End If
                         End If
@@ -1229,10 +1229,10 @@ SceneEnd:
                             LBRampRate.AddItem("Device Default", "255", SCENE_Selected.RampRate = 255)
                             For RR As Integer = 1 To 127
                                 ZW_Re_timeSpan = New TimeSpan(0, 0, RR)
-                                LBRampRate.AddItem(Util.FormatTimeSpan(ZW_Re_timeSpan, True, True, False), RR.ToString, CInt(SCENE_Selected.RampRate) = RR)
+                                LBRampRate.AddItem(Util.FormatTimeSpan(ZW_Re_timeSpan, True, True, False), RR.ToString, SCENE_Selected.RampRate = RR)
                             Next
                             For RR As Integer = 128 To 254
-                                LBRampRate.AddItem((RR - 127).ToString + " Minutes", RR.ToString, CInt(SCENE_Selected.RampRate) = RR)
+                                LBRampRate.AddItem((RR - 127).ToString + " Minutes", RR.ToString, SCENE_Selected.RampRate = RR)
                             Next
                         Catch ex As Exception
                             Util.LogError("In Manage Z-Wave Scenes, building Ramp list: " & ex.Message, Nothing, "")

@@ -238,7 +238,7 @@ Partial Public Class WebCode_Settings
 										Dim sd As New clsZWSceneData
 										Dim fCanDim As Boolean = False
 										If dvDevice IsNot Nothing Then fCanDim = dvDevice.Can_Dim
-										If CBool(fCanDim) Then
+										If fCanDim Then
 											sd.Level = 99
 										Else
 											sd.Level = 255

@@ -118,7 +118,7 @@ Partial Friend Class ZWApplication
         Dim bteAr(1) As Byte
         Try
             bteAr(0) = CByte(CmdClass.BARRIER_OPERATOR)
-            bteAr(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_GET)
+            bteAr(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_GET
 
             If Not mvarAPI.MASTER_Send_Data(
                     NodeID,
@@ -126,7 +126,7 @@ Partial Friend Class ZWApplication
                     bteAr,
                     CBool(IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False)),
                     CmdClass.BARRIER_OPERATOR,
-                    New Byte() {CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT)},
+                    New Byte() {Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT},
                     bteReturn,
                     False,
                     ZW_ConstantsEnums.ZWSecureTrans.Undefined,
@@ -145,7 +145,7 @@ Partial Friend Class ZWApplication
             If bteReturn.Length < 3 Then Return False
 
             If bteReturn(0) = CByte(CmdClass.BARRIER_OPERATOR) And
-           bteReturn(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT) Then
+           bteReturn(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT Then
                 Return True
             Else
                 Return False
@@ -179,7 +179,7 @@ Partial Friend Class ZWApplication
             ' Example: 0x66 0x05 0x05 leaves the single mask byte 0x05.
             If bteIN.Length > 2 Then
                 If bteIN(0) = CByte(CmdClass.BARRIER_OPERATOR) And
-                        bteIN(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT) Then
+                        bteIN(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SUPPORTED_REPORT Then
                     'Remove the CC and Command from the Frame
                     ReDim bteInfo(bteIN.Length - 3)
                     Array.Copy(bteIN, 2, bteInfo, 0, bteIN.Length - 2)
@@ -244,7 +244,7 @@ Partial Friend Class ZWApplication
         Dim bteReturn() As Byte = Nothing
         Try
             bteAr(0) = CByte(CmdClass.BARRIER_OPERATOR)
-            bteAr(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SET)
+            bteAr(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SET
 
             ' Only subsystem types 1 and 2 pass. Anything else returns False before a frame is
             ' sent.
@@ -323,7 +323,7 @@ Partial Friend Class ZWApplication
         Dim bteReturn() As Byte = Nothing
         Try
             bteAr(0) = CByte(CmdClass.BARRIER_OPERATOR)
-            bteAr(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SET)
+            bteAr(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_SET
 
             ' Only subsystem types 1 and 2 pass. Anything else returns False and nothing is
             ' queued.
@@ -398,7 +398,7 @@ Partial Friend Class ZWApplication
                     bteAr(2) = Subsystem_Type
             End Select
             bteAr(0) = CByte(CmdClass.BARRIER_OPERATOR)
-            bteAr(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_GET)
+            bteAr(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_GET
 
             If Not mvarAPI.MASTER_Send_Data(
                     Node.Node_ID,
@@ -406,7 +406,7 @@ Partial Friend Class ZWApplication
                     bteAr,
                     CBool(IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False)),
                     CmdClass.BARRIER_OPERATOR,
-                    New Byte() {CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT)},
+                    New Byte() {Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT},
                     bteReturn,
                     False,
                     ZW_ConstantsEnums.ZWSecureTrans.Undefined,
@@ -425,8 +425,8 @@ Partial Friend Class ZWApplication
             ' A report for a different subsystem type than the one requested counts as failure.
             ' The state byte is not checked here.
             If bteReturn(0) = CByte(CmdClass.BARRIER_OPERATOR) And
-                    bteReturn(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT) And
-                    CByte(bteReturn(2)) = Subsystem_Type Then
+                    bteReturn(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT And
+                    bteReturn(2) = Subsystem_Type Then
                 Return True
             Else
                 Return False
@@ -452,7 +452,7 @@ Partial Friend Class ZWApplication
             If bteIN.Length < 4 Then Return False
             ' The empty Then branch lets only frames with this report's header continue.
             If bteIN(0) = CByte(CmdClass.BARRIER_OPERATOR) And
-                    bteIN(1) = CByte(Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT) Then
+                    bteIN(1) = Zensys.ZWave.Xml.BarrierOperator.BARRIER_OPERATOR_SIGNAL_REPORT Then
             Else
                 Return False
             End If
@@ -506,7 +506,7 @@ Partial Friend Class ZWApplication
                     bteAr,
                     CBool(IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False)),
                     CmdClass.BASIC,
-                    New Byte() {CByte(Zensys.ZWave.Xml.Basic.BASIC_REPORT)},
+                    New Byte() {Zensys.ZWave.Xml.Basic.BASIC_REPORT},
                     bteRet1,
                     False,
                     SendType,
@@ -553,7 +553,7 @@ Partial Friend Class ZWApplication
 
         Dim bteAr() As Byte = New Byte(2) {}
         bteAr(0) = CByte(CmdClass.BASIC_WINDOW_COVERING)
-        bteAr(1) = CByte(Zensys.ZWave.Xml.BasicWindowCovering.BASIC_WINDOW_COVERING_START_LEVEL_CHANGE)
+        bteAr(1) = Zensys.ZWave.Xml.BasicWindowCovering.BASIC_WINDOW_COVERING_START_LEVEL_CHANGE
         ' The third byte is 0 to open and 64 (bit 6 set) to close. No other bits are ever set.
         If DirectionOpen Then
             bteAr(2) = CByte(0)
@@ -574,7 +574,7 @@ Partial Friend Class ZWApplication
         ' The stop frame carries no direction byte, only the CC and command.
         Dim bteAr() As Byte = New Byte(1) {}
         bteAr(0) = CByte(CmdClass.BASIC_WINDOW_COVERING)
-        bteAr(1) = CByte(Zensys.ZWave.Xml.BasicWindowCovering.BASIC_WINDOW_COVERING_STOP_LEVEL_CHANGE)
+        bteAr(1) = Zensys.ZWave.Xml.BasicWindowCovering.BASIC_WINDOW_COVERING_STOP_LEVEL_CHANGE
 
         Return mvarAPI.gZWave.Send_To_Collection(NodeList, bteAr, False, False)
 
@@ -616,7 +616,7 @@ Partial Friend Class ZWApplication
                     bteAr,
                     CBool(IIf(eWait = ZW_ConstantsEnums.eWaitOrNot.Wait, True, False)),
                     CmdClass.BATTERY,
-                    New Byte() {CByte(Zensys.ZWave.Xml.Battery.BATTERY_REPORT)},
+                    New Byte() {Zensys.ZWave.Xml.Battery.BATTERY_REPORT},
                     bteReturn,
                     False,
                     ZW_ConstantsEnums.ZWSecureTrans.Undefined,
@@ -796,7 +796,7 @@ Partial Friend Class ZWApplication
                         Dim sb_temp As Byte
                         sb_signed_char = CSByte(setbackReport.SetbackValue)
                         sb_temp = CByte(sb_signed_char And CType(&H7F, SByte))
-                        sb_temp = CByte(sb_temp Or CType(&H80, Byte))
+                        sb_temp = sb_temp Or CType(&H80, Byte)
                         bteAr(3) = sb_temp
                     Else
                         ' A value above 255 makes CByte throw, and the Catch below sends 0

@@ -309,7 +309,7 @@ Partial Friend Class ZWApplication
             ' Byte 2 packs the weekday in its top three bits and the hour in its low five.
             ' Example: 110 (0x6E) gives day 3 and hour 14. The minute is byte 3 as is, with no
             ' range check.
-            Dim Day As ZW_ConstantsEnums.ZW_CLOCK_Days = CType(CType((CR(2) And 224), Byte) >> 5, Byte)
+            Dim Day As ZW_ConstantsEnums.ZW_CLOCK_Days = CType((CR(2) And 224), Byte) >> 5
             DOW = Day
             HR = CByte(CR(2) And 31)
             MN = CR(3)

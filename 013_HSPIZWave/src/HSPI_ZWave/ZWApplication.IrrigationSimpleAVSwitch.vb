@@ -284,11 +284,11 @@ Partial Friend Class ZWApplication
             MyFrame(2) = zd.API.SimpleAVSeqNumber
             MyFrame(3) = key_attribute
             ' The media device and each command are written high byte first.
-            MyFrame(4) = (CUShort(MediaDevice >> 8) And &HFF)
+            MyFrame(4) = ((MediaDevice >> 8) And &HFF)
             MyFrame(5) = (MediaDevice And &HFF)
 
             For vCount3 = 0 To (Commands.Length - 1)
-                MyFrame(((vCount3 * 2) + 6)) = CUShort(Commands(vCount3) >> 8) And &HFF
+                MyFrame(((vCount3 * 2) + 6)) = (Commands(vCount3) >> 8) And &HFF
                 MyFrame(((vCount3 * 2) + 7)) = (Commands(vCount3) And &HFF)
             Next
 

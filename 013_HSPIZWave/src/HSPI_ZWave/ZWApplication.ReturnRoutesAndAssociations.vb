@@ -286,9 +286,9 @@ Partial Friend Class ZWApplication
                             End If
                             ' A trailing node byte without its endpoint byte is dropped.
                             If ii + 1 >= num_nodes Then Exit For
-                            Dim associatednodeid As Byte = CByte(frame(9 + ii))
+                            Dim associatednodeid As Byte = frame(9 + ii)
                             ii += 1
-                            Dim src_mcendpoint As Byte = CByte(frame(9 + ii))
+                            Dim src_mcendpoint As Byte = frame(9 + ii)
                             If mvarAPI.MCAssociatedNodesEndPoints.ContainsKey(associatednodeid) Then
                                 Try
                                     ' The Try around each Add lets a duplicate endpoint be skipped
@@ -367,9 +367,9 @@ Partial Friend Class ZWApplication
             For ii = 0 To Math.Min(num_nodes, frame.Length - 9) - 1
                 If ByteAdress Then
                     If ii + 1 >= Math.Min(num_nodes, frame.Length - 9) Then Exit For
-                    Dim associatednodeid As Byte = CByte(frame(9 + ii))
+                    Dim associatednodeid As Byte = frame(9 + ii)
                     ii += 1
-                    Dim associatedendpoint As Byte = CByte(frame(9 + ii))
+                    Dim associatedendpoint As Byte = frame(9 + ii)
 
                     ' A node missing from the endpoint map fails here and is skipped, and the loop
                     ' continues.

@@ -47,7 +47,7 @@ Friend Class ZWSensor_PrecisionScaleSize
 
     Friend WriteOnly Property Decode As Byte
         Set(value As Byte)
-            Precision = CByte(value >> 5)
+            Precision = value >> 5
             Scale = CByte((value >> 3) And &H3)
             Size = CByte(value And &H7)
         End Set

@@ -529,9 +529,9 @@ UpdateManager1:
                 ' Worked example with 10 nodes, 6 listening, 3 non-listening and 1 FLiRS, and an
                 ' outgoing frame longer than 3 bytes: 76000 + 6*217 + 1*3517 + 10*732 = 88139.
                 ' Without the per-node term it is 80819. Non-listening nodes add nothing.
-                TimeAllowed = 76000 + CInt(nodefirst * 217) + CInt(nodeflirs * 3517) + CInt(nodetotal * 732)
+                TimeAllowed = 76000 + (nodefirst * 217) + (nodeflirs * 3517) + (nodetotal * 732)
             Else
-                TimeAllowed = 76000 + CInt(nodefirst * 217) + CInt(nodeflirs * 3517)
+                TimeAllowed = 76000 + (nodefirst * 217) + (nodeflirs * 3517)
             End If
         Catch ex As Exception
             ' This fallback is used only when counting or sizing throws.

@@ -261,7 +261,7 @@ Partial Friend Class ZWaveAPI
             For I As Integer = 0 To 15
                 If I < 10 Then
                     'Then we need to bit shift and join things
-                    tmp = CType(temporaryOctalExchangeKey(UnNest) << 4, Byte)
+                    tmp = temporaryOctalExchangeKey(UnNest) << 4
                     UnNest += 1
                     tmp = tmp Or temporaryOctalExchangeKey(UnNest)
                     temporaryExchangeKey(I) = tmp
@@ -284,7 +284,7 @@ Partial Friend Class ZWaveAPI
 
                     If I < 10 Then
                         'Then we need to bit shift and join things
-                        tmp = CType(tempOctalKey(UnNest) << 4, Byte)
+                        tmp = tempOctalKey(UnNest) << 4
                         UnNest += 1
                         tmp = tmp Or tempOctalKey(UnNest)
                         tmpHexKey(I) = tmp

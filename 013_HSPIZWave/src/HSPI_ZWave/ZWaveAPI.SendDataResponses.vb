@@ -53,7 +53,7 @@ Partial Friend Class ZWaveAPI
                 LogDebug(gFriendlyName & ": ZW_DELETE_SUC_RETURN_ROUTE " & RR.ToString & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
-            RFO = CType(Response(rfk), Response_Frame_Object)
+            RFO = Response(rfk)
             If RFO Is Nothing Then Exit Sub
             If RR = ZW_ControllerConst.RR.Request Then
                 If gDebugLog Then
@@ -217,7 +217,7 @@ Partial Friend Class ZWaveAPI
                 LogDebug(gFriendlyName & ": ZW_REQUEST_NODE_NEIGHBOR_UPDATE " & RR.ToString & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
-            RFO = CType(Response(rfk), Response_Frame_Object)
+            RFO = Response(rfk)
             If RR = ZW_ControllerConst.RR.Request Then
                 If gDebugLog Then
                     LogDebug(gFriendlyName & ": REQUEST: ZW_REQUEST_NODE_NEIGHBOR_UPDATE, Frame=" & Debug_Frame(Frame))
@@ -426,7 +426,7 @@ Partial Friend Class ZWaveAPI
                 LogDebug(gFriendlyName & ": ZW_SEND_NODE_INFORMATION " & RR.ToString & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
-            RFO = CType(Response(rfk), Response_Frame_Object)
+            RFO = Response(rfk)
             If RR = ZW_ControllerConst.RR.Request Then
                 If gDebugLog Then
                     LogDebug(gFriendlyName & ": REQUEST: ZW_SEND_NODE_INFORMATION, Frame=" & Debug_Frame(Frame))
@@ -533,7 +533,7 @@ Partial Friend Class ZWaveAPI
                     LogDebug(gFriendlyName & ": REQUEST: ZW_SET_LEARN_MODE, Frame=" & Debug_Frame(Frame))
                 End If
 
-                Dim zRFO As Response_Frame_Object = CType(Response(rfk), Response_Frame_Object)
+                Dim zRFO As Response_Frame_Object = Response(rfk)
                 If zRFO Is Nothing Then Exit Sub
                 If zRFO.FuncID <> FUNC.ZW_SET_LEARN_MODE Then Exit Sub
                 zRFO.Frame = Frame
@@ -601,7 +601,7 @@ Partial Friend Class ZWaveAPI
                 LogDebug(gFriendlyName & ": ZW_SendSUCID " & RR.ToString & " received, Response not set - frame NOT processed.")
                 Exit Sub
             End If
-            Dim RFO As Response_Frame_Object = CType(Response(rfk), Response_Frame_Object)
+            Dim RFO As Response_Frame_Object = Response(rfk)
             If RFO Is Nothing Then Exit Sub
             If RR = ZW_ControllerConst.RR.Request Then
                 If gDebugLog Then
@@ -672,7 +672,7 @@ Partial Friend Class ZWaveAPI
             ' Every lookup here uses the fixed callback ID 69, not an ID read from the frame. Only
             ' an entry registered under that key is matched, and only one such reset can be
             ' pending at a time.
-            RFO = CType(Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69)), Response_Frame_Object)
+            RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69))
             ' With no pending entry, ResetNodes runs for every SET_DEFAULT frame, request or
             ' response, and nothing is marked.
             If RFO Is Nothing Then
@@ -684,7 +684,7 @@ Partial Friend Class ZWaveAPI
                 If gDebugLog Then
                     LogDebug(gFriendlyName & ": REQUEST: ZW_SET_DEFAULT, Frame=" & Debug_Frame(Frame))
                 End If
-                RFO = CType(Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69)), Response_Frame_Object)
+                RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69))
                 ' With a pending entry, only a request frame resets the nodes and completes the
                 ' entry. The response branch below only logs.
                 If RFO IsNot Nothing AndAlso RFO.FuncID = FUNC.ZW_SET_DEFAULT Then

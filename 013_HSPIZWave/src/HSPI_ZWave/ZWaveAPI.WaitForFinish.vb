@@ -250,7 +250,7 @@ Done:
                             Item.FuncTimeout = gSendTimeout
                         Else
                             Try
-                                Item.FuncTimeout = 1000 * CType(Item.SendMultiCount, Integer)
+                                Item.FuncTimeout = 1000 * Item.SendMultiCount
                                 If Item.FuncTimeout > 20000 Then Item.FuncTimeout = 20000
                             Catch ex As Exception
                                 Item.FuncTimeout = 8000

@@ -101,7 +101,7 @@ Friend Class clsZWaveDevice
 				mvarRef = Value
 			Else
 				mvarRef = Value
-				If InvalidNode(CInt(mvarRef)) Then
+				If InvalidNode(mvarRef) Then
 					mvarHSDV = Nothing
 				End If
 			End If

@@ -78,7 +78,7 @@ Friend Class clsZWaveProductIS
 		If col.Count < 1 Then Return Nothing
 		If CD Is Nothing Then Return Nothing
 		' A zero sum is taken as an unidentified device, so no lookup is done.
-		Dim DeviceUnknown As Integer = CInt(CD.Manufacturer_ID) + CInt(CD.Manufacturer_Prod_ID) + CInt(CD.Manufacturer_Prod_Type)
+		Dim DeviceUnknown As Integer = CD.Manufacturer_ID + CInt(CD.Manufacturer_Prod_ID) + CInt(CD.Manufacturer_Prod_Type)
 		If DeviceUnknown = 0 Then Return Nothing
 		Dim ReturnList As New List(Of ZWProductData)
 		For Each D As ZWProductData In col

@@ -46,7 +46,7 @@ Partial Friend Class clsZwave
 
             If bErr Then Exit Sub
 
-            Dim seq_no As Byte = CInt(SLD.Frame(3) And 3)
+            Dim seq_no As Byte = SLD.Frame(3) And 3
             Dim data_type As ZW_ConstantsEnums.ZW_ENTRYCONTROL_EVENTS = SLD.Frame(4)
             Dim data_len As Byte = SLD.Frame(5)
 
@@ -85,11 +85,11 @@ Partial Friend Class clsZwave
             ' The frame is variable length: value_id and then reserved1 shift every later field.
             ' For example, with Frame(4)=2 and reserved1=1, the open cycles are at Frame(9),
             ' cycles to service at Frame(10), and the valve node ID at Frame(12).
-            Dim value_id As Byte = CInt(SLD.Frame(4) And 7)
+            Dim value_id As Byte = SLD.Frame(4) And 7
             Dim reserved1 As Byte = SLD.Frame(5 + value_id)
             Dim mastervalveopencycles As Byte = SLD.Frame(6 + value_id + reserved1)
             Dim mastervalvecyclestoservice As Byte = SLD.Frame(6 + value_id + reserved1 + 1)
-            Dim reserverd2 As Byte = CInt(SLD.Frame(6 + value_id + reserved1 + 2) And 1)
+            Dim reserverd2 As Byte = SLD.Frame(6 + value_id + reserved1 + 2) And 1
             Dim valvenodeid As Byte = SLD.Frame(6 + value_id + reserved1 + 3)
 
             ' With Option Strict Off, any nonzero low nibble converts to True and raises the
@@ -430,9 +430,9 @@ Partial Friend Class clsZwave
                         Case ZW_ConstantsEnums.ZW_CLIMATE_CONTROL_SCHEDULE_Type.Reserved
                             state = 3.0
                         Case ZW_ConstantsEnums.ZW_CLIMATE_CONTROL_SCHEDULE_Type.Temp_Setback
-                            state = 100 + (CDbl(t_setback.SetbackValue) / 10)
+                            state = 100 + (t_setback.SetbackValue / 10)
                         Case ZW_ConstantsEnums.ZW_CLIMATE_CONTROL_SCHEDULE_Type.Perm_Setback
-                            state = 200 + (CDbl(t_setback.SetbackValue) / 10)
+                            state = 200 + (t_setback.SetbackValue / 10)
                         Case Else
                             state = 3.0
                     End Select

@@ -86,7 +86,7 @@ Partial Class clsZwave
 						If Not (Res3(1) = CByte(5)) Then Continue For
 
 						Dim MICC As Zensys.ZWave.CommandClasses.Types = CType(Res3(2), Zensys.ZWave.CommandClasses.Types)
-						Dim MICCCount As Byte = CByte(Res3(3))
+						Dim MICCCount As Byte = Res3(3)
 
 						' Only a count above 1 for the same class that was asked about counts as
 						' multi-instance. A count of 1, or a report for a different class, falls
@@ -566,7 +566,7 @@ Partial Class clsZwave
 			End If
 
 			' def meter_type, not scale supported 
-			dBS = Find_Associated_Device_by_ccType_Type_Scale(Dev.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), CByte(MeterScaleSupported))
+			dBS = Find_Associated_Device_by_ccType_Type_Scale(Dev.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), MeterScaleSupported)
 
 			' No existing device for this node, instance, meter type and scale means a new one
 			' must be built.
@@ -583,7 +583,7 @@ Partial Class clsZwave
 				' over. The version set above is dropped in favor of the device's.
 				Dat = dBS.ZWData
 
-				Dev(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), -1, CByte(MeterScaleSupported)) = Dat
+				Dev(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), -1, MeterScaleSupported) = Dat
 
 			End If
 
@@ -595,7 +595,7 @@ Partial Class clsZwave
 				Dat.Meter_Support_Obj = Supp
 			End If
 
-			Dev(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), -1, CByte(MeterScaleSupported)) = Dat
+			Dev(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER, Instance, CByte(Supp.Meter_Type), -1, MeterScaleSupported) = Dat
 
 			Try
 				colDevicesCreate(CDIndex) = Dev

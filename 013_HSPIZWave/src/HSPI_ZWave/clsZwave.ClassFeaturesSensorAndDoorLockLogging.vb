@@ -187,11 +187,11 @@ Partial Friend Class clsZwave
                             dvParent(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = Nothing
                             CI = dvParent(ccType, Instance, CInt(SensorKind), CI.ccs_SubType, CInt(ScaleVal))
 
-                            CI.CommandClass = CType(ccType, Zensys.ZWave.CommandClasses.Types)
-                            CI.CommandClass_Version = CType(vByte, Byte)
-                            CI.CommandClass_Instance = CType(Instance, Integer)
+                            CI.CommandClass = ccType
+                            CI.CommandClass_Version = vByte
+                            CI.CommandClass_Instance = Instance
                             CI.ccs_Type = CByte(SensorKind)
-                            CI.ccs_Scale = CType(ScaleVal, Byte)
+                            CI.ccs_Scale = ScaleVal
                             CI.ScaleSet = True
                             CI.ScaleText = ZW_Active
                             dvParent(ccType, Instance, CI.ccs_Type, CI.ccs_SubType, CI.ccs_Scale) = CI

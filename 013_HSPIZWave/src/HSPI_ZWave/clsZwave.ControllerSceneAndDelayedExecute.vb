@@ -189,9 +189,9 @@ Partial Friend Class clsZwave
 														Dim tempScenePairs As New List(Of ScenePair)
 														tempScenePairs.Add(Element)
 														If Element.zd.ZWRoot.CheckClass(ZWSVC_CC_ENUM.COMMAND_CLASS_SWITCH_MULTILEVEL) Then
-															dstat += Set_SwitchMultilevel_Real(CInt(Element.Level), tempScenePairs, No_Queue)
+															dstat += Set_SwitchMultilevel_Real(Element.Level, tempScenePairs, No_Queue)
 														Else
-															dstat += Set_SwitchBinary_Real(CInt(Element.Level), tempScenePairs, No_Queue)
+															dstat += Set_SwitchBinary_Real(Element.Level, tempScenePairs, No_Queue)
 														End If
 														DeviceActionUpdated = True
 													Catch e3 As Exception

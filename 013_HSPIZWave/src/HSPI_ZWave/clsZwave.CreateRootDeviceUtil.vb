@@ -689,7 +689,7 @@ Partial Friend Class clsZwave
                     If czdtc IsNot Nothing Then
                         If czdtc.Count = 1 Then
                             ' We expect only one child class on a basic device
-                            czdt = CType(czdtc(0), clsZWaveDataV3dot0)
+                            czdt = czdtc(0)
 
                             If czdt IsNot Nothing Then
                                 ' from 1.6.22 - set basic device scale values

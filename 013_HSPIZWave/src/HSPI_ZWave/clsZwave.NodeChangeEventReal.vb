@@ -528,7 +528,7 @@ Partial Friend Class clsZwave
                                                     ' below. Saved scenes are only logged.
                                                     If zd.ZWData.Scene IsNot Nothing Then
                                                         If zd.ZWData.Scene.IsManual Then
-                                                            If CInt(zd.ZWData.Scene.Count) > 0 Then
+                                                            If zd.ZWData.Scene.Count > 0 Then
                                                                 For Each sd As clsZWSceneData In zd.ZWData.Scene.AllSceneData_Array
                                                                     If sd Is Nothing Then
                                                                         ' This should not happen.  

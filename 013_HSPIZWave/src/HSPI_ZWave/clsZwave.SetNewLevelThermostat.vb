@@ -155,7 +155,7 @@ Partial Friend Class clsZwave
             Else
                 ' Since fanM is at most 10 here, masking with 15 leaves it unchanged; for example,
                 ' 3 stays 3. An undefined enum code prints as its number.
-                nLev = (CType(fanM, Byte) And 15)
+                nLev = (fanM And 15)
                 Fan_Mode_Type = fanM
                 UpdateValueMarkChange(dvChild, nLev, "Fan Mode " & Fan_Mode_Type.ToString)
                 ResetPoll(dvChild)
@@ -194,7 +194,7 @@ Partial Friend Class clsZwave
                 End If
             Else
                 ' With fanS at most 8, the mask does not change the value.
-                nLev = (CType(fanS, Byte) And 15)
+                nLev = (fanS And 15)
                 UpdateValueMarkChange(dvChild, nLev, "Fan State " & nLev.ToString)
                 ResetPoll(dvChild)
             End If
@@ -345,7 +345,7 @@ Partial Friend Class clsZwave
                     Dim other_device As clsZWaveDevice = Nothing
                     Dim other_deviceNodeID As Byte = SLD.zd.Node_ID
                     If InvalidNode(other_deviceNodeID) Then
-                        LogError("(1) Thermostat Setpoint Report for type " & CType(ccsType, ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type).ToString & " received, but the corresponding device Node ID cannot be found. (1)")
+                        LogError("(1) Thermostat Setpoint Report for type " & ccsType.ToString & " received, but the corresponding device Node ID cannot be found. (1)")
                         If gDebugLog Then LogDebugSNL("Set_New_Level FINISHING(L-1) " & SLD.ccType.ToString)
                         Exit Sub
                     Else
@@ -356,7 +356,7 @@ Partial Friend Class clsZwave
                             other_device = Nothing
                         End Try
                         If other_device Is Nothing Then
-                            LogError("(2) Thermostat Setpoint Report for type " & CType(ccsType, ZW_ConstantsEnums.ZW_Thermostat_Setpoint_Set_Type).ToString & " received, but the corresponding device Node ID cannot be found.(2) Node/Instance=" & other_deviceNodeID.ToString & "/" & SLD.Instance.ToString)
+                            LogError("(2) Thermostat Setpoint Report for type " & ccsType.ToString & " received, but the corresponding device Node ID cannot be found.(2) Node/Instance=" & other_deviceNodeID.ToString & "/" & SLD.Instance.ToString)
                             If gDebugLog Then LogDebugSNL("Set_New_Level FINISHING(L-2) " & SLD.ccType.ToString)
                             Exit Sub
                         Else

@@ -388,9 +388,9 @@ Partial Friend Class clsZwave
                                     ' multilevel gets the dimmer command, and everything else here
                                     ' is binary.
                                     If Pair.zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_SWITCH_MULTILEVEL) Then
-                                        Result = Result + Set_SwitchMultilevel_Real(CInt(Pair.Level), SingleList, No_Queue)
+                                        Result = Result + Set_SwitchMultilevel_Real(Pair.Level, SingleList, No_Queue)
                                     Else
-                                        Result = Result + Set_SwitchBinary_Real(CInt(Pair.Level), SingleList, No_Queue)
+                                        Result = Result + Set_SwitchBinary_Real(Pair.Level, SingleList, No_Queue)
                                     End If
                                 Catch ex As Exception
                                 End Try

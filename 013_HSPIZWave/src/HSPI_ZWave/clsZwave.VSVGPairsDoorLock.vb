@@ -232,7 +232,7 @@ Partial Class clsZwave
                                 ZW_ConstantsEnums.ZW_DOOR_LOCK_LOGGING_EVENT.User_Code_Changed
 
                             ' add pairs for these user code events indexed by (event_number,user_code_number)
-                            v = (CInt(lle) * 1000 + CInt(i))
+                            v = (CInt(lle) * 1000 + i)
                             vp = New VSVGPairs.VSPair(ePairStatusControl.Status)
                             vp.PairType = VSVGPairs.VSVGPairType.SingleValue
                             ' The value packs event and user code as event * 1000 + code; event 5
