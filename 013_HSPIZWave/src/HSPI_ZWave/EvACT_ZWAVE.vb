@@ -694,8 +694,7 @@ Friend Class EvACT_ZWAVE
                     Dim s As String = ""
                     Dim UserCode() As Byte = Nothing
                     Try
-                        Dim ReadOnlyReference As Byte() = ZA_UserCode
-                        UserCode = ReadOnlyReference
+                        UserCode = ZA_UserCode
                         ' The ASCII string is used only for the length check; the raw bytes are
                         ' sent unchanged. A Nothing code makes GetString throw, which leaves s
                         ' empty, so the code is rejected as invalid.

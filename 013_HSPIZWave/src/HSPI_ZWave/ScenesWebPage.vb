@@ -212,8 +212,7 @@ Public Class ScenesWebPage
             If Not key Is Nothing Then
                 If String.IsNullOrEmpty(key.Trim) Then Continue For
                 If key.ToLower.Trim.StartsWith("delete_device_") Then
-                    Dim DDID As Integer = Convert.ToInt32(Util.MidString(key, 3, "_").Trim)
-                    SCENE_Delete_dvRef = DDID
+                    SCENE_Delete_dvRef = Convert.ToInt32(Util.MidString(key, 3, "_").Trim)
                     DEVICE_Delete = True
                 ElseIf key.ToLower.Trim.StartsWith("scene_level_") Then
                     one_ZWChangeTherm = New ZWSChangeDevice

@@ -50,9 +50,7 @@ Partial Class ZWApplication
                     Else
                         If zd.ZWData.ccs_Type > 0 Then
                             ' The V2 frame is given ccs_Type for both of its type arguments.
-                            Dim retval As Byte() = NOTIFICATION_NOTIFICATION_GET_V2_Frame(zd.ZWData.ccs_Type, zd.ZWData.ccs_Type)
-
-                            Return retval
+                            Return NOTIFICATION_NOTIFICATION_GET_V2_Frame(zd.ZWData.ccs_Type, zd.ZWData.ccs_Type)
                         End If
                     End If
 

@@ -393,9 +393,7 @@ Partial Friend Class ZWApplication
 
         Try
 
-            Dim f() As Byte = FrameGenerator.Zw_ThermostatSetpointGetFrame(WhichSetPoint)
-
-            Return f
+            Return FrameGenerator.Zw_ThermostatSetpointGetFrame(WhichSetPoint)
 
         Catch ex As Exception
 

@@ -426,8 +426,7 @@ Partial Friend Class clsZwave
 										'This will then kick off a thread, and wait until the control is to run.
 										Dim newQObj As New DelayedExecute_Obj
 										newQObj.CC = SD_cc
-										Dim RunAt As DateTime = DateTime.Now.AddSeconds(sd.Delay)
-										newQObj.RunAt = RunAt
+										newQObj.RunAt = DateTime.Now.AddSeconds(sd.Delay)
 										DelayedExecute_EnQueue(newQObj)
 									End If
 

@@ -446,8 +446,7 @@ SET_NEW_LEVEL_CC_NOTIFICATION_FINISHING1:
                             ' The BASIC value is rewritten as a binary sensor report. SLD is
                             ' ByRef, so the caller sees the new frame and class after this returns
                             ' True.
-                            Dim BasicFrame As Byte() = FrameGenerator.Zw_SensorBinaryReportFrame(BasicValue)
-                            SLD.Frame = BasicFrame
+                            SLD.Frame = FrameGenerator.Zw_SensorBinaryReportFrame(BasicValue)
                             SLD.ccType = Types.COMMAND_CLASS_SENSOR_BINARY
 
                             Set_New_Level_Real_CC_SENSOR_BINARY(SLD, dvChild, dvParent)
