@@ -972,7 +972,7 @@ Namespace HSPI_ZWave
                         Exit Try
                     ElseIf APITarget.CTRL_IsInclusion Then
                         Status.Add(APITarget.gFriendlyName & " is requesting a network update from the SIS...")
-                        Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = &HFF
+                        Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                         RNUS = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate
                         Select Case RNUS
                             Case ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE
@@ -1007,7 +1007,7 @@ Namespace HSPI_ZWave
                 ' update through RequestNetworkUpdate, one after another. Otherwise,
                 ' installer-capable interfaces are given the main's data with
                 ' Synchronize_This_Interface_with_Main.
-                If APIMain.CTRL_ChipType = 5 And APIMain.CTRL_IsSUCorSIS Then
+                If APIMain.CTRL_ChipType = ChipTypes.ZW050x And APIMain.CTRL_IsSUCorSIS Then
                     Status.Add("Updating the network information on all Inclusion Controller interfaces...")
                 Else
                     Status.Add("Copying node information from the network to all interfaces...")
@@ -1033,10 +1033,10 @@ Namespace HSPI_ZWave
                     Exit Try
                 End If
 
-                If APIMain.CTRL_ChipType = 5 And APIMain.CTRL_IsSUCorSIS Then
+                If APIMain.CTRL_ChipType = ChipTypes.ZW050x And APIMain.CTRL_IsSUCorSIS Then
                     '  For Inclusion Controllers - Loop through and call RequestNetworkUpdate on all remote Inclusion Controllers. Call once, wait until the call returns, and then call again on next controller.
 
-                    Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = &HFF
+                    Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
 
                     For z2 = 0 To z.IFace_Count_MinusOne
                         OperationTime = Now
@@ -1073,7 +1073,7 @@ Namespace HSPI_ZWave
                         End If
                         Status.Add(AddNBSP(4) & "... Processing: " & CTLNET.gFriendlyName & " (" & CTLNET.CTRL_Node.ToString & ")")
 
-                        RNUS = &HFF
+                        RNUS = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                         RNUS = CTLNET.Friend_FUNC_ID_ZW_RequestNetworkUpdate
 
                         Select Case RNUS
@@ -1287,7 +1287,7 @@ SyncDone:
                     If (APITarget.Last_Network_Update = Nothing) OrElse (Now.Subtract(APITarget.Last_Network_Update).TotalHours > 11.9) Then
                         LogInfo("Requesting a network update from the SIS for interface " & APITarget.gFriendlyName, Nothing, "")
                         Status.Add(APITarget.gFriendlyName & " is requesting an update of its network information from the SIS...")
-                        Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = &HFF
+                        Dim RNUS As ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                         RNUS = APITarget.Friend_FUNC_ID_ZW_RequestNetworkUpdate
                         If RNUS = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
                             Status.Add(APITarget.gFriendlyName & " received a network update successfully.")
@@ -1498,7 +1498,7 @@ SyncDone:
                 APITarget.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_NOT_STARTED
                 ' NWI learn mode is used when supported or on chip type 5, and classic learn mode
                 ' otherwise.
-                If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = 5 Then
+                If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = ChipTypes.ZW050x Then
                     RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_NWI, Me)
                 Else
                     RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_CLASSIC, Me)
@@ -1968,7 +1968,7 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
 
                 APITarget.m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_NOT_STARTED
                 Dim RC As New ZWaveAPI.clsAddRemReplicate(ARR_Target_API:=APITarget)
-                If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = 5 Then
+                If APITarget.CTRL_SupportsNWI Or APITarget.CTRL_ChipType = ChipTypes.ZW050x Then
                     RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_NWI, Me)
                 Else
                     RC.Start_SET_LEARN_MODE_REPLICATE_RECEIVE(ZW_ControllerConst.LEARN_MODE_Mode.SET_LEARN_MODE_CLASSIC, Me)
@@ -2108,7 +2108,7 @@ OPLogic:            If Not OP.OpResponse Is Nothing And Not OPwrapup Then
                                         ' A node file is saved only for library type 5 or serial
                                         ' API 5 and up. A failed save is not checked and Result
                                         ' still ends True.
-                                        If APITarget.m_LibType = 5 Or APITarget.CTRL_SerialAPIVersion >= 5 Then
+                                        If APITarget.m_LibType = Libraries.InstallerController Or APITarget.CTRL_SerialAPIVersion >= 5 Then
                                             Dim f As String = APITarget.Get_ZWave_Filename()
                                             If System.IO.File.Exists(FixPath(gExePath & "\Data\Z-Wave\" & f)) Then
                                                 f = APITarget.Get_ZWave_Filename_Append_Date()

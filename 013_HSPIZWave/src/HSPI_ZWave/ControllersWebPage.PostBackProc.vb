@@ -1071,7 +1071,7 @@ Partial Public Class ControllersWebPage
                                                     If tiface.CTRL_IsInstaller Then
                                                         tstuff.IFace_Add(tSI.API, False)
                                                     Else
-                                                        If tSI.API.CTRL_ChipType = 5 Then
+                                                        If tSI.API.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
                                                             If tSI.API.CTRL_IsSUCorSISorPrimary Then
                                                                 tstuff.IFace_Add(tSI.API, True)
                                                             Else

@@ -98,7 +98,7 @@ Module DeviceDiagFeature
 		If zdFunction Is Nothing Then
 			' Cannot rescan nothing
 			Return New Classes_JsonResponse.JsonResponse("Cannot rescan a node of nothing.  Please try again.")
-		ElseIf HSPI.ConfigDeviceFunction <> 0 Then
+		ElseIf HSPI.ConfigDeviceFunction <> HSPI.eConfigDeviceFunction.Nada Then
 			' Cannot rescan because we are already doing something
 			Return New Classes_JsonResponse.JsonResponse("Cannot start device rescan because a device function is already in progress")
 		ElseIf HSPI.RescanObject IsNot Nothing Then
@@ -140,7 +140,7 @@ Module DeviceDiagFeature
 		End If
 
 		' Removal needs no active function and no removal object.
-		If HSPI.ConfigDeviceFunction <> 0 Then Return New Classes_JsonResponse.JsonResponse("Cannot start device removal because a device function is already in progress")
+		If HSPI.ConfigDeviceFunction <> HSPI.eConfigDeviceFunction.Nada Then Return New Classes_JsonResponse.JsonResponse("Cannot start device removal because a device function is already in progress")
 		If HSPI.RemoveFailedNodeObject IsNot Nothing Then Return New Classes_JsonResponse.JsonResponse("Function already in progress.  Please try again.")
 
 		' The task from TestDeviceConnectivityAsync holds no Await, so the test has already run on
@@ -156,7 +156,7 @@ Module DeviceDiagFeature
 	Private Function StartTestConnectivity(zdFunction As clsZWaveDevice) As Classes_JsonResponse.JsonResponse
 		If zdFunction Is Nothing Then Return New Classes_JsonResponse.JsonResponse("Cannot test node connectivity on a null device.  Please try again.")
 
-		If HSPI.ConfigDeviceFunction <> 0 Then Return New Classes_JsonResponse.JsonResponse("Cannot test node connectivity because a device function is already in progress")
+		If HSPI.ConfigDeviceFunction <> HSPI.eConfigDeviceFunction.Nada Then Return New Classes_JsonResponse.JsonResponse("Cannot test node connectivity because a device function is already in progress")
 
 		TestDeviceConnectivityAsync(zdFunction, False)
 		Return New Classes_JsonResponse.JsonResponse("")
@@ -165,7 +165,7 @@ Module DeviceDiagFeature
 	Private Function StartOptimize(zdFunction As clsZWaveDevice, full As Boolean) As Classes_JsonResponse.JsonResponse
 		If zdFunction Is Nothing Then Return New Classes_JsonResponse.JsonResponse("Cannot start node optimization on a null device.  Please try again.")
 
-		If HSPI.ConfigDeviceFunction <> 0 Then Return New Classes_JsonResponse.JsonResponse("Cannot start node optimization because a device function is already in progress")
+		If HSPI.ConfigDeviceFunction <> HSPI.eConfigDeviceFunction.Nada Then Return New Classes_JsonResponse.JsonResponse("Cannot start node optimization because a device function is already in progress")
 
 		OptimizeDeviceAsync(zdFunction, full)
 		Return New Classes_JsonResponse.JsonResponse("")

@@ -1122,7 +1122,7 @@ Friend Class EvACT_ZWAVE
                         ' names a button number on a Cooper controller.
                         If (ZA_int = 0) Then
                             'Indicator button
-                            If (net.NodeSupportsClass(dv, 135)) Then
+                            If (net.NodeSupportsClass(dv, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_INDICATOR)) Then
                                 If (clsZwave.IsSceneControllerButton(dv)) Then
                                     ' The read here targets the root node ID.
                                     Dim gets As Integer = dv.API.App.INDICATOR_INDICATOR_GET_queued(dv.ZWRoot.NodeID, ZW_ConstantsEnums.eWaitOrNot.Wait)
@@ -1257,7 +1257,7 @@ Friend Class EvACT_ZWAVE
                                 End If
                             End If
                         Else
-                            If (net.NodeSupportsClass(dv, 135)) Then
+                            If (net.NodeSupportsClass(dv, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_INDICATOR)) Then
                                 If (clsZwave.IsSceneControllerButton(dv)) Then
                                     ' The read uses the root node ID, while the write further down
                                     ' uses dv.Node_ID.

@@ -236,7 +236,7 @@ Partial Public Class WebCode_Settings
         End If
 
         ' 39 (0x27) is the Z-Wave Switch All command class.
-        If zNet.NodeSupportsClass(zd.Node_ID, 39) Then
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_ALL) Then
             ' SLOW!
             ' Check and set All On/Off Ignore
 
@@ -276,7 +276,7 @@ Partial Public Class WebCode_Settings
         End If
 
         ' 132 (0x84) is the Z-Wave Wake Up command class.
-        If zNet.NodeSupportsClass(zd.Node_ID, 132) Then
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_WAKE_UP) Then
             ' Check and set Wake-Up interval
 
             ok = True
@@ -533,7 +533,7 @@ Partial Public Class WebCode_Settings
         End If
 
         ' 99 (0x63) is the Z-Wave User Code command class.
-        If zNet.NodeSupportsClass(zd.Node_ID, 99) Then
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_USER_CODE) Then
             'User Code
             sb.Append(HTML_StartRow() & HTML_StartCell() & vbCrLf)
             sb.Append("</td></tr>" & vbCrLf & vbCrLf)
@@ -541,8 +541,8 @@ Partial Public Class WebCode_Settings
 
         End If
 
-        If zNet.NodeSupportsClass(zd.Node_ID, 38) Then
-            vers = zNet.CCVersion(zd.Node_ID, 38)
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_MULTILEVEL) Then
+            vers = zNet.CCVersion(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_MULTILEVEL)
             ' The Switch Multilevel page is shown only for class versions 2 to 254, so version 1
             ' and 255 are skipped.
             If vers > 1 And vers < 255 Then
@@ -553,7 +553,7 @@ Partial Public Class WebCode_Settings
         End If
 
         ' 53 (0x35) is the Z-Wave Meter Pulse command class.
-        If zNet.NodeSupportsClass(zd.Node_ID, 53) Then
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_METER_PULSE) Then
             sb.Append(HTML_StartRow() & HTML_StartCell() & vbCrLf)
             sb.Append("</td></tr>" & vbCrLf & vbCrLf)
             sb.Append(ZWave_METER_PULSE(zd, zNet, PageName))
@@ -570,7 +570,7 @@ Partial Public Class WebCode_Settings
 
         ' 112 (0x70) is the Z-Wave Configuration command class. The ST814 block is added ahead of
         ' the generic configuration section.
-        If zNet.NodeSupportsClass(zd.Node_ID, 112) Then
+        If zNet.NodeSupportsClass(zd.Node_ID, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_CONFIGURATION) Then
             sb.Append(HTML_StartRow() & HTML_StartCell() & vbCrLf)
             sb.Append("</td></tr>" & vbCrLf & vbCrLf)
             If zd.ZWRoot.Manufacturer_ID = 96 And zd.ZWRoot.Manufacturer_Prod_Type = 6 Then

@@ -238,7 +238,7 @@ Namespace HSPI_ZWave
         End Function
         Friend Function Supports(ByVal Func As Zensys.ZWave.Enums.FUNC) As Boolean
             Try
-                If Func = 0 Then Return False
+                If Func = Zensys.ZWave.Enums.FUNC.None Then Return False
                 ' Function ids map to bits counting from 1: id n is bit (n-1) mod 8 of byte
                 ' (n-1)\8. For id 19, Increment is 18, which gives byte 2, bit 2.
                 Dim Increment As Integer = CInt(Func) - 1

@@ -615,7 +615,7 @@ Partial Friend Class ZWApplication
 
 				Case Else
 					' An unknown meter type is reported as type 0 with scale 15.
-					MeterType = 0
+					MeterType = METER_REPORT_METER_TYPE.Unknown
 					ScaleReportType = 15
 			End Select
 

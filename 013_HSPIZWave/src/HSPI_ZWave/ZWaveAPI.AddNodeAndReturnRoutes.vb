@@ -182,7 +182,7 @@ UpdateManager1:
                 If Not waiting Then
                     ErrorList &= zd.Node_ID & " "
                     If Not Quietly Then
-                        If zd.ZWRoot.CheckClass(128) Then
+                        If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_BATTERY) Then
                             Util.LogWarning(gFriendlyName & ": Unable to optimize node " & zd.Node_ID.ToString & ", " & Util.DeviceName(zd.dvRef) & ", it did not respond. This battery powered device needs to be awake to use this Z-Wave feature.", Res, "#D58000")
                         Else
                             Util.LogWarning(gFriendlyName & ": Unable to optimize node " & zd.Node_ID.ToString & ", " & Util.DeviceName(zd.dvRef) & ", it did not respond. ", Res, "#D58000")
@@ -388,7 +388,7 @@ UpdateManager1:
             End If
 
             Try
-                If .ZWRoot.CheckClass(&H2D) Then
+                If .ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SCENE_CONTROLLER_CONF) Then
                     Return ARR_Returns.Controller_No_Function
                 End If
             Catch ex As Exception

@@ -460,9 +460,9 @@ ShutDown:
             If m_replicationStatus = ZW_ControllerConst.HOMESEER_REPLICATION_Status.REPLICATION_RECEIVE_APP_INFO Then
                 'We got all app info in one burst, therefore:
                 InitProc()
-                gZWave.Devices_00_Start(False, Res, 1, dv)
+                gZWave.Devices_00_Start(False, Res, SyncType.Full, dv)
             Else
-                gZWave.Devices_00_Start(False, Res, 1, dv, TheNode)
+                gZWave.Devices_00_Start(False, Res, SyncType.Full, dv, TheNode)
             End If
 
             Check_Devices()
@@ -562,7 +562,7 @@ ShutDown:
             If TheNode > 0 Then
                 Res.Status.Add("Synchronizing node information with HomeSeer and creating new device(s) as necessary...")
                 ' 3.0.6.4 Fix empty imports when done in a trhead.
-                gZWave.Devices_00_Start(False, Res, 1, Nothing, TheNode)
+                gZWave.Devices_00_Start(False, Res, SyncType.Full, Nothing, TheNode)
             End If
 
             Res.Status.Add("Reloading (importing) node information...")
@@ -616,7 +616,7 @@ ShutDown:
             ' 3.0.6.4 Fix empty devices when done
             Check_Devices()
             ' Node 0 is passed, so no single node is targeted.
-            gZWave.Devices_00_Start(False, Res, 1, Nothing, 0)
+            gZWave.Devices_00_Start(False, Res, SyncType.Full, Nothing, 0)
             Reset_Replication_Flags()
         Catch ex As Exception
             Res.ErrorString = "Exception in Add_Remove_Node_Finish: " & ex.Message

@@ -665,7 +665,7 @@ Partial Friend Class ZWaveAPI
                             'Monoprice Outlets don't hail after basic set.
                             If Exec_ZW.zd.ZWRoot.CheckClass(Types.Multi_Channel) Then
                                 'We found an outlet, now we request their wattage.
-                                App.GetAllLevels(Exec_ZW.zd, 1, False, False)
+                                App.GetAllLevels(Exec_ZW.zd, eWaitOrNot.Wait, False, False)
 
                             End If
                         End If

@@ -38,7 +38,7 @@ Partial Class ZWaveAPI
 
                             GetControllerInfo(True, True)
 
-                            gZWave.Devices_00_Start(True, Nothing, 3, Nothing, sessionId)
+                            gZWave.Devices_00_Start(True, Nothing, SyncType.From_Import, Nothing, sessionId)
                             Dim complete As New COMMAND_CLASS_INCLUSION_CONTROLLER.COMPLETE()
                             complete.status = 1
 

@@ -92,7 +92,7 @@ Partial Friend Class ZWaveAPI
         Dim Root_Device As clsZWaveDevice
         Dim DeviceName As String
 
-        If (SendHow = 0) Then 'Dont allow sending with no options
+        If (SendHow = transmit_options_values.TRANSMIT_NO_OPTIONS) Then 'Dont allow sending with no options
             SendHow = NormalTX
         End If
 
@@ -397,7 +397,7 @@ Partial Friend Class ZWaveAPI
                                      Optional S2FollowUp As Boolean = False) As Boolean
         Try
 
-            If (SendHow = 0) Then 'Dont allow sending with no options
+            If (SendHow = transmit_options_values.TRANSMIT_NO_OPTIONS) Then 'Dont allow sending with no options
                 SendHow = NormalTX
             End If
 
@@ -537,14 +537,14 @@ Partial Friend Class ZWaveAPI
                         If (Sec_Level = ZW_ConstantsEnums.ZWSecureTrans.Undefined) Then
                             Secure = ZW_ConstantsEnums.ZWSecureTrans.UnSecured
                             If (NodeID <> 255) Then
-                                MASTER_Send_Data_Set_Security(NodeID, CC1, &H60, Secure) 'Last breadcrumb in the chain is the "Encapsulator"
+                                MASTER_Send_Data_Set_Security(NodeID, CC1, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL, Secure) 'Last breadcrumb in the chain is the "Encapsulator"
                             End If
                         End If
 
                         MASTER_Send_Data_REAL_Busy_Check_Wait()
                         ' &H60 is passed as the reply class, so the report wait looks for the
                         ' wrapper class, not the inner one.
-                        Result = MASTER_Send_Data_REAL(NodeID, Frame2, WaitForResponse, &H60, MoreMatch, RespFrame2, META, SendHow, Secure, CRC16, Priority, S2FollowUp)
+                        Result = MASTER_Send_Data_REAL(NodeID, Frame2, WaitForResponse, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL, MoreMatch, RespFrame2, META, SendHow, Secure, CRC16, Priority, S2FollowUp)
                         MASTER_Send_Data_REAL_Busy = False
 
                         'MASTER_Send_Data_Real gets a return frame and we report back 
@@ -633,7 +633,7 @@ Partial Friend Class ZWaveAPI
                         ReDim MoreMatch(0)
                         MoreMatch(0) = &H6
                         MASTER_Send_Data_REAL_Busy_Check_Wait()
-                        Result = MASTER_Send_Data_REAL(NodeID, Frame2, WaitForResponse, &H60, MoreMatch, RespFrame2, META, SendHow, Secure, CRC16, Priority, S2FollowUp)
+                        Result = MASTER_Send_Data_REAL(NodeID, Frame2, WaitForResponse, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL, MoreMatch, RespFrame2, META, SendHow, Secure, CRC16, Priority, S2FollowUp)
                         MASTER_Send_Data_REAL_Busy = False
 
                         If (Result <> ZW_ControllerConst.SEND_DATA_Status.TRANSMIT_COMPLETE_OK) Then

@@ -36,7 +36,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(2) = &H53
             OutgoingData(3) = ZW_RequestNetworkUpdate_FuncID
             O = New Response_Frame_Object
-            O.FuncID = &H53
+            O.FuncID = FUNC.ZW_REQUEST_NETWORK_UPDATE
             O.SendID = ZW_RequestNetworkUpdate_FuncID
             rf.FuncID = O.FuncID
             ' The reply is matched on FuncID plus this rolling ID, so two updates in flight get
@@ -68,7 +68,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(2) = &H41
             OutgoingData(3) = nodeid
             O = New Response_Frame_Object
-            O.FuncID = &H41
+            O.FuncID = FUNC.ZW_GET_NODE_PROTOCOL_INFO
             rf.FuncID = O.FuncID
 
             ' Only one protocol-info request may be outstanding. Wait up to 10 s, in 10 ms steps,
@@ -84,7 +84,7 @@ Partial Friend Class ZWaveAPI
                 ' its waiter stops before this request takes over the field.
                 If (GetNodeProtocolInfo <> 0) Then
                     Dim R As Response_Frame_Object = Nothing
-                    Dim rkey As ZW_Response_Frame_Keys = ResponseKey(&H41, GetNodeProtocolInfo)
+                    Dim rkey As ZW_Response_Frame_Keys = ResponseKey(FUNC.ZW_GET_NODE_PROTOCOL_INFO, GetNodeProtocolInfo)
                     R = Response(rkey)
                     If (R IsNot Nothing) Then
                         R.Error_Abort = True
@@ -157,7 +157,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(3) = &H40
             OutgoingData(4) = region
             O = New Response_Frame_Object
-            O.FuncID = &HB
+            O.FuncID = FUNC.SERIAL_API_SETUP
             rf.FuncID = O.FuncID
             O.SendID = 0
             rf.SendID = O.SendID
@@ -187,7 +187,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(2) = &HB
             OutgoingData(3) = &H20
             O = New Response_Frame_Object
-            O.FuncID = &HB
+            O.FuncID = FUNC.SERIAL_API_SETUP
             rf.FuncID = O.FuncID
             O.SendID = 0
             rf.SendID = O.SendID
@@ -215,7 +215,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(2) = &H17
             OutgoingData(3) = PowerLevel
             O = New Response_Frame_Object
-            O.FuncID = &H17
+            O.FuncID = FUNC.ZW_RF_POWER_LEVEL_SET
             rf.FuncID = O.FuncID
             O.SendID = 0
             rf.SendID = O.SendID
@@ -267,7 +267,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(1) = 0
             OutgoingData(2) = &HBA
             O = New Response_Frame_Object
-            O.FuncID = &HBA
+            O.FuncID = FUNC.ZW_RF_POWER_LEVEL_GET
             rf.FuncID = O.FuncID
             O.SendID = 0
             rf.SendID = O.SendID
@@ -368,7 +368,7 @@ Partial Friend Class ZWaveAPI
             OutgoingData(5) = SendTestFrame_FuncID
 
             O = New Response_Frame_Object
-            O.FuncID = &HBE
+            O.FuncID = FUNC.ZW_SEND_TEST_FRAME
             rf.FuncID = O.FuncID
             O.SendID = OutgoingData(5)
             rf.SendID = O.SendID
@@ -511,10 +511,10 @@ Partial Friend Class ZWaveAPI
             OutgoingData(3) = CByte(3)
             ' Bytes 4 and 5 depend on the library type.
             Select Case m_LibType
-                Case 2, 5
+                Case Libraries.PortableController, Libraries.InstallerController
                     OutgoingData(4) = 1
                     OutgoingData(5) = 3
-                Case 1
+                Case Libraries.StaticController
                     OutgoingData(4) = 2
                     OutgoingData(5) = 1
                 Case Else
@@ -526,7 +526,7 @@ Partial Friend Class ZWaveAPI
             CCArray = CCList.ToArray
             Array.Copy(CCArray, 0, OutgoingData, 7, CCArray.Length)
             O = New Response_Frame_Object
-            O.FuncID = &H3
+            O.FuncID = FUNC.SERIAL_API_APPL_NODE_INFORMATION
             rf.FuncID = O.FuncID
             rf.SendID = 0
             O.Outgoing = OutgoingData

@@ -326,7 +326,7 @@ Partial Friend Class ZWaveAPI
                 ' The entry is accepted only if its FuncID agrees with Which. A callback for one
                 ' send variant cannot complete an entry of another variant that shares the
                 ' callback ID.
-                If RFO IsNot Nothing AndAlso ((RFO.FuncID = FUNC.ZW_SEND_DATA And Which = ZW_ControllerConst.SDMetaMulti.SendData) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_META And Which = ZW_ControllerConst.SDMetaMulti.SendData_Meta) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi) Or (RFO.FuncID = &HAB And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi_Bridge) Or (RFO.FuncID = &HA9 And Which = ZW_ControllerConst.SDMetaMulti.SendData_Bridge)) Then
+                If RFO IsNot Nothing AndAlso ((RFO.FuncID = FUNC.ZW_SEND_DATA And Which = ZW_ControllerConst.SDMetaMulti.SendData) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_META And Which = ZW_ControllerConst.SDMetaMulti.SendData_Meta) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI_BRIDGE And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi_Bridge) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_BRIDGE And Which = ZW_ControllerConst.SDMetaMulti.SendData_Bridge)) Then
                     RFO.Frame = Frame
                     RFO.Received = True
                     RFO.StatusReturn.Status = Frame(4)
@@ -364,7 +364,7 @@ Partial Friend Class ZWaveAPI
                 ' A response carries no callback ID, so the pending entry is fetched by function
                 ' alone.
                 RFO = Response.GetSendResultResponseObject(CType(SendDataType, FUNC))
-                If RFO IsNot Nothing AndAlso ((RFO.FuncID = FUNC.ZW_SEND_DATA And Which = ZW_ControllerConst.SDMetaMulti.SendData) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_META And Which = ZW_ControllerConst.SDMetaMulti.SendData_Meta) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi) Or (RFO.FuncID = &HAB And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi_Bridge) Or (RFO.FuncID = &HA9 And Which = ZW_ControllerConst.SDMetaMulti.SendData_Bridge)) Then
+                If RFO IsNot Nothing AndAlso ((RFO.FuncID = FUNC.ZW_SEND_DATA And Which = ZW_ControllerConst.SDMetaMulti.SendData) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_META And Which = ZW_ControllerConst.SDMetaMulti.SendData_Meta) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_MULTI_BRIDGE And Which = ZW_ControllerConst.SDMetaMulti.SendData_Multi_Bridge) Or (RFO.FuncID = FUNC.ZW_SEND_DATA_BRIDGE And Which = ZW_ControllerConst.SDMetaMulti.SendData_Bridge)) Then
                     RFO.Frame = Frame
                     RFO.Received = True
                     RFO.StatusReturn.Retrn = Frame(3)

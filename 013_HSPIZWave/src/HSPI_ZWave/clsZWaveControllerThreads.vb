@@ -199,13 +199,13 @@ Partial Class clsZwave
                                     'This a work around for now.
                                     Dim Classes As New List(Of Zensys.ZWave.CommandClasses.Types)
                                     With Classes
-                                        .Add(&H80)
-                                        .Add(&H71)
-                                        .Add(&H62)
-                                        .Add(&H63)
-                                        .Add(&H70)
-                                        .Add(&H20)
-                                        .Add(&H86)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_BATTERY)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_NOTIFICATION)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_DOOR_LOCK)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_USER_CODE)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_CONFIGURATION)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_BASIC)
+                                        .Add(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_VERSION)
                                         'Protection NOT supported by the Schlage Lock it will return  NO and will then abort
                                     End With
                                     'Set the security class information manually.

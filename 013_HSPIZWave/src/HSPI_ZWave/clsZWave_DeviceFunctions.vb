@@ -43,14 +43,14 @@ Namespace HSPI_ZWave
             ' returns early. This path and the next one skip the Poll_Failures reset and the
             ' queued level.
             If (zd.ZWRoot.Manufacturer_ID = 64) Then
-                If zd.ZWRoot.CheckClass(&H60) Then
+                If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL) Then
                     zd.API.App.GetAllLevels(zd, eWaitOrNot.Wait, False, False, Nothing)
                     Exit Sub
                 End If
             End If
             '122 = 0x000000000000007A - Merten
             If (zd.ZWRoot.Manufacturer_ID = 122) Then
-                If zd.ZWRoot.CheckClass(&H60) Then
+                If zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL) Then
                     s = "Test function for Schneider Electric/Merten Dimmer Switch. Contact Contoso if the Status Updates properly for " & DeviceName(zd)
                     LogInfo(s, Nothing, "#FFFFFF")
                     zd.API.App.GetAllLevels(zd, eWaitOrNot.Wait, False, False, Nothing)

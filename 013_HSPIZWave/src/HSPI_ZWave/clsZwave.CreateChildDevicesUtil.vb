@@ -390,8 +390,8 @@ Partial Class clsZwave
                 End If
                 ' The network's per-node table is refilled if either value is 0. Both values are
                 ' written together, and only when the node reports a non-zero multi-channel value.
-                If (MyNetwork.Multi_Channel(CurZWDevice.Node_ID) = 0) OrElse (MyNetwork.Multi_Channel_Endpoints(CurZWDevice.Node_ID) = 0) Then
-                    If CD.Multi_Channel <> 0 Then
+                If (MyNetwork.Multi_Channel(CurZWDevice.Node_ID) = Multi_Channel_Status.Unknown) OrElse (MyNetwork.Multi_Channel_Endpoints(CurZWDevice.Node_ID) = 0) Then
+                    If CD.Multi_Channel <> Multi_Channel_Status.Unknown Then
                         MyNetwork.Multi_Channel(CurZWDevice.Node_ID) = CD.Multi_Channel
                         MyNetwork.Multi_Channel_Endpoints(CurZWDevice.Node_ID) = CD.Multi_Channel_Endpoints
                     End If

@@ -264,9 +264,9 @@ Partial Friend Class clsZwave
 
                 ' 27/8/13 - from v3.0.7.1 to avoid being overwritten somehow
                 ' ################ 20/3/13 - from v3.0.6.6 ##########################
-                If MyNetwork.Multi_Channel(FoundDevice.Node_ID) = 0 OrElse MyNetwork.Multi_Channel_Endpoints(FoundDevice.Node_ID) = 0 Then
+                If MyNetwork.Multi_Channel(FoundDevice.Node_ID) = Multi_Channel_Status.Unknown OrElse MyNetwork.Multi_Channel_Endpoints(FoundDevice.Node_ID) = 0 Then
                     ' this is the only place changes to set should be added to clsZWNetwork
-                    If FD.Multi_Channel <> 0 Then
+                    If FD.Multi_Channel <> Multi_Channel_Status.Unknown Then
                         MyNetwork.Multi_Channel(FoundDevice.Node_ID) = FD.Multi_Channel
                         MyNetwork.Multi_Channel_Endpoints(FoundDevice.Node_ID) = FD.Multi_Channel_Endpoints
                     End If

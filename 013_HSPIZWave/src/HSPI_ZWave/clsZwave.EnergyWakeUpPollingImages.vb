@@ -14,7 +14,7 @@ Partial Friend Class clsZwave
     Friend Sub Devices_70_DoEnergyDevice(ByRef zd As clsZWaveDevice)
         ' Energy device type 1 is the default. Only manufacturer 134 with product type 2 or 3 and
         ' a listed product ID gets a different type.
-        Dim ED As HomeSeerAPI.EnergyAPIModule.enumEnergyDevice = 1
+        Dim ED As HomeSeerAPI.EnergyAPIModule.enumEnergyDevice = EnergyAPIModule.enumEnergyDevice.Consumer
         Select Case zd.ZWRoot.Manufacturer_ID
             Case 134
 
@@ -33,7 +33,7 @@ Partial Friend Class clsZwave
                             Case 6, 18, 26
                                 ED = 11
                             Case 11, 19, 25, 27
-                                ED = 1
+                                ED = EnergyAPIModule.enumEnergyDevice.Consumer
                             ' Gives the same result as IDs 6, 18 and 26.
                             Case 24
                                 ED = 11
@@ -114,7 +114,7 @@ Partial Friend Class clsZwave
             If zd.ZWRoot.Manufacturer_ID = CInt(&H27A) And zd.ZWRoot.Manufacturer_Prod_ID = CInt(&HA008) And
                zd.ZWRoot.Manufacturer_Prod_Type = CInt(&HA000) Then
 
-                If zd.ZWData.CommandClass = 38 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_MULTILEVEL Then
                     zd.ZWData.CCBasic = True
                 End If
                 ' The GoTo jumps straight to the save check and skips every later rule. For this
@@ -135,14 +135,14 @@ Partial Friend Class clsZwave
             End If
 
             If IsHSM100(zd) Or IsHSM101(zd) Then
-                If zd.ZWData.CommandClass = 49 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_MULTILEVEL Then
 
                     ' HSM100 gets True for class 49 only on instance 1. HSM101 never gets True for
                     ' class 49, but both get True for class 48.
                     If IsHSM100(zd) And zd.ZWData.CommandClass_Instance = 1 Then
                         zd.ZWData.CCBasic = True
                     End If
-                ElseIf zd.ZWData.CommandClass = 48 Then
+                ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
 
                     zd.ZWData.CCBasic = True
 
@@ -163,7 +163,7 @@ Partial Friend Class clsZwave
             End If
 
             If zd.PARENT Then
-                If zd.ZWRoot.Node_Type = 18 Then
+                If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.GENERIC_TYPE_SWITCH_REMOTE Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
@@ -176,7 +176,7 @@ Partial Friend Class clsZwave
 
                 If zd.CHILD Then
 
-                    If zd.ZWData.CommandClass = 48 Then
+                    If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                         zd.ZWData.CCBasic = True
                     End If
                 End If
@@ -186,20 +186,20 @@ Partial Friend Class clsZwave
 
                 If zd.CHILD Then
 
-                    If zd.ZWData.CommandClass = 48 Then
+                    If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                         zd.ZWData.CCBasic = True
-                    ElseIf zd.ZWData.CommandClass = 38 Then
+                    ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_MULTILEVEL Then
                         zd.ZWData.CCBasic = True
-                    ElseIf zd.ZWData.CommandClass = 37 Then
+                    ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_BINARY Then
                         zd.ZWData.CCBasic = True
                     End If
                 End If
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 26 Then
-                If zd.ZWData.CommandClass = 38 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_MULTILEVEL Then
                     zd.ZWData.CCBasic = True
-                ElseIf zd.ZWData.CommandClass = 37 Then
+                ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
                 ' This must stay after the class 37/38 rule above. For this product type with
@@ -211,53 +211,53 @@ Partial Friend Class clsZwave
 
             If zd.ZWRoot.Manufacturer_ID = 5 Then
 
-                If zd.ZWData.CommandClass = 38 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_MULTILEVEL Then
                     zd.ZWData.CCBasic = True
-                ElseIf zd.ZWData.CommandClass = 37 Then
+                ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SWITCH_BINARY Then
                     zd.ZWData.CCBasic = True
-                ElseIf zd.ZWData.CommandClass = 48 Then
+                ElseIf zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
 
             If IsACTZIR000(zd) Then
-                If zd.ZWData.CommandClass = 48 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 96 Then
-                If zd.ZWData.CommandClass = 48 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 132 Then
-                If zd.ZWData.CommandClass = 48 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 265 Then
-                If zd.ZWData.CommandClass = 48 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                     zd.ZWData.CCBasic = True
                 End If
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 271 Then
                 Select Case zd.ZWData.CommandClass
-                    Case 48
+                    Case Types.COMMAND_CLASS_SENSOR_BINARY
                         zd.ZWData.CCBasic = True
-                    Case 37
+                    Case Types.COMMAND_CLASS_SWITCH_BINARY
                         zd.ZWData.CCBasic = True
-                    Case 38
+                    Case Types.COMMAND_CLASS_SWITCH_MULTILEVEL
                         zd.ZWData.CCBasic = True
                 End Select
             End If
 
             If zd.ZWRoot.Manufacturer_ID = 335 Then
                 If zd.CHILD Then
-                    If zd.ZWData.CommandClass = 48 Then
+                    If zd.ZWData.CommandClass = Types.COMMAND_CLASS_SENSOR_BINARY Then
                         zd.ZWData.CCBasic = True
                     End If
                 End If
@@ -265,7 +265,7 @@ Partial Friend Class clsZwave
 
             If zd.ZWRoot.Manufacturer_ID = CInt(&H3B) And zd.ZWRoot.Manufacturer_Prod_ID = CInt(&H4C4C) And zd.ZWRoot.Manufacturer_Prod_Type = CInt(&H4155) Then
                 If zd.CHILD Then
-                    If zd.ZWData.CommandClass = 98 Then
+                    If zd.ZWData.CommandClass = Types.COMMAND_CLASS_DOOR_LOCK Then
                         zd.ZWData.CCBasic = True
                     End If
                 End If
@@ -303,7 +303,7 @@ CheckBasic_Done:
         Dim Done As Boolean = False
         Dim SetPollingAssociation As Boolean = False
         Try
-            If zd.ZWRoot.Node_Type = 8 Then IsThermo = True
+            If zd.ZWRoot.Node_Type = Zensys.ZWave.GenericDevices.Types.GENERIC_TYPE_THERMOSTAT Then IsThermo = True
 
             If zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_ASSOCIATION) Or zd.ZWRoot.CheckClass(CommandClasses.Types.COMMAND_CLASS_MULTI_CHANNEL_ASSOCIATION) Then
                 ' Association group 1 is tried first and 255 only as a fallback. A match in either
@@ -392,7 +392,7 @@ CheckBasic_Done:
             End If
 
             If isNew Then
-                If zd.ZWData.CommandClass = 128 Then
+                If zd.ZWData.CommandClass = Types.COMMAND_CLASS_BATTERY Then
                     ' Example: 43200 seconds is a 12 hour interval.
                     zd.ZWData.PollRate = 43200
                     zd.ZWData.PollCounter = 1
@@ -429,9 +429,9 @@ CheckBasic_Done:
 
             ' Classes 34 and 91 never get an automatic interval.
             Select Case zd.ZWData.CommandClass
-                Case 34
+                Case Types.COMMAND_CLASS_APPLICATION_STATUS
                     SetIt = False
-                Case 91
+                Case Types.COMMAND_CLASS_CENTRAL_SCENE
 
 
                     SetIt = False
@@ -710,7 +710,7 @@ CheckBasic_Done:
         Try
             Select Case zd.ZWData.CommandClass
                 ' Class 34 never receives a product polling interval.
-                Case 34
+                Case Types.COMMAND_CLASS_APPLICATION_STATUS
                     Exit Sub
             End Select
             ' A poll rate already on the device is never overwritten. Only a zero rate takes the
@@ -742,7 +742,7 @@ CheckBasic_Done:
                         ' hours. For CT30, class 128 then falls to Case Else below and exits, so
                         ' that value is kept.
                         If Is2GigCT100(zd) Or Is2GigCT30(zd) Then
-                            If zd.ZWData.CommandClass = 128 Then
+                            If zd.ZWData.CommandClass = Types.COMMAND_CLASS_BATTERY Then
                                 zd.ZWData.PollRate = 86400
                                 If zd.ZWData.PollRate > 0 Then
                                     zd.ZWData.PollCounter = 1
@@ -752,9 +752,9 @@ CheckBasic_Done:
 
                         If Is2GigCT30(zd) Then
                             Select Case zd.ZWData.CommandClass
-                                Case 64, 67, 68
+                                Case Types.COMMAND_CLASS_THERMOSTAT_MODE, Types.COMMAND_CLASS_THERMOSTAT_SETPOINT, Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE
                                     zd.ZWData.PollRate = 3600
-                                Case 49, 66, 69
+                                Case Types.COMMAND_CLASS_SENSOR_MULTILEVEL, Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE, Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE
                                     zd.ZWData.PollRate = 1800
                                 Case Else
                                     Exit Sub
@@ -767,13 +767,13 @@ CheckBasic_Done:
 
                 Case CInt(&H5B)
                     If zd.CHILD Then
-                        If zd.ZWData.CommandClass = 69 Then
+                        If zd.ZWData.CommandClass = Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE Then
                             zd.ZWData.PollRate = 600
                             If zd.ZWData.PollRate > 0 Then
                                 zd.ZWData.PollCounter = 1
                             End If
                         End If
-                        If zd.ZWData.CommandClass = 66 Then
+                        If zd.ZWData.CommandClass = Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE Then
                             zd.ZWData.PollRate = 300
                             If zd.ZWData.PollRate > 0 Then
                                 zd.ZWData.PollCounter = 1
@@ -784,7 +784,7 @@ CheckBasic_Done:
                 Case CInt(&H39)
                     If zd.CHILD Then
 
-                        If zd.ZWData.CommandClass = 67 Then
+                        If zd.ZWData.CommandClass = Types.COMMAND_CLASS_THERMOSTAT_SETPOINT Then
                             zd.ZWData.PollRate = 900
                             If zd.ZWData.PollRate > 0 Then
                                 zd.ZWData.PollCounter = 1
@@ -796,17 +796,17 @@ CheckBasic_Done:
                     ' Applies only when product ID and product type are both 1.
                     If zd.ZWRoot.Manufacturer_Prod_ID = CInt(&H1) And zd.ZWRoot.Manufacturer_Prod_Type = CInt(&H1) Then
                         Select Case zd.ZWData.CommandClass
-                            Case 68
+                            Case Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE
                                 zd.ZWData.PollRate = 301
-                            Case 69
+                            Case Types.COMMAND_CLASS_THERMOSTAT_FAN_STATE
                                 zd.ZWData.PollRate = 301
-                            Case 64
+                            Case Types.COMMAND_CLASS_THERMOSTAT_MODE
                                 zd.ZWData.PollRate = 901
-                            Case 66
+                            Case Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE
                                 zd.ZWData.PollRate = 299
-                            Case 67
+                            Case Types.COMMAND_CLASS_THERMOSTAT_SETPOINT
                                 zd.ZWData.PollRate = 903
-                            Case 49
+                            Case Types.COMMAND_CLASS_SENSOR_MULTILEVEL
                                 zd.ZWData.PollRate = 599
                             Case Else
                                 Exit Sub
@@ -821,7 +821,7 @@ CheckBasic_Done:
                     ' enough.
                     If zd.ZWRoot.Manufacturer_Prod_Type = CInt(&H5452) Or zd.ZWRoot.Manufacturer_Prod_ID = CInt(&H5431) Then
                         If zd.CHILD Then
-                            If zd.ZWData.CommandClass = 67 Then
+                            If zd.ZWData.CommandClass = Types.COMMAND_CLASS_THERMOSTAT_SETPOINT Then
                                 zd.ZWData.PollRate = 900
                                 If zd.ZWData.PollRate > 0 Then
                                     zd.ZWData.PollCounter = 1
@@ -837,15 +837,15 @@ CheckBasic_Done:
                         Exit Sub
                     End If
                     Select Case zd.ZWData.CommandClass
-                        Case 68
+                        Case Types.COMMAND_CLASS_THERMOSTAT_FAN_MODE
                             zd.ZWData.PollRate = 301
-                        Case 64
+                        Case Types.COMMAND_CLASS_THERMOSTAT_MODE
                             zd.ZWData.PollRate = 901
-                        Case 66
+                        Case Types.COMMAND_CLASS_THERMOSTAT_OPERATING_STATE
                             zd.ZWData.PollRate = 299
-                        Case 67
+                        Case Types.COMMAND_CLASS_THERMOSTAT_SETPOINT
                             zd.ZWData.PollRate = 903
-                        Case 49
+                        Case Types.COMMAND_CLASS_SENSOR_MULTILEVEL
                             zd.ZWData.PollRate = 599
                         Case Else
                             Exit Sub

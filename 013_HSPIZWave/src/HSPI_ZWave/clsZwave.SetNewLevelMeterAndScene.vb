@@ -67,7 +67,7 @@ Partial Friend Class clsZwave
             End If
 
             sUnit_of_Measure = ""
-            Meter_Type = 0
+            Meter_Type = METER_REPORT_METER_TYPE.Unknown
             Energy_Type = ZW_ConstantsEnums.ZW_METER_RATES.UNKNOWN
             bExport_Supported = False
 

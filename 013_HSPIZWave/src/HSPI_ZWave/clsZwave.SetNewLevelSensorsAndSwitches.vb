@@ -72,7 +72,7 @@ Partial Class clsZwave
 
                         dvZ = Nothing
                         Try
-                            dvZ = Find_Associated_Device_by_ccType_Type(gChildNode, &H9C, SLD.Instance, SLD.Frame(3))
+                            dvZ = Find_Associated_Device_by_ccType_Type(gChildNode, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SENSOR_ALARM, SLD.Instance, SLD.Frame(3))
                         Catch ex As Exception
                             dvZ = Nothing
                         End Try
@@ -154,14 +154,14 @@ Partial Class clsZwave
 
         Try
             ' Command class &H30 is Sensor Binary.
-            If dvChild IsNot Nothing AndAlso dvChild.ZWData IsNot Nothing AndAlso dvChild.ZWData.CommandClass = &H30 Then
+            If dvChild IsNot Nothing AndAlso dvChild.ZWData IsNot Nothing AndAlso dvChild.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SENSOR_BINARY Then
                 ' The version comes from the child when its CC is &H30, otherwise from the parent.
                 ' 0 means neither supplied one.
                 version = dvChild.ZWData.CommandClass_Version
             End If
 
             If (dvParent IsNot Nothing) AndAlso (version = 0) Then
-                If dvParent.ZWData IsNot Nothing AndAlso dvParent.ZWData.CommandClass = &H30 Then
+                If dvParent.ZWData IsNot Nothing AndAlso dvParent.ZWData.CommandClass = Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SENSOR_BINARY Then
                     version = dvParent.ZWData.CommandClass_Version
                 End If
             End If
@@ -285,7 +285,7 @@ Partial Class clsZwave
 
                             dvZ = Nothing
                             Try ' Fix for bad data received or non-compliant devices.
-                                dvZ = Find_Associated_Device_by_ccType_Type(gChildNode, &H31, SLD.Instance, Convert.ToInt32(gCCS_Type))
+                                dvZ = Find_Associated_Device_by_ccType_Type(gChildNode, Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SENSOR_MULTILEVEL, SLD.Instance, Convert.ToInt32(gCCS_Type))
                             Catch ex As Exception
                                 dvZ = Nothing
                             End Try
@@ -462,7 +462,7 @@ Partial Class clsZwave
 
             If (SLD.Frame IsNot Nothing) AndAlso (SLD.Frame.Length > 2) Then
                 Select Case SLD.ccType
-                    Case &H25 ' Binary On/Off Switch
+                    Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_BINARY ' Binary On/Off Switch
                         ' In Z-Wave Switch Binary, 1 is Set and 3 is Report. CC &H28 accepts only
                         ' 3.
                         If (SLD.Frame(1) = 1) Or (SLD.Frame(1) = 3) Then
@@ -470,7 +470,7 @@ Partial Class clsZwave
                         Else
                             Exit Sub
                         End If
-                    Case &H28 ' Binary On/Off Switch #2
+                    Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_TOGGLE_BINARY ' Binary On/Off Switch #2
                         If SLD.Frame(1) = 3 Then
                             Level = SLD.Frame(2)
                         Else
@@ -585,13 +585,13 @@ Partial Class clsZwave
 
             If (SLD.Frame IsNot Nothing) AndAlso (SLD.Frame.Length > 2) Then
                 Select Case SLD.ccType
-                    Case &H26 ' Multilevel Switch
+                    Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_MULTILEVEL ' Multilevel Switch
                         If (SLD.Frame(1) = 1) Or (SLD.Frame(1) = 3) Then
                             Level = SLD.Frame(2)
                         Else
                             Exit Sub
                         End If
-                    Case &H29
+                    Case Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_SWITCH_TOGGLE_MULTILEVEL
                         If (SLD.Frame(1) = 3) Then
                             Level = SLD.Frame(2)
                         Else
