@@ -334,12 +334,12 @@ Namespace HSPI_ZWave
                 OutB(2) = FUNC.FUNC_ID_ZW_SET_DEFAULT
                 ' The same fixed value is stored as SendID in both key objects, so the reply is
                 ' matched on it instead of on a counter.
-                OutB(3) = &H45 'this will be ignored in the DCB
+                OutB(3) = zw_SetDefault_FuncID 'this will be ignored in the DCB
                 zResp = New Response_Frame_Object
                 zResp.FuncID = FUNC.FUNC_ID_ZW_SET_DEFAULT
                 myresp.FuncID = zResp.FuncID
-                myresp.SendID = &H45
-                zResp.SendID = &H45
+                myresp.SendID = zw_SetDefault_FuncID
+                zResp.SendID = zw_SetDefault_FuncID
 
                 zResp.Outgoing = OutB
                 zResp.OutgoingLen = OutB.Length

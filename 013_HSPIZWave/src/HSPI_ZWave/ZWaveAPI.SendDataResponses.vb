@@ -672,7 +672,7 @@ Partial Friend Class ZWaveAPI
             ' Every lookup here uses the fixed callback ID 69, not an ID read from the frame. Only
             ' an entry registered under that key is matched, and only one such reset can be
             ' pending at a time.
-            RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69))
+            RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, zw_SetDefault_FuncID))
             ' With no pending entry, ResetNodes runs for every SET_DEFAULT frame, request or
             ' response, and nothing is marked.
             If RFO Is Nothing Then
@@ -684,7 +684,7 @@ Partial Friend Class ZWaveAPI
                 If gDebugLog Then
                     LogDebug(gFriendlyName & ": REQUEST: ZW_SET_DEFAULT, Frame=" & Debug_Frame(Frame))
                 End If
-                RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69))
+                RFO = Response(ResponseKey(FUNC.ZW_SET_DEFAULT, zw_SetDefault_FuncID))
                 ' With a pending entry, only a request frame resets the nodes and completes the
                 ' entry. The response branch below only logs.
                 If RFO IsNot Nothing AndAlso RFO.FuncID = FUNC.ZW_SET_DEFAULT Then
@@ -692,7 +692,7 @@ Partial Friend Class ZWaveAPI
                     RFO.Received = True
                     RFO.Complete = True
                     ResetNodes()
-                    Response(ResponseKey(FUNC.ZW_SET_DEFAULT, 69)) = RFO
+                    Response(ResponseKey(FUNC.ZW_SET_DEFAULT, zw_SetDefault_FuncID)) = RFO
                 End If
             ElseIf RR = ZW_ControllerConst.RR.Response Then
                 If gDebugLog Then
