@@ -27,17 +27,17 @@ Partial Friend Class ZWaveAPI
             ' and 16 bytes send 6,0,&H23,&H01,&H02,&H10.
             data(0) = data.Length
             data(1) = 0
-            ' The value 35 is &H23, the function byte the header lists for this call. The same
+            ' FUNC.MEMORY_GET_BUFFER is &H23, the function byte the header lists for this call. The same
             ' value is stored as FuncID below, so the key matches whatever response carries that
             ' ID.
-            data(2) = RELAXED_TIMING_DELAY       'FUNC_ID_MEMORY_GET_BUFFER()
+            data(2) = FUNC.MEMORY_GET_BUFFER
             data(3) = ((Offset >> 8) And &HFF)
             data(4) = Offset And &HFF
             data(5) = NumBytes
 
             resp = New Response_Frame_Object
 
-            resp.FuncID = RELAXED_TIMING_DELAY
+            resp.FuncID = FUNC.MEMORY_GET_BUFFER
             Key_MemoryGetBuffer.FuncID = resp.FuncID
             Key_MemoryGetBuffer.SendID = MemID
             resp.SendID = MemID

@@ -60,11 +60,11 @@ Partial Class ZWaveAPI
 						Dim FirstAdd As Boolean = False
 						Dim CreateNodeList As Boolean = False
 						Try
-							If Frame(5) > 0 AndAlso Frame.Length > RELAXED_TIMING_DELAY Then
+							If Frame(5) > 0 AndAlso Frame.Length > 35 Then
 								If Globals.gDebugLog Then Util.LogDebug(gFriendlyName & ": SerialAPI Info: " & Debug_Frame(Frame))
 
 								CTRL_SerialAPIVersion = Frame(3)
-								If Frame.Length > RELAXED_TIMING_DELAY Then
+								If Frame.Length > 35 Then
 									mvarChipType = CType(Frame(35), Zensys.ZWave.Enums.ChipTypes)
 									mvarChipVersion = Frame(36)
 								End If

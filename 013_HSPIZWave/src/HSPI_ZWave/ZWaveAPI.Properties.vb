@@ -655,7 +655,6 @@ RESTART_GZWAVE_GET:
         ''' Shared, so one session counter serves every controller instance, not one per interface.
         ''' </summary>
         Private Shared SessionID As Byte = 1
-        Const RELAXED_TIMING_DELAY As Integer = 35
         Private Const TransportFirstSegmentCommand As Byte = &H18
         Private Const TransportSubsequentSegmentCommand As Byte = &H1C
         Private Const TransportSegmentCompleteCommand As Byte = &H1D
