@@ -539,7 +539,7 @@ Partial Friend Class ZWaveAPI
                             ' size or offset.
                             Select Case frame(7) >> 3
                                 ''Transport service
-                                Case 24 'first segment
+                                Case TransportFirstSegmentCommand
                                     Dim datagramSize As Integer
                                     'data len is including the first 3 bytes. (Two from the header and the command specific)
 
@@ -607,7 +607,7 @@ Partial Friend Class ZWaveAPI
                                         Me.FUNC_ID_ZW_SEND_DATA(rnode, segRequestPayload, ZW_ControllerConst.transmit_options_values.HOMESEER_OPTION_ROUTE_ACK, False, False)
                                     End If
 
-                                Case 28 'subsequent segment
+                                Case TransportSubsequentSegmentCommand
                                     Dim datagramSize As Integer
                                     datagramSize = (frame(7) And 7) << 8
                                     datagramSize += frame(8)
@@ -672,9 +672,9 @@ Partial Friend Class ZWaveAPI
                                     End If
 
 
-                                Case 29 'segment complete
+                                Case TransportSegmentCompleteCommand
                                     'We don't have to handle the complete request
-                                Case 30 'segment request
+                                Case TransportSegmentWaitCommand
                                     'We don't have to handle the request request
 
                             End Select
