@@ -16,8 +16,8 @@ Namespace HSPI_ZWave
 Public Class ScenesWebPage
     Inherits clsPageBuilder
 
-    Dim Homey As New SortedList
-    Dim Sceney As New SortedList
+    Dim UserHomeIDs As New SortedList
+    Dim UserSceneNames As New SortedList
 
     Dim gLastSceneError As String = ""
 
@@ -105,8 +105,8 @@ Public Class ScenesWebPage
                                     theNetwork = Nothing
                                 End Try
                                 If theNetwork IsNot Nothing Then
-                                    Try : Homey.Remove(user) : Catch : End Try
-                                    Try : Homey.Add(user, homeID) : Catch : End Try
+                                    Try : UserHomeIDs.Remove(user) : Catch : End Try
+                                    Try : UserHomeIDs.Add(user, homeID) : Catch : End Try
                                     Me.pageCommands.Add("REFRESH", "TRUE")
                                 End If
                             End If
@@ -134,8 +134,8 @@ Public Class ScenesWebPage
                                 Dim quoter As Byte = 34
                                 selectSceneName = selectSceneName.Replace("""", "")
                                 If Not String.IsNullOrEmpty(selectSceneName.Trim) Then
-                                    Try : Sceney.Remove(user) : Catch : End Try
-                                    Try : Sceney.Add(user, selectSceneName) : Catch : End Try
+                                    Try : UserSceneNames.Remove(user) : Catch : End Try
+                                    Try : UserSceneNames.Add(user, selectSceneName) : Catch : End Try
                                 End If
                             End If
                         End If
@@ -167,8 +167,8 @@ Public Class ScenesWebPage
                             selectSceneName = selectSceneName.Replace("'", "")
                             selectSceneName = selectSceneName.Replace("""", "")
                             If Not String.IsNullOrEmpty(selectSceneName.Trim) Then
-                                Try : Sceney.Remove(user) : Catch : End Try
-                                Try : Sceney.Add(user, selectSceneName) : Catch : End Try
+                                Try : UserSceneNames.Remove(user) : Catch : End Try
+                                Try : UserSceneNames.Add(user, selectSceneName) : Catch : End Try
                             End If
                             SCENE_Add = True
                         End If
@@ -968,8 +968,8 @@ SceneEnd:
                                             theNetwork = Nothing
                                         End Try
                                         If theNetwork IsNot Nothing Then
-                                            Try : Homey.Remove(user) : Catch : End Try
-                                            Try : Homey.Add(user, homeID) : Catch : End Try
+                                            Try : UserHomeIDs.Remove(user) : Catch : End Try
+                                            Try : UserHomeIDs.Add(user, homeID) : Catch : End Try
                                         End If
                                     End If
                                 End If
@@ -978,8 +978,8 @@ SceneEnd:
                                 selectSceneName = selectSceneName.Replace("'", "")
                                 selectSceneName = selectSceneName.Replace("'", "")
                                 selectSceneName = selectSceneName.Replace("""", "")
-                                Try : Sceney.Remove(user) : Catch : End Try
-                                Try : Sceney.Add(user, selectSceneName) : Catch : End Try
+                                Try : UserSceneNames.Remove(user) : Catch : End Try
+                                Try : UserSceneNames.Add(user, selectSceneName) : Catch : End Try
                             End If
                         End If
                     Next
@@ -988,7 +988,7 @@ SceneEnd:
 
             If theNetwork Is Nothing Then
                 Try
-                    homeID = Homey.Item(user).ToString
+                    homeID = UserHomeIDs.Item(user).ToString
                 Catch
                     homeID = ""
                 End Try
@@ -1007,7 +1007,7 @@ SceneEnd:
             If theNetwork IsNot Nothing Then
                 If String.IsNullOrEmpty(selectSceneName.Trim) = True Then
                     Try
-                        selectSceneName = Sceney.Item(user).ToString
+                        selectSceneName = UserSceneNames.Item(user).ToString
                     Catch
                         selectSceneName = ""
                     End Try

@@ -13,7 +13,7 @@ Public Class ZWhoWebPage
     Inherits clsPageBuilder
 
     ''' <summary>The network each user last picked.</summary>
-    Dim Homey As New SortedList
+    Dim UserHomeIDs As New SortedList
 
     Friend Class NodeDetails
         Public NodeID As Integer
@@ -78,8 +78,8 @@ Public Class ZWhoWebPage
             If parts("action") = "updatetime" Then Return MyBase.postBackProc(page, data, user, userRights)
             Dim homeID As String = parts("network")
             If homeID IsNot Nothing AndAlso homeID.Trim.Length = 8 Then
-                Try : Homey.Remove(user) : Catch : End Try
-                Homey.Add(user, homeID.Trim.ToUpper)
+                Try : UserHomeIDs.Remove(user) : Catch : End Try
+                UserHomeIDs.Add(user, homeID.Trim.ToUpper)
                 pageCommands.Add("REFRESH", "TRUE")
             End If
         Catch ex As Exception
@@ -103,7 +103,7 @@ Public Class ZWhoWebPage
                 Dim homeID As String = ""
                 Dim q As Collections.Specialized.NameValueCollection = HttpUtility.ParseQueryString(If(queryString, ""))
                 If q("network") IsNot Nothing Then homeID = q("network").Trim.ToUpper
-                If homeID = "" AndAlso Homey.ContainsKey(user) Then homeID = CStr(Homey(user))
+                If homeID = "" AndAlso UserHomeIDs.ContainsKey(user) Then homeID = CStr(UserHomeIDs(user))
                 Dim zNet As clsZWNetwork_V3dot0 = Nothing
                 Dim dl As New clsJQuery.jqDropList("network", pageName, True)
                 For Each n As clsZWNetwork_V3dot0 In nets
