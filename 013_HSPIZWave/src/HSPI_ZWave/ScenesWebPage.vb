@@ -1047,15 +1047,15 @@ SceneEnd:
             Dim SceneIsSelected As Boolean = False
             Dim HomeIDSelected As Boolean = False
             stb.Append(clsPageBuilder.FormStart("SceneSettings_" & System.DateTime.Now.Millisecond.ToString, "SceneSettingsName_" & System.DateTime.Now.Millisecond.ToString, "Post", ""))
-            stb.Append(HTML_StartTable(1, -1, -1, "", "full_width_table", 0, -1, -1) & vbCrLf)
+            stb.Append(HTML_StartTable(1, -1, -1, "", "full_width_table", HTML_TableAlign.NotSet, -1, -1) & vbCrLf)
 
             '************************************************************************************************************************
             '******************************************* Network name list **********************************************************
             '************************************************************************************************************************
 
-            stb.Append(HTML_StartRow("", "", 0, "", 0))
+            stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
             If (DM.Network_Count < 1) = True Then
-                stb.Append(HTML_StartCell("tablecell", 5, HTML_Align.LEFT, False, 0, "", 0, 0))
+                stb.Append(HTML_StartCell("tablecell", 5, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 stb.Append("There are no networks in the system, so no Z-Wave scenes may be created.")
                 stb.Append("</td>")
                 stb.Append("</tr>" + vbCrLf)
@@ -1092,21 +1092,21 @@ SceneEnd:
                         stb.Append(Web_UI_Util.AddHidden("Network", LName.HomeID))
                         theNetwork = LName
                     Else
-                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Network:")
                         stb.Append("</td>")
-                        stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append(drop_networks.Build)
                         stb.Append("</td>")
                     End If
                 End If
                 stb.Append("</tr>" + vbCrLf)
 
-                stb.Append(HTML_StartRow("", "", 0, "", 0))
-                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
+                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 Dim button_text As jqTextBox = New jqTextBox("scene_name_add", "text", "", PageName, 20, True)
                 stb.Append("Create a New Scene:")
-                stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0))
+                stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 stb.Append(button_text.Build)
                 stb.Append("</td>")
                 stb.Append("</tr>" + vbCrLf)
@@ -1115,7 +1115,7 @@ SceneEnd:
                 '*********************************************** Scene list drop menu ***************************************************
                 '************************************************************************************************************************
 
-                stb.Append(HTML_StartRow("", "", 0, "", 0))
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
                 SceneIsSelected = False
                 If theNetwork IsNot Nothing Then
                     If (theNetwork.Scene_Count > 0) Then
@@ -1136,23 +1136,23 @@ SceneEnd:
                             LBoxSceneName.AddItem(LScene.SceneName, LScene.SceneName, OneIsSelected)
                         Next
 
-                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Or Choose an Existing Scene:")
                         stb.Append("</td>")
-                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append(LBoxSceneName.Build)
                         stb.Append("</td>")
                     End If
                     If SceneIsSelected = True Then
                         Dim button_rename As jqTextBox = New jqTextBox("scene_name_rename", "text", "", PageName, 20, True)
                         button_rename.editable = False
-                        stb.Append(HTML_StartCell("tablecell", 2, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 2, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Rename To:")
                         stb.Append(button_rename.Build)
                         stb.Append("</td>")
 
                         '****************************************************
-                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append(Web_UI_Util.AddHidden("delete_scene_name", SCENE_Selected.SceneName))
                         Dim theButon As jqButton = New jqButton("delete", HTML_StartFont("#FF0000") & "Delete Scene</font>", PageName, True)
                         theButon.style = "vertical-align: middle;"
@@ -1169,10 +1169,10 @@ SceneEnd:
                 '**** New row entry for Scene Number/Include HS/Ramp Rate/aspire in controller
                 '*******************************************************************************************************************************************************************************************************
                 Try
-                    stb.Append(HTML_StartRow("", "", 0, "", 0) & vbCrLf)
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     stb.Append("</td>")
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     '****************************************************************************
                     '**** Scene Number column
                     '****************************************************************************
@@ -1219,7 +1219,7 @@ SceneEnd:
                     '****************************************************************************
                     '**** Ramp Rate Column
                     '****************************************************************************
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     If (SCENE_Selected IsNot Nothing) Then
                         Dim LBRampRate As jqDropList = New jqDropList("scene_ramprate", PageName, True)
                         Dim ZW_Re_timeSpan As TimeSpan
@@ -1243,7 +1243,7 @@ SceneEnd:
                     '****************************************************************************
                     '**** Include HS
                     '****************************************************************************
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     Dim ZW_IncludeHS As jqCheckBox = New jqCheckBox("scene_includehs", "Include HomeSeer", PageName, True, True)
                     If (SCENE_Selected Is Nothing) = True Or theNetwork.gNoHSZWave = True Then
                         stb.Append(AddNBSP(1))
@@ -1256,7 +1256,7 @@ SceneEnd:
                     '****************************************************************************
                     '**** In Aspire Controller Checkbox
                     '****************************************************************************
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     Dim ZW_IncludeAspire As jqCheckBox = New jqCheckBox("aspire_incontroller", "Aspire Remote Scene", PageName, True, True)
                     If (SCENE_Selected Is Nothing) Then
                         stb.Append(AddNBSP(1))
@@ -1292,20 +1292,20 @@ SceneEnd:
                     '**** Header
                     '********************************************************************
                     Try
-                        stb.Append(HTML_StartRow("", "", 0, "", 0) & vbCrLf)
-                        stb.Append(HTML_StartCell("tablecell", 1, 0, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Edit Scene Devices:")
                         stb.Append("</td>" + vbCrLf)
-                        stb.Append(HTML_StartCell("tablecolumn", 1, 0, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecolumn", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Device Name")
                         stb.Append("</td>" + vbCrLf)
-                        stb.Append(HTML_StartCell("tablecolumn", 1, 0, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecolumn", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Z-Wave Node")
                         stb.Append("</td>" + vbCrLf)
-                        stb.Append(HTML_StartCell("tablecolumn", 1, 0, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecolumn", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Scene Level")
                         stb.Append("</td>" + vbCrLf)
-                        stb.Append(HTML_StartCell("tablecolumn", 1, 0, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecolumn", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Remove Device")
                         stb.Append("</td>" + vbCrLf)
                         stb.Append("</tr>" + vbCrLf + vbCrLf)
@@ -1318,14 +1318,14 @@ SceneEnd:
                             For J As Integer = 0 To SCENE_Selected.AllSceneData_Array.Length - 1
                                 scenedata = SCENE_Selected.AllSceneData_Array(J)
                                 If (scenedata Is Nothing) = True Then Continue For
-                                stb.Append(HTML_StartRow("", "", 0, "", 0) + vbCrLf)
-                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0))
+                                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) + vbCrLf)
+                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0))
                                 stb.Append("</td>" + vbCrLf)
 
                                 '****************************************************************************
                                 '**** Device Name column
                                 '****************************************************************************
-                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0))
+                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0))
                                 oneDevice = Nothing
                                 If (scenedata.dvRef > 0) Then
                                     Try
@@ -1347,14 +1347,14 @@ SceneEnd:
                                 '****************************************************************************
                                 '**** Z-Wave Node ID
                                 '****************************************************************************
-                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0))
+                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0))
                                 stb.Append(scenedata.NodeID.ToString)
                                 stb.Append("</td>" + vbCrLf)
 
                                 '****************************************************************************
                                 '**** Scene Level Changes
                                 '****************************************************************************
-                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.CENTER, False, 0, "", 0, 0) & vbCrLf)
+                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.CENTER, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                                 If (oneDevice Is Nothing) = True Then
                                     stb.Append("&nbsp;")
                                 Else
@@ -1473,7 +1473,7 @@ SceneEnd:
                                 '****************************************************************************
                                 '**** Remove Checkbox
                                 '****************************************************************************
-                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", 0, 0))
+                                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0))
                                 If (oneDevice Is Nothing) Then
                                     Dim remove_buton As jqButton = New jqButton("delete_device_" & scenedata.dvRef.ToString, "Remove from Scene", PageName, True)
                                     remove_buton.imagePathNormal = "/images/HomeSeer/ui/Delete.png"
@@ -1488,9 +1488,9 @@ SceneEnd:
                                 EvenAction = EvenAction Xor True
                             Next
                         Else
-                            stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0) & vbCrLf)
+                            stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                             stb.Append("</td>")
-                            stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0) & vbCrLf)
+                            stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                             stb.Append("(No Devices)")
                             stb.Append("</td>")
                         End If
@@ -1504,17 +1504,17 @@ SceneEnd:
                         '********************************************************************
                         '****Add Device
                         '********************************************************************
-                        stb.Append(HTML_StartRow("", "", 0, "", 0) & vbCrLf)
+                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
                         '****************************************************************************
                         '**** White space
                         '****************************************************************************
-                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("</td>")
                         '****************************************************************************
                         '**** Drop down list of scene devices
                         '**** Filtered to exclude all Root devices and radiator devices
                         '****************************************************************************
-                        stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0))
+                        stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                         'Object for each name and number
                         Dim LPair As NodeStuff
                         'List of device names:Devices
@@ -1589,10 +1589,10 @@ SceneEnd:
                 'non-scene capable device exists in the scene
                 '********************************************
                 If SceneControllerSet = True Then
-                    stb.Append(HTML_StartRow("", "", 0, "", 0) & vbCrLf)
-                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     stb.Append("</td>")
-                    stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0) & vbCrLf)
+                    stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     stb.Append(HTML_StartFont("#FF0000") & "<b>" & vbCrLf)
                     stb.Append("Warning:&nbsp;")
                     stb.Append("</b>" & vbCrLf)
@@ -1605,10 +1605,10 @@ SceneEnd:
                 '********************************************************************
                 '****add Save button
                 '********************************************************************
-                stb.Append(HTML_StartRow("", "", 0, "", 0) & vbCrLf)
-                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", 0, 0))
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 stb.Append("</td>")
-                stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", 0, 0))
+                stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 Dim ButtonSave As jqButton = New jqButton("Save", "Save Changes", PageName, True)
                 stb.Append(ButtonSave.Build)
                 stb.Append("&nbsp;&nbsp;&nbsp;&nbsp;")
