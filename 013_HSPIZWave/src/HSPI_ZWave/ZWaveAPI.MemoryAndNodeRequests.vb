@@ -623,7 +623,7 @@ Partial Friend Class ZWaveAPI
                 If resp_obj Is Nothing Then
                     ' 255 is returned when no status could be read: either nothing was started or
                     ' no response object exists.
-                    Return 255
+                    Return ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
                 Else
                     If resp_obj.StatusReturn.REQUEST_NETWORK_UPDATE_Status = ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.ZW_SUC_UPDATE_DONE Then
 
@@ -634,7 +634,7 @@ Partial Friend Class ZWaveAPI
                 End If
             End If
         Else
-            Return 255
+            Return ZW_ControllerConst.REQUEST_NETWORK_UPDATE_Status.REQUEST_NETWORK_UPDATE_DUMMY_MAXINT
         End If
     End Function
 

@@ -143,14 +143,14 @@ Partial Class clsZwave
     ''' Unlike the counting functions, no manufacturer or Alarm filtering is applied.
     ''' </summary>
     Private Function Get_Single_Device_Command_Class(ByRef zd As clsZWaveDevice) As Zensys.ZWave.CommandClasses.Types
-        If zd Is Nothing Then Return 239
-        If zd.ZWData Is Nothing Then Return 239
-        If Not zd.ZWRoot.Classes_Present And Not zd.ZWRoot.Secure_Classes_Present Then Return 239
+        If zd Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
+        If zd.ZWData Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
+        If Not zd.ZWRoot.Classes_Present And Not zd.ZWRoot.Secure_Classes_Present Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
         Dim zNet As clsZWNetwork_V3dot0 = DM.Network_Get_30(zd.HomeID)
-        If zNet Is Nothing Then Return 239
+        If zNet Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
 
         Dim NodeID As Byte = zd.Node_ID
-        If InvalidNode(NodeID) Then Return 239
+        If InvalidNode(NodeID) Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
 
         ' Both the device's own flags above and the network's flags here must allow a list before
         ' it is searched.
@@ -174,21 +174,21 @@ Partial Class clsZwave
                 End If
             End If
         End If
-        Return 239
+        Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
     End Function
 
     Private Function Get_Single_Device_Command_Class(ByRef CD As clsDevicesInfo) As Zensys.ZWave.CommandClasses.Types
-        If CD Is Nothing Then Return 239
-        If CD Is Nothing Then Return 239
-        If CD.ZWRoot Is Nothing Then Return 239
+        If CD Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
+        If CD Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
+        If CD.ZWRoot Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
         Dim zNet As clsZWNetwork_V3dot0 = DM.Network_Get_30(CD.ZWRoot.HomeID)
-        If zNet Is Nothing Then Return 239
+        If zNet Is Nothing Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
 
         Dim NodeID As Byte = CD.Node_ID
-        If InvalidNode(NodeID) Then Return 239
+        If InvalidNode(NodeID) Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
 
         ' Returns 239 only when neither list is flagged present on the network.
-        If Not zNet.Classes_Present(NodeID) And Not zNet.Secure_Classes_Present(NodeID) Then Return 239
+        If Not zNet.Classes_Present(NodeID) And Not zNet.Secure_Classes_Present(NodeID) Then Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
 
         If zNet.Classes_Present(NodeID) Then
             If zNet.Classes_Supported(NodeID) IsNot Nothing Then
@@ -210,7 +210,7 @@ Partial Class clsZwave
             End If
         End If
 
-        Return 239
+        Return Zensys.ZWave.CommandClasses.Types.COMMAND_CLASS_MARK
     End Function
 #End Region
 
