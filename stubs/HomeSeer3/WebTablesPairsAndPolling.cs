@@ -393,8 +393,8 @@ namespace Scheduler.PageBuilderAndMenu
             HTML_TableAlign align = HTML_TableAlign.NotSet, int widthPx = -1, int heightPx = -1)
             => $"<table border=\"{border}\"{(cellPadding >= 0 ? $" cellpadding=\"{cellPadding}\"" : "")}{(widthPercent >= 0 ? $" width=\"{widthPercent}%\"" : widthPx >= 0 ? $" width=\"{widthPx}\"" : "")}"
                + $"{(heightPx >= 0 ? $" height=\"{heightPx}\"" : "")}{Attr("id", id)}{Attr("class", cssClass)}{Align(align)}>";
-        public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", string extra = "")
-            => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
+        public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet)
+            => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}>";
         public static string HTML_StartCell(string cssClass = "", int colSpan = 1, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
             string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
             => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"

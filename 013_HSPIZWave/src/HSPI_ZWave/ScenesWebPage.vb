@@ -1053,7 +1053,7 @@ SceneEnd:
             '******************************************* Network name list **********************************************************
             '************************************************************************************************************************
 
-            stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
+            stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet))
             If (DM.Network_Count < 1) = True Then
                 stb.Append(HTML_StartCell("tablecell", 5, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 stb.Append("There are no networks in the system, so no Z-Wave scenes may be created.")
@@ -1102,7 +1102,7 @@ SceneEnd:
                 End If
                 stb.Append("</tr>" + vbCrLf)
 
-                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet))
                 stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 Dim button_text As jqTextBox = New jqTextBox("scene_name_add", "text", "", PageName, 20, True)
                 stb.Append("Create a New Scene:")
@@ -1115,7 +1115,7 @@ SceneEnd:
                 '*********************************************** Scene list drop menu ***************************************************
                 '************************************************************************************************************************
 
-                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0))
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet))
                 SceneIsSelected = False
                 If theNetwork IsNot Nothing Then
                     If (theNetwork.Scene_Count > 0) Then
@@ -1169,7 +1169,7 @@ SceneEnd:
                 '**** New row entry for Scene Number/Include HS/Ramp Rate/aspire in controller
                 '*******************************************************************************************************************************************************************************************************
                 Try
-                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) & vbCrLf)
                     stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     stb.Append("</td>")
                     stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
@@ -1292,7 +1292,7 @@ SceneEnd:
                     '**** Header
                     '********************************************************************
                     Try
-                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) & vbCrLf)
                         stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.NotSet, False, 0, "", HTML_VertAlign.NotSet, 0))
                         stb.Append("Edit Scene Devices:")
                         stb.Append("</td>" + vbCrLf)
@@ -1318,7 +1318,7 @@ SceneEnd:
                             For J As Integer = 0 To SCENE_Selected.AllSceneData_Array.Length - 1
                                 scenedata = SCENE_Selected.AllSceneData_Array(J)
                                 If (scenedata Is Nothing) = True Then Continue For
-                                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) + vbCrLf)
+                                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) + vbCrLf)
                                 stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, True, 0, "", HTML_VertAlign.NotSet, 0))
                                 stb.Append("</td>" + vbCrLf)
 
@@ -1504,7 +1504,7 @@ SceneEnd:
                         '********************************************************************
                         '****Add Device
                         '********************************************************************
-                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                        stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) & vbCrLf)
                         '****************************************************************************
                         '**** White space
                         '****************************************************************************
@@ -1589,7 +1589,7 @@ SceneEnd:
                 'non-scene capable device exists in the scene
                 '********************************************
                 If SceneControllerSet = True Then
-                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                    stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) & vbCrLf)
                     stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
                     stb.Append("</td>")
                     stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0) & vbCrLf)
@@ -1605,7 +1605,7 @@ SceneEnd:
                 '********************************************************************
                 '****add Save button
                 '********************************************************************
-                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", 0) & vbCrLf)
+                stb.Append(HTML_StartRow("", "", HTML_Align.NotSet, "", HTML_VertAlign.NotSet) & vbCrLf)
                 stb.Append(HTML_StartCell("tablecell", 1, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
                 stb.Append("</td>")
                 stb.Append(HTML_StartCell("tablecell", 4, HTML_Align.LEFT, False, 0, "", HTML_VertAlign.NotSet, 0))
