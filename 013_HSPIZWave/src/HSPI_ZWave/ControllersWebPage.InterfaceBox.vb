@@ -136,11 +136,11 @@ Partial Public Class ControllersWebPage
 ' RemoveAt shifts the later indexes and shrinks Count, so after removing a Nothing entry the scan
 ' restarts from index 0. Jumping out of the SyncLock releases the lock, and it is taken again on
 ' the restart. Revisited entries are harmless because setting IsMain is repeatable.
-visitazain:
+RestartScan:
             SyncLock HSPI.gInterfaceSettings.SyncRoot
                 For i As Integer = 0 To HSPI.gInterfaceSettings.Count - 1
                     IData = HSPI.gInterfaceSettings.GetByIndex(i)
-                    If IData Is Nothing Then HSPI.gInterfaceSettings.RemoveAt(i) : GoTo visitazain
+                    If IData Is Nothing Then HSPI.gInterfaceSettings.RemoveAt(i) : GoTo RestartScan
                     ' The match ignores surrounding spaces and letter case.
                     If IData.Unique.Trim.ToUpper = Unique.Trim.ToUpper Then  'this is the one
                         ' The entry is written back only when its flag actually changes.

@@ -527,10 +527,10 @@ Partial Class ZWApplication
         Dim ZWResponseFrameBurst() As Byte = Nothing
 
         If Not zd.ZWRoot.CheckClass(Zensys.ZWave.CommandClasses.Types.Version) Then Return Result
-        Dim isFribaldi As Boolean = False
+        Dim SendSecure As Boolean = False
         ' The flag passed to the version request is set only for manufacturer ID 59.
-        If zd.ZWRoot.Manufacturer_ID = 59 Then isFribaldi = True
-        Result = VERSION_VERSION_GET(zd.Node_ID, isFribaldi)
+        If zd.ZWRoot.Manufacturer_ID = 59 Then SendSecure = True
+        Result = VERSION_VERSION_GET(zd.Node_ID, SendSecure)
 
         ' A Z-Wave version of 0 means no usable answer. In that case nothing is copied to the root
         ' or saved.
