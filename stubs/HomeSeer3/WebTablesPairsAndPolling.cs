@@ -387,6 +387,7 @@ namespace Scheduler.PageBuilderAndMenu
 
         static string Attr(string name, string value) => string.IsNullOrEmpty(value) ? "" : $" {name}=\"{value}\"";
         static string Align(object a) => Convert.ToInt32(a) == 0 ? "" : $" align=\"{a.ToString().ToLower()}\"";
+        static string VAlign(HTML_VertAlign v) => v == HTML_VertAlign.NotSet ? "" : $" valign=\"{v.ToString().ToLower()}\"";
 
         /// <summary>A table start; -1 leaves a number out.</summary>
         public static string HTML_StartTable(int border, int cellPadding = -1, int widthPercent = -1, string id = "", string cssClass = "",
@@ -394,11 +395,11 @@ namespace Scheduler.PageBuilderAndMenu
             => $"<table border=\"{border}\"{(cellPadding >= 0 ? $" cellpadding=\"{cellPadding}\"" : "")}{(widthPercent >= 0 ? $" width=\"{widthPercent}%\"" : widthPx >= 0 ? $" width=\"{widthPx}\"" : "")}"
                + $"{(heightPx >= 0 ? $" height=\"{heightPx}\"" : "")}{Attr("id", id)}{Attr("class", cssClass)}{Align(align)}>";
         public static string HTML_StartRow(string cssClass = "", string style = "", HTML_Align align = HTML_Align.NotSet, string id = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet)
-            => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}>";
+            => $"<tr{Attr("class", cssClass)}{Attr("style", style)}{Align(align)}{Attr("id", id)}{VAlign(vAlign)}>";
         public static string HTML_StartCell(string cssClass = "", int colSpan = 1, HTML_Align align = HTML_Align.NotSet, bool noWrap = false, int rowSpan = 0,
             string style = "", HTML_VertAlign vAlign = HTML_VertAlign.NotSet, int widthPercent = 0)
             => $"<td{Attr("class", cssClass)} colspan=\"{colSpan}\"{Align(align)}{(noWrap ? " nowrap" : "")}{(rowSpan > 0 ? $" rowspan=\"{rowSpan}\"" : "")}"
-               + $"{Attr("style", style)}{(vAlign == HTML_VertAlign.NotSet ? "" : $" valign=\"{vAlign.ToString().ToLower()}\"")}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";
+               + $"{Attr("style", style)}{VAlign(vAlign)}{(widthPercent > 0 ? $" width=\"{widthPercent}%\"" : "")}>";
         public static string HTML_Font(string color, string style) => $"<font{Attr("color", color)}{Attr("style", style)}>";
         public static string FormStart(string name, string id, string method, string extra = "")
             => $"<form name=\"{name}\" id=\"{id}\" method=\"{method}\"{(string.IsNullOrEmpty(extra) ? "" : " " + extra)}>";
