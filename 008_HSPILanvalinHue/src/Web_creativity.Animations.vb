@@ -358,7 +358,7 @@ Partial Public Class Web_creativity
             tab.tab.tabName.Unselected = name
 
             If LanvalinProperties.Animations(name).Running Then
-                tname = SpanStart("atest" & AnimationID, "style='width=50%;'" & name)
+                tname = SpanStart("atest" & AnimationID, "style='width=50%;'") & name & SpanEnd()
             Else
                 tname = SpanStart("atest" & AnimationID, "style='width=50%;'")
                 tname &= BuildTextbox("Animationname" & AnimationID, name, 20, "")
