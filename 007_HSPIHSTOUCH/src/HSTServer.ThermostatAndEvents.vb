@@ -319,8 +319,7 @@ Partial Friend Class HSTServer
                     luser = MidString(ltemp, 1, ":")
                     lpw = MidString(ltemp, 2, ":")
                     i = InStr(ls, "@")
-                    ls = Mid(ls, i + 1)
-                    ls = "HTTP://" & ls
+                    ls = Left(ls, InStr(ls, "//") + 1) & Mid(ls, i + 1)
                 End If
 
                 If lauth Then

@@ -355,4 +355,22 @@ Partial Public Class PluginTests
         Assert.Equal("", url("UnNamed"))
         Assert.Equal("", url("Gate"))
     End Sub
+
+    <Fact>
+    Public Sub SecureImageUrlWithCredentialsStaysSecure()
+        Dim camera As New TcpListener(IPAddress.Loopback, 10214)
+        camera.Start()
+        Dim first As Task(Of Byte) = Task.Run(Function()
+                                                     Using s As Socket = camera.AcceptSocket()
+                                                         Dim b(0) As Byte
+                                                         s.Receive(b)
+                                                         Return b(0)
+                                                     End Using
+                                                 End Function)
+        Using c As TouchClient = f.Panel("Gym:1")
+            Assert.Equal("NOTHING", c.Command("getimage|https://cam:pw@127.0.0.1:10214/snap.png|0|0|false"))
+        End Using
+        camera.Stop()
+        Assert.Equal(CByte(&H16), first.Result) ' a TLS handshake, not a plain "GET"
+    End Sub
 End Class
