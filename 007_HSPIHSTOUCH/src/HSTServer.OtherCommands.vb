@@ -30,28 +30,29 @@ Partial Friend Class HSTServer
             Dim ClientEntry As DictionaryEntry
             Dim CommandLine As String
             Dim Found As Boolean
+            Dim Failed As Boolean
 
             SyncLock ClientTable.SyncRoot
                 For Each ClientEntry In ClientTable
                     ToSocket = ClientEntry.Value
-                    If Not ToSocket.ReadyToRemove And ToSocket.Connected = True And ToSocket.Name = Command_Args.dataArray(5) Or Command_Args.dataArray(5) = "BROADCAST" Then
+                    If Not ToSocket.ReadyToRemove And ToSocket.Connected = True And (ToSocket.Name = Command_Args.dataArray(5) Or Command_Args.dataArray(5) = "BROADCAST") Then
                         Found = True
                         Command_Args.dataArray(0) = ""
                         Command_Args.dataArray(1) = ""
                         CommandLine = "BROADCAST|" & Command_Args.dataArray(3) & "|" & Command_Args.dataArray(4) & "|"
                         WriteDebug("Sending message to client...")
                         If ToSocket.SendData(CommandLine & vbStx) = False Then
-                            Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
-                        Else
-                            WriteDebug("Sending ok to client.")
-                            Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
+                            Failed = True
                         End If
-                        Exit For
+                        If Command_Args.dataArray(5) <> "BROADCAST" Then Exit For
                     End If
                 Next
             End SyncLock
-            If Not Found = True Then
+            If Not Found = True Or Failed Then
                 Command_Args.sender.SendData(Command_Args.id & "|error" & Command_Args.id & vbStx)
+            Else
+                WriteDebug("Sending ok to client.")
+                Command_Args.sender.SendData(Command_Args.id & "|ok" & Command_Args.id & vbStx)
             End If
         Catch ex As Exception
             WriteDebug("ERROR: Exception in OtherCommand_SendMessage  : " & ex.Message)

@@ -357,6 +357,16 @@ Partial Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub MessageToBroadcastReachesEveryPanel()
+        Using a As TouchClient = f.Panel("Nook:1"), b As TouchClient = f.Panel("Yard:1")
+            a.Send("COMMAND|5|message|Storm|5|BROADCAST")
+            Assert.Equal("BROADCAST|Storm|5|", a.Expect("BROADCAST|"))
+            a.Expect("5|ok5")
+            Assert.Equal("BROADCAST|Storm|5|", b.Expect("BROADCAST|"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SecureImageUrlWithCredentialsStaysSecure()
         Dim camera As New TcpListener(IPAddress.Loopback, 10214)
         camera.Start()
