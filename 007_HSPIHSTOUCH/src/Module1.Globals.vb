@@ -1450,7 +1450,7 @@ lb1:
             End Try
             If ValueHolderString Is Nothing Then ValueHolderString = ""
 
-            If ValueHolderString.Trim <> "" Then
+            If ValueHolderString.Trim = "" Then
                 Try
                     ValueHolderString = MusicAPIHold.API.CurrentStreamTitle()
                 Catch ex As Exception
