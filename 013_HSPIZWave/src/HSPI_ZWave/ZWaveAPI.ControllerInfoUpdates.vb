@@ -129,14 +129,16 @@ Partial Class ZWaveAPI
                 clsMaster = clsNet.GetStuff
             End If
 
-            ' TheNode has not been assigned yet and holds 0, so only LocalRoot(0) is affected
-            ' here. Errors from the array are swallowed.
+            ' Every node from 1 to 232 is marked as not existing; GET_INIT_DATA below marks the
+            ' controller's nodes again. Errors from the array are swallowed.
             Dim TheNode As Byte
             If ResetAllNodes Then
-                Try
-                    If LocalRoot(TheNode) IsNot Nothing Then LocalRoot(TheNode).Exists = False
-                Catch ex As Exception
-                End Try
+                For TheNode = 1 To 232
+                    Try
+                        If LocalRoot(TheNode) IsNot Nothing Then LocalRoot(TheNode).Exists = False
+                    Catch ex As Exception
+                    End Try
+                Next
             End If
             'Step 2
             If HSPI.mvarShutDown Then GoTo ShutDown

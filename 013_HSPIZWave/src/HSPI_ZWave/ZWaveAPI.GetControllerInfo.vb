@@ -336,10 +336,12 @@ Partial Friend Class ZWaveAPI
             End If
 
             If ResetAllNodes Then
-                Try
-                    If LocalRoot(Nd) IsNot Nothing Then LocalRoot(Nd).Exists = False
-                Catch ex As Exception
-                End Try
+                For Nd = 1 To 232
+                    Try
+                        If LocalRoot(Nd) IsNot Nothing Then LocalRoot(Nd).Exists = False
+                    Catch ex As Exception
+                    End Try
+                Next
             End If
 
             If HSPI.mvarShutDown Then GoTo SoftExit
