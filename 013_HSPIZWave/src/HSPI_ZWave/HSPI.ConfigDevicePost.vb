@@ -124,7 +124,8 @@ Namespace HSPI_ZWave
                         End Try
                     ElseIf (id.Trim.ToLower = "firmwarefile") Then
                         Dim tempfile As String = postData("uploader_temp_file")
-                        If File.Exists(tempfile) Then
+                        ' An upload is taken only from the temp folder; a file named anywhere else stays where it is.
+                        If File.Exists(tempfile) AndAlso Path.GetFullPath(tempfile).StartsWith(Path.GetTempPath(), StringComparison.OrdinalIgnoreCase) Then
                             Dim tempfile2 As String = postData("uploader_original_file")
                             If tempfile2 IsNot Nothing Then tempfile2 = Path.GetFileName(tempfile2)
                             If tempfile2 <> "" AndAlso tempfile2 <> "." AndAlso tempfile2 <> ".." Then
