@@ -71,6 +71,11 @@ Partial Friend Class ZWaveAPI
                 CipherText(i - 10) = Data(i)
             Next 'copy the payload part to the CipherText minus the first header 2 bytes and reciver and senders nonces (16 bytes)
 
+            If Not VerifyAuthTag(Data, AuthTag) Then
+                If gDebugLog Then Util.LogDebugSecure(gFriendlyName & " : Secure message received from node " & source.ToString & " but its authentication code does not match - cannot trust the data. (Not Processed)")
+                Exit Sub
+            End If
+
             PlainText = DecryptPayload(CipherText, source, AuthTag.IV)
 
             If PlainText(0) Then
