@@ -415,8 +415,8 @@ Partial Friend Class ZWaveAPI
             LogDebug("(N" & TargetNode.ToString & ")----ProcessIncomingSecure: Source Node " & TargetNode.ToString & " using interface: " & IIf(String.IsNullOrEmpty(gFriendlyName), "Node " & Me.CTRL_Node.ToString, gFriendlyName).ToString)
         End If
 
-        ' Passed to the encapsulation handler as the count of bytes before the data in AData,
-        ' which starts at the class byte.
+        ' The count of bytes before the data in AData, which starts at the class byte. The
+        ' encapsulation handler takes the data's length, AFL.
         Dim BufferOffset1 As Byte = 0 'old was 3, this is the numbers of bytes before the data
 
         ' Frame layout is receive status at 0, source node at 1, length at 2, then that many data
@@ -527,7 +527,7 @@ Partial Friend Class ZWaveAPI
                 Case ZW_ConstantsEnums.ZW_SECURITY.MESSAGE_ENCAPSULATION_NONCE_GET
                     ' The encapsulated message is handled first. Only then is a fresh nonce sent
                     ' back, under the same 10 s wait rule as NONCE_GET.
-                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(BufferOffset1, TargetNode, SCmd, RecStat, AData)
+                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(AFL, TargetNode, SCmd, RecStat, AData)
                     If Nonces.NodeNonceActivity(TargetNode) Then
                         Dim CheckTimer2 As New Stopwatch : CheckTimer2.Start()
                         Do
@@ -542,7 +542,7 @@ Partial Friend Class ZWaveAPI
                     Dim newNonce() As Byte = Nonces.CreateOurNonce(TargetNode)
                     ZW_SecuritySendNonceReport(TargetNode, newNonce)
                 Case ZW_ConstantsEnums.ZW_SECURITY.MESSAGE_ENCAPSULATION
-                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(BufferOffset1, TargetNode, SCmd, RecStat, AData)
+                    ProcessIncomingSecure_SECURITY_SECURITY_Message_Encapsulation(AFL, TargetNode, SCmd, RecStat, AData)
                     '--encapsulated here-----'
             End Select
         Catch ex As Exception
