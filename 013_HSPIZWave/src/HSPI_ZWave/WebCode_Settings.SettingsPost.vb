@@ -1004,6 +1004,16 @@ Partial Public Class WebCode_Settings
 								End If
 							Next
 							Util.LogInfo("Changing Aeon Labs Auto-Reporting Group 2 information setting for node " & zd.Node_ID.ToString & " to value 0x" & Hex(temp))
+							If clsZwave.IsAEONEnergyPowerStrip(zd) Then
+								Select Case temp
+									Case 2
+										temp = &H7E
+									Case 32
+										temp = &H7E00
+									Case 34
+										temp = &H7EFE
+								End Select
+							End If
 							cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 102, temp, 4)
 							fNeedsUpdate = True
 							gLastConfigError = cresult
@@ -1025,6 +1035,16 @@ Partial Public Class WebCode_Settings
 								End If
 							Next
 							Util.LogInfo("Changing Aeon Labs Auto-Reporting Group 3 information setting for node " & zd.Node_ID.ToString & " to value 0x" & Hex(temp))
+							If clsZwave.IsAEONEnergyPowerStrip(zd) Then
+								Select Case temp
+									Case 2
+										temp = &H7E
+									Case 32
+										temp = &H7E00
+									Case 34
+										temp = &H7EFE
+								End Select
+							End If
 							cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 103, temp, 4)
 							fNeedsUpdate = True
 							gLastConfigError = cresult
