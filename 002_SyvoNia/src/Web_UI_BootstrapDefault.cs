@@ -731,7 +731,7 @@ namespace SyvoNia
                                 // device.
                                 pageCommands.Add("inittooltips", "");
                             }
-                            else
+                            else if (ChangeQueue == null)
                                 pageCommands.Add("REFRESH", "");
                         }
                         else

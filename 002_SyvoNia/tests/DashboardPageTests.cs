@@ -205,8 +205,10 @@ public class DashboardPageTests
         Assert.Contains("Setpoint: On", (string)answer["divs"]["card_update_" + card.Id]);
         Assert.NotNull(answer["commands"]["inittooltips"]);
 
-        // The queue is drained: nothing to redraw. An unknown session is told to refresh.
-        Assert.Empty(Post($"action=update_status&device_count=1&dashboard_id={home.Id}")["divs"]);
+        // The queue is drained: nothing to redraw and no refresh. An unknown session is told to refresh.
+        answer = Post($"action=update_status&device_count=1&dashboard_id={home.Id}");
+        Assert.Empty(answer["divs"]);
+        Assert.Empty(answer["commands"]);
         Assert.NotNull(Post($"action=update_status&device_count=1&dashboard_id={home.Id}", "unknown")["commands"]["REFRESH"]);
     }
 
