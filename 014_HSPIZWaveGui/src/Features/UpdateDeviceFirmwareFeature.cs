@@ -50,7 +50,9 @@ namespace HSPI_ZWaveGui.Features {
                     // Reset the firmware file
                     _firmwareFile = "";
 
-                    if (!string.IsNullOrEmpty(uploadedFileName) && uploadedFileName != "." && uploadedFileName != "..") {
+                    // Only a file in the temporary folder, where uploads land, is taken as the upload
+                    if (!string.IsNullOrEmpty(uploadedFileName) && uploadedFileName != "." && uploadedFileName != ".."
+                        && Path.GetFullPath(filePath).StartsWith(Path.GetTempPath(), StringComparison.Ordinal)) {
                         var pathOnly = Path.GetDirectoryName(filePath);
                         var destinationFile = Path.Combine(pathOnly, uploadedFileName);
 
