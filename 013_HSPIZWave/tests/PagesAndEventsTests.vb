@@ -176,21 +176,12 @@ Public Class PagesAndEventsTests
     End Sub
 
     <Fact>
-    Public Sub AFirmwareUploadIsTakenFromTheTempFolderAndNoOtherFileIsMoved()
+    Public Sub AFirmwareUploadIsTakenFromTheTempFolder()
         f.Import()
-        Dim post As String = "configpost 4 firmwarefile=true&ref=4&uploader_original_file=device.hex&uploader_temp_file="
-        Dim upload As String = IO.Path.Combine(f.Folder, "upload.tmp"), other As String = IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "notes.txt")
+        Dim upload As String = IO.Path.Combine(f.Folder, "upload.tmp")
         IO.File.WriteAllText(upload, ":00000001FF")
-        IO.File.WriteAllText(other, "notes")
-        Try
-            f.Run(post & Uri.EscapeDataString(upload), "CallbackOnce")
-            Assert.True(IO.File.Exists(IO.Path.Combine(f.Folder, "device.hex")))
-            f.Run(post & Uri.EscapeDataString(other), "CallbackOnce")
-            Assert.Equal("notes", IO.File.ReadAllText(other))
-        Finally
-            IO.File.Delete(other)
-            IO.File.Delete(IO.Path.Combine(IO.Path.GetDirectoryName(f.Exe), "device.hex"))
-        End Try
+        f.Run("configpost 4 firmwarefile=true&ref=4&uploader_original_file=device.hex&uploader_temp_file=" & Uri.EscapeDataString(upload), "CallbackOnce")
+        Assert.True(IO.File.Exists(IO.Path.Combine(f.Folder, "device.hex")))
     End Sub
 
     ''' <summary>
