@@ -973,16 +973,7 @@ Partial Public Class WebCode_Settings
 								End If
 							Next
 							Util.LogInfo("Changing Aeon Labs Auto-Reporting Group 1 information setting for node " & zd.Node_ID.ToString & " to value 0x" & Hex(temp))
-							If clsZwave.IsAEONEnergyPowerStrip(zd) Then
-								Select Case temp
-									Case 2
-										temp = &H7E
-									Case 32
-										temp = &H7E00
-									Case 34
-										temp = &H7EFE
-								End Select
-							End If
+							temp = AeonPowerStripReportBits(zd, temp)
 							cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 101, temp, 4)
 							fNeedsUpdate = True
 							gLastConfigError = cresult
@@ -1004,16 +995,7 @@ Partial Public Class WebCode_Settings
 								End If
 							Next
 							Util.LogInfo("Changing Aeon Labs Auto-Reporting Group 2 information setting for node " & zd.Node_ID.ToString & " to value 0x" & Hex(temp))
-							If clsZwave.IsAEONEnergyPowerStrip(zd) Then
-								Select Case temp
-									Case 2
-										temp = &H7E
-									Case 32
-										temp = &H7E00
-									Case 34
-										temp = &H7EFE
-								End Select
-							End If
+							temp = AeonPowerStripReportBits(zd, temp)
 							cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 102, temp, 4)
 							fNeedsUpdate = True
 							gLastConfigError = cresult
@@ -1035,16 +1017,7 @@ Partial Public Class WebCode_Settings
 								End If
 							Next
 							Util.LogInfo("Changing Aeon Labs Auto-Reporting Group 3 information setting for node " & zd.Node_ID.ToString & " to value 0x" & Hex(temp))
-							If clsZwave.IsAEONEnergyPowerStrip(zd) Then
-								Select Case temp
-									Case 2
-										temp = &H7E
-									Case 32
-										temp = &H7E00
-									Case 34
-										temp = &H7EFE
-								End Select
-							End If
+							temp = AeonPowerStripReportBits(zd, temp)
 							cresult = zd.API(Nothing).App.CONFIGURATION_CONFIGURATION_SET(zd, 103, temp, 4)
 							fNeedsUpdate = True
 							gLastConfigError = cresult
@@ -2059,5 +2032,21 @@ Partial Public Class WebCode_Settings
 		End Try
 
 	End Sub
+
+	' The power strip reports kWh from bits 1 to 6 (&H7E) and W from bits 9 to 14 (&H7E00), so the
+	' page's kWh 2 and W 32 are turned into those bits for each report group; other devices take them as posted.
+	Private Function AeonPowerStripReportBits(ByVal zd As clsZWaveDevice, ByVal temp As Integer) As Integer
+		If clsZwave.IsAEONEnergyPowerStrip(zd) Then
+			Select Case temp
+				Case 2
+					Return &H7E
+				Case 32
+					Return &H7E00
+				Case 34
+					Return &H7EFE
+			End Select
+		End If
+		Return temp
+	End Function
 End Class
 End Namespace
