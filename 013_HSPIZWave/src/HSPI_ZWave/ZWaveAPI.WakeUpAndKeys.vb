@@ -415,10 +415,6 @@ Partial Friend Class ZWaveAPI
             LogDebug("(N" & TargetNode.ToString & ")----ProcessIncomingSecure: Source Node " & TargetNode.ToString & " using interface: " & IIf(String.IsNullOrEmpty(gFriendlyName), "Node " & Me.CTRL_Node.ToString, gFriendlyName).ToString)
         End If
 
-        ' The count of bytes before the data in AData, which starts at the class byte. The
-        ' encapsulation handler takes the data's length, AFL.
-        Dim BufferOffset1 As Byte = 0 'old was 3, this is the numbers of bytes before the data
-
         ' Frame layout is receive status at 0, source node at 1, length at 2, then that many data
         ' bytes from index 3. A length byte larger than what follows would make the copy below
         ' read past the array, so such frames are dropped.
