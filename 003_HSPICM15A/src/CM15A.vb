@@ -153,7 +153,7 @@ Public Class CM15A
                     '62 0 E 31 - dim to 49
                     'that sets the exact level which is 0 to 31
 
-                    data1 = 63 * (Value / 100)
+                    data1 = 63 * (Value / 31)
                     data2 = &H31
 
                     Dim HexValue As String
