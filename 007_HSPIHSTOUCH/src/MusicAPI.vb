@@ -448,7 +448,7 @@ Public Class MusicAPI
     ''' <summary>
     ''' Connects to port 10400 on Main.sIp, with Main.plugin as the callback object. The proxy
     ''' is taken only after Connect succeeds, and SetPlugin then selects which plugin's player
-    ''' later calls reach. On any exception MusicClient stays Nothing.
+    ''' later calls reach. Any exception is passed on to the caller, which then keeps no player.
     ''' </summary>
     Public Sub New(ByVal PluginName As String, Optional ByVal PluginInstance As String = "")
         Try
@@ -459,6 +459,7 @@ Public Class MusicAPI
             SetPlugin(PluginName, PluginInstance)
         Catch ex As Exception
             Dim s As String = ex.Message
+            Throw
         End Try
     End Sub
 End Class
