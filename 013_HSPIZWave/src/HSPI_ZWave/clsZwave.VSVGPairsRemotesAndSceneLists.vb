@@ -506,9 +506,8 @@ Partial Friend Class clsZwave
 
             'HomeSeer scene ID
             inUse = False 'Value assigned to a state that uses it
-            ' A HomeScene from 0 to 255 counts as known and skips the device query. A value of 0
-            ' only marks index 0, which the search below never hands out.
-            If dv.ZWData.Scene.HomeScene >= 0 And dv.ZWData.Scene.HomeScene <= 255 Then
+            ' A HomeScene from 1 to 255 counts as known and skips the device query.
+            If dv.ZWData.Scene.HomeScene > 0 And dv.ZWData.Scene.HomeScene <= 255 Then
                 SceneList(dv.ZWData.Scene.HomeScene) = True
                 inUse = True
             End If
@@ -517,7 +516,7 @@ Partial Friend Class clsZwave
 
                 'Aspire/Controller scene ID
                 Dim sl() As Byte = Nothing
-                ' This is only reached when HomeScene is outside 0 to 255. The device is then
+                ' This is only reached when HomeScene is outside 1 to 255. The device is then
                 ' queried, and its reply is used only if it has more than three bytes and index 3
                 ' is from 1 to 255.
                 sl = dv.API.App.SCENE_CONTROLLER_CONF_SCENE_CONTROLLER_CONF_GET(dv, dv.ZWData.Scene_Button)
@@ -527,13 +526,14 @@ Partial Friend Class clsZwave
                         SceneCount = sl(3)
                         If SceneCount > 0 And SceneCount < 256 Then
                             ' When the reply's button byte at index 2 equals this device's
-                            ' Scene_Button, the ID at index 3 is written back to HomeScene. This
-                            ' search therefore changes device data, and later calls take the
-                            ' HomeScene path instead of querying the device.
+                            ' Scene_Button, the ID at index 3 is written back to HomeScene, unless
+                            ' HomeScene is 0 (a manual scene's "On/Off only"). This search
+                            ' therefore changes device data, and later calls take the HomeScene
+                            ' path instead of querying the device.
                             SceneList(SceneCount) = True
 
                             '*** Compare button to scene button (is this better than the below?) (HAS TO BE THE SAME AS THE SCENE ACTIVATION() KEY VALUE.
-                            If sl(2) = dv.ZWData.Scene_Button Then dv.ZWData.Scene.HomeScene = SceneCount
+                            If sl(2) = dv.ZWData.Scene_Button AndAlso dv.ZWData.Scene.HomeScene <> 0 Then dv.ZWData.Scene.HomeScene = SceneCount
 
                         End If
                     End If
@@ -609,7 +609,7 @@ no_scene:
 
                 'HomeSeer scene ID
                 inUse = False 'Value assigned to a state that uses it
-                If dv.ZWData.Scene.HomeScene >= 0 And dv.ZWData.Scene.HomeScene <= 255 Then
+                If dv.ZWData.Scene.HomeScene > 0 And dv.ZWData.Scene.HomeScene <= 255 Then
                     SceneList(dv.ZWData.Scene.HomeScene) = True
                     inUse = True
                 End If
@@ -627,7 +627,7 @@ no_scene:
                                 SceneList(SceneCount) = True
 
                                 '*** Compare button to scene button (is this better than the below?) (HAS TO BE THE SAME AS THE SCENE ACTIVATION() KEY VALUE.
-                                If sl(2) = dv.ZWData.Scene_Button Then dv.ZWData.Scene.HomeScene = SceneCount
+                                If sl(2) = dv.ZWData.Scene_Button AndAlso dv.ZWData.Scene.HomeScene <> 0 Then dv.ZWData.Scene.HomeScene = SceneCount
 
                             End If
                         End If
