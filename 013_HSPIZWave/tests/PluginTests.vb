@@ -152,6 +152,18 @@ Partial Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub ControllersPageInitializeOfAnUnselectedTabEnablesItsInterface()
+        Dim added As String = f.Run("function AddInterface 3 Spare 127.0.0.1 1", """Result"":true")
+        Dim id As String = Text.RegularExpressions.Regex.Match(added, """Unique"":""(\w+)""").Groups(1).Value
+        Try
+            f.Run("post ZWaveControllers id=INITU_" & id, "REFRESH")
+            f.Run("page ZWaveControllers", "Name: Spare (Initializing...)")
+        Finally
+            f.Run("post ZWaveControllers id=DELETE_" & id, "REFRESH")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ScenesAndLocksPagesShow()
         f.Run("page ZWaveScenes", "Create a New Scene")
         f.Run("page ZWaveLocks", "Network C0DE0001")

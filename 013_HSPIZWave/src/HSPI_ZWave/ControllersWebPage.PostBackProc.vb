@@ -418,7 +418,7 @@ Partial Public Class ControllersWebPage
                         InterfaceToDelete = Mid(value, 9).Trim
                         MakeMainYes = True
                     ElseIf (value.StartsWith("INITU_")) Then
-                        InterfaceToDelete = Mid(value, 6).Trim
+                        InterfaceToDelete = Mid(value, 7).Trim
                         MakeMainYes = True
                     ElseIf (value.StartsWith("OFFLINEU_")) Then
                         InterfaceToDelete = Mid(value, 10).Trim
