@@ -570,6 +570,7 @@ Partial Friend Class clsZwave
                 End If
                 If clsDev.Associations Is Nothing Then
                     GetAssoc = True
+                    clsDev.Associations = New Class_NoObfuscation.clsAssInformationV3
                 Else
                     If clsDev.Associations.Num_Ass_Groups_Reported < 1 Then
                         GetAssoc = True
