@@ -95,6 +95,12 @@ Module Globals
     Friend StartingAPI As Boolean = False
 
     ''' <summary>
+    ''' Held by InitSingleInterface and InitInterfaces from their settings restore to their return, so
+    ''' only one of them restores the settings and starts interfaces at a time.
+    ''' </summary>
+    Friend StartingAPILock As New Object
+
+    ''' <summary>
     ''' List(Of Thread) is not synchronized; threads added from several threads need a lock.
     ''' </summary>
     Friend SystemThreads As New List(Of Thread)

@@ -20,231 +20,233 @@ Partial Module Util
             Return ReturnVal
         End If
 
-        Try
-            ' This clears and rebuilds gInterfaceSettings from the INI file. The ISet objects
-            ' found below are therefore new ones from this call.
-            RestoreInterfaceSettings()
-        Catch ex As Exception
-            LogError("Exception in InitSingleInterface restoring the Z-Wave Interface settings: " & ex.Message, Nothing, "")
-            ReturnVal.Result = "Exception in RestoreSettings: " & ex.Message
-            Return ReturnVal
-        End Try
+        SyncLock Globals.StartingAPILock
+            Try
+                ' This clears and rebuilds gInterfaceSettings from the INI file. The ISet objects
+                ' found below are therefore new ones from this call.
+                RestoreInterfaceSettings()
+            Catch ex As Exception
+                LogError("Exception in InitSingleInterface restoring the Z-Wave Interface settings: " & ex.Message, Nothing, "")
+                ReturnVal.Result = "Exception in RestoreSettings: " & ex.Message
+                Return ReturnVal
+            End Try
 
-        If HSPI.gInterfaceSettings Is Nothing Then Return ReturnVal
-        If HSPI.gInterfaceSettings.Count < 1 Then Return ReturnVal
+            If HSPI.gInterfaceSettings Is Nothing Then Return ReturnVal
+            If HSPI.gInterfaceSettings.Count < 1 Then Return ReturnVal
 
-        Dim ISet As Interface_INI_Data = Nothing
+            Dim ISet As Interface_INI_Data = Nothing
 
-        ' StartingAPI lets only one interface start at a time. This polls every 100 ms for up to
-        ' 20 seconds, about 200 checks, for another start to finish.
-        If Globals.StartingAPI Then
-            'wait up to 20 seconds for other initializations to complete
-            Dim sw As Stopwatch = New Stopwatch
-            sw.Start()
+            ' StartingAPI is set only by a start, which holds StartingAPILock as this one does, so
+            ' this wait (every 100 ms, for up to 20 seconds) finds it already clear.
+            If Globals.StartingAPI Then
+                'wait up to 20 seconds for other initializations to complete
+                Dim sw As Stopwatch = New Stopwatch
+                sw.Start()
 
-            Do
-                DoWait(100)
-            Loop Until Not Globals.StartingAPI Or sw.Elapsed.TotalSeconds > 20
+                Do
+                    DoWait(100)
+                Loop Until Not Globals.StartingAPI Or sw.Elapsed.TotalSeconds > 20
 
-        End If
+            End If
 
-        ' The flag is still set only when the wait timed out. This path returns without ever
-        ' setting the flag itself.
-        If Globals.StartingAPI Then
-            ReturnVal.Result = "Error, timeout waiting for another Z-Wave API to initialize."
-            Return ReturnVal
-        End If
-
-        ReturnVal.Result = "Interface not found or unknown error."
-        For i = 0 To HSPI.gInterfaceSettings.Count - 1
-
-            ISet = CType(HSPI.gInterfaceSettings.GetByIndex(i), Interface_INI_Data)
-
-            If ISet Is Nothing Then Continue For
-
-            If Not ISet.Unique.ToUpper = Unique.Trim.ToUpper Then Continue For
-
-            If ISet.Disabled Then
-                ReturnVal = New InterfaceInitFailure
-                ReturnVal.ISet = ISet
-                ReturnVal.Result = "ERROR: The interface is disabled in the controller management page."
+            ' The flag is still set only when the wait timed out. This path returns without ever
+            ' setting the flag itself.
+            If Globals.StartingAPI Then
+                ReturnVal.Result = "Error, timeout waiting for another Z-Wave API to initialize."
                 Return ReturnVal
             End If
 
-            If ISet.API Is Nothing Then
-                ISet.API = New ZWaveAPI(0, ISet.HomeIDRaw)
-                ISet.API.Unique = ISet.Unique
-            End If
+            ReturnVal.Result = "Interface not found or unknown error."
+            For i = 0 To HSPI.gInterfaceSettings.Count - 1
 
-            ' A port that is already open is shut before it is started again. Shutdown errors are
-            ' ignored so the restart still goes ahead.
-            If ISet.API.InitCOM Then
-                Try
-                    ISet.API.ShutDown_ZWaveAPI()
-                Catch ex As Exception
-                End Try
-            End If
+                ISet = CType(HSPI.gInterfaceSettings.GetByIndex(i), Interface_INI_Data)
 
-            ReturnVal = New InterfaceInitFailure
-            ReturnVal.ISet = ISet
+                If ISet Is Nothing Then Continue For
 
-            ' Set before Init and cleared both inside and after the loop. Every Exit For path
-            ' therefore leaves the flag cleared.
-            Globals.StartingAPI = True
+                If Not ISet.Unique.ToUpper = Unique.Trim.ToUpper Then Continue For
 
-            Try
-
-                ReturnVal.Result = "Starting Initialization for " & Unique
-
-                ISet.API.gIPAddress = ISet.IPAddress
-                ISet.API.gEthernetPort = ISet.Port
-                ISet.API.gCOMPort = ISet.COMPort
-                ISet.API.gInterface = ISet.IFace
-                ISet.API.gFriendlyName = ISet.FriendlyName
-                ISet.API.PortInitStatus = ""
-
-                ReturnVal.Result = ISet.API.Init_ZWaveAPI()
-                ' Blocks with no timeout until the API signals that its init procedure is done.
-                ISet.API.InitProcDone.WaitOne()
-
-            Catch ex As Exception
-
-                ReturnVal.Result = "Exception in Initialization: " & ex.Message
-
-            End Try
-
-            Try
-
-                If ReturnVal.Result Is Nothing Then ReturnVal.Result = "Init Status Unknown"
-
-                ' Init_ZWaveAPI reports success with an empty string, so any text here is a
-                ' failure. When the request comes from the UI the port is shut again, so a failed
-                ' attempt does not leave it half open.
-                If Not String.IsNullOrEmpty(ReturnVal.Result.Trim) Then
-                    If FromUI Then ISet.API.ShutDown_ZWaveAPI()
-                    Exit For
+                If ISet.Disabled Then
+                    ReturnVal = New InterfaceInitFailure
+                    ReturnVal.ISet = ISet
+                    ReturnVal.Result = "ERROR: The interface is disabled in the controller management page."
+                    Return ReturnVal
                 End If
 
-                ISet.HomeIDRaw = ISet.API.CTRL_HomeIDRaw
-                ISet.Node = ISet.API.CTRL_Node
-
-                If Not ISet.ValidHomeID() Then
-                    ReturnVal.Result = "Error, the interface did not return a valid Home ID."
-                    Exit For
+                If ISet.API Is Nothing Then
+                    ISet.API = New ZWaveAPI(0, ISet.HomeIDRaw)
+                    ISet.API.Unique = ISet.Unique
                 End If
 
-                Dim IFStuff As clsZWDataManager.clsZWStuff = Nothing
-                Dim Net As clsZWNetwork_V3dot0 = Nothing
+                ' A port that is already open is shut before it is started again. Shutdown errors are
+                ' ignored so the restart still goes ahead.
+                If ISet.API.InitCOM Then
+                    Try
+                        ISet.API.ShutDown_ZWaveAPI()
+                    Catch ex As Exception
+                    End Try
+                End If
+
+                ReturnVal = New InterfaceInitFailure
+                ReturnVal.ISet = ISet
+
+                ' Set before Init and cleared both inside and after the loop. Every Exit For path
+                ' therefore leaves the flag cleared.
+                Globals.StartingAPI = True
 
                 Try
-                    Net = Globals.DM.Network_Get(ISet.HomeIDRaw)
+
+                    ReturnVal.Result = "Starting Initialization for " & Unique
+
+                    ISet.API.gIPAddress = ISet.IPAddress
+                    ISet.API.gEthernetPort = ISet.Port
+                    ISet.API.gCOMPort = ISet.COMPort
+                    ISet.API.gInterface = ISet.IFace
+                    ISet.API.gFriendlyName = ISet.FriendlyName
+                    ISet.API.PortInitStatus = ""
+
+                    ReturnVal.Result = ISet.API.Init_ZWaveAPI()
+                    ' Blocks with no timeout until the API signals that its init procedure is done.
+                    ISet.API.InitProcDone.WaitOne()
+
                 Catch ex As Exception
-                    Net = Nothing
+
+                    ReturnVal.Result = "Exception in Initialization: " & ex.Message
+
                 End Try
 
-                ' A network is created the first time its home ID is seen.
-                If Net Is Nothing Then
-                    Globals.DM.Network_Add_New(ISet.HomeIDRaw)
+                Try
+
+                    If ReturnVal.Result Is Nothing Then ReturnVal.Result = "Init Status Unknown"
+
+                    ' Init_ZWaveAPI reports success with an empty string, so any text here is a
+                    ' failure. When the request comes from the UI the port is shut again, so a failed
+                    ' attempt does not leave it half open.
+                    If Not String.IsNullOrEmpty(ReturnVal.Result.Trim) Then
+                        If FromUI Then ISet.API.ShutDown_ZWaveAPI()
+                        Exit For
+                    End If
+
+                    ISet.HomeIDRaw = ISet.API.CTRL_HomeIDRaw
+                    ISet.Node = ISet.API.CTRL_Node
+
+                    If Not ISet.ValidHomeID() Then
+                        ReturnVal.Result = "Error, the interface did not return a valid Home ID."
+                        Exit For
+                    End If
+
+                    Dim IFStuff As clsZWDataManager.clsZWStuff = Nothing
+                    Dim Net As clsZWNetwork_V3dot0 = Nothing
+
                     Try
                         Net = Globals.DM.Network_Get(ISet.HomeIDRaw)
                     Catch ex As Exception
                         Net = Nothing
                     End Try
-                End If
 
-                If Net IsNot Nothing Then
-
-                    IFStuff = Nothing
-                    Try
-                        IFStuff = Globals.DM.IFStuff_Get(Net.HomeID)
-                    Catch ex As Exception
-                        IFStuff = Nothing
-                    End Try
-                    If IFStuff Is Nothing Then
-                        Globals.DM.IFStuff_Create(Net.HomeID)
-                        IFStuff = Globals.DM.IFStuff_Get(Net.HomeID)
-                        If IFStuff IsNot Nothing Then
-                            If IFStuff.gZWave Is Nothing Then
-                            End If
-                        End If
+                    ' A network is created the first time its home ID is seen.
+                    If Net Is Nothing Then
+                        Globals.DM.Network_Add_New(ISet.HomeIDRaw)
+                        Try
+                            Net = Globals.DM.Network_Get(ISet.HomeIDRaw)
+                        Catch ex As Exception
+                            Net = Nothing
+                        End Try
                     End If
 
-                    If IFStuff IsNot Nothing Then
-                        'replaced existing interface reference from the current net.ifaces(n)
-                        If (ISet.API Is Nothing) OrElse (Not ISet.API.InitFull) Then
-                            If ISet.IsMain Then
-                                IFStuff.IFace_Add(ISet.API, True)
-                            Else
-                                IFStuff.IFace_Add(ISet.API, False)
+                    If Net IsNot Nothing Then
+
+                        IFStuff = Nothing
+                        Try
+                            IFStuff = Globals.DM.IFStuff_Get(Net.HomeID)
+                        Catch ex As Exception
+                            IFStuff = Nothing
+                        End Try
+                        If IFStuff Is Nothing Then
+                            Globals.DM.IFStuff_Create(Net.HomeID)
+                            IFStuff = Globals.DM.IFStuff_Get(Net.HomeID)
+                            If IFStuff IsNot Nothing Then
+                                If IFStuff.gZWave Is Nothing Then
+                                End If
                             End If
-                        Else
-                            'main interface settings needed before calling IFace_Add
-                            If ISet.API.CTRL_IsInstaller Then
+                        End If
+
+                        If IFStuff IsNot Nothing Then
+                            'replaced existing interface reference from the current net.ifaces(n)
+                            If (ISet.API Is Nothing) OrElse (Not ISet.API.InitFull) Then
                                 If ISet.IsMain Then
                                     IFStuff.IFace_Add(ISet.API, True)
                                 Else
                                     IFStuff.IFace_Add(ISet.API, False)
                                 End If
-                            ElseIf ISet.API.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
-                                If ISet.API.CTRL_IsSUCorSISorPrimary Then
-                                    IFStuff.IFace_Add(ISet.API, True)
-                                Else
-                                    IFStuff.IFace_Add(ISet.API, False)
+                            Else
+                                'main interface settings needed before calling IFace_Add
+                                If ISet.API.CTRL_IsInstaller Then
+                                    If ISet.IsMain Then
+                                        IFStuff.IFace_Add(ISet.API, True)
+                                    Else
+                                        IFStuff.IFace_Add(ISet.API, False)
+                                    End If
+                                ElseIf ISet.API.CTRL_ChipType = Zensys.ZWave.Enums.ChipTypes.ZW050x Then
+                                    If ISet.API.CTRL_IsSUCorSISorPrimary Then
+                                        IFStuff.IFace_Add(ISet.API, True)
+                                    Else
+                                        IFStuff.IFace_Add(ISet.API, False)
+                                    End If
                                 End If
                             End If
+
+                            If IFStuff.gZWave IsNot Nothing Then
+                                IFStuff.gZWave.Init_clsZWave()
+                            End If
+                        Else
+                            ReturnVal.Result = "Internal error initializing Z-Wave class object and interface storage."
                         End If
 
-                        If IFStuff.gZWave IsNot Nothing Then
-                            IFStuff.gZWave.Init_clsZWave()
+                    End If
+
+                    'Remove any stored settings for this interface APART from this scope
+                    Try
+                        ' Entries are keyed by the trimmed, upper-cased Unique. A failed remove or add
+                        ' is only logged, so the function carries on to save the settings.
+                        HSPI.gInterfaceSettings.Remove(ISet.Unique.Trim.ToUpper)
+                    Catch ex As Exception
+                        If ISet Is Nothing Then
+                        ElseIf ISet.IFace Is Nothing Then
+                            LogError("Exception removing interface setting for " & ISet.FriendlyName & ", U=" & ISet.Unique, Nothing, "")
+                        Else
+                            LogError("Exception removing interface setting for " & ISet.FriendlyName & " (" & ISet.IFace.ZModelName & ") U=" & ISet.Unique, Nothing, "")
                         End If
-                    Else
-                        ReturnVal.Result = "Internal error initializing Z-Wave class object and interface storage."
-                    End If
+                    End Try
 
-                End If
+                    'Reinsert the INI settings data pointer after the initialization of this interface, again APART from this scope
+                    Try
+                        HSPI.gInterfaceSettings.Add(ISet.Unique.Trim.ToUpper, ISet)
+                    Catch ex As Exception
+                        If ISet Is Nothing Then
+                        ElseIf ISet.IFace Is Nothing Then
+                            LogError("Exception adding interface setting for " & ISet.FriendlyName & ", U=" & ISet.Unique, Nothing, "")
+                        Else
+                            LogError("Exception adding interface setting for " & ISet.FriendlyName & " (" & ISet.IFace.ZModelName & ") U=" & ISet.Unique, Nothing, "")
+                        End If
+                    End Try
 
-                'Remove any stored settings for this interface APART from this scope
-                Try
-                    ' Entries are keyed by the trimmed, upper-cased Unique. A failed remove or add
-                    ' is only logged, so the function carries on to save the settings.
-                    HSPI.gInterfaceSettings.Remove(ISet.Unique.Trim.ToUpper)
+                    ' Reached only after the controller returned a valid home ID.
+                    SaveSettings(False) 'initialization completes w valid homeid and saved to Globals.DM, save settings to disk
+
                 Catch ex As Exception
-                    If ISet Is Nothing Then
-                    ElseIf ISet.IFace Is Nothing Then
-                        LogError("Exception removing interface setting for " & ISet.FriendlyName & ", U=" & ISet.Unique, Nothing, "")
-                    Else
-                        LogError("Exception removing interface setting for " & ISet.FriendlyName & " (" & ISet.IFace.ZModelName & ") U=" & ISet.Unique, Nothing, "")
-                    End If
+
+                    ReturnVal.Result = "Exception initializing interface AFTER Init: " & ex.Message
+
                 End Try
 
-                'Reinsert the INI settings data pointer after the initialization of this interface, again APART from this scope
-                Try
-                    HSPI.gInterfaceSettings.Add(ISet.Unique.Trim.ToUpper, ISet)
-                Catch ex As Exception
-                    If ISet Is Nothing Then
-                    ElseIf ISet.IFace Is Nothing Then
-                        LogError("Exception adding interface setting for " & ISet.FriendlyName & ", U=" & ISet.Unique, Nothing, "")
-                    Else
-                        LogError("Exception adding interface setting for " & ISet.FriendlyName & " (" & ISet.IFace.ZModelName & ") U=" & ISet.Unique, Nothing, "")
-                    End If
-                End Try
+                Globals.StartingAPI = False
 
-                ' Reached only after the controller returned a valid home ID.
-                SaveSettings(False) 'initialization completes w valid homeid and saved to Globals.DM, save settings to disk
+                Exit For
 
-            Catch ex As Exception
-
-                ReturnVal.Result = "Exception initializing interface AFTER Init: " & ex.Message
-
-            End Try
+            Next
 
             Globals.StartingAPI = False
-
-            Exit For
-
-        Next
-
-        Globals.StartingAPI = False
+        End SyncLock
 
         Return ReturnVal
 

@@ -446,220 +446,223 @@ Partial Module Util
         Dim fail As InterfaceInitFailure = Nothing
         Dim clobj As clsZWDataManager.clsZWStuff = Nothing
 
-        ' A failed restore is ignored, and whatever settings were loaded are used.
-        Try
-            RestoreInterfaceSettings()
-        Catch ex As Exception
+        SyncLock Globals.StartingAPILock
+            ' A failed restore is ignored, and whatever settings were loaded are used.
+            Try
+                RestoreInterfaceSettings()
+            Catch ex As Exception
 
-        End Try
+            End Try
 
-        If (HSPI.gInterfaceSettings Is Nothing) Then Return ret
-        If (HSPI.gInterfaceSettings.Count < 1) Then Return ret
+            If (HSPI.gInterfaceSettings Is Nothing) Then Return ret
+            If (HSPI.gInterfaceSettings.Count < 1) Then Return ret
 
-        ifc = Nothing
-        clobj = Nothing
+            ifc = Nothing
+            clobj = Nothing
 
-        'If the startup of an API is in progress, which should only happen when configuration of a new interface ala adding a new zwave interface 
-        'one interface at a time, wait up to twenty seconds for it to finish. 
-        'This is needed because two or more interfaces could be initializing at the same time and the waits will be handled on hs3 startup (RestoreInterfaceSettings)
-        If Globals.StartingAPI Then
-            ' Polls every 100 ms. After 20 seconds the check below gives up with a single failure
-            ' that has no ISet.
-            Dim sw As New Stopwatch
-            sw.Start()
-            Do
-                DoWait(100)
-            Loop Until Not (Globals.StartingAPI) Or (sw.Elapsed.TotalSeconds > 20)
-        End If
+            'If the startup of an API is in progress, which should only happen when configuration of a new interface ala adding a new zwave interface 
+            'one interface at a time, wait up to twenty seconds for it to finish. 
+            'This is needed because two or more interfaces could be initializing at the same time and the waits will be handled on hs3 startup (RestoreInterfaceSettings)
+            If Globals.StartingAPI Then
+                ' Polls every 100 ms. After 20 seconds the check below gives up with a single failure
+                ' that has no ISet. StartingAPILock, held here as by InitSingleInterface, keeps the
+                ' starts apart, so the flag is found clear.
+                Dim sw As New Stopwatch
+                sw.Start()
+                Do
+                    DoWait(100)
+                Loop Until Not (Globals.StartingAPI) Or (sw.Elapsed.TotalSeconds > 20)
+            End If
 
-        If Globals.StartingAPI Then
-            fail = New InterfaceInitFailure
-            fail.Result = "Error, timeout in InitInterfaces waiting for another Z-Wave API to initialize."
-            ret.Add(fail)
-            Return ret
-        End If
-
-        Try
-            For idx As Integer = 0 To HSPI.gInterfaceSettings.Count - 1
-                ifc = DirectCast(HSPI.gInterfaceSettings.GetByIndex(idx), Interface_INI_Data)
-                If (ifc Is Nothing) Then Continue For
-                If (ifc.Disabled = True) Then Continue For
-                If (ifc.API Is Nothing) Then
-                    Try
-                        ifc.API = New ZWaveAPI(0, Nothing)
-                    Catch ex As Exception
-                        LogError("New ZWaveAPI=" & ex.Message)
-                        ifc.API = Nothing
-                    End Try
-
-                    If (ifc.API Is Nothing) Then
-                        fail = New InterfaceInitFailure
-                        fail.ISet = ifc
-                        fail.Result = "The Z-Wave API is NOTHING"
-                        ret.Add(fail)
-                        Continue For
-                    End If
-                End If
-
-                ' An interface that is already initialised is left alone unless ReInitAll is set.
-                ' In that case it is shut down first, and a shutdown error does not stop the
-                ' re-initialisation.
-                If (ifc.API.InitCOM = True) Then
-                    If (ReInitAll = False) Then Continue For
-                    LogWarning("Z-Wave Interface " & ifc.FriendlyName & " (Node " & ifc.Node.ToString & ") on Network " & HomeIDRawToString(ifc.HomeIDRaw) & " was initialized and is being RE-initialized.")
-                    Try
-                        ifc.API.ShutDown_ZWaveAPI()
-                    Catch ex As Exception
-
-                    End Try
-
-                End If
-
+            If Globals.StartingAPI Then
                 fail = New InterfaceInitFailure
-                fail.ISet = ifc
-                ' The connection settings must be copied onto the API before Init_ZWaveAPI, which
-                ' uses them.
-                ifc.API.gIPAddress = ifc.IPAddress
-                ifc.API.gEthernetPort = ifc.Port
-                ifc.API.gCOMPort = ifc.COMPort
-                ifc.API.gInterface = ifc.IFace
-                ifc.API.gFriendlyName = ifc.FriendlyName
+                fail.Result = "Error, timeout in InitInterfaces waiting for another Z-Wave API to initialize."
+                ret.Add(fail)
+                Return ret
+            End If
 
-                ifc.API.PortInitStatus = ""
+            Try
+                For idx As Integer = 0 To HSPI.gInterfaceSettings.Count - 1
+                    ifc = DirectCast(HSPI.gInterfaceSettings.GetByIndex(idx), Interface_INI_Data)
+                    If (ifc Is Nothing) Then Continue For
+                    If (ifc.Disabled = True) Then Continue For
+                    If (ifc.API Is Nothing) Then
+                        Try
+                            ifc.API = New ZWaveAPI(0, Nothing)
+                        Catch ex As Exception
+                            LogError("New ZWaveAPI=" & ex.Message)
+                            ifc.API = Nothing
+                        End Try
 
-                ' StartingAPI is set for each interface and cleared at the end of each pass. It is
-                ' cleared again after the loop so an exception cannot leave it set.
-                Globals.StartingAPI = True
-                '''' CRITICAL
-                'NOTHING BELOW THIS POINT IN THIS LOOP SHOULD BE "CRITICAL" AND HAVE A VARIABLE FAILURE AFFECT THE REMAINING LOOPS
-                'ANY FUNCTION USED IN THIS LOOP SHOULD HAVE ITS OWN SAFETY MEASURES, DO NOT THROW UNCAUGHT EXCEPTIONS OR MODIFY 
-                'VARIABLES SHARED BY OTHER INTERFACES IN THIS LOOP
-                Try
-                    fail.Result = ifc.API.Init_ZWaveAPI()
-                    ' The result is only examined after InitProcDone is signalled.
-                    ifc.API.InitProcDone.WaitOne()
-                Catch ex As Exception
-                    fail.Result = "Exception in Initialization: " & ex.Message
-                End Try
+                        If (ifc.API Is Nothing) Then
+                            fail = New InterfaceInitFailure
+                            fail.ISet = ifc
+                            fail.Result = "The Z-Wave API is NOTHING"
+                            ret.Add(fail)
+                            Continue For
+                        End If
+                    End If
 
-                ' A Nothing result becomes a non-empty text so it is reported as a failure. Only
-                ' an empty or blank result counts as success.
-                If (fail.Result Is Nothing) Then
-                    fail.Result = "Init Status Unknown"
-                End If
+                    ' An interface that is already initialised is left alone unless ReInitAll is set.
+                    ' In that case it is shut down first, and a shutdown error does not stop the
+                    ' re-initialisation.
+                    If (ifc.API.InitCOM = True) Then
+                        If (ReInitAll = False) Then Continue For
+                        LogWarning("Z-Wave Interface " & ifc.FriendlyName & " (Node " & ifc.Node.ToString & ") on Network " & HomeIDRawToString(ifc.HomeIDRaw) & " was initialized and is being RE-initialized.")
+                        Try
+                            ifc.API.ShutDown_ZWaveAPI()
+                        Catch ex As Exception
 
-                Try
-                    If (String.IsNullOrEmpty(fail.Result.Trim)) Then
-                        ifc.HomeIDRaw = ifc.API.CTRL_HomeIDRaw
-                        ifc.Node = ifc.API.CTRL_Node
+                        End Try
 
-                        If (ifc.ValidHomeID = True) Then
+                    End If
 
-                            Dim nt As clsZWNetwork_V3dot0 = Nothing
+                    fail = New InterfaceInitFailure
+                    fail.ISet = ifc
+                    ' The connection settings must be copied onto the API before Init_ZWaveAPI, which
+                    ' uses them.
+                    ifc.API.gIPAddress = ifc.IPAddress
+                    ifc.API.gEthernetPort = ifc.Port
+                    ifc.API.gCOMPort = ifc.COMPort
+                    ifc.API.gInterface = ifc.IFace
+                    ifc.API.gFriendlyName = ifc.FriendlyName
 
-                            Try
-                                nt = Globals.DM.Network_Get(ifc.HomeIDRaw)
-                            Catch ex As Exception
-                                nt = Nothing
-                            End Try
+                    ifc.API.PortInitStatus = ""
 
-                            If (nt Is Nothing) Then
-                                Globals.DM.Network_Add_New(ifc.HomeIDRaw)
+                    ' StartingAPI is set for each interface and cleared at the end of each pass. It is
+                    ' cleared again after the loop so an exception cannot leave it set.
+                    Globals.StartingAPI = True
+                    '''' CRITICAL
+                    'NOTHING BELOW THIS POINT IN THIS LOOP SHOULD BE "CRITICAL" AND HAVE A VARIABLE FAILURE AFFECT THE REMAINING LOOPS
+                    'ANY FUNCTION USED IN THIS LOOP SHOULD HAVE ITS OWN SAFETY MEASURES, DO NOT THROW UNCAUGHT EXCEPTIONS OR MODIFY 
+                    'VARIABLES SHARED BY OTHER INTERFACES IN THIS LOOP
+                    Try
+                        fail.Result = ifc.API.Init_ZWaveAPI()
+                        ' The result is only examined after InitProcDone is signalled.
+                        ifc.API.InitProcDone.WaitOne()
+                    Catch ex As Exception
+                        fail.Result = "Exception in Initialization: " & ex.Message
+                    End Try
+
+                    ' A Nothing result becomes a non-empty text so it is reported as a failure. Only
+                    ' an empty or blank result counts as success.
+                    If (fail.Result Is Nothing) Then
+                        fail.Result = "Init Status Unknown"
+                    End If
+
+                    Try
+                        If (String.IsNullOrEmpty(fail.Result.Trim)) Then
+                            ifc.HomeIDRaw = ifc.API.CTRL_HomeIDRaw
+                            ifc.Node = ifc.API.CTRL_Node
+
+                            If (ifc.ValidHomeID = True) Then
+
+                                Dim nt As clsZWNetwork_V3dot0 = Nothing
+
                                 Try
                                     nt = Globals.DM.Network_Get(ifc.HomeIDRaw)
                                 Catch ex As Exception
                                     nt = Nothing
                                 End Try
-                            End If
 
-                            If (nt IsNot Nothing) Then
-
-                                clobj = Nothing
-                                Try
-                                    clobj = Globals.DM.IFStuff_Get(nt.HomeID)
-                                Catch ex As Exception
-                                    'ignore
-                                    clobj = Nothing
-                                End Try
-                                If (clobj Is Nothing) Then
-                                    Globals.DM.IFStuff_Create(nt.HomeID)
-                                    clobj = Globals.DM.IFStuff_Get(nt.HomeID)
+                                If (nt Is Nothing) Then
+                                    Globals.DM.Network_Add_New(ifc.HomeIDRaw)
+                                    Try
+                                        nt = Globals.DM.Network_Get(ifc.HomeIDRaw)
+                                    Catch ex As Exception
+                                        nt = Nothing
+                                    End Try
                                 End If
 
-                                If (clobj IsNot Nothing) Then
-                                    ' The second argument marks the main interface. Interfaces not
-                                    ' fully initialised follow IsMain, installer controllers
-                                    ' follow IsMain, and ZW050x chips follow their SUC/SIS/primary
-                                    ' role. Any other fully initialised interface is not added.
-                                    If (ifc.API Is Nothing) OrElse (ifc.API.InitFull = False) Then
-                                        If (ifc.IsMain) Then
-                                            clobj.IFace_Add(ifc.API, True)
-                                        Else
-                                            clobj.IFace_Add(ifc.API)
-                                        End If
-                                    Else
-                                        If ifc.API.CTRL_IsInstaller Then
+                                If (nt IsNot Nothing) Then
+
+                                    clobj = Nothing
+                                    Try
+                                        clobj = Globals.DM.IFStuff_Get(nt.HomeID)
+                                    Catch ex As Exception
+                                        'ignore
+                                        clobj = Nothing
+                                    End Try
+                                    If (clobj Is Nothing) Then
+                                        Globals.DM.IFStuff_Create(nt.HomeID)
+                                        clobj = Globals.DM.IFStuff_Get(nt.HomeID)
+                                    End If
+
+                                    If (clobj IsNot Nothing) Then
+                                        ' The second argument marks the main interface. Interfaces not
+                                        ' fully initialised follow IsMain, installer controllers
+                                        ' follow IsMain, and ZW050x chips follow their SUC/SIS/primary
+                                        ' role. Any other fully initialised interface is not added.
+                                        If (ifc.API Is Nothing) OrElse (ifc.API.InitFull = False) Then
                                             If (ifc.IsMain) Then
                                                 clobj.IFace_Add(ifc.API, True)
                                             Else
                                                 clobj.IFace_Add(ifc.API)
                                             End If
-                                        ElseIf (ifc.API.CTRL_ChipType = ChipTypes.ZW050x) Then
-                                            If ifc.API.CTRL_IsSUCorSISorPrimary Then
-                                                clobj.IFace_Add(ifc.API, True)
-                                            Else
-                                                clobj.IFace_Add(ifc.API)
+                                        Else
+                                            If ifc.API.CTRL_IsInstaller Then
+                                                If (ifc.IsMain) Then
+                                                    clobj.IFace_Add(ifc.API, True)
+                                                Else
+                                                    clobj.IFace_Add(ifc.API)
+                                                End If
+                                            ElseIf (ifc.API.CTRL_ChipType = ChipTypes.ZW050x) Then
+                                                If ifc.API.CTRL_IsSUCorSISorPrimary Then
+                                                    clobj.IFace_Add(ifc.API, True)
+                                                Else
+                                                    clobj.IFace_Add(ifc.API)
+                                                End If
                                             End If
                                         End If
+
+                                        If clobj.gZWave IsNot Nothing Then
+                                            clobj.gZWave.Init_clsZWave()
+                                        End If
+                                    Else
+                                        fail.Result = "Internal error initializing Z-Wave class object and interface storage."
                                     End If
 
-                                    If clobj.gZWave IsNot Nothing Then
-                                        clobj.gZWave.Init_clsZWave()
-                                    End If
-                                Else
-                                    fail.Result = "Internal error initializing Z-Wave class object and interface storage."
                                 End If
 
+                                'save the interface
+                                Try
+                                    ' The entry is re-stored under the trimmed, upper-cased Unique.
+                                    ' Remove and Add errors, such as a duplicate key, are swallowed.
+                                    HSPI.gInterfaceSettings.Remove(ifc.Unique.Trim.ToUpper)
+                                Catch ex As Exception
+
+                                End Try
+
+                                Try
+                                    HSPI.gInterfaceSettings.Add(ifc.Unique.Trim.ToUpper, ifc)
+                                Catch ex As Exception
+
+                                End Try
+
+                                ' Settings are saved after each successfully initialised interface,
+                                ' not once at the end.
+                                SaveSettings()
+
                             End If
-
-                            'save the interface
-                            Try
-                                ' The entry is re-stored under the trimmed, upper-cased Unique.
-                                ' Remove and Add errors, such as a duplicate key, are swallowed.
-                                HSPI.gInterfaceSettings.Remove(ifc.Unique.Trim.ToUpper)
-                            Catch ex As Exception
-
-                            End Try
-
-                            Try
-                                HSPI.gInterfaceSettings.Add(ifc.Unique.Trim.ToUpper, ifc)
-                            Catch ex As Exception
-
-                            End Try
-
-                            ' Settings are saved after each successfully initialised interface,
-                            ' not once at the end.
-                            SaveSettings()
-
+                        Else
+                            ret.Add(fail)
                         End If
-                    Else
+                    Catch ex As Exception
+                        fail.Result = "Exception initializing interfaces AFTER API Init: " & ex.Message
                         ret.Add(fail)
-                    End If
-                Catch ex As Exception
-                    fail.Result = "Exception initializing interfaces AFTER API Init: " & ex.Message
-                    ret.Add(fail)
-                End Try
+                    End Try
 
-                Globals.StartingAPI = False
-            Next
-        Catch ex As Exception
-            ' This failure has no ISet because the failing interface is not known here.
-            fail = New InterfaceInitFailure
-            fail.Result = "Exception in InitInterfaces: " & ex.Message
-            ret.Add(fail)
-        End Try
+                    Globals.StartingAPI = False
+                Next
+            Catch ex As Exception
+                ' This failure has no ISet because the failing interface is not known here.
+                fail = New InterfaceInitFailure
+                fail.Result = "Exception in InitInterfaces: " & ex.Message
+                ret.Add(fail)
+            End Try
 
-        Globals.StartingAPI = False
+            Globals.StartingAPI = False
+        End SyncLock
 
         Return ret
 
